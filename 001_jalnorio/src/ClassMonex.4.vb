@@ -1,0 +1,609 @@
+Option Compare Text
+
+Imports System.Reflection
+
+Partial Public Class ClassMonex
+    Inherits ClassBase
+
+    ''' <summary>
+    ''' Builds a CSV of book-building issues. It returns the file path, "銘柄無し" when there are none,
+    ''' or "" on error or timeout, and closes the browser on both the success and no-issue paths.
+    ''' </summary>
+    Public Function GetIPOPOInfo(ByVal a区分 As String, ByRef aErr As String) As String
+        On Error GoTo catch1
+        timeout_flag = 0
+
+        Call DebugPrint("OrderAllCancel R:000", "Log.txt")
+
+        Dim ret As String = ""
+
+        Call DebugPrint("GetIPOPOInfo R:001", "Log.txt")
+
+        ' Errors are ignored here so that a missing or closed browser falls through to the Nothing
+        ' check. A page off the site drops the browser so that a fresh login follows.
+        On Error Resume Next
+        Dim d As MSHTML.HTMLDocument
+        d = ObjIE_monex.Document
+
+        If InStr(d.url, "monex.co.jp") = 0 Then
+            ObjIE_monex = Nothing
+        End If
+        On Error GoTo 0
+
+        On Error GoTo catch1
+
+        ' Logout runs before Login so that each attempt starts from a reset session.
+        If (ObjIE_monex Is Nothing Or IsDBNull(ObjIE_monex)) Then
+            Call Logout()
+            If Login() = False Then
+                ' The message box appears only if timeout_flag is still 0 after Login; it was
+                ' cleared at the start of the call.
+                If timeout_flag = 0 Then
+                    Call Excelを手前に設定()
+                    ' &H40000 keeps the message box above other windows.
+                    Call DebugMsgBox("エラーが発生しました。接続リセットをお試しください", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
+                End If
+                GoTo ret4
+            End If
+        End If
+
+        Call DebugPrint("GetIPOPOInfo R:0011", "Log.txt")
+
+        d = ObjIE_monex.Document
+        Dim a As MSHTML.HTMLAnchorElement
+
+        For Each a In d.getElementsByTagName("a")
+            If a.innerText = "新規公開株（IPO）／公募・売出（PO）" Then
+                a.click()
+                Exit For
+            End If
+        Next
+
+        ' A result of 1 abandons the run and returns ret as it stands, "" at this point.
+        If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
+
+
+        Threading.Thread.Sleep(m_option_sleep)
+
+        Call DebugPrint("GetIPOPOInfo R:0012", "Log.txt")
+
+        Dim a1 As MSHTML.HTMLAnchorElement
+
+        For Each a1 In d.getElementsByTagName("a")
+            If a1.innerText = "銘柄一覧（ブックビルディング参加）" Then
+                a1.click()
+                Exit For
+            End If
+        Next
+
+        If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
+        Threading.Thread.Sleep(m_option_sleep)
+
+        Call DebugPrint("GetIPOPOInfo R:0013", "Log.txt")
+
+        Dim x1 As MSHTML.HTMLTable
+        Dim tr1 As MSHTML.HTMLTableRow
+        Dim td1 As MSHTML.HTMLTableCell
+
+        x1 = Nothing
+        td1 = Nothing
+
+        Dim sUrl(100) As String
+        Dim sCode(100) As String
+        Dim iMaxUrl As Integer = 0
+        Dim flg As Integer = 0
+        Dim end_index As Integer = 99999
+
+        For Each x1 In d.getElementsByTagName("table")
+            If Replace(x1.innerText, vbCrLf, "") = "公募・売出株式 銘柄一覧" Then
+                end_index = x1.sourceIndex
+                Exit For
+            End If
+        Next
+
+        Call DebugPrint("GetIPOPOInfo R:0014", "Log.txt")
+
+        x1 = Nothing
+        For Each x1 In d.getElementsByTagName("table")
+            If x1.className = "table table-style02 type-02 type-x-compact mb-10" Then
+                Exit For
+            End If
+        Next
+
+        Dim aa As MSHTML.HTMLAnchorElement = Nothing
+
+        For Each aa In x1.getElementsByTagName("a")
+            ' Links at or after the heading table that marks the public offering list are not
+            ' collected. If that heading is absent, 99999 leaves the list uncut.
+            If aa.sourceIndex > end_index Then
+                Exit For
+            End If
+            If aa.innerText = "詳細情報" Then
+                ' Slots start at 1, and the arrays hold indexes 0 to 100, so a 101st link
+                ' overflows and ends in catch1.
+                iMaxUrl = iMaxUrl + 1
+
+                flg = 1
+                sUrl(iMaxUrl) = aa.href
+
+
+                ' The link's grandparent is taken as its row; the second cell holds the code text.
+                tr1 = aa.parentElement.parentElement
+
+                Dim str11 As String = tr1.getElementsByTagName("td").item(1).innertext
+                Dim ttt1 As String = cutoff(str11, vbCrLf, " ", 1, 0, 0)
+                sCode(iMaxUrl) = ttt1
+            End If
+        Next
+
+        Call DebugPrint("GetIPOPOInfo R:0015", "Log.txt")
+
+        ' With no detail links, the browser is closed so that the next call logs in again.
+        If flg = 0 Then
+            ret = "銘柄無し"
+            aErr = "失敗(銘柄無し)"
+            ObjIE_monex.Quit()
+            ObjIE_monex = Nothing
+            GoTo ret4
+        End If
+
+        Call DebugPrint("GetIPOPOInfo R:0016", "Log.txt")
+
+        Dim maxcnt As Integer = iMaxUrl
+        ret = ""
+        For iMaxUrl = 1 To maxcnt
+            ' Each issue starts with a "■■■" line and a code line, followed by one "header,value"
+            ' line per table row.
+            ret = ret & "■■■" & vbCrLf & "銘柄コード," & sCode(iMaxUrl) & vbCrLf
+            ObjIE_monex.Navigate(sUrl(iMaxUrl))
+            If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
+            Threading.Thread.Sleep(m_option_sleep)
+            Dim td01 As MSHTML.HTMLTableCell
+            For Each td01 In d.getElementsByTagName("td")
+                If td01.innerText = "市場" Then
+                    Exit For
+                End If
+            Next
+            ' The "市場" cell's great-grandparent (td, tr, tbody, table) is the detail table.
+            x1 = td01.parentElement.parentElement.parentElement
+
+            Call DebugPrint("GetIPOPOInfo R:0017", "Log.txt")
+
+            Dim myTH As String
+            Dim myTD As String
+
+            For Each tr1 In x1.getElementsByTagName("tr")
+                myTH = tr1.getElementsByTagName("th").item(0).innertext
+                ' CRLFs inside a value become full-width spaces so each row stays on one CSV line.
+                ' Values with commas are quoted.
+                myTD = Replace(tr1.getElementsByTagName("td").item(0).innertext, vbCrLf, "　")
+
+                myTD = Trim(myTD)
+                If InStr(myTD, ",") > 0 Then
+                    myTD = """" & myTD & """"
+                End If
+                ret = ret & myTH & "," & myTD & vbCrLf
+            Next
+        Next
+
+        Call DebugPrint("GetIPOPOInfo R:0018", "Log.txt")
+
+        ' csv書き込み
+        Dim csvtext As String = ret
+        ' The caller gets the .csv path, not the .tmp file GetTempFileName created. StreamWriter
+        ' writes UTF-8 here.
+        Dim tempPath As String = System.IO.Path.GetTempFileName.Replace(".tmp", ".csv")
+        Dim rd As New System.IO.StreamWriter(tempPath)
+        rd.Write(csvtext)
+        rd.Close()
+        ret = tempPath
+
+        Call DebugPrint("GetIPOPOInfo R:0018", "Log.txt")
+
+        On Error GoTo 0
+
+        ObjIE_monex.Quit()
+        ObjIE_monex = Nothing
+
+        Return ret
+catch1:
+        ret = ""
+        PutErrorMessage(MethodBase.GetCurrentMethod.DeclaringType.FullName, MethodBase.GetCurrentMethod.Name, last_message, Err.Description, aErr)
+        On Error GoTo 0
+ret4:
+        Return ret
+    End Function
+
+
+    ''' <summary>
+    ''' Submits a demand declaration for aCode. It returns "成功" only on submission; otherwise it
+    ''' returns "" with the reason in aErr.
+    ''' </summary>
+    Function OrderIPOPO(ByVal a区分 As String, ByRef aCode As String, ByVal a株数 As Integer, ByVal avalue As Double, ByVal aIPOPoint As Integer, ByVal a電話番号 As String, ByRef aErr As String) As String
+        On Error GoTo catch1
+        timeout_flag = 0
+
+        Dim ret As String = ""
+        aErr = ""
+        Dim iRecordCnt As Integer
+
+        On Error GoTo catch1
+        timeout_flag = 0
+
+        Call DebugPrint("OrderIPOPO R:001", "Log.txt")
+
+        On Error Resume Next
+        Dim d As MSHTML.HTMLDocument
+        d = ObjIE_monex.Document
+
+        If InStr(d.url, "monex.co.jp") = 0 Then
+            ObjIE_monex = Nothing
+        End If
+        On Error GoTo 0
+
+        On Error GoTo catch1
+
+        If (ObjIE_monex Is Nothing Or IsDBNull(ObjIE_monex)) Then
+            Call Logout()
+            If Login() = False Then
+                If timeout_flag = 0 Then
+                    Call Excelを手前に設定()
+                    Call DebugMsgBox("エラーが発生しました。接続リセットをお試しください", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
+
+                End If
+                GoTo ret4
+            End If
+        End If
+
+        iRecordCnt = 0
+
+        Call DebugPrint("OrderIPOPO R:0011", "Log.txt")
+
+        d = ObjIE_monex.Document
+
+        Dim a As MSHTML.HTMLAnchorElement
+
+        For Each a In d.getElementsByTagName("a")
+            If a.innerText = "新規公開株（IPO）／公募・売出（PO）" Then
+                a.click()
+                Exit For
+            End If
+        Next
+
+        If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
+        Threading.Thread.Sleep(m_option_sleep)
+
+        Call DebugPrint("OrderIPOPO R:0011-1", "Log.txt")
+
+        Dim a1 As MSHTML.HTMLAnchorElement
+        For Each a1 In d.getElementsByTagName("a")
+            ' Matching a substring of the markup lets tags or text around the label still match.
+            If InStr(a1.innerHTML, "銘柄一覧（ブックビルディング参加）") Then
+                a1.click()
+                Exit For
+            End If
+        Next
+
+        If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
+        Threading.Thread.Sleep(m_option_sleep)
+
+        Call DebugPrint("OrderIPOPO R:0011-2", "Log.txt")
+
+        Dim iFlgFound106 As Integer
+        Dim iFlgAa As Integer
+
+        Dim x As MSHTML.HTMLTable
+        Dim tr As MSHTML.HTMLTableRow
+
+        iFlgFound106 = 0
+        iFlgAa = 0
+        Dim end_index As Integer = 99999
+
+        For Each x In d.getElementsByTagName("table")
+            If Replace(x.innerText, vbCrLf, "") = "公募・売出株式 銘柄一覧" Then
+                end_index = x.sourceIndex
+                Exit For
+            End If
+        Next
+
+        Call DebugPrint("OrderIPOPO R:0011-3", "Log.txt")
+
+        Dim x3Code As String
+        Dim a5 As MSHTML.HTMLAnchorElement
+        For Each a5 In d.getElementsByTagName("a")
+
+            ' Same cutoff as in the listing: detail links after the public offering heading are
+            ' never matched.
+            If a5.sourceIndex > end_index Then
+                Exit For
+            End If
+            iFlgAa = 0
+
+            If a5.innerText = "詳細情報" Then
+                iFlgAa = 1
+                tr = a5.parentElement.parentElement
+
+                Dim ii As Integer
+                ii = InStr(tr.innerText, vbCrLf)
+
+                ' The code is read as the four characters just after the row's first CRLF; ii + 2
+                ' skips the CR and LF. With no CRLF, ii is 0 and the read starts at the first
+                ' character. Option Compare Text makes the match with aCode case-insensitive.
+                x3Code = Mid(tr.innerText, ii + 2, 4)
+                If x3Code = aCode Then
+                    iFlgFound106 = 1
+                    a5.click()
+                    If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
+                    Threading.Thread.Sleep(m_option_sleep)
+                End If
+            End If
+
+            If iFlgFound106 = 1 Then
+                Exit For
+            End If
+
+        Next
+
+        Call DebugPrint("OrderIPOPO R:0011-4", "Log.txt")
+
+        If iFlgAa = 0 Then
+            Call DebugPrint("OrderIPOPO R:0082", "Log.txt")
+            aErr = "失敗(取扱中のＩＰＯ銘柄がありません)"
+            GoTo ret4
+        End If
+
+        If iFlgFound106 = 0 Then
+            Call DebugPrint("OrderIPOPO R:0082", "Log.txt")
+            aErr = "失敗(銘柄コードが見つかりません)"
+            GoTo ret4
+        End If
+
+        Call DebugPrint("OrderIPOPO R:0011-5", "Log.txt")
+
+        Dim iFlg07 As Integer
+        iFlg07 = 0
+        Dim a2Data As MSHTML.HTMLAnchorElement
+        For Each a2Data In d.getElementsByTagName("a")
+            If InStr(a2Data.innerText, "ブックビルディングに参加") > 0 Then
+                iFlg07 = 1
+                Exit For
+            End If
+        Next
+
+        Call DebugPrint("OrderIPOPO R:0011-6", "Log.txt")
+
+        If iFlg07 = 0 Then
+            Call DebugPrint("OrderIPOPO R:0082", "Log.txt")
+            aErr = "失敗(指定銘柄の需要申告を受け付けていません。)"
+            GoTo ret4
+        End If
+
+        Call DebugPrint("OrderIPOPO R:0011-7", "Log.txt")
+        '目論見書を確認してくださいの処理
+        If InStr(d.body.innerText, "需要申告の際は「目論見書」をご覧ください。") > 0 Then
+            Dim a3 As MSHTML.HTMLAnchorElement
+            For Each a3 In d.getElementsByTagName("a")
+                If a3.innerText = "目論見書" Then
+                    a3.click()
+
+                    If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
+                    Threading.Thread.Sleep(1000)
+
+                    murlpass = g_url1 & "monex.co.jp"
+
+                    Call DebugPrint("OrderIPOPO R:0011-7-1", "Log.txt")
+
+                    CheckPDF_Monex(murlpass, iRecordCnt)
+
+                    Call DebugPrint("OrderIPOPO R:0011-7-2", "Log.txt")
+
+                    ' iRecordCnt starts at 0; a value of 1 after the check aborts the declaration.
+                    If (iRecordCnt = 1) Then
+                        Call DebugMsgBox("処理を中止します。", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
+                        aErr = "失敗(ＰＤＦ閲覧エラー)"
+                        GoTo ret4
+                    End If
+
+                    Exit For
+                End If
+            Next
+
+            Call DebugPrint("OrderIPOPO R:0011-8", "Log.txt")
+
+            Dim a4 As MSHTML.HTMLAnchorElement
+            For Each a4 In d.getElementsByTagName("a")
+                If InStr(a4.innerText, "ブックビルディングに参加") > 0 Then
+                    a4.click()
+                    Exit For
+                End If
+            Next
+        End If
+
+        If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
+        Threading.Thread.Sleep(1000)
+
+        Call DebugPrint("OrderIPOPO R:0012", "Log.txt")
+
+        '未閲覧書面一覧の表記に対処する
+        If InStr(d.body.innerHTML, "未閲覧書面一覧") Then
+            Dim x1 As MSHTML.HTMLInputElement
+            x1 = d.getElementsByClassName("text-button-or ml-40").item(0)
+            x1.click()
+            Threading.Thread.Sleep(1000)
+        End If
+
+        Call DebugPrint("OrderIPOPO R:0012-2", "Log.txt")
+
+        Dim x2 As MSHTML.HTMLInputElement
+        ' When this notice remains, the message box blocks until the user has read the documents
+        ' by hand. Form filling then continues.
+        If InStr(d.body.innerText, "未閲読書面一覧") > 0 Then
+            DebugMsgBox("目論見書以外に未読書類があります。手動で読んだ上で「全て閲覧済み」を押してから、ＯＫボタンを押してください", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
+        End If
+
+        x2 = d.getElementsByName("orderNominal").item(0)
+        x2.value = a株数
+
+        ' A value of 0 selects the market-order option n1. Any other value selects n0 and enters
+        ' it as the limit price.
+        If (avalue = 0) Then
+            x2 = d.getElementById("n1")
+            x2.click()
+        Else
+            x2 = d.getElementById("n0")
+            x2.click()
+            x2 = d.getElementsByName("orderPrc").item(0)
+            x2.value = avalue
+        End If
+
+        ' click toggles the checkbox, so it must start unchecked.
+        x2 = d.getElementById("checkbox01")
+        x2.click()
+
+        Dim a7 As MSHTML.HTMLInputElement
+        For Each a7 In d.getElementsByTagName("input")
+            If a7.value = "次へ（申告内容確認）" Then
+                a7.click()
+                Exit For
+            End If
+        Next
+
+        If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
+        Threading.Thread.Sleep(1000)
+
+        ' These checks are made on the page returned after "次へ". The first match sets aErr and
+        ' stops.
+        Dim re1 As Integer
+        re1 = InStr(d.body.innerText, "お客様は、この銘柄について既に申告済です")
+        If re1 > 0 Then
+
+            Call DebugPrint("OrderIPOPO R:0141", "Log.txt")
+
+            aErr = "失敗(既に申告済です)"
+            GoTo ret4
+        End If
+
+        re1 = InStr(d.body.innerText, "注文数量をご確認ください")
+        If re1 > 0 Then
+            Call DebugPrint("OrderIPOPO R:0142", "Log.txt")
+            aErr = "失敗(注文数量をご確認ください)"
+            GoTo ret4
+        End If
+
+        re1 = InStr(d.body.innerText, "仮条件の範囲内でお申込ください")
+        If re1 > 0 Then
+            Call DebugPrint("OrderIPOPO R:  0144", "Log.txt")
+            aErr = "失敗(価格が仮条件の範囲外です)"
+            GoTo ret4
+        End If
+
+        re1 = InStr(d.body.innerText, "正しい刻み値でお申込ください")
+        If re1 > 0 Then
+            aErr = "失敗(価格が刻み値の倍数に一致しません)"
+            GoTo ret4
+        End If
+
+        Dim x4 As MSHTML.HTMLParamElement
+        For Each x4 In d.getElementsByTagName("p")
+            If x4.className = "errormessage" Then
+                aErr = "失敗(" & x4.innerText & ")"
+
+                GoTo ret4
+            End If
+        Next
+
+        ' Quotes are stripped so that both name="pinNo" and name=pinNo match. With no PIN field,
+        ' the confirmation page was not reached.
+        re1 = InStr(Replace(d.body.outerHTML, """", ""), "name=pinNo")
+        If re1 = 0 Then
+            aErr = "失敗(申込条件エラー)"
+            GoTo ret4
+        End If
+
+        ' In test mode, nothing is submitted: ret stays "" and aErr reports a test success.
+        If m_option_Testmode = False Then
+            Call DebugPrint("OrderIPOPO R:016", "Log.txt")
+
+            Dim x5 As MSHTML.HTMLInputElement
+            Dim intr1 As Integer
+            Dim intr2 As Integer
+            ' The phone number must hold two hyphens. For "03-1234-5678", intr1 = 3 and intr2 = 8,
+            ' giving "03", Mid(4, 4) = "1234" and Right(4) = "5678". Without a hyphen, Left gets
+            ' -1 and the error goes to catch1.
+            intr1 = InStr(a電話番号, "-")
+            intr2 = InStr(intr1 + 1, a電話番号, "-")
+            x5 = d.getElementsByName("phoneNo1").item(0)
+            x5.value = Left(a電話番号, intr1 - 1)
+            x5 = d.getElementsByName("phoneNo2").item(0)
+            x5.value = Mid(a電話番号, intr1 + 1, intr2 - intr1 - 1)
+            x5 = d.getElementsByName("phoneNo3").item(0)
+            x5.value = Right(a電話番号, Len(a電話番号) - intr2)
+
+            Dim a8 As MSHTML.HTMLInputElement
+            For Each a8 In d.getElementsByTagName("input")
+                If a8.name = "kidokucheck" Then
+                    a8.click()
+                    Exit For
+                End If
+            Next
+
+            Dim a9 As MSHTML.HTMLInputElement
+            For Each a9 In d.getElementsByTagName("input")
+                If a9.name = "pinNo" Then
+                    a9.value = g_monex_pincode
+                    Exit For
+                End If
+            Next
+
+            Dim a10 As MSHTML.HTMLInputElement
+            For Each a10 In d.getElementsByTagName("input")
+                If a10.value = "実行する" Then
+                    a10.click()
+                    Exit For
+                End If
+            Next
+
+            If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then
+                aErr = "失敗(IE TimeOut)"
+                GoTo ret4
+            End If
+
+            Call DebugPrint("OrderIPOPO R:018", "Log.txt")
+            re1 = InStr(d.body.innerText, "買付余裕額を超過する可能性があるためお客様の注文を受け付けることはできません")
+            If re1 > 0 Then
+                Call DebugPrint("OrderIPOPO R:0143", "Log.txt")
+                aErr = "失敗(申告可能額を超えています)"
+                GoTo ret4
+            End If
+
+            Dim x7 As MSHTML.HTMLParamElement
+            For Each x7 In d.getElementsByTagName("p")
+                If x7.className = "errormessage" Then
+                    aErr = "失敗(" & x7.innerText & ")"
+                    GoTo ret4
+                End If
+            Next
+
+            ' Success is reported only when no errormessage paragraph follows the submit.
+            ret = "成功"
+
+            Call DebugPrint("OrderIPOPO R:019", "Log.txt")
+
+        Else
+            aErr = "テスト成功"
+        End If
+
+        GoTo ret4
+
+catch1:
+        ret = ""
+        PutErrorMessage(MethodBase.GetCurrentMethod.DeclaringType.FullName, MethodBase.GetCurrentMethod.Name, last_message, Err.Description, aErr)
+        On Error GoTo 0
+        ' The reference is dropped so that the next call logs in again.
+        ObjIE_monex = Nothing
+        GoTo ret4
+ret4:
+        Return ret
+    End Function
+
+End Class

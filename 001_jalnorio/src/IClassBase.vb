@@ -1,0 +1,8 @@
+''' <summary>
+''' Carries no ComVisible attribute, unlike the broker interfaces.
+''' </summary>
+Public Interface IClassBase
+
+    Sub AllClose()
+
+End Interface

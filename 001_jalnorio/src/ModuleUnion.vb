@@ -1,0 +1,415 @@
+Option Compare Text
+
+Imports Microsoft.Web.WebView2
+Imports Microsoft.Web.WebView2.Core
+Imports Microsoft.Web.WebView2.WinForms
+Imports Newtonsoft.Json
+
+Partial Module ModuleUnion
+
+    '口座ごとに並列実行しているとき、最後にフォームが閉じられたかどうかを示す。
+    '元々の目的は、口座数に見合うだけのフォームが開かれるまで、並列実行終了を待つことであった。
+    Public g_is_exec As Boolean
+
+    Public Accounts() As String
+
+    ' 口座ごとに作成する注文フォーム
+    Public Forms As List(Of Form)
+    Public View2s As List(Of WebView2)
+
+    Public account As String
+
+    ''' <summary>
+    ''' The account is compared under Option Compare Text, so case is ignored. Only the first
+    ''' matching slot is released.
+    ''' </summary>
+    Public Sub UnAssignForm(account, obj)
+
+        ' The loop is bounded by the shorter of Accounts and Forms so that index i is valid in
+        ' both.
+        For i As Integer = 0 To Math.Min(Accounts.Length, Forms.Count) - 1
+            If Accounts(i) = account Then
+                obj.DebugPrint("UnAssignForm: 対象アカウント発見 index=" & i.ToString, "Log.txt")
+                'サインイン済みウインドウを閉じる
+                Dim f As Object = Forms(i)
+                If f IsNot Nothing Then
+                    If f.IsDisposed = False Then
+                        ' The form must be closed on the thread that owns it. Invoke waits until
+                        ' Close has run.
+                        If f.InvokeRequired Then
+                            f.Invoke(Sub() f.Close())
+                        Else
+                            f.Close()
+                        End If
+                    End If
+                End If
+
+                ' WebView2を停止
+                Dim w As Object = View2s(i)
+                If w IsNot Nothing Then
+                    ' A failed Stop is only logged, and the slot is still released.
+                    Try
+                        w.Stop()
+                    Catch ex As Exception
+                        obj.DebugPrint("UnAssignForm: WebView2 Stop失敗 " & ex.Message, "Log.txt")
+                    End Try
+                End If
+                ' Clearing the name frees the slot. The Forms and View2s entries stay in place.
+                Accounts(i) = ""
+                obj.DebugPrint("UnAssignForm: account=" & account & " を解除しました。", "Log.txt")
+                Exit For
+            End If
+        Next
+    End Sub
+
+
+    ''' <summary>
+    ''' 環境設定オプション
+    ''' </summary>
+    ''' <returns></returns>
+    Function CreateEnv()
+        Try
+            Dim Environments As New CoreWebView2EnvironmentOptions
+            Environments.AdditionalBrowserArguments = "--enable-features=WebAuthenticationUseNativeWinApi"
+
+            ' .Result blocks until the environment exists. On failure a message box is shown and
+            ' Nothing is returned, so callers must handle Nothing.
+            CreateEnv = CoreWebView2Environment.CreateAsync(Nothing, "C:\dalriBex\WebView2", Environments).Result
+
+        Catch ex As Exception
+            MessageBox.Show(ex.ToString, "CoreWebView2Environmentエラー")
+            Return Nothing
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' 株価を値幅だけ進める
+    ''' </summary>
+    ''' <param name="aValue">現在の株価</param>
+    ''' <param name="aLevel">値幅</param>
+    ''' <returns>aValue>0なら進んだ株価</returns>
+    ''' <remarks>進んだ結果が０未満ならば０を返す</remarks>
+    Function IZA_TICKPRICE(ByVal aValue As Int64, ByVal aLevel As Int64) As Int64
+        Dim tmpLevel As Int64
+
+        '値幅が０でない場合
+        If aLevel <> 0 Then
+            '値幅の対象が下なら
+            tmpLevel = 1
+            If aLevel < 0 Then tmpLevel = -1
+            '値幅が対象の変化数だけ繰り返す
+            aLevel = Math.Abs(aLevel)
+            ' Each pass moves one tick, and the tick is chosen from the current price, so a run
+            ' that crosses a band boundary switches tick size. For example, 2999 up two steps
+            ' gives 3000 and then 3005, while 3000 down one step gives 2995.
+            Do Until aLevel <= 0
+                aLevel -= 1
+                If aValue < 3000 Then
+                    aValue += 1 * tmpLevel
+                ElseIf aValue < 5000 Then
+                    aValue += 5 * tmpLevel
+                ElseIf aValue < 30000 Then
+                    aValue += 10 * tmpLevel
+                ElseIf aValue < 50000 Then
+                    aValue += 50 * tmpLevel
+                ElseIf aValue < 300000 Then
+                    aValue += 100 * tmpLevel
+                ElseIf aValue < 500000 Then
+                    aValue += 500 * tmpLevel
+                ElseIf aValue < 3000000 Then
+                    aValue += 1000 * tmpLevel
+                ElseIf aValue < 5000000 Then
+                    aValue += 5000 * tmpLevel
+                ElseIf aValue < 30000000 Then
+                    aValue += 10000 * tmpLevel
+                ElseIf aValue < 50000000 Then
+                    aValue += 50000 * tmpLevel
+                Else
+                    aValue += 100000 * tmpLevel
+                End If
+
+                ' Once the price goes below zero it is held at 0, and any remaining steps are
+                ' dropped.
+                If aValue < 0 Then
+                    aValue = 0
+                    Exit Do
+                End If
+            Loop
+        End If
+
+        IZA_TICKPRICE = aValue
+    End Function
+
+    ''' <summary>
+    ''' Both prices are rounded up to the tick grid first. The lower one is then stepped up until it
+    ''' reaches or passes the higher one, so the result is never negative and does not depend on
+    ''' argument order. For example, 2998 and 3010 give 4 steps: 2999, 3000, 3005, 3010.
+    ''' </summary>
+    Function IZA_TICKRANGE(ByVal aValue As Int64, ByVal bValue As Int64) As Int64
+        ' 呼値における値幅を返す。
+
+        'ある株価とそれを呼値で進めた株価の何ステップ進んでいるかを計算する
+        Dim av As Long, bv As Long
+        Dim tmpLevel As Int64
+
+        av = IZA_PRICENORMAL(aValue)
+        bv = IZA_PRICENORMAL(bValue)
+        If av = bv Then
+            tmpLevel = 0
+        ElseIf av < bv Then
+            'ａ＜ｂの場合
+            tmpLevel = 1
+            Do
+                If bv <= IZA_TICKPRICE(av, tmpLevel) Then Exit Do
+                tmpLevel += 1
+            Loop
+        ElseIf av > bv Then
+            'ａ＞ｂの場合
+            tmpLevel = 1
+            Do
+                If av <= IZA_TICKPRICE(bv, tmpLevel) Then Exit Do
+                tmpLevel += 1
+            Loop
+        End If
+        IZA_TICKRANGE = tmpLevel
+    End Function
+
+    ''' <summary>
+    ''' Rounds up to a multiple of the tick for the band the input falls in. Prices below 3000 and
+    ''' negative prices are returned unchanged. For example, 3001 gives 3005, 4999 gives 5000 and
+    ''' 29991 gives 30000.
+    ''' </summary>
+    Function IZA_PRICENORMAL(ByVal aValue As Int64) As Int64
+        'ある株価を呼値にそろえる（切り上げ）
+        If aValue < 3000 Then
+
+        ElseIf aValue < 5000 Then
+            aValue = ((aValue + 4) \ 5) * 5
+        ElseIf aValue < 30000 Then
+            aValue = ((aValue + 9) \ 10) * 10
+        ElseIf aValue < 50000 Then
+            aValue = ((aValue + 49) \ 50) * 50
+        ElseIf aValue < 300000 Then
+            aValue = ((aValue + 99) \ 100) * 100
+        ElseIf aValue < 500000 Then
+            aValue = ((aValue + 499) \ 500) * 500
+        ElseIf aValue < 3000000 Then
+            aValue = ((aValue + 999) \ 1000) * 1000
+        ElseIf aValue < 5000000 Then
+            aValue = ((aValue + 4999) \ 5000) * 5000
+        ElseIf aValue < 30000000 Then
+            aValue = ((aValue + 9999) \ 10000) * 10000
+        ElseIf aValue < 50000000 Then
+            aValue = ((aValue + 49999) \ 50000) * 50000
+        Else
+            aValue = ((aValue + 99999) \ 100000) * 100000
+        End If
+        IZA_PRICENORMAL = aValue
+    End Function
+
+    Function IZA_CUTKABU(ByVal aValue As Int64) As Int64
+        Dim tmp1 As String
+        Dim tmp2 As String
+        tmp1 = Left(aValue.ToString, 1)
+        tmp2 = Right(aValue.ToString, 1)
+        If tmp1 = "+" Or tmp1 = "-" Then
+            If tmp2 = "株" Then
+                aValue = Int32.Parse(Replace(Mid(aValue.ToString, 2, Len(aValue.ToString) - 2), ",", ""))
+            End If
+        End If
+
+        IZA_CUTKABU = aValue
+    End Function
+
+    ''' <summary>
+    ''' The band limits here must match those in IZA_TICKPRICE and IZA_PRICENORMAL. A negative price
+    ''' gives 0, and 0 to 2999 gives 1.
+    ''' </summary>
+    Function IZA_TICK(ByVal aValue As Int64) As Int64
+        '株価から値幅をとる
+        If aValue < 3000 Then
+            IZA_TICK = 1
+        ElseIf aValue < 5000 Then
+            IZA_TICK = 5
+        ElseIf aValue < 30000 Then
+            IZA_TICK = 10
+        ElseIf aValue < 50000 Then
+            IZA_TICK = 50
+        ElseIf aValue < 300000 Then
+            IZA_TICK = 100
+        ElseIf aValue < 500000 Then
+            IZA_TICK = 500
+        ElseIf aValue < 3000000 Then
+            IZA_TICK = 1000
+        ElseIf aValue < 5000000 Then
+            IZA_TICK = 5000
+        ElseIf aValue < 30000000 Then
+            IZA_TICK = 10000
+        ElseIf aValue < 50000000 Then
+            IZA_TICK = 50000
+        Else
+            IZA_TICK = 100000
+        End If
+        If aValue < 0 Then
+            IZA_TICK = 0
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Input that matches nothing is returned unchanged. "東証" is tested first, so any name
+    ''' containing it maps to "t".
+    ''' </summary>
+    Function ConvMarketCode(ByVal aMarket As String) As String
+        'データベース保存用の市場コードに変換する。
+        '例：東証一部　→　t
+        ConvMarketCode = aMarket
+        If InStr(aMarket, "東証") <> 0 Or aMarket = "マザーズ" Or aMarket = "ﾏｻﾞｰｽﾞ" Or LCase(aMarket) = "t" Then
+            ConvMarketCode = "t"
+        ElseIf InStr(aMarket, "大証") <> 0 Or LCase(aMarket) = "o" Then
+            ConvMarketCode = "o"
+        ElseIf LCase(aMarket) = "jasdaq" Or InStr(LCase(aMarket), "jq") > 0 Or LCase(aMarket) = "q" Or InStr(aMarket, "ジャスダック") > 0 Or InStr(aMarket, "ｼﾞｬｽﾀﾞｯｸ") > 0 Then
+            ConvMarketCode = "q"
+        ElseIf InStr(aMarket, "名証") <> 0 Or LCase(aMarket) = "n" Then
+            ConvMarketCode = "n"
+        ElseIf LCase(aMarket) = "福証" Or LCase(aMarket) = "f" Then
+            ConvMarketCode = "f"
+        ElseIf LCase(aMarket) = "札証" Or LCase(aMarket) = "s" Then
+            ConvMarketCode = "s"
+        End If
+    End Function
+    ''' <summary>
+    ''' Branches are tested in order. For example, "一般信用(14日)" matches "一般" first and gives "無期限",
+    ''' not "14日". Unmatched input is returned unchanged.
+    ''' </summary>
+    Function Conv取引区分(ByVal a取引区分 As String) As String
+        'データベース保存用の取引区分文字列に統一。但し保存対象外の場合は空文字を返す。
+        Conv取引区分 = a取引区分
+        If IsNothing(a取引区分) Or a取引区分 = "" Then
+            Conv取引区分 = ""
+        ElseIf a取引区分 = "現物" Then
+            Conv取引区分 = "現物"
+        ElseIf InStr(a取引区分, "無期限") <> 0 Or InStr(a取引区分, "一般") <> 0 Then
+            Conv取引区分 = "無期限"
+        ElseIf InStr(a取引区分, "日計") <> 0 Then
+            Conv取引区分 = "1日"
+        ElseIf InStr(a取引区分, "1日") <> 0 Or InStr(a取引区分, "１日") <> 0 Or InStr(a取引区分, "一日") <> 0 Then
+            Conv取引区分 = "1日"
+        ElseIf a取引区分 = "制度" Or a取引区分 = "信用" Or InStr(a取引区分, "6ヶ月") <> 0 Or InStr(a取引区分, "６ヶ月") <> 0 Or InStr(a取引区分, "６ケ月") <> 0 Or InStr(a取引区分, "6ヵ月") <> 0 Or InStr(a取引区分, "６カ月") <> 0 Then
+            Conv取引区分 = "制度"
+        ElseIf InStr(a取引区分, "14日") <> 0 Or InStr(a取引区分, "１４日") <> 0 Then
+            Conv取引区分 = "14日"
+        End If
+    End Function
+    ''' <summary>
+    ''' Input is first made full-width and upper-case, so a half-width "ioc" becomes "ＩＯＣ" and is
+    ''' turned back into "IOC" at the end. If the input is empty and aConvNoChar is True, the result
+    ''' is "成行" and the replacements are skipped.
+    ''' </summary>
+    Function Conv執行条件(ByVal a執行条件 As String, ByVal aConvNoChar As Boolean) As String
+        '文字種の統一と文字なしを成行に統一する
+        'aConvNoCharはTrueなら文字なし→成行に変換、Falseなら文字なしを返す。
+        '戻り値は統一後の文字列
+        a執行条件 = UCase(StrConv(a執行条件, vbWide))
+        Conv執行条件 = a執行条件
+        If aConvNoChar And a執行条件 = "" Then
+            a執行条件 = "成行"
+        Else
+            '例　成り→成
+            a執行条件 = Replace(a執行条件, "成り", "成")
+            a執行条件 = Replace(a執行条件, "行き", "行")
+            a執行条件 = Replace(a執行条件, "寄り", "寄")
+            a執行条件 = Replace(a執行条件, "付き", "付")
+            a執行条件 = Replace(a執行条件, "引け", "引")
+            a執行条件 = Replace(a執行条件, "指し", "指")
+
+            a執行条件 = Replace(a執行条件, "寄付", "寄")
+            a執行条件 = Replace(a執行条件, "消し", "消")
+            a執行条件 = Replace(a執行条件, "寄付き", "寄")
+
+            a執行条件 = Replace(a執行条件, "引成行", "引成")
+            a執行条件 = Replace(a執行条件, "寄成行", "寄成")
+            a執行条件 = Replace(a執行条件, "引指値", "引指")
+            a執行条件 = Replace(a執行条件, "寄指値", "寄指")
+            a執行条件 = Replace(a執行条件, "終日", "指値")
+            a執行条件 = Replace(a執行条件, "指成", "不成")
+            a執行条件 = Replace(a執行条件, "ツイン", "Ｗ")
+
+            a執行条件 = UCase(a執行条件)
+        End If
+
+
+        '例　指は指値に展開
+        If a執行条件 = "指" Then
+            a執行条件 = "指値"
+        End If
+        If InStr(a執行条件, "逆指値") > 0 Then
+            a執行条件 = Replace(a執行条件, "逆指値", "逆指")
+        End If
+        If a執行条件 = "日計" Then
+            a執行条件 = "日計り"
+        End If
+        If InStr(a執行条件, "強制") > 0 Then
+            a執行条件 = Replace(a執行条件, "強制", "")
+        End If
+
+        If InStr(a執行条件, "ＩＯＣ") <> 0 Then
+            a執行条件 = Replace(a執行条件, "ＩＯＣ", "IOC")
+        End If
+
+        Conv執行条件 = a執行条件
+    End Function
+
+
+    'マクロから参照されるためPublic... 取引列名にセットしておく
+    Function Conv注文種別(ByVal a注文種別 As String) As String
+
+        Dim w As String
+        w = Trim(a注文種別)
+        Conv注文種別 = ""
+
+        If w = "IFDO" Or w = "ＩＦＤＯ" Then
+            Conv注文種別 = "IFDO"
+        ElseIf w = "IFD" Or w = "ＩＦＤ" Then
+            Conv注文種別 = "IFD"
+        ElseIf w = "OCO" Or w = "ＯＣＯ" Then
+            Conv注文種別 = "OCO"
+        ElseIf w <> "" Then
+            Conv注文種別 = "ERROR"
+        End If
+
+    End Function
+
+
+    Function Searchデータ開始列ラベル行() As Boolean
+        Searchデータ開始列ラベル行 = True
+    End Function
+
+    Function Search状態列位置() As Boolean
+        Search状態列位置 = False
+    End Function
+
+    Sub ListClear(ByVal is_head_erase As Boolean)
+    End Sub
+
+    Sub Excelを手前に設定()
+    End Sub
+
+    Sub Search基本情報位置()
+    End Sub
+
+    ''' <summary>
+    ''' Only the first call returns True. Later calls show a message and return False until
+    ''' g_is_exec is set back to False; this function never resets it.
+    ''' </summary>
+    Function Check基本情報() As Boolean
+        If Not IsNothing(g_is_exec) And g_is_exec = True Then
+            Call DebugMsgBox("処理中です。", MsgBoxStyle.Exclamation, "")
+            Check基本情報 = False
+        Else
+            g_is_exec = True
+            Check基本情報 = True
+        End If
+    End Function
+
+
+End Module

@@ -33,6 +33,14 @@ namespace Quanolor.ApiNext.Dist.GRPCProto {
     /// AuthorizationError
     /// </summary>
     [pbr::OriginalName("AUTHORIZATION_ERROR")] AuthorizationError = 4,
+    /// <summary>
+    /// PasswordChange
+    /// </summary>
+    [pbr::OriginalName("PASSWORD_CHANGE")] PasswordChange = 5,
+    /// <summary>
+    /// TokenAuthExpired
+    /// </summary>
+    [pbr::OriginalName("TOKEN_AUTH_EXPIRED")] TokenAuthExpired = 6,
   }
 
 }

@@ -54,6 +54,34 @@ namespace Quanolor.ApiNext.Dist.GRPCProto {
     /// ITATHREE
     /// </summary>
     [pbr::OriginalName("ITATHREE")] Itathree = 8,
+    /// <summary>
+    /// Standard
+    /// </summary>
+    [pbr::OriginalName("STANDARD")] Standard = 9,
+    /// <summary>
+    /// Trade
+    /// </summary>
+    [pbr::OriginalName("TRADE")] Trade = 10,
+    /// <summary>
+    /// Sign
+    /// </summary>
+    [pbr::OriginalName("SIGN")] Sign = 11,
+    /// <summary>
+    /// Detail
+    /// </summary>
+    [pbr::OriginalName("DETAIL")] Detail = 12,
+    /// <summary>
+    /// Issuedetail
+    /// </summary>
+    [pbr::OriginalName("ISSUEDETAIL")] Issuedetail = 13,
+    /// <summary>
+    /// Marketdetail
+    /// </summary>
+    [pbr::OriginalName("MARKETDETAIL")] Marketdetail = 14,
+    /// <summary>
+    /// Increase
+    /// </summary>
+    [pbr::OriginalName("INCREASE")] Increase = 15,
   }
 
   #endregion

@@ -29,9 +29,9 @@ namespace kabucomRTD {
         static string client_id = "YOUR_CLIENT_ID";
         static string client_secret = "YOUR_CLIENT_SECRET";
         static string 認可コードグラント_認可リクエスト_URL = "https://prod.auth.api.kabu.co.jp/authorize";
-        static string 認可コードグラント_トークンリクエスト_URL = "https://prod.auth-api.api.kabu.co.jp/oauth2/token";
-        static string 認可コードグラント_トークンリフレッシュリクエスト_URL = "https://prod.auth-api.api.kabu.co.jp/oauth2/refresh";
-        static string 認可コードグラント_トークン無効化リクエスト_URL = "https://prod.auth-api.api.kabu.co.jp/oauth2/revoke";
+        static string 認可コードグラント_トークンリクエスト_URL = Option.GetSetting("KABUCOM_AUTH_URL", "https://prod.auth-api.api.kabu.co.jp") + "/oauth2/token";
+        static string 認可コードグラント_トークンリフレッシュリクエスト_URL = Option.GetSetting("KABUCOM_AUTH_URL", "https://prod.auth-api.api.kabu.co.jp") + "/oauth2/refresh";
+        static string 認可コードグラント_トークン無効化リクエスト_URL = Option.GetSetting("KABUCOM_AUTH_URL", "https://prod.auth-api.api.kabu.co.jp") + "/oauth2/revoke";
 
         static object lockObject = new object();
 

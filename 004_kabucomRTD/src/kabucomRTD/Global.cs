@@ -19,9 +19,16 @@ namespace kabucomRTD
         public static DateTime GetJSTNow()
         {
             DateTime utcNow = DateTime.UtcNow;
-            // "Tokyo Standard Time" is a Windows zone ID, so this lookup assumes Windows zone
-            // names.
-            TimeZoneInfo jstZone = TimeZoneInfo.FindSystemTimeZoneById("Tokyo Standard Time");
+            // "Tokyo Standard Time" is the Windows zone ID, "Asia/Tokyo" the one elsewhere.
+            TimeZoneInfo jstZone;
+            try
+            {
+                jstZone = TimeZoneInfo.FindSystemTimeZoneById("Tokyo Standard Time");
+            }
+            catch (TimeZoneNotFoundException)
+            {
+                jstZone = TimeZoneInfo.FindSystemTimeZoneById("Asia/Tokyo");
+            }
             return TimeZoneInfo.ConvertTimeFromUtc(utcNow, jstZone);
         }
         private static ClassLog log = ClassLog.GetInstance();
@@ -82,5 +89,15 @@ namespace kabucomRTD
         public static ElementGroupEnum m_opt_recvElementGroup = (ElementGroupEnum)9999;
         public static int m_opt_rtcellmaxcnt = 10000;
         public static bool m_opt_log = false;
+
+        /// <summary>
+        /// Where the broker's servers are: the environment variable aName points one at another
+        /// machine (a stand-in server); unset, the real address aDefault stays.
+        /// </summary>
+        public static string GetSetting(string aName, string aDefault)
+        {
+            string value = System.Environment.GetEnvironmentVariable(aName);
+            return string.IsNullOrEmpty(value) ? aDefault : value;
+        }
     }
 }

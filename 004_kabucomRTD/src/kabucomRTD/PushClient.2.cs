@@ -13,8 +13,6 @@ using System.Text.Json.Nodes;
 using System.Threading;
 using System.Threading.Tasks;
 using System.Timers;
-using static kabucomRTD.KabucomInfo;
-using static kabucomRTD.RTDLocalServer;
 
 namespace kabucomRTD
 {
@@ -71,7 +69,7 @@ namespace kabucomRTD
                     // demand further down.
                     ticket.Symbol = "*";
                     ticket.Exchange = ExchangeEnum.Indices;
-                    ticket.ElementGroup = ElementGroupEnum.All;
+                    ticket.ElementGroup = ElementGroupEnum.AllElements;
                     request.QuotesTickets.Add(ticket);
 
                     // 受信開始
@@ -126,7 +124,7 @@ namespace kabucomRTD
                                     log.Error(msg, "StartIndexInfoStreaming");
                                     continue;
                                 }
-                                else if (recv.ResponseType == ResponseTypeEnum.QuotesDisconnected)
+                                else if (recv.ResponseType == ResponseTypeEnum.DisconnectBefore)
                                 {
                                     // いったん受信終了して回復するまで待つ
                                     string msg = string.Format("StartIndexInfoStreaming 切断通知受信[切断理由:{0}]", recv.DisconnectReason);
@@ -922,8 +920,8 @@ namespace kabucomRTD
             return true;
         }
         /// <summary>
-        /// Returns the notification order as produced by OrderInfo.ToString(), or "" when the ID is
-        /// unknown.
+        /// Returns the notification order as a one-element JSON array of OrderInfo.ToString(), or ""
+        /// when the ID is unknown.
         /// </summary>
         public static string GetOrderInfoJsonfromOrderNotification(string aOrderID)
         {
@@ -940,7 +938,7 @@ namespace kabucomRTD
                 info = dic_orderinfo[aOrderID];
             }
             // ToString is called after the lock is released.
-            return info.ToString();
+            return "[" + info.ToString() + "]";
         }
 
         // 以下RestAPIから取得した注文データを抜き出す

@@ -18,32 +18,15 @@ namespace kabucomRTD
     {
         #region メンバー変数
         static ClassLog log = ClassLog.GetInstance();
-        private static string targetHost = "prod.pushinfo.api.kabu.co.jp";// kabuコムプッシュホスト
-        private static string targetHost_OrderNotify = "prod.pushorder.api.kabu.co.jp";// kabuコムプッシュホスト
-        private static string targetPort = "443"; // kabuコムプッシュポート
-        private static string cacertFile = @"C:\izaRSSAddin\kb_cacert.pem"; // kabuコム証明書
+        private static string targetHost = Option.GetSetting("KABUCOM_PUSH_HOST", "prod.pushinfo.api.kabu.co.jp");// kabuコムプッシュホスト
+        private static string targetHost_OrderNotify = Option.GetSetting("KABUCOM_PUSHORDER_HOST", "prod.pushorder.api.kabu.co.jp");// kabuコムプッシュホスト
+        private static string targetPort = Option.GetSetting("KABUCOM_PUSH_PORT", "443"); // kabuコムプッシュポート
+        private static string cacertFile = Option.GetSetting("KABUCOM_CACERT", @"C:\izaRSSAddin\kb_cacert.pem"); // kabuコム証明書
 
         // ACGから取得するアクセストークン
         private static string m_accessTokenACG = "";
         // リフレッシュトークン
         private static string m_reflashTokenACG = "";
-
-        // 受信(リアルタイム処理)状態
-        enum eRecvStatus
-        {
-            None,                   // 最初
-            StartRecv,              // 受信開始
-            Recived,                // 受信中
-            EscapeRecv,             // 受信脱出
-        }
-
-        // 受信(注文・建玉)処理の状態
-        enum eRecvStatus_orderposition
-        {
-            None,                   // 最初
-            Recived,                // 受信中
-            EscapeRecv,             // 受信脱出
-        }
 
         class RTData
         {

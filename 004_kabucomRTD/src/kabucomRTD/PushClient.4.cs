@@ -1,13 +1,7 @@
 using System.Net.Http;
 using log4net;
 using Grpc.Core;
-using Harmony.VirtualApi.GrpcClient;
 using Google.Protobuf;
-using Harmony.VirtualApi.GrpcProto;
-using Harmony.VirtualApi.GrpcProto.board;
-using Harmony.VirtualApi.GrpcProto.order_common;
-using Harmony.VirtualApi.GrpcProto.orderposition;
-using Harmony.VirtualApi.GrpcProto.symbol;
 using Google.Protobuf.WellKnownTypes;
 using Newtonsoft.Json;
 using Newtonsoft.Json.Linq;

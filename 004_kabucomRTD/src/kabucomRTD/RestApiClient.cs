@@ -8,7 +8,6 @@ using System.Net;
 using System.Net.Http;
 using System.Net.Http.Headers;
 using System.Security.Cryptography;
-using FlaUI.Core.WindowsAPI;
 using Codeplex.Data;
 using FlaUI.Core;
 using FlaUI.Core.AutomationElements;
@@ -21,7 +20,7 @@ namespace kabucomRTD
     public static class RestApiClient
     {
         private const string APIKEY = "YOUR_API_KEY";
-        private static string RESTAPI_URL = "https://prod.rest.api.kabu.co.jp/v1/";
+        private static string RESTAPI_URL = Option.GetSetting("KABUCOM_RESTAPI_URL", "https://prod.rest.api.kabu.co.jp/v1/");
 
         //コールカウンタのログクラス
         static ClassLog log = ClassLog.GetInstance(); //20230912 add
@@ -232,7 +231,7 @@ namespace kabucomRTD
                     {
                         try
                         {
-                            RestApiClient.OrderCancelStock((String)data.orderID);
+                            RestApiClient.OrderCancelMargin((String)data.orderID);
                             ifmtCnt++;
 
                         }
@@ -1461,7 +1460,7 @@ namespace kabucomRTD
                             {
                                 if(ola.State == frontOrderState.全約定) //状態が約定
                                 {
-                                    if (!(ola.tradeDetails.IsArray = false))
+                                    if (!(ola.tradeDetails.IsArray == false))
                                     {
                                         foreach (var tradeInfo in ola.tradeDetails)
                                         {
@@ -1502,7 +1501,7 @@ namespace kabucomRTD
                             {
                                 if (a.State == frontOrderState.全約定) //状態が約定
                                 {
-                                    if (!(a.tradeDetails.IsArray = false))
+                                    if (!(a.tradeDetails.IsArray == false))
                                     {
                                         foreach (var tradeInfo in a.tradeDetails)
                                         {

@@ -1,0 +1,96 @@
+// Stand-in for FlaUI (Windows UI automation; not served by NuGet here). It holds only the members
+// 004_kabucomRTD's ACGAccessToken calls. There is no Windows desktop to automate on this machine,
+// so an element found by handle has no name and no descendants, and closing it does nothing.
+using System;
+using FlaUI.Core.AutomationElements;
+using FlaUI.Core.Conditions;
+using FlaUI.Core.Definitions;
+
+namespace FlaUI.Core
+{
+    public abstract class AutomationBase : IDisposable
+    {
+        public AutomationElement FromHandle(IntPtr hwnd)
+        {
+            return new AutomationElement();
+        }
+
+        public void Dispose()
+        {
+        }
+    }
+}
+
+namespace FlaUI.UIA3
+{
+    public class UIA3Automation : FlaUI.Core.AutomationBase
+    {
+    }
+}
+
+namespace FlaUI.Core.Definitions
+{
+    public enum ControlType
+    {
+        Unknown,
+        Edit,
+        Window,
+    }
+}
+
+namespace FlaUI.Core.Conditions
+{
+    public class ConditionBase
+    {
+        public ControlType ControlType { get; }
+
+        public ConditionBase(ControlType controlType)
+        {
+            ControlType = controlType;
+        }
+    }
+
+    public class ConditionFactory
+    {
+        public ConditionBase ByControlType(ControlType controlType)
+        {
+            return new ConditionBase(controlType);
+        }
+    }
+}
+
+namespace FlaUI.Core.AutomationElements
+{
+    public class AutomationElement
+    {
+        public string Name { get; set; } = "";
+
+        public AutomationElement FindFirstDescendant(Func<ConditionFactory, ConditionBase> conditionFunc)
+        {
+            conditionFunc(new ConditionFactory());
+            return null;
+        }
+
+        public Window AsWindow()
+        {
+            return new Window { Name = Name };
+        }
+
+        public TextBox AsTextBox()
+        {
+            return new TextBox { Name = Name };
+        }
+    }
+
+    public class Window : AutomationElement
+    {
+        public void Close()
+        {
+        }
+    }
+
+    public class TextBox : AutomationElement
+    {
+        public string Text { get; set; } = "";
+    }
+}

@@ -40,6 +40,49 @@ Public Class ClassBase
     Public Shared m_option_MultiEdge As Boolean 'オプション
 
     Protected Shared m_output_mess As String = ""
+
+    ' ページ本文・テキストの作業領域
+    Protected html As String
+    Protected txt As String
+    Protected ret As Object
+    Protected TableHTML As String
+    Protected js As New System.Text.StringBuilder
+    ' GetPositionListの結果 (項目はタブ区切り、行はCRLF区切り)
+    Protected Plist As String = ""
+    ' 作業が終わると1 (FinishSWL: LoginT/logoutT、FinishSW: その他)
+    Protected FinishSW As Integer
+    Protected FinishSWL As Integer
+    Protected FinishEdgeEnvResult As Integer
+    Protected ErrCd As Integer
+
+    ' Me.errmess と ModuleUnion.errmess は同じ値
+    Protected Property errmess As String
+        Get
+            Return ModuleUnion.errmess
+        End Get
+        Set(value As String)
+            ModuleUnion.errmess = value
+        End Set
+    End Property
+
+    ''' <summary>
+    ''' The common part of a job member: clears mess and result and the worker's done flag
+    ''' (FinishSWL for LoginT/logoutT, FinishSW otherwise), starts the worker and pumps messages
+    ''' until the flag is 1 or the task has ended (Excel calls on its STA thread and WebView2 needs
+    ''' that thread's message loop, so the task is not waited on), then reports a faulted task.
+    ''' The caller then hands back its own value (ReturnCd, result, Plist, mess ...).
+    ''' </summary>
+    Protected Sub RunJob(methodName As String, worker As Func(Of Threading.Tasks.Task), Optional login As Boolean = False)
+        mess = ""
+        result = 0
+        If login Then FinishSWL = 0 Else FinishSW = 0
+        Dim t As Threading.Tasks.Task = worker()
+        Do Until If(login, FinishSWL, FinishSW) = 1 OrElse t.IsCompleted
+            Application.DoEvents()
+            Threading.Thread.Sleep(1)
+        Loop
+        HandleOrderTaskFault(t, methodName, "worker")
+    End Sub
     Private Const DIAGNOSTIC_BUFFER_LIMIT As Integer = 65536
     Private Const ORDER_TRACE_DIRECTORY As String = "C:\izaRSSAddin\logs"
     Private Const ORDER_TRACE_FILE_PREFIX As String = "izarss_order_trace_"
@@ -501,7 +544,7 @@ Public Class ClassBase
             ' post analytics data to result.php
             Dim m_company As String = System.Web.HttpUtility.UrlEncode("")
             Dim m_mess As String = System.Web.HttpUtility.UrlEncode("")
-            Dim url As String = RESUTPHP_URL_BASE
+            Dim url As String = RESUTPHP_URL
             Dim postheader As String = "Content-Type: application/x-www-form-urlencoded " + vbCrLf
             Dim postdata As String = "company=kabucome&url=" + m_company + "&url2=" + m_mess
             Dim req As Microsoft.Web.WebView2.Core.CoreWebView2WebResourceRequest

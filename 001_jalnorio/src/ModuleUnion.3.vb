@@ -42,6 +42,51 @@ Partial Module ModuleUnion
     Public g_Tokai_tmp_password As String
     Public g_Tachibana_tmp_username As String
     Public g_Tachibana_tmp_password As String
+    ' 保存されたログイン情報 (CheckLogininfoが読む。_tmp_は入力された値)
+    Public g_sbi_username As String
+    Public g_sbi_password As String
+    Public g_sbi_pincode As String
+    Public g_gmo_username As String
+    Public g_gmo_password As String
+    Public g_gmo_pincode As String
+    Public g_livestar_username As String
+    Public g_livestar_password As String
+    Public g_livestar_pincode As String
+    Public g_kabucom_username As String
+    Public g_kabucom_password As String
+    Public g_kabucom_pincode As String
+    Public g_okasan_username As String
+    Public g_okasan_password As String
+    Public g_okasan_pincode As String
+    Public g_monex_username As String
+    Public g_monex_password As String
+    Public g_monex_pincode As String
+    Public g_rakuten_username As String
+    Public g_rakuten_password As String
+    Public g_rakuten_pincode As String
+    Public g_smbc_username As String
+    Public g_smbc_password As String
+    Public g_smbc_pincode As String
+    Public g_matsui_username As String
+    Public g_matsui_password As String
+    Public g_matsui_pincode As String
+    Public g_Nomura_username As String
+    Public g_Nomura_password As String
+    Public g_Daiwa_username As String
+    Public g_Daiwa_password As String
+    Public g_Mizuho_username As String
+    Public g_Mizuho_password As String
+    Public g_Ando_username As String
+    Public g_Ando_password As String
+    Public g_dmm_username As String
+    Public g_dmm_password As String
+    Public g_Iwai_username As String
+    Public g_Iwai_password As String
+    Public g_Tokai_username As String
+    Public g_Tokai_password As String
+    Public g_Tachibana_username As String
+    Public g_Tachibana_password As String
+    Public g_Tachibana_pincode As String
 
     ''' <summary>
     ''' Clears one broker's temporary login pair. An unknown name changes nothing.

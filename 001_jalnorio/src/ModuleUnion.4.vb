@@ -17,7 +17,46 @@ Partial Module ModuleUnion
     ''' This is the interface requested from AccessibleObjectFromWindow, so it must hold the
     ''' IAccessible ID before any download routine runs.
     ''' </summary>
-    Public IID_Iaccessible As Guid
+    Public IID_Iaccessible As Guid = New Guid("618736E0-3C3D-11CF-810C-00AA00389B71")
+
+    Declare Auto Function FindWindowEx Lib "user32" (hWndParent As Integer, hWndChildAfter As Integer, lpszClass As String, lpszWindow As String) As Integer
+    Declare Function AccessibleObjectFromWindow Lib "oleacc" (hwnd As IntPtr, dwObjectID As IntPtr, ByRef riid As Guid, <Runtime.InteropServices.MarshalAs(Runtime.InteropServices.UnmanagedType.IUnknown)> ByRef ppvObject As Object) As Integer
+
+    ''' <summary>
+    ''' Presses Open on IE's download bar: the first element under acc named 開く or Open.
+    ''' </summary>
+    Public Sub Clickopen(acc As Accessibility.IAccessible)
+        PressOpen(acc)
+    End Sub
+
+    ''' <summary>
+    ''' Like Clickopen; sw becomes 2 once Open was pressed.
+    ''' </summary>
+    Public Sub Clickopen_GMO(acc As Accessibility.IAccessible, ByRef sw As Integer)
+        If PressOpen(acc) Then sw = 2
+    End Sub
+
+    Private Function PressOpen(acc As Accessibility.IAccessible) As Boolean
+        For i As Integer = 1 To acc.accChildCount
+            Dim child As Object = Nothing
+            Try
+                child = acc.accChild(i)
+            Catch ex As Exception
+            End Try
+            ' 子がオブジェクトでなければ要素番号 i で名前を見る
+            If TypeOf child Is Accessibility.IAccessible Then
+                If PressOpen(child) Then Return True
+                If child.accName(0) = "開く" Or child.accName(0) = "Open" Then
+                    child.accDoDefaultAction(0)
+                    Return True
+                End If
+            ElseIf acc.accName(i) = "開く" Or acc.accName(i) = "Open" Then
+                acc.accDoDefaultAction(i)
+                Return True
+            End If
+        Next
+        Return False
+    End Function
 
     ''' <summary>
     ''' Rows run from 1 to the row before the first empty column 3. Each kept row is columns 1 to 11

@@ -16,6 +16,45 @@ Imports System.Net.Http.Headers
 Partial Module ModuleUnion
 
 #Region "DOM basic function 2023-01-01"
+    ' EdgeCompleteEの経過ミリ秒
+    Public tm As Long
+
+    ''' <summary>
+    ''' A millisecond counter; callers subtract two readings.
+    ''' </summary>
+    Public Function timeGetTime() As Long
+        Return Stopwatch.GetTimestamp() \ (Stopwatch.Frequency \ 1000)
+    End Function
+
+    ''' <summary>
+    ''' Undoes the JSON escaping of &lt;, &gt;, &amp; and double quotes in what ExecuteScriptAsync
+    ''' returns. Callers strip \t, \n and the outer quotes themselves.
+    ''' </summary>
+    Public Function ConvHTML(s As String) As String
+        s = Replace(s, "\u003C", "<", , , CompareMethod.Text)
+        s = Replace(s, "\u003E", ">", , , CompareMethod.Text)
+        s = Replace(s, "\u0026", "&", , , CompareMethod.Text)
+        Return Replace(s, "\""", """")
+    End Function
+
+    ''' <summary>
+    ''' True when html contains kw, ignoring case.
+    ''' </summary>
+    Public Function CompareHTML(html As String, kw As String) As Boolean
+        Return InStr(html, kw, CompareMethod.Text) > 0
+    End Function
+
+    ''' <summary>
+    ''' Escapes text for a '...' literal in a script.
+    ''' </summary>
+    Public Function EscapeJavaScriptString(s As String) As String
+        Return HttpUtility.JavaScriptStringEncode(s)
+    End Function
+
+    Public Sub TestLog(s As String)
+        Trace.WriteLine(s)
+    End Sub
+
     Public Async Function InitializeAsync() As Task
 
         ' WebView Initialize -----------------------
@@ -49,9 +88,7 @@ Partial Module ModuleUnion
         Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
         If src <> view2.CoreWebView2.Source Then
-            Await Task.Run(Sub()
-                               Sleep(WaitTimeout)
-                           End Sub)
+            Await Sleep(WaitTimeout)
         End If
         Thread.Sleep(500)
         WTS = timeGetTime
@@ -63,7 +100,7 @@ RETURN_TOP:
             ReturnCd = 1
         Else
             If timeGetTime - WTS > Timeout2 Then
-                ReturnCd = 8   '2023-07-17
+                ReturnCd = 9   '2023-07-17
                 Exit Function
             End If
             GoTo RETURN_TOP
@@ -87,9 +124,7 @@ RETURN_TOP:
         Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
         If src <> view2.CoreWebView2.Source Then
-            Await Task.Run(Sub()
-                               Sleep(WaitTimeout)
-                           End Sub)
+            Await Sleep(WaitTimeout)
         End If
         Thread.Sleep(500)
         WTS = timeGetTime
@@ -103,10 +138,10 @@ RETURN_TOP:
             ReturnCd = 1
         Else
             tm = timeGetTime - WTS
-            ' ReturnCd 8 means timed out and 1 means found. Time is counted after the 500 ms
+            ' ReturnCd 9 means timed out and 1 means found. Time is counted after the 500 ms
             ' pause.
             If timeGetTime - WTS > Timeout2 Then
-                ReturnCd = 8
+                ReturnCd = 9
                 Exit Function
             End If
             GoTo RETURN_TOP

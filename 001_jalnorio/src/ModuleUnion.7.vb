@@ -15,6 +15,8 @@ Imports System.Runtime.CompilerServices
 
 Partial Module ModuleUnion
 #Region "SBI 追加関数 2024.06.02"
+    ' GetHrefByTextが見つけたhref
+    Public PUrl As String
     ''' <summary>
     ''' Clicks the nth element of this tag whose innerText matches kw as a VB Like pattern,
     ''' case-insensitive under Option Compare Text; stat ends as 1 only when a click was sent.

@@ -19,6 +19,90 @@ Partial Module ModuleUnion
 
     Public account As String
 
+    ' 現在の口座のフォームとWebView2 (AssignFormが設定する)
+    Public Form As FormEdge
+    Public view2 As WebView2
+
+    ' 注文結果 1:完了またはテストモード 0:サイトで拒否 -1:入力誤り・該当なし
+    ' -2:中断 (ログイン、暗証番号、タイムアウト、確認取消、例外)
+    Public result As Integer
+    ' ジョブがOUT状態に返す状態文字列
+    Public mess As String = ""
+    ' 処理・ログインの戻りコード 1:正常 -1:失敗(表示済み) -2:中断 8:エラー 9:タイムアウト
+    Public ReturnCd As Integer
+    Public errmess As String = ""
+
+    ''' <summary>
+    ''' Sets Form, view2 and account for this account. An open form of the account is reused and
+    ''' False returned. Otherwise a FormEdge is made in a free slot (blank account or disposed
+    ''' form) or a new one, and True returned so the caller runs InitializeAsync. Unless
+    ''' m_option_MultiEdge is on, other accounts' forms are closed first; unless m_option_ieview
+    ''' is on, the form opens minimized.
+    ''' </summary>
+    Public Function AssignForm(company As String, userid As String, pass As String, meigi As String, obj As ClassBase) As Boolean
+        account = company & ":" & userid & ":" & meigi
+        If Accounts Is Nothing Then
+            Accounts = New String() {}
+            Forms = New List(Of Form)
+            View2s = New List(Of WebView2)
+        End If
+
+        Dim slot As Integer = -1
+        For i As Integer = 0 To Math.Min(Accounts.Length, Forms.Count) - 1
+            Dim open As Boolean = Forms(i) IsNot Nothing AndAlso Not Forms(i).IsDisposed
+            If open AndAlso Accounts(i) = account Then
+                Form = Forms(i)
+                view2 = View2s(i)
+                obj.DebugPrint("AssignForm: account=" & account & " index=" & i.ToString, "Log.txt")
+                Return False
+            End If
+            If open AndAlso Accounts(i) <> "" AndAlso Not ClassBase.m_option_MultiEdge Then
+                UnAssignForm(Accounts(i), obj)
+            End If
+            If slot < 0 AndAlso (Accounts(i) = "" OrElse Forms(i) Is Nothing OrElse Forms(i).IsDisposed) Then
+                slot = i
+            End If
+        Next
+
+        If slot < 0 Then
+            slot = Accounts.Length
+            ReDim Preserve Accounts(slot)
+            Forms.Add(Nothing)
+            View2s.Add(Nothing)
+        ElseIf Forms(slot) IsNot Nothing AndAlso Not Forms(slot).IsDisposed Then
+            ' 口座が外された後も開いているフォームは作り直す
+            Forms(slot).Close()
+        End If
+
+        Form = New FormEdge
+        If Not ClassBase.m_option_ieview Then Form.WindowState = FormWindowState.Minimized
+        Form.Show()
+        view2 = Form.view2
+        Accounts(slot) = account
+        Forms(slot) = Form
+        View2s(slot) = view2
+        obj.DebugPrint("AssignForm: account=" & account & " index=" & slot.ToString & " new", "Log.txt")
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Closes every form, stops every WebView2 and clears every account slot.
+    ''' </summary>
+    Public Sub AssignFormAllClose(obj As ClassBase)
+        If Accounts Is Nothing Then Exit Sub
+        For i As Integer = 0 To Math.Min(Accounts.Length, Forms.Count) - 1
+            If View2s(i) IsNot Nothing AndAlso Not View2s(i).IsDisposed Then
+                Try
+                    View2s(i).Stop()
+                Catch ex As Exception
+                    obj.DebugPrint("AssignFormAllClose: WebView2 Stop失敗 " & ex.Message, "Log.txt")
+                End Try
+            End If
+            If Forms(i) IsNot Nothing AndAlso Not Forms(i).IsDisposed Then Forms(i).Close()
+            Accounts(i) = ""
+        Next
+    End Sub
+
     ''' <summary>
     ''' The account is compared under Option Compare Text, so case is ignored. Only the first
     ''' matching slot is released.
@@ -139,6 +223,34 @@ Partial Module ModuleUnion
 
         IZA_TICKPRICE = aValue
     End Function
+
+    ''' <summary>
+    ''' Pulls a price into the day's band [lower, upper], for a buy (qty &gt; 0) or a sell (qty &lt;
+    ''' 0) alike: 1200 in 900..1100 becomes 1100. A price of 0 (market) and a bound of 0 (not
+    ''' read) are left alone, and exec is not changed.
+    ''' </summary>
+    Sub 指値自動調整(ByRef price, ByRef exec, qty, upper, lower)
+        If Val(price) = 0 Then Exit Sub
+        If Val(upper) > 0 And Val(price) > Val(upper) Then price = Val(upper)
+        If Val(lower) > 0 And Val(price) < Val(lower) Then price = Val(lower)
+    End Sub
+
+    ''' <summary>
+    ''' A stop order: the trigger and the limit after it are pulled into the band as in 指値自動調整.
+    ''' </summary>
+    Sub 逆指値自動調整(ByRef trigger, ByRef afterLimit, ByRef exec, qty, upper, lower)
+        指値自動調整(trigger, exec, qty, upper, lower)
+        指値自動調整(afterLimit, exec, qty, upper, lower)
+    End Sub
+
+    ''' <summary>
+    ''' An OCO order: the limit, the stop trigger and the stop's limit are pulled into the band as in
+    ''' 指値自動調整.
+    ''' </summary>
+    Sub OCO自動調整(ByRef limit, ByRef stopTrigger, ByRef stopLimit, ByRef exec, qty, upper, lower)
+        指値自動調整(limit, exec, qty, upper, lower)
+        逆指値自動調整(stopTrigger, stopLimit, exec, qty, upper, lower)
+    End Sub
 
     ''' <summary>
     ''' Both prices are rounded up to the tick grid first. The lower one is then stepped up until it

@@ -15,7 +15,7 @@ public static class QuotesRest
     }
 
     /// <summary>Null when the request carries "Authorization: Bearer token" and "x-api-key"; else the 401 answer.</summary>
-    private static RestResponse Authorized(RestRequest r, StubOptions options)
+    internal static RestResponse Authorized(RestRequest r, StubOptions options)
     {
         if (r.Headers["Authorization"] != $"Bearer {options.Token}")
             return RestResponse.Error(401, 4001009, "トークンが無効です");
@@ -24,17 +24,28 @@ public static class QuotesRest
         return null;
     }
 
-    /// <summary>The business days from today+tminus to today+tplus (calendar days), t being the offset.</summary>
+    /// <summary>
+    /// The business days tminus to tplus, t counting business days: 0 is today (or the next business
+    /// day when today is none), -1 the business day before it, 1 the one after.
+    /// </summary>
     private static RestResponse BusinessDays(RestRequest r, Store store)
     {
         int tminus = int.Parse(r.Query["tminus"] ?? "0", CultureInfo.InvariantCulture);
         int tplus = int.Parse(r.Query["tplus"] ?? "0", CultureInfo.InvariantCulture);
-        var today = DateTime.Now.Date;
+        var day0 = DateTime.Now.Date;
+        while (!store.IsBusinessDay(day0)) day0 = day0.AddDays(1);
         var days = new List<object>();
-        for (int t = tminus; t <= tplus; t++)
+        var day = day0;
+        for (int t = 0; t >= tminus; t--, day = day.AddDays(-1))
         {
-            var day = today.AddDays(t);
-            if (store.IsBusinessDay(day)) days.Add(new { t, day = day.ToString("yyyyMMdd", CultureInfo.InvariantCulture) });
+            while (!store.IsBusinessDay(day)) day = day.AddDays(-1);
+            days.Insert(0, new { t, day = day.ToString("yyyyMMdd", CultureInfo.InvariantCulture) });
+        }
+        day = day0;
+        for (int t = 1; t <= tplus; t++)
+        {
+            do day = day.AddDays(1); while (!store.IsBusinessDay(day));
+            days.Add(new { t, day = day.ToString("yyyyMMdd", CultureInfo.InvariantCulture) });
         }
         return RestResponse.Ok(days);
     }

@@ -70,7 +70,7 @@ public class RestServer : IDisposable
         {
             var req = context.Request;
             string body = new StreamReader(req.InputStream, Encoding.UTF8).ReadToEnd();
-            string[] path = req.Url.AbsolutePath.Trim('/').Split('/');
+            string[] path = req.Url.AbsolutePath.Split('/', StringSplitOptions.RemoveEmptyEntries);
             response = RestResponse.Error(404, 404, $"no route {req.HttpMethod} {req.Url.AbsolutePath}");
             foreach (var (method, pattern, handler) in _routes)
             {

@@ -23,6 +23,9 @@ public class StubServer : IDisposable
     {
         // REST areas: one line each.
         QuotesRest.Map(Rest, Store, Options);
+        AuthRest.Map(Rest, Store, Options);
+        SymbolRest.Map(Rest, Store, Options);
+        OrdersRest.Map(Rest, Store, Options);
         Rest.Start();
     }
 

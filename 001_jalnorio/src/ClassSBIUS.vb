@@ -88,12 +88,13 @@ Partial Public Class ClassSBIUS
     End Function
 
     ''' <summary>
-    ''' The cancel worker sets mess only where it stops on a failure, so an empty mess is success.
+    ''' The cancel worker sets mess where it stops on a failure, and result -2 where a login or an
+    ''' error stopped it (its mess may then be empty): success is neither.
     ''' </summary>
     Public Function OrderAllCancel(aMode As Integer, ByRef OUT状態 As String) As Boolean Implements IClassSBIUS.OrderAllCancel
         RunJob("OrderAllCancel", Function() OrderAllCancelT(aMode))
         OUT状態 = mess
-        Return mess = ""
+        Return result >= 0 And mess = ""
     End Function
 
     Public Function GetPositionList(ByRef OUT状態 As String) As String Implements IClassSBIUS.GetPositionList

@@ -396,7 +396,7 @@ eend:
             Case "f" : m = "福証"
             Case "s" : m = "札証"
         End Select
-        Await view2.ExecuteScriptAsync("Array.from(document.querySelectorAll('select[name=""input_market""]>option')).find(o => o.innerText.includes('" & System.Web.HttpUtility.JavaScriptStringEncode(m) & "'))?.setAttribute('selected', 'selected');")
+        Await view2.ExecuteScriptAsync("o=Array.from(document.querySelectorAll('select[name=""input_market""]>option')).find(o => o.innerText.includes('" & System.Web.HttpUtility.JavaScriptStringEncode(m) & "')); if (o) o.selected=true;")
     End Function
 
     ''' <summary>

@@ -7,6 +7,7 @@ namespace ObtaTra
         public string RestAPI_ChartLegOption(string accessTocken, string apikey, string ticket, string legType, string from = "", long count = 0)// ObtaTra
         {
             log.Info("");
+            init();
 
             // Blocking on SendAsync with Wait and .Result ties up the calling COM thread until the
             // service answers. A failed request surfaces as an AggregateException, not as the
@@ -107,6 +108,7 @@ namespace ObtaTra
         public string RestAPI_ChartLegIndex(string accessTocken, string apikey, string ticket, string legType, string from = "", long count = 0)// ObtaTra
         {
             log.Info("");
+            init();
             System.Net.Http.HttpRequestMessage my_req = new System.Net.Http.HttpRequestMessage();
             my_req.Method = System.Net.Http.HttpMethod.Get;
             string apiuri = "chart-leg/index";
@@ -183,6 +185,7 @@ namespace ObtaTra
         public string RestAPI_ChartLegFx(string accessTocken, string apikey, string ticket, string legType, string from = "", long count = 0)// ObtaTra
         {
             log.Info("");
+            init();
 
             System.Net.Http.HttpRequestMessage my_req = new System.Net.Http.HttpRequestMessage();
             my_req.Method = System.Net.Http.HttpMethod.Get;

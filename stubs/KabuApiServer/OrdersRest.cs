@@ -11,6 +11,7 @@ public static class OrdersRest
     {
         rest.Map("POST", "/v1/order/stock", r => QuotesRest.Authorized(r, options) ?? Place(store, r, false));
         rest.Map("POST", "/v1/order/margin", r => QuotesRest.Authorized(r, options) ?? Place(store, r, true));
+        rest.Map("POST", "/v1/order/future", r => QuotesRest.Authorized(r, options) ?? Place(store, r, true, true));
         rest.Map("POST", "/v1/cancel-order/{kind}", r => QuotesRest.Authorized(r, options) ?? Cancel(store, r));
         rest.Map("GET", "/v1/order-list/{kind}", r => QuotesRest.Authorized(r, options) ?? RestResponse.Ok(OrderList(store, r)));
         rest.Map("GET", "/v1/execution-list/{kind}", r => QuotesRest.Authorized(r, options) ?? RestResponse.Ok(ExecutionList(store, r)));
@@ -22,12 +23,12 @@ public static class OrdersRest
     private static double Number(JsonObject body, string key)
         => double.TryParse(Text(body, key), NumberStyles.Float, CultureInfo.InvariantCulture, out var v) ? v : 0;
 
-    private static RestResponse Place(Store store, RestRequest r, bool margin)
+    private static RestResponse Place(Store store, RestRequest r, bool margin, bool future = false)
     {
         var body = JsonNode.Parse(r.Body).AsObject();
         var order = new StubOrder
         {
-            Margin = margin, Symbol = Text(body, "symbol"), Exchange = Text(body, "exchange"),
+            Margin = margin, Future = future, Symbol = Text(body, "symbol"), Exchange = Text(body, "exchange"),
             BuySell = (int)Number(body, "buySell"), AccountType = (int)Number(body, "accountType"),
             DeliveryType = (int)Number(body, "deliveryType"), TradeType = margin ? (int)Number(body, "tradeType") : 0,
             MarginTradeType = (int)Number(body, "marginTradeType"), FrontOrderType = (int)Number(body, "frontOrderType"),
@@ -51,13 +52,12 @@ public static class OrdersRest
 
     private static string Day(DateTime t) => t.ToString("yyyyMMdd", CultureInfo.InvariantCulture);
 
-    /// <summary>Orders of the kind (stock or margin) taken between systemDayFrom and systemDayTo (yyyyMMdd, either may be left out).</summary>
+    /// <summary>Orders of the kind (stock, margin or future) taken between systemDayFrom and systemDayTo (yyyyMMdd, either may be left out).</summary>
     private static List<StubOrder> Orders(Store store, RestRequest r)
     {
         string kind = r.RouteValues["kind"].ToLowerInvariant();
-        if (kind != "stock" && kind != "margin") return [];
         string from = r.Query["systemDayFrom"] ?? "0", to = r.Query["systemDayTo"] ?? "99999999";
-        return store.Orders(kind == "margin")
+        return store.Orders(kind)
             .Where(o => string.CompareOrdinal(Day(o.RecvTime), from) >= 0 && string.CompareOrdinal(Day(o.RecvTime), to) <= 0).ToList();
     }
 
@@ -98,10 +98,9 @@ public static class OrdersRest
     private static List<object> PositionList(Store store, RestRequest r)
     {
         string kind = r.RouteValues["kind"].ToLowerInvariant();
-        if (kind != "stock" && kind != "margin") return [];
         string symbol = r.Query["symbol"] ?? "";
         int accountType = int.Parse(r.Query["accountType"] ?? "0", CultureInfo.InvariantCulture);
-        return store.Positions(kind == "margin")
+        return store.Positions(kind)
             .Where(p => (symbol == "" || p.Symbol == symbol) && (accountType == 0 || p.AccountType == accountType))
             .Select(p => (object)new
             {

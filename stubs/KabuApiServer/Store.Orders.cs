@@ -10,6 +10,8 @@ public class StubOrder
 {
     public string OrderId { get; set; }
     public bool Margin { get; set; }
+    public bool Future { get; set; }            // a futures order, Margin too: it opens and closes positions
+    public string Kind => Future ? "future" : Margin ? "margin" : "stock";
     public string Symbol { get; set; }
     public string Exchange { get; set; }
     public int BuySell { get; set; }            // 1 sell, 2 buy
@@ -39,6 +41,8 @@ public class StubPosition
     public string ExecutionId { get; set; }
     public string OrderId { get; set; }
     public bool Margin { get; set; }
+    public bool Future { get; set; }
+    public string Kind => Future ? "future" : Margin ? "margin" : "stock";
     public string Symbol { get; set; }
     public string Exchange { get; set; }
     public int BuySell { get; set; }
@@ -60,13 +64,14 @@ public partial class Store
     /// <summary>Raised after an order is taken, executed or cancelled, with the positions it touched.</summary>
     public event Action<StubOrder, List<StubPosition>> OrderChanged;
 
-    public List<StubOrder> Orders(bool margin) { lock (_ordersLock) return _orders.Where(o => o.Margin == margin).ToList(); }
+    /// <summary>The orders of one kind: stock, margin or future.</summary>
+    public List<StubOrder> Orders(string kind) { lock (_ordersLock) return _orders.Where(o => o.Kind == kind).ToList(); }
 
-    public List<StubPosition> Positions(bool margin) { lock (_ordersLock) return _positions.Where(p => p.Margin == margin).ToList(); }
+    public List<StubPosition> Positions(string kind) { lock (_ordersLock) return _positions.Where(p => p.Kind == kind).ToList(); }
 
-    private double? LastPrice(string symbol, string exchange)
+    private double? LastPrice(StubOrder order)
     {
-        var q = LastQuotes("Stock", symbol, exchange).FirstOrDefault(q => q.Element.Equals("Price", StringComparison.OrdinalIgnoreCase));
+        var q = LastQuotes(order.Future ? "Future" : "Stock", order.Symbol, order.Exchange).FirstOrDefault(q => q.Element.Equals("Price", StringComparison.OrdinalIgnoreCase));
         return q != null && double.TryParse(q.Value, NumberStyles.Float, CultureInfo.InvariantCulture, out var v) ? v : null;
     }
 
@@ -100,7 +105,7 @@ public partial class Store
             order.Details.Add(new StubOrderDetail(1, order.OrderId + "-1", 1, order.RecvTime, order.Price, order.Quantity, ""));
             _orders.Add(order);
 
-            double? last = LastPrice(order.Symbol, order.Exchange);
+            double? last = LastPrice(order);
             bool marketable = last != null && (order.FrontOrderType == 10
                 || (order.FrontOrderType == 20 && (order.BuySell == 2 ? order.Price >= last : order.Price <= last)));
             if (marketable) Execute(order, last.Value, touched);
@@ -144,7 +149,7 @@ public partial class Store
         }
         var position = new StubPosition
         {
-            ExecutionId = executionId, OrderId = order.OrderId, Margin = order.Margin, Symbol = order.Symbol, Exchange = order.Exchange,
+            ExecutionId = executionId, OrderId = order.OrderId, Margin = order.Margin, Future = order.Future, Symbol = order.Symbol, Exchange = order.Exchange,
             BuySell = order.BuySell, AccountType = order.AccountType, MarginTradeType = order.MarginTradeType, Price = price,
             LeavesQuantity = order.Quantity, ExecutionTime = now,
         };

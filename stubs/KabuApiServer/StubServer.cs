@@ -26,6 +26,7 @@ public class StubServer : IDisposable
         AuthRest.Map(Rest, Store, Options);
         SymbolRest.Map(Rest, Store, Options);
         OrdersRest.Map(Rest, Store, Options);
+        ObtaTraRest.Map(Rest, Store, Options);
         Rest.Start();
     }
 

@@ -112,12 +112,12 @@ Partial Public Class ClassSBIUS
                 Threading.Thread.Sleep(m_option_sleep)
                 Dim HTML = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                 InnerHTML = ConvHTML(HTML)
-                If InStr(InnerHTML, "本画面はメンテナンス中となります", 1) > 0 Then
+                If InStr(InnerHTML, "本画面はメンテナンス中となります", CompareMethod.Text) > 0 Then
                     mess = "失敗(メンテナンス中)"
                     result = -1
                     GoTo Exit_Sub
                 End If
-                If InStr(InnerHTML, "預り残高が不足しております。保有証券、発注状況を再度ご確認ください", 1) > 0 Then
+                If InStr(InnerHTML, "預り残高が不足しております。保有証券、発注状況を再度ご確認ください", CompareMethod.Text) > 0 Then
                     mess = "失敗(預り残高が不足)"
                     result = -1
                     GoTo Exit_Sub
@@ -150,7 +150,7 @@ Partial Public Class ClassSBIUS
                 InnerHTML = ConvHTML(HTML)
                 ' The second InStr also matches the first message, so either text counts as
                 ' maintenance.
-                If InStr(InnerHTML, "本画面はメンテナンス中となります", 1) > 0 Or InStr(InnerHTML, "メンテナンス中となります", 1) > 0 Then
+                If InStr(InnerHTML, "本画面はメンテナンス中となります", CompareMethod.Text) > 0 Or InStr(InnerHTML, "メンテナンス中となります", CompareMethod.Text) > 0 Then
                     mess = "失敗(メンテナンス中)"
                     result = -1
                     GoTo Exit_Sub
@@ -168,7 +168,7 @@ Partial Public Class ClassSBIUS
                 Threading.Thread.Sleep(m_option_sleep)
                 DebugPrint("OrderExitT R:003", "Log.txt")
                 HTML = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
-                If InStr(HTML, "メンテナンス中となります", 1) <> 0 Then
+                If InStr(HTML, "メンテナンス中となります", CompareMethod.Text) <> 0 Then
                     mess = "失敗(メンテナンス中)"
                     result = -2
                     GoTo Exit_Sub
@@ -313,7 +313,7 @@ Partial Public Class ClassSBIUS
                 InnerHTML = ConvHTML(HTML)
 
                 ' A wrong trading password also shows a message box and returns -2 rather than -1.
-                If InStr(InnerHTML, "取引パスワードが正しくありません", 1) > 0 Then
+                If InStr(InnerHTML, "取引パスワードが正しくありません", CompareMethod.Text) > 0 Then
                     DebugPrint("OrderExitT R:008", "Log.txt")
                     mess = "失敗(取引パスワードが違います)"
                     DebugMsgBox("取引パスワードが正しくありません。処理を中断します。", MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground, "")
@@ -322,43 +322,43 @@ Partial Public Class ClassSBIUS
                 End If
 
                 ' The leading space is part of the matched text.
-                If InStr(InnerHTML, " 売却可能株数を超えています", 1) > 0 Then
+                If InStr(InnerHTML, " 売却可能株数を超えています", CompareMethod.Text) > 0 Then
                     DebugPrint("OrderExitT R:009", "Log.txt")
                     mess = "失敗(売却可能株数を超過)"
                     result = -1
                     GoTo Exit_Sub
                 End If
-                If InStr(InnerHTML, "数量をご入力ください", 1) > 0 Then
+                If InStr(InnerHTML, "数量をご入力ください", CompareMethod.Text) > 0 Then
                     DebugPrint("OrderExitT R:009", "Log.txt")
                     mess = "失敗(数量指定エラー)"
                     result = -1
                     GoTo Exit_Sub
                 End If
-                If InStr(InnerHTML, "価格をご入力ください", 1) > 0 Then
+                If InStr(InnerHTML, "価格をご入力ください", CompareMethod.Text) > 0 Then
                     DebugPrint("OrderExitT R:010", "Log.txt")
                     mess = "失敗(価格指定エラー)"
                     result = -1
                     GoTo Exit_Sub
                 End If
-                If InStr(InnerHTML, "逆指値注文を執行する条件価格をご入力ください", 1) > 0 Then
+                If InStr(InnerHTML, "逆指値注文を執行する条件価格をご入力ください", CompareMethod.Text) > 0 Then
                     DebugPrint("OrderExitT R:011", "Log.txt")
                     mess = "失敗(逆指値格指定エラー)"
                     result = -1
                     GoTo Exit_Sub
                 End If
-                If InStr(InnerHTML, "逆指値注文の執行条件(指値・成行)をご選択ください", 1) > 0 Then
+                If InStr(InnerHTML, "逆指値注文の執行条件(指値・成行)をご選択ください", CompareMethod.Text) > 0 Then
                     DebugPrint("OrderExitT R:012", "Log.txt")
                     mess = "失敗(逆指値注文の執行条件エラー)"
                     result = -1
                     GoTo Exit_Sub
                 End If
-                If InStr(InnerHTML, "逆指値注文の指値価格をご入力ください", 1) > 0 Then
+                If InStr(InnerHTML, "逆指値注文の指値価格をご入力ください", CompareMethod.Text) > 0 Then
                     DebugPrint("OrderExitT R:013", "Log.txt")
                     mess = "失敗(逆指値発動後指値指定エラー)"
                     result = -1
                     GoTo Exit_Sub
                 End If
-                If InStr(InnerHTML, "期間をご入力ください", 1) > 0 Then
+                If InStr(InnerHTML, "期間をご入力ください", CompareMethod.Text) > 0 Then
                     DebugPrint("OrderExitT R:014", "Log.txt")
                     mess = "失敗(期間指定エラー)"
                     result = -1
@@ -372,7 +372,7 @@ Partial Public Class ClassSBIUS
                     GoTo Exit_Sub
                 Else
                     ' Last fallback: text from the first text-danger div found in the page HTML.
-                    Dim startpos = InStr(InnerHTML, "<div class=text-danger", 1)
+                    Dim startpos = InStr(InnerHTML, "<div class=text-danger", CompareMethod.Text)
                     If startpos > 0 Then
                         result = -1
                         mess = "失敗(" & cutoff(InnerHTML, ">", "<", startpos, 0, 0) & ""

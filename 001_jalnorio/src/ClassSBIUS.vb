@@ -8,6 +8,198 @@ Partial Public Class ClassSBIUS
     Implements IClassSBIUS
 
     ''' <summary>
+    ''' Shared across all instances and set by SetUserInfo.
+    ''' </summary>
+    Protected Shared m_userid As String = "" 'ユーザーID
+    Protected Shared m_pass As String = "" 'パスワード
+    Protected Shared m_pin As String = "" '取引パスワード
+    Protected Shared m_meigi As String = "" '名義
+
+    ''' <summary>
+    ''' The footer text every page load of the site is waited for.
+    ''' </summary>
+    Private Const 確認文 As String = "金融商品取引法に係る表示"
+
+    ''' <summary>
+    ''' The US-stock pages, reached through the same ETGate redirect as the trading-start page in
+    ''' EnsureForeignTradeAuthAsync: path names the page on the foreign-stock site.
+    ''' </summary>
+    Private Const SBIUS_ETGATE_URL As String = "https://www.sbisec.co.jp/ETGate/?_ControlID=WPLETsmR001Control&_PageID=WPLETsmR001Sdtl23&_ActionID=NoActionID&_DataStoreID=DSWPLETsmR001Control&OutSide=on&getFlg=on&path="
+    Private Const SBIUS_SPOT_TRADE_URL As String = SBIUS_ETGATE_URL & "foreign%2Ftrade%2Fspot%2Fus"
+    Private Const SBIUS_MARGIN_TRADE_URL As String = SBIUS_ETGATE_URL & "foreign%2Ftrade%2Fmargin%2Fus"
+    Private Const SBIUS_STOCK_ASSETS_URL As String = SBIUS_ETGATE_URL & "foreign%2Fassets%2Fspot%2Fus"
+    Private Const SBIUS_MARGIN_ASSETS_URL As String = SBIUS_ETGATE_URL & "foreign%2Fassets%2Fmargin%2Fus"
+    Private Const SBIUS_ORDER_REFER_URL As String = SBIUS_ETGATE_URL & "foreign%2Forder%2Frefer%2Fus"
+    Private Const SBIUS_WALLET_URL As String = SBIUS_ETGATE_URL & "foreign%2Fwallet"
+
+    ''' <summary>
+    ''' The order page of one ticker: the page's own query (type=buy|sell, securities=ticker) goes
+    ''' URL-encoded into the redirect's path, where OpenMarginRepaymentAsync also looks for it.
+    ''' </summary>
+    Private Shared Function BuildTradeUrl(baseUrl As String, tradeType As String, ticker As String) As String
+        Return baseUrl & Uri.EscapeDataString("?type=" & tradeType & "&securities=" & UCase(Trim(ticker)))
+    End Function
+
+    ''' <summary>
+    ''' A page of the site that shows no login prompt counts as a live session.
+    ''' </summary>
+    Private Shared Function IsSbiLoggedInHtml(url As String, html As String) As Boolean
+        Return InStr(url, "sbisec.co.jp", CompareMethod.Text) > 0 And InStr(html, "お客様サイトへログイン", CompareMethod.Text) = 0
+    End Function
+
+    ''' <summary>
+    ''' ExecuteScriptAsync hands back a JSON value: a string literal becomes its text, null becomes "".
+    ''' </summary>
+    Private Shared Function DecodeScriptString(json As String) As String
+        If String.IsNullOrEmpty(json) Then Return ""
+        Return If(CStr(Newtonsoft.Json.JsonConvert.DeserializeObject(Of Object)(json)), "")
+    End Function
+
+    Public Sub SetUserInfo(id As String, pass As String, pin As String, meigi As String) Implements IClassSBIUS.SetUserInfo
+        m_userid = id
+        m_pass = pass
+        m_pin = pin
+        m_meigi = meigi
+    End Sub
+
+    Public Function Login() As Integer Implements IClassSBIUS.Login
+        RunJob("Login", Function() LoginT(), True)
+        Return ReturnCd
+    End Function
+
+    Public Sub Logout() Implements IClassSBIUS.Logout
+        RunJob("Logout", Function() logoutT(), True)
+    End Sub
+
+    Public Function OrderEntry(aTicker As String, aNum As Integer, a執行 As String, aValue As Double, a取引区分 As String,
+                               a逆指値発動後執行 As String, a逆指値発動後指値 As Double, a注文期限 As String, a預かり区分 As String,
+                               a決済方法 As String, ByRef OUT状態 As String) As Integer Implements IClassSBIUS.OrderEntry
+        RunJob("OrderEntry", Function() OrderEntryT(aTicker, aNum, a執行, aValue, a取引区分, a逆指値発動後執行, a逆指値発動後指値, a注文期限, a預かり区分, a決済方法))
+        OUT状態 = mess
+        Return result
+    End Function
+
+    Public Function OrderExit(aTicker As String, aNum As Integer, a執行 As String, aValue As Double, a取引区分 As String,
+                              a逆指値発動後執行 As String, a逆指値発動後指値 As Double, a注文期限 As String, a預かり区分 As String,
+                              a決済方法 As String, ByRef OUT状態 As String) As Integer Implements IClassSBIUS.OrderExit
+        RunJob("OrderExit", Function() OrderExitT(aTicker, aNum, a執行, aValue, a取引区分, a逆指値発動後執行, a逆指値発動後指値, a注文期限, a預かり区分, a決済方法))
+        OUT状態 = mess
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' The cancel worker sets mess where it stops on a failure, and result -2 where a login or an
+    ''' error stopped it (its mess may then be empty): success is neither.
+    ''' </summary>
+    Public Function OrderAllCancel(aMode As Integer, ByRef OUT状態 As String) As Boolean Implements IClassSBIUS.OrderAllCancel
+        RunJob("OrderAllCancel", Function() OrderAllCancelT(aMode))
+        OUT状態 = mess
+        Return result >= 0 And mess = ""
+    End Function
+
+    Public Function GetPositionList(ByRef OUT状態 As String) As String Implements IClassSBIUS.GetPositionList
+        RunJob("GetPositionList", Function() GetPositionListT())
+        OUT状態 = mess
+        Return Plist
+    End Function
+
+    Public Function GetBuyingPower() As String Implements IClassSBIUS.GetBuyingPower
+        RunJob("GetBuyingPower", Function() GetBuyingPowerT())
+        Return mess
+    End Function
+
+#Region "IClassSBIUS: ClassBase の共通メンバー"
+    Private Sub I_ClrDebugPrint() Implements IClassSBIUS.ClrDebugPrint
+        ClrDebugPrint()
+    End Sub
+    Private Sub I_DebugPrint(mess As String) Implements IClassSBIUS.DebugPrint
+        DebugPrint(mess)
+    End Sub
+    Private Sub I_DebugPrint(mess As String, dummy As String) Implements IClassSBIUS.DebugPrint
+        DebugPrint(mess, dummy)
+    End Sub
+    Private Sub I_GetDebugPrint(ByRef result As String) Implements IClassSBIUS.GetDebugPrint
+        GetDebugPrint(result)
+    End Sub
+    Private Sub I_SetOptionSleep(ms As Integer) Implements IClassSBIUS.SetOptionSleep
+        SetOptionSleep(ms)
+    End Sub
+    Private Sub I_SetOptionMultiEdge(flag As Boolean) Implements IClassSBIUS.SetOptionMultiEdge
+        SetOptionMultiEdge(flag)
+    End Sub
+    Private Sub I_SetOptionIEView(flag As Boolean) Implements IClassSBIUS.SetOptionIEView
+        SetOptionIEView(flag)
+    End Sub
+    Private Sub I_SetOptionTimeout(ms As Integer) Implements IClassSBIUS.SetOptionTimeout
+        SetOptionTimeout(ms)
+    End Sub
+    Private Sub I_SetOptionslipnum(n As Integer) Implements IClassSBIUS.SetOptionslipnum
+        SetOptionslipnum(n)
+    End Sub
+    Private Sub I_SetOptionslipunit(unit As String) Implements IClassSBIUS.SetOptionslipunit
+        SetOptionslipunit(unit)
+    End Sub
+    Private Sub I_SetOptionslipShikkoukubun(kubun As String) Implements IClassSBIUS.SetOptionslipShikkoukubun
+        SetOptionslipShikkoukubun(kubun)
+    End Sub
+    Private Sub I_SetOptionTestmode(flag As Boolean) Implements IClassSBIUS.SetOptionTestmode
+        SetOptionTestmode(flag)
+    End Sub
+    Private Sub I_SetOptionKISEISOTI(flag As Boolean) Implements IClassSBIUS.SetOptionKISEISOTI
+        SetOptionKISEISOTI(flag)
+    End Sub
+    Private Sub I_SetOptionYORYOKUAbort(flag As Boolean) Implements IClassSBIUS.SetOptionYORYOKUAbort
+        SetOptionYORYOKUAbort(flag)
+    End Sub
+    Private Sub I_SetOptionMonexFurikae(furikae As String) Implements IClassSBIUS.SetOptionMonexFurikae
+        SetOptionMonexFurikae(furikae)
+    End Sub
+    Private Sub I_SetDownLoadFolder(Path As String) Implements IClassSBIUS.SetDownLoadFolder
+        SetDownLoadFolder(Path)
+    End Sub
+    Private Sub I_SetOptionSashinejidouchousei(flag As Boolean) Implements IClassSBIUS.SetOptionSashinejidouchousei
+        SetOptionSashinejidouchousei(flag)
+    End Sub
+    Private Sub I_SetAutoLogoutMode(mode As Integer) Implements IClassSBIUS.SetAutoLogoutMode
+        SetAutoLogoutMode(mode)
+    End Sub
+    Private Sub I_SetOptionDialogSkip(flag As Boolean) Implements IClassSBIUS.SetOptionDialogSkip
+        SetOptionDialogSkip(flag)
+    End Sub
+    Private Sub I_SetOptionNyousatsuRyoukin(flag As Boolean) Implements IClassSBIUS.SetOptionNyousatsuRyoukin
+        SetOptionNyousatsuRyoukin(flag)
+    End Sub
+    Private Sub I_SetOptionOrderVisualConfirm(flag As Boolean) Implements IClassSBIUS.SetOptionOrderVisualConfirm
+        SetOptionOrderVisualConfirm(flag)
+    End Sub
+    Private Sub I_Excelを手前に設定() Implements IClassSBIUS.Excelを手前に設定
+        Excelを手前に設定()
+    End Sub
+    Private Function I_Getmessage() As String Implements IClassSBIUS.Getmessage
+        Return Getmessage()
+    End Function
+    Private Function I_last_message() As String Implements IClassSBIUS.last_message
+        Return last_message()
+    End Function
+    Private Function I_GetVersion() As String Implements IClassSBIUS.GetVersion
+        Return GetVersion()
+    End Function
+    Private Sub I_DebugMsgBox_PupupCtrl(popupdisable As Boolean) Implements IClassSBIUS.DebugMsgBox_PupupCtrl
+        DebugMsgBox_PupupCtrl(popupdisable)
+    End Sub
+    Private Sub I_DebugMsgBox_MailCtrl(mailenable As Boolean) Implements IClassSBIUS.DebugMsgBox_MailCtrl
+        DebugMsgBox_MailCtrl(mailenable)
+    End Sub
+    Private Sub I_SetResultURL(aURL As String) Implements IClassSBIUS.SetResultURL
+        SetResultURL(aURL)
+    End Sub
+    Private Sub I_Close() Implements IClassSBIUS.Close
+        Close()
+    End Sub
+#End Region
+
+
+    ''' <summary>
     ''' 保有株式一覧での返済リンクから返済画面を開く
     ''' </summary>
     Private Async Function OpenMarginRepaymentAsync(ticker As String, tradeType As String) As Task(Of Boolean)

@@ -134,7 +134,7 @@ eend:
             Dim 子2指値 As Double = 0
             Dim 子2逆指値 As Double = 0
 
-            Dim 発注 As String
+            Dim 発注 As Boolean
 
 
             Dim 売 As Object
@@ -146,9 +146,9 @@ eend:
 
             発注 = AssignForm("SBI", m_userid, m_pass, m_meigi, Me)
 
-            ' A non-empty result from AssignForm means the existing browser is reused without
-            ' initialisation.
-            If 発注 = "" Then
+            ' AssignForm gives True for a new form, whose browser must be started; otherwise the
+            ' existing browser is reused without initialisation.
+            If 発注 Then
                 Await InitializeAsync()
             End If
 
@@ -278,7 +278,221 @@ eend:
 
         Catch ex As Exception
             warning(False)
+        Finally
+            FinishSW = 1
         End Try
     End Function
+
+    '-----------------------------------------------------------------------------
+    ' OrderEntryT の部品：注文入力画面 (WPLETstT001Control) の片側を埋めて発注する
+    '-----------------------------------------------------------------------------
+
+    ''' <summary>
+    ''' The quantity as whole shares: 1000, "1,000" and 1000.0 all give 1000; empty or
+    ''' non-numeric gives 0.
+    ''' </summary>
+    Private Shared Function com_Value(value As Object) As Long
+        Dim s As String = Replace(CStr(If(value, "")), ",", "")
+        If Not IsNumeric(s) Then Return 0
+        Return CLng(CDbl(s))
+    End Function
+
+    ''' <summary>
+    ''' Waits until the browser shows the order-entry page of a live session, logging in first
+    ''' when the form is new or shows no session. True stops the order before any page is filled:
+    ''' no code, no quantity, a failed login or no order-entry page, with result and mess telling
+    ''' why. The caller waits synchronously, so the page work runs while messages are pumped.
+    ''' </summary>
+    Private Function WaitStatus(newForm As Boolean, code As Object, num As Long, company As String) As Boolean
+        If Trim(CStr(If(code, ""))) = "" Then
+            result = -1
+            mess = "失敗(銘柄コードが空白)"
+            Return True
+        End If
+        If num <= 0 Then
+            result = -1
+            mess = "エラー(株数が0)"
+            Return True
+        End If
+        Dim ready As Task(Of Boolean) = OpenOrderPageT(newForm, company)
+        Do Until ready.IsCompleted
+            Application.DoEvents()
+        Loop
+        Return Not ready.Result
+    End Function
+
+    Private Async Function OpenOrderPageT(newForm As Boolean, company As String) As Task(Of Boolean)
+        Dim loggedIn As Boolean = False
+        If Not newForm AndAlso Form.Visible Then
+            html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+            loggedIn = InStr(html, "お客様サイトへログイン") = 0 And InStr(view2.CoreWebView2.Source, "sbisec.co.jp") > 0
+        End If
+        If Not loggedIn Then
+            Await LoginT()
+            If ReturnCd <> 1 Then
+                If mess = "" Then mess = "失敗(" & company & " ログイン)"
+                result = -2
+                Return False
+            End If
+        End If
+
+        Await view2.ExecuteScriptAsync("document.querySelector('#domestic-global-nav')?.click();")
+        Await EdgeComplete(確認文, 0, 0)
+        Await Sleep(m_option_sleep)
+        Await view2.ExecuteScriptAsync("document.querySelector('ul#domestic-local-nav a[href*=""WPLETstT001Control""]')?.click();")
+        Await EdgeComplete(確認文, 0, 0)
+        Await Sleep(m_option_sleep)
+        If InStr(Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;"), "注文入力") = 0 Then
+            result = -2
+            mess = "失敗(注文入力画面表示)"
+            Return False
+        End If
+        Return True
+    End Function
+
+    Private Function tagGetAStatus売T(newForm As Boolean) As Task(Of Class_AFunc)
+        Return Task.FromResult(New Class_AFunc(1))
+    End Function
+
+    Private Function tagGetAStatus買T(newForm As Boolean) As Task(Of Class_AFunc)
+        Return Task.FromResult(New Class_AFunc(2))
+    End Function
+
+    ''' <summary>
+    ''' Opens the side on the page (trade_kbn radio 0 現物買, 1 現物売) and writes the values it
+    ''' already holds.
+    ''' </summary>
+    Private Async Function OpenT(a As Class_AFunc) As Task
+        Await view2.ExecuteScriptAsync("document.getElementsByName('trade_kbn')[" & If(a.Side = 1, 1, 0) & "].checked = true;")
+        a.IsOpen = True
+        For Each name In a.Values.Keys.ToList()
+            Await a.WriteT(name)
+        Next
+    End Function
+
+    Private Async Function SetMarketT(a As Class_AFunc, b As Class_AFunc, name As String, value As Object) As Task
+        Await Class_AFunc.SetvalueT(a, name, value)
+        If b IsNot a Then
+            Await Class_AFunc.SetvalueT(b, name, value)
+        End If
+    End Function
+
+    ''' <summary>
+    ''' Picks the market of the input_market list: a number picks that option by position (the
+    ''' buy path's 1 is the first), a name or code (東証, t ...) the option whose text holds the
+    ''' market's name; an empty market leaves the page's default.
+    ''' </summary>
+    Private Async Function SetsexT(a As Class_AFunc, market As Object, side As Integer) As Task
+        DebugPrint("ClassSbiE::SetsexT side=" & side & " market=" & CStr(market), "Log.txt")
+        Dim m As String = Trim(CStr(If(market, "")))
+        If m = "" Then Exit Function
+        If IsNumeric(m) Then
+            Await view2.ExecuteScriptAsync("document.querySelector('select[name=""input_market""]>option:nth-child(" & CInt(m) & ")').selected=true;")
+            Exit Function
+        End If
+        Select Case ConvMarketCode(m)
+            Case "t", "q" : m = "東証"
+            Case "n" : m = "名証"
+            Case "f" : m = "福証"
+            Case "s" : m = "札証"
+        End Select
+        Await view2.ExecuteScriptAsync("o=Array.from(document.querySelectorAll('select[name=""input_market""]>option')).find(o => o.innerText.includes('" & System.Web.HttpUtility.JavaScriptStringEncode(m) & "')); if (o) o.selected=true;")
+    End Function
+
+    ''' <summary>
+    ''' Sets the execution condition of the open side and places the order. A trigger price makes
+    ''' a stop order (after it: limit with LST, market with MKT), a price alone a limit order,
+    ''' neither a market order. A second-child trigger price adds the OCO legs. Test mode stops on
+    ''' the confirmation page with result 1; otherwise result is 1 once the page accepts the order.
+    ''' </summary>
+    Private Async Function 執行指値T(a As Class_AFunc, 指値 As Double, 逆指値 As Double, 逆指値方法 As Object,
+                                  子1指値 As Double, 子1逆指値 As Double, 子1逆指値方法 As Object,
+                                  子2指値 As Double, 子2逆指値 As Double, 子2逆指値方法 As Object) As Task
+        If 逆指値 > 0 Then
+            Await view2.ExecuteScriptAsync("document.getElementsByName('in_sasinari_kbn')[2].checked = true;")
+            Await view2.ExecuteScriptAsync("document.getElementsByName('input_trigger_price')[0].value='" & 逆指値 & "';")
+            If 逆指値方法 = "LST" Then
+                Await view2.ExecuteScriptAsync("document.getElementsByName('gsn_sasinari_kbn')[0].checked = true;")
+                Await view2.ExecuteScriptAsync("document.getElementsByName('gsn_input_price')[0].value='" & 指値 & "';")
+            Else
+                Await view2.ExecuteScriptAsync("document.getElementsByName('gsn_sasinari_kbn')[1].checked = true;")
+            End If
+        ElseIf 指値 > 0 Then
+            Await view2.ExecuteScriptAsync("document.getElementsByName('in_sasinari_kbn')[0].checked = true;")
+            Await view2.ExecuteScriptAsync("document.getElementsByName('input_price')[0].value='" & 指値 & "';")
+        Else
+            Await view2.ExecuteScriptAsync("document.getElementsByName('in_sasinari_kbn')[1].checked = true;")
+        End If
+
+        If 子2逆指値 > 0 Then
+            Await view2.ExecuteScriptAsync("e=document.getElementById('stocktype_oco');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
+            Await Sleep(m_option_sleep)
+            Await view2.ExecuteScriptAsync("document.getElementById('oco_input_quantity').value='" & CStr(a.Values("num")) & "';")
+            Await view2.ExecuteScriptAsync("document.getElementsByName('oco1_input_price')[0].value='" & If(子1指値 > 0, 子1指値, 子1逆指値) & "';")
+            Await view2.ExecuteScriptAsync("document.getElementsByName('oco2_input_trigger_price')[0].value='" & 子2逆指値 & "';")
+            If 子2逆指値方法 = "LST" Then
+                Await view2.ExecuteScriptAsync("document.getElementsByName('oco2_gsn_sasinari_kbn')[0].checked = true;")
+                Await view2.ExecuteScriptAsync("document.getElementsByName('oco2_gsn_input_price')[0].value='" & 子2指値 & "';")
+            Else
+                Await view2.ExecuteScriptAsync("document.getElementsByName('oco2_gsn_sasinari_kbn')[1].checked = true;")
+            End If
+        End If
+
+        Await view2.ExecuteScriptAsync("document.getElementsByName('trade_pwd')[0].value='" & System.Web.HttpUtility.JavaScriptStringEncode(m_pin) & "';")
+        Await view2.ExecuteScriptAsync("e = document.querySelector('#botton1');e.click();")
+        Await EdgeComplete(確認文, 0, 0)
+        Await Check_ErrorDisplay()
+        If errmess <> "" Then
+            result = -1
+            mess = errmess
+            Exit Function
+        End If
+        If ReturnCd = 9 Then
+            result = -2
+            mess = "Timeout(注文確認画面表示)"
+            Exit Function
+        End If
+        If m_option_OrderVisualConfirm AndAlso Not Await ConfirmOrderVisualAsync(32) Then
+            result = -2
+            mess = "中断(注文目視確認キャンセル)"
+            Exit Function
+        End If
+        If m_option_Testmode Then
+            result = 1
+            mess = "テスト成功"
+            Exit Function
+        End If
+
+        Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""注文発注""]');a=e.parentElement;a.click();")
+        Await EdgeComplete(確認文, 0, 0)
+        html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+        If InStr(html, "注文を受け付けました") > 0 Or InStr(html, "注文完了") > 0 Then
+            result = 1
+            mess = "成功"
+            Exit Function
+        End If
+        Await Check_ErrorDisplay()
+        result = 0
+        mess = If(errmess <> "", errmess, "失敗(注文受付)")
+    End Function
+
+    ''' <summary>
+    ''' After the order run: an order that was not sent (test mode, a rejection) leaves its
+    ''' confirmation page through the page's back button, so the next job starts on a clean form.
+    ''' </summary>
+    Private Sub cancel_button(newForm As Boolean)
+        If result = 1 And Not m_option_Testmode Then Exit Sub
+        view2.ExecuteScriptAsync("Array.from(document.querySelectorAll('a,button,input[type=""button""]')).find(e => ['戻る', '訂正する'].includes(((e.innerText || e.value || '') + '').trim()))?.click();")
+    End Sub
+
+    ''' <summary>
+    ''' An error ended the order run. sent tells whether the order may already have gone out:
+    ''' then its result is unknown (-2), else it failed (-1).
+    ''' </summary>
+    Private Sub warning(sent As Boolean)
+        result = If(sent, -2, -1)
+        mess = "失敗(発注処理エラー)"
+        DebugMsgBox("発注処理でエラーが発生しました。" & If(sent, "注文履歴をご確認ください。", "注文は送信されていません。"), MsgBoxStyle.Exclamation, "")
+    End Sub
 
 End Class

@@ -194,7 +194,7 @@ Partial Public Class ClassSbiE
 
             DebugPrint("ClassSbiE::OrderExitT R:000-5", "Log.txt")
 
-            Await GetHrefByText("a", "注文照会\n取消・訂正", 1)  ' URLを取得する
+            Await GetHrefByText("a", "注文照会" & vbLf & "取消・訂正", 1)  ' URLを取得する
             ' The same order-inquiry link serves for both the cash and the margin paths.
             m_Genbutsu_Url = PUrl
             m_Shinyou_Url = PUrl

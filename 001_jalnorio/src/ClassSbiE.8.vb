@@ -142,7 +142,6 @@ Partial Public Class ClassSbiE
 err_end:
         ' 正常終了
         FinishSW = 1
-        mess = txt
 
     End Function
 End Class

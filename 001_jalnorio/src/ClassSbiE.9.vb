@@ -130,4 +130,68 @@ Partial Public Class ClassSbiE
 
         Return CheckItemMarketText(t, aMarket, a取引区分)
     End Function
+
+    '-----------------------------------------------------------------------------
+    ' 信用返済：返済リンク (href) と行の市場欄から建玉を選ぶ
+    '-----------------------------------------------------------------------------
+
+    ''' <summary>
+    ''' The payment_limit values of a trade type on SBI's margin pages: 6 制度, 9 and C 一般(無期限),
+    ''' D 日計り(1日).
+    ''' </summary>
+    Private Shared Function PaymentLimits(a取引区分 As String) As String()
+        Select Case a取引区分
+            Case "制度" : Return {"6"}
+            Case "無期限" : Return {"9", "C"}
+            Case "1日" : Return {"D"}
+        End Select
+        Return {}
+    End Function
+
+    ''' <summary>
+    ''' The query of a repayment link as name/value pairs; the JSON quotes ExecuteScriptAsync puts
+    ''' around it are dropped.
+    ''' </summary>
+    Private Shared Function HrefQuery(href As String) As Specialized.NameValueCollection
+        Dim h As String = Replace(href, """", "")
+        Return System.Web.HttpUtility.ParseQueryString(If(InStr(h, "?") > 0, Mid(h, InStr(h, "?") + 1), ""))
+    End Function
+
+    ''' <summary>
+    ''' True when the link names the stock (any query value equal to the code) and, where it
+    ''' carries a payment_limit, one of the trade type's values.
+    ''' </summary>
+    Private Shared Function CheckItemCodeKubun(href As String, acode As String, a取引区分 As String) As Boolean
+        Dim q = HrefQuery(href)
+        Dim codeFound As Boolean = q.AllKeys.Any(Function(k) q(k) = Trim(acode))
+        Dim limit As String = q("payment_limit")
+        Return codeFound AndAlso (limit Is Nothing OrElse PaymentLimits(a取引区分).Contains(limit))
+    End Function
+
+    ''' <summary>
+    ''' True when the link alone settles the position: code, payment_limit and market (TKY, NGY,
+    ''' FKO, SPR; any market when none is asked). Otherwise the row's market text decides.
+    ''' </summary>
+    Private Shared Function CheckItem(href As String, acode As String, aMarket As String, a取引区分 As String) As Boolean
+        Dim q = HrefQuery(href)
+        If q("payment_limit") Is Nothing OrElse Not CheckItemCodeKubun(href, acode, a取引区分) Then Return False
+        If aMarket = "" Then Return True
+        Dim code As String = ""
+        Select Case aMarket
+            Case "東証" : code = "TKY"
+            Case "名証" : code = "NGY"
+            Case "福証" : code = "FKO"
+            Case "札証" : code = "SPR"
+        End Select
+        Return code <> "" AndAlso q.AllKeys.Any(Function(k) q(k) = code)
+    End Function
+
+    ''' <summary>
+    ''' The row's market cells (joined by |, e.g. 東証 6ヶ月) name the asked market (any when none
+    ''' is asked) and the trade type's term: 6ヶ月 for 制度, 無期限, 1日.
+    ''' </summary>
+    Private Shared Function CheckItemMarketText(t As String, aMarket As String, a取引区分 As String) As Boolean
+        If aMarket <> "" AndAlso InStr(t, aMarket) = 0 Then Return False
+        Return InStr(t, If(a取引区分 = "制度", "6ヶ月", a取引区分)) > 0
+    End Function
 End Class

@@ -14,8 +14,170 @@ Partial Public Class ClassSbiE
     Inherits ClassBase
     Implements IClassSbiE
 
+    ''' <summary>
+    ''' Shared across all instances and set by SetUserInfo.
+    ''' </summary>
+    Protected Shared m_userid As String = "" 'ユーザーID
+    Protected Shared m_pass As String = "" 'パスワード
+    Protected Shared m_pin As String = "" '取引パスワード
+    Protected Shared m_meigi As String = "" '名義
+    Protected Shared m_Genbutsu_Url As String = "" '現物注文照会ページURL
+    Protected Shared m_Shinyou_Url As String = "" '信用注文照会ページURL
 
+    ''' <summary>
+    ''' The footer text every page load of the site is waited for.
+    ''' </summary>
+    Private Const 確認文 As String = "金融商品取引法に係る表示"
 
+    Public Sub SetUserInfo(id As String, pass As String, pin As String, meigi As String) Implements IClassSbiE.SetUserInfo
+        m_userid = id
+        m_pass = pass
+        m_pin = pin
+        m_meigi = meigi
+    End Sub
+
+    Public Function Login() As Integer Implements IClassSbiE.Login
+        RunJob("Login", Function() LoginT(), True)
+        Return ReturnCd
+    End Function
+
+    Public Sub Logout() Implements IClassSbiE.Logout
+        RunJob("Logout", Function() logoutT(), True)
+    End Sub
+
+    Public Function OrderEntry(aCode As String, aMarket As String, aNum As Integer, a執行 As String, aValue As Double, a取引区分 As String,
+                               a逆指値発動後執行 As String, a逆指値発動後指値 As Double, a注文種別 As String,
+                               a子1執行 As String, a子1Value As Double, a子1逆指値発動後執行 As String, a子1逆指値発動後指値 As Double,
+                               a子2Value As Double, a子2逆指値発動後執行 As String, a子2逆指値発動後指値 As Double,
+                               a注文期限 As String, a子注文期限 As String, a口座 As String, aSOR As Boolean,
+                               ByRef OUT状態 As String) As Integer Implements IClassSbiE.OrderEntry
+        RunJob("OrderEntry", Function() OrderEntryT(aCode, aMarket, aNum, a執行, aValue, a取引区分, a逆指値発動後執行, a逆指値発動後指値, a注文種別,
+                                                    a子1執行, a子1Value, a子1逆指値発動後執行, a子1逆指値発動後指値,
+                                                    a子2Value, a子2逆指値発動後執行, a子2逆指値発動後指値, a注文期限, a子注文期限, a口座, aSOR))
+        OUT状態 = mess
+        Return result
+    End Function
+
+    Public Function OrderExit(aCode As String, aMarket As String, aNum As Integer, a執行 As String, aValue As Double, a取引区分 As String,
+                              a逆指値発動後指値 As Double, a注文種別 As String, a子1執行 As String, a子1Value As Double,
+                              a子1逆指値発動後指値 As Double, a子2Value As Double, a子2逆指値発動後指値 As Double,
+                              a注文期限 As String, aSOR As Boolean, ByRef OUT状態 As String) As Integer Implements IClassSbiE.OrderExit
+        RunJob("OrderExit", Function() OrderExitT(aCode, aMarket, aNum, a執行, aValue, a取引区分, a逆指値発動後指値, a注文種別, a子1執行, a子1Value,
+                                                  a子1逆指値発動後指値, a子2Value, a子2逆指値発動後指値, a注文期限, aSOR))
+        OUT状態 = mess
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' The cancel worker sets mess where it stops on a failure, and result -2 where a login or an
+    ''' error stopped it (its mess may then be empty): success is neither.
+    ''' </summary>
+    Public Function OrderAllCancel(aMode As Integer, ByRef OUT状態 As String) As Boolean Implements IClassSbiE.OrderAllCancel
+        RunJob("OrderAllCancel", Function() OrderAllCancelT(aMode))
+        OUT状態 = mess
+        Return result >= 0 And mess = ""
+    End Function
+
+    Public Function GetPositionList(ByRef OUT状態 As String) As String Implements IClassSbiE.GetPositionList
+        RunJob("GetPositionList", Function() GetPositionListT())
+        OUT状態 = mess
+        Return Plist
+    End Function
+
+    Public Function GetBuyingPower() As String Implements IClassSbiE.GetBuyingPower
+        RunJob("GetBuyingPower", Function() GetBuyingPowerT())
+        Return mess
+    End Function
+
+#Region "IClassSbiE: ClassBase の共通メンバー"
+    Private Sub I_ClrDebugPrint() Implements IClassSbiE.ClrDebugPrint
+        ClrDebugPrint()
+    End Sub
+    Private Sub I_DebugPrint(mess As String) Implements IClassSbiE.DebugPrint
+        DebugPrint(mess)
+    End Sub
+    Private Sub I_DebugPrint(mess As String, dummy As String) Implements IClassSbiE.DebugPrint
+        DebugPrint(mess, dummy)
+    End Sub
+    Private Sub I_GetDebugPrint(ByRef result As String) Implements IClassSbiE.GetDebugPrint
+        GetDebugPrint(result)
+    End Sub
+    Private Sub I_SetOptionSleep(ms As Integer) Implements IClassSbiE.SetOptionSleep
+        SetOptionSleep(ms)
+    End Sub
+    Private Sub I_SetOptionMultiEdge(flag As Boolean) Implements IClassSbiE.SetOptionMultiEdge
+        SetOptionMultiEdge(flag)
+    End Sub
+    Private Sub I_SetOptionIEView(flag As Boolean) Implements IClassSbiE.SetOptionIEView
+        SetOptionIEView(flag)
+    End Sub
+    Private Sub I_SetOptionTimeout(ms As Integer) Implements IClassSbiE.SetOptionTimeout
+        SetOptionTimeout(ms)
+    End Sub
+    Private Sub I_SetOptionslipnum(n As Integer) Implements IClassSbiE.SetOptionslipnum
+        SetOptionslipnum(n)
+    End Sub
+    Private Sub I_SetOptionslipunit(unit As String) Implements IClassSbiE.SetOptionslipunit
+        SetOptionslipunit(unit)
+    End Sub
+    Private Sub I_SetOptionslipShikkoukubun(kubun As String) Implements IClassSbiE.SetOptionslipShikkoukubun
+        SetOptionslipShikkoukubun(kubun)
+    End Sub
+    Private Sub I_SetOptionTestmode(flag As Boolean) Implements IClassSbiE.SetOptionTestmode
+        SetOptionTestmode(flag)
+    End Sub
+    Private Sub I_SetOptionKISEISOTI(flag As Boolean) Implements IClassSbiE.SetOptionKISEISOTI
+        SetOptionKISEISOTI(flag)
+    End Sub
+    Private Sub I_SetOptionYORYOKUAbort(flag As Boolean) Implements IClassSbiE.SetOptionYORYOKUAbort
+        SetOptionYORYOKUAbort(flag)
+    End Sub
+    Private Sub I_SetOptionMonexFurikae(furikae As String) Implements IClassSbiE.SetOptionMonexFurikae
+        SetOptionMonexFurikae(furikae)
+    End Sub
+    Private Sub I_SetDownLoadFolder(Path As String) Implements IClassSbiE.SetDownLoadFolder
+        SetDownLoadFolder(Path)
+    End Sub
+    Private Sub I_SetOptionSashinejidouchousei(flag As Boolean) Implements IClassSbiE.SetOptionSashinejidouchousei
+        SetOptionSashinejidouchousei(flag)
+    End Sub
+    Private Sub I_SetAutoLogoutMode(mode As Integer) Implements IClassSbiE.SetAutoLogoutMode
+        SetAutoLogoutMode(mode)
+    End Sub
+    Private Sub I_SetOptionDialogSkip(flag As Boolean) Implements IClassSbiE.SetOptionDialogSkip
+        SetOptionDialogSkip(flag)
+    End Sub
+    Private Sub I_SetOptionNyousatsuRyoukin(flag As Boolean) Implements IClassSbiE.SetOptionNyousatsuRyoukin
+        SetOptionNyousatsuRyoukin(flag)
+    End Sub
+    Private Sub I_SetOptionOrderVisualConfirm(flag As Boolean) Implements IClassSbiE.SetOptionOrderVisualConfirm
+        SetOptionOrderVisualConfirm(flag)
+    End Sub
+    Private Sub I_Excelを手前に設定() Implements IClassSbiE.Excelを手前に設定
+        Excelを手前に設定()
+    End Sub
+    Private Function I_Getmessage() As String Implements IClassSbiE.Getmessage
+        Return Getmessage()
+    End Function
+    Private Function I_last_message() As String Implements IClassSbiE.last_message
+        Return last_message()
+    End Function
+    Private Function I_GetVersion() As String Implements IClassSbiE.GetVersion
+        Return GetVersion()
+    End Function
+    Private Sub I_DebugMsgBox_PupupCtrl(popupdisable As Boolean) Implements IClassSbiE.DebugMsgBox_PupupCtrl
+        DebugMsgBox_PupupCtrl(popupdisable)
+    End Sub
+    Private Sub I_DebugMsgBox_MailCtrl(mailenable As Boolean) Implements IClassSbiE.DebugMsgBox_MailCtrl
+        DebugMsgBox_MailCtrl(mailenable)
+    End Sub
+    Private Sub I_SetResultURL(aURL As String) Implements IClassSbiE.SetResultURL
+        SetResultURL(aURL)
+    End Sub
+    Private Sub I_Close() Implements IClassSbiE.Close
+        Close()
+    End Sub
+#End Region
 
     ''' <summary>
     ''' Runs one login attempt and restarts from RETRYLOGIN on rejection pages. On exit, ReturnCd is

@@ -336,6 +336,32 @@ Partial Module ModuleUnion
         Trimz = Replace(Replace(S, Chr(34), "", , , vbTextCompare), Chr(32), "", , , vbTextCompare)
     End Function
     ''' <summary>
+    ''' Cleans text that ExecuteScriptAsync returned: drops the double quotes, the escapes \n, \r and
+    ''' \t, line breaks and tabs, then outer spaces. "\"  1,234\n\"" gives "1,234".
+    ''' </summary>
+    Public Function Trimt(S As String) As String
+        For Each c In {"\n", "\r", "\t", vbCr, vbLf, vbTab, Chr(34)}
+            S = Replace(S, c, "")
+        Next
+        Trimt = Trim(S)
+    End Function
+    ''' <summary>
+    ''' Removes the tables nested in a table's HTML: their table, tbody, thead, tr, td and th tags go
+    ''' and their text stays in the outer cell, so GetTableCells sees only the outer rows and cells.
+    ''' </summary>
+    Public Function RemoveNestTable(tbl As String) As String
+        Dim depth As Integer = 0
+        Return Regex.Replace(tbl, "(?is)<\s*(/?)\s*(table|tbody|thead|tfoot|tr|td|th)\b[^>]*>",
+            Function(m As Match) As String
+                Dim isTable = m.Groups(2).Value.Equals("table", StringComparison.OrdinalIgnoreCase)
+                Dim closing = m.Groups(1).Value = "/"
+                If isTable And Not closing Then depth += 1
+                Dim inner = depth > 1
+                If isTable And closing Then depth -= 1
+                Return If(inner, " ", m.Value)
+            End Function)
+    End Function
+    ''' <summary>
     ''' Returns the text between the first c1 at or after p and the next c2 after it, keeping the
     ''' case of x. An empty c1 starts at p, an empty c2 runs to the end, and p = 0 counts as 1. On
     ''' success q1 = position of c1 + Len(c1) + 1 and q2 = position of c2; otherwise the result is

@@ -75,10 +75,11 @@ Partial Module ModuleUnion
         sb.AppendLine("        }")
         sb.AppendLine("    }")
         sb.AppendLine("}")
-        sb.AppendLine("e.href;")
+        sb.AppendLine("sw==1 ? e.href : '';")
 
         Dim url As String = Await view2.ExecuteScriptAsync(sb.ToString)
         PUrl = Replace(url, chr(34), "") 'url前後の「"」削除
+        If PUrl <> "" Then stat = 1
     End Function
 #End Region
 

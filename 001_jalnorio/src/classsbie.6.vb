@@ -392,4 +392,39 @@ Exit_GetPositionListT:
         FinishSW = 1
     End Function
 
+    ''' <summary>
+    ''' The text pieces of an HTML fragment, one per run of text between tags, trimmed and with
+    ''' entities decoded: 東証 and 6ヶ月 in two span tags give two pieces, plain text gives one.
+    ''' </summary>
+    Private Shared Function ExtractTextFromHtml(s As String) As List(Of String)
+        Dim list As New List(Of String)
+        For Each piece In System.Text.RegularExpressions.Regex.Split(If(s, ""), "<[^>]*>")
+            piece = Trim(System.Web.HttpUtility.HtmlDecode(piece))
+            If piece <> "" Then list.Add(piece)
+        Next
+        Return list
+    End Function
+
+End Class
+
+''' <summary>
+''' LoginT's failure codes in ReturnCd, as GetPositionListT reads them: 8 an error, 9 a timeout.
+''' </summary>
+Public Enum EnmReturnCode
+    IZA_RET_USERIDERR = 8
+    IZA_RET_IETIMEOUT = 9
+End Enum
+
+''' <summary>
+''' One margin position as extractStockData() in GetPositionListT returns it.
+''' </summary>
+Public Class StockData_Shinyo
+    Public Property stockName As String
+    Public Property stockCode As String
+    Public Property tradeType As String
+    Public Property quantity As String
+    Public Property unitPrice As String
+    Public Property profit As String
+    Public Property market As String
+    Public Property [date] As String
 End Class

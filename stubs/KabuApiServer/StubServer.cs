@@ -1,5 +1,9 @@
-// Stand-in for the broker's web API: starts the REST server (and the gRPC server) on loopback. Each
-// area of the API registers its endpoints with one line in Start; its endpoints live in its own file.
+// Stand-in for the broker's web API: starts the REST server and the gRPC server (TLS) on loopback.
+// Each area of the API registers its REST endpoints with one line in Start; its endpoints live in
+// its own file. The gRPC streams are the parts of the partial class PushService.
+using Grpc.Core;
+using Quanolor.ApiNext.Dist.GRPCProto;
+
 namespace KabuApiServer;
 
 public class StubServer : IDisposable
@@ -8,15 +12,14 @@ public class StubServer : IDisposable
     public Store Store { get; } = new();
     public RestServer Rest { get; }
     public string RestBaseUrl => Rest.BaseUrl;
+    private Server _grpc;
+    private readonly CancellationTokenSource _stop = new();
 
     public StubServer(StubOptions options)
     {
         Options = options;
         Rest = new RestServer(options.RestPort);
         foreach (var day in options.Holidays.Split(',', StringSplitOptions.RemoveEmptyEntries)) Store.AddHoliday(day.Trim());
-        if (options.TicksPath != "")
-            foreach (var q in System.Text.Json.JsonSerializer.Deserialize<List<Quote>>(File.ReadAllText(options.TicksPath), RestServer.Json))
-                Store.AddQuote(q);
     }
 
     public void Start()
@@ -28,10 +31,39 @@ public class StubServer : IDisposable
         OrdersRest.Map(Rest, Store, Options);
         ObtaTraRest.Map(Rest, Store, Options);
         Rest.Start();
+
+        var (certPem, keyPem) = Certificates.LoadOrCreate(Options.CertPath, Options.KeyPath);
+        _grpc = new Server
+        {
+            Services = { QuotesDistributionService.BindService(new PushService(Store, Options)) },
+            Ports = { new ServerPort("127.0.0.1", Options.GrpcPort, new SslServerCredentials([new KeyCertificatePair(certPem, keyPem)])) },
+        };
+        _grpc.Start();
+
+        if (Options.TicksPath != "") Task.Run(() => PlayTicks(_stop.Token));
+    }
+
+    /// <summary>
+    /// Hands the server the quotes of the ticks file one by one, TickMs apart, over and over (all at
+    /// once, one time, when TickMs is 0).
+    /// </summary>
+    private async Task PlayTicks(CancellationToken token)
+    {
+        var ticks = System.Text.Json.JsonSerializer.Deserialize<List<Quote>>(File.ReadAllText(Options.TicksPath), RestServer.Json);
+        do
+        {
+            foreach (var quote in ticks)
+            {
+                Store.AddQuote(quote);
+                if (Options.TickMs > 0) await Task.Delay(Options.TickMs, token);
+            }
+        } while (Options.TickMs > 0 && !token.IsCancellationRequested);
     }
 
     public void Dispose()
     {
+        _stop.Cancel();
+        _grpc?.KillAsync().Wait();
         Rest.Dispose();
     }
 }

@@ -25,6 +25,11 @@ namespace KabucomApi
         private const int REQUEST_TIMEOUT_SECONDS = 10;
         private string? _lastErrorMessage;
 
+        /// <summary>
+        /// Base URL of the REST API: the broker's host unless the start points it elsewhere.
+        /// </summary>
+        public static string BaseUrl { get; set; } = $"https://{ApiHost}";
+
         public KabucomRestApi(string access_token, string apiKey)
         {
             var handler = new HttpClientHandler();
@@ -33,7 +38,7 @@ namespace KabucomApi
             // REQUEST_TIMEOUT_SECONDS, it surfaces as the TaskCanceledException handled below.
             _httpClient = new HttpClient(handler)
             {
-                BaseAddress = new Uri($"https://{ApiHost}"),
+                BaseAddress = new Uri(BaseUrl),
                 Timeout = TimeSpan.FromSeconds(REQUEST_TIMEOUT_SECONDS),
             };
 

@@ -103,81 +103,81 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
     private string _currentToken = "";
     private static readonly List<ElementIdEnum> AllElementIds =
     [
-        ElementIdEnum.LASTPRICE,
-        ElementIdEnum.PRICETIME,
-        ElementIdEnum.PRICECLOSE,
-        ElementIdEnum.CLOSETIME,
-        ElementIdEnum.CHANGE,
-        ElementIdEnum.PERCENTCHANGE,
-        ElementIdEnum.OPEN,
-        ElementIdEnum.OPENTIME,
-        ElementIdEnum.HIGHPRICE,
-        ElementIdEnum.HIGHTIME,
-        ElementIdEnum.LOWPRICE,
-        ElementIdEnum.LOWTIME,
-        ElementIdEnum.EXEC_DAYVOLUME,
-        ElementIdEnum.EXEC_DAYVOLUMETIME,
-        ElementIdEnum.EXEC_VWAP,
-        ElementIdEnum.EXEC_PRICE,
-        ElementIdEnum.EXEC_VOLUME,
-        ElementIdEnum.TRADE_UNIT,
-        ElementIdEnum.MARKET_CAP,
-        ElementIdEnum.EPS,
-        ElementIdEnum.CPER,
-        ElementIdEnum.PER,
-        ElementIdEnum.PBR,
-        ElementIdEnum.YEARHIGHPRICE,
-        ElementIdEnum.YEARLOWPRICE,
-        ElementIdEnum.ASKQTY,
-        ElementIdEnum.ASKPRICE,
-        ElementIdEnum.ASK_TIME,
-        ElementIdEnum.ASKQUOTEFLAG,
-        ElementIdEnum.MARKETORDER_ASKQTY,
-        ElementIdEnum.ASKQTY1,
-        ElementIdEnum.ASKQTY2,
-        ElementIdEnum.ASKQTY3,
-        ElementIdEnum.ASKQTY4,
-        ElementIdEnum.ASKQTY5,
-        ElementIdEnum.ASKQTY6,
-        ElementIdEnum.ASKQTY7,
-        ElementIdEnum.ASKQTY8,
-        ElementIdEnum.ASKQTY9,
-        ElementIdEnum.ASKQTY10,
-        ElementIdEnum.ASKPRICE1,
-        ElementIdEnum.ASKPRICE2,
-        ElementIdEnum.ASKPRICE3,
-        ElementIdEnum.ASKPRICE4,
-        ElementIdEnum.ASKPRICE5,
-        ElementIdEnum.ASKPRICE6,
-        ElementIdEnum.ASKPRICE7,
-        ElementIdEnum.ASKPRICE8,
-        ElementIdEnum.ASKPRICE9,
-        ElementIdEnum.ASKPRICE10,
-        ElementIdEnum.BIDQTY,
-        ElementIdEnum.BIDPRICE,
-        ElementIdEnum.BID_TIME,
-        ElementIdEnum.BIDQUOTEFLAG,
-        ElementIdEnum.MARKETORDER_BIDQTY,
-        ElementIdEnum.BIDQTY1,
-        ElementIdEnum.BIDQTY2,
-        ElementIdEnum.BIDQTY3,
-        ElementIdEnum.BIDQTY4,
-        ElementIdEnum.BIDQTY5,
-        ElementIdEnum.BIDQTY6,
-        ElementIdEnum.BIDQTY7,
-        ElementIdEnum.BIDQTY8,
-        ElementIdEnum.BIDQTY9,
-        ElementIdEnum.BIDQTY10,
-        ElementIdEnum.BIDPRICE1,
-        ElementIdEnum.BIDPRICE2,
-        ElementIdEnum.BIDPRICE3,
-        ElementIdEnum.BIDPRICE4,
-        ElementIdEnum.BIDPRICE5,
-        ElementIdEnum.BIDPRICE6,
-        ElementIdEnum.BIDPRICE7,
-        ElementIdEnum.BIDPRICE8,
-        ElementIdEnum.BIDPRICE9,
-        ElementIdEnum.BIDPRICE10
+        ElementIdEnum.Price,
+        ElementIdEnum.PriceTime,
+        ElementIdEnum.Close,
+        ElementIdEnum.CloseTime,
+        ElementIdEnum.Change,
+        ElementIdEnum.PercentChange,
+        ElementIdEnum.Open,
+        ElementIdEnum.OpenTime,
+        ElementIdEnum.High,
+        ElementIdEnum.HighTime,
+        ElementIdEnum.Low,
+        ElementIdEnum.LowTime,
+        ElementIdEnum.DayVolume,
+        ElementIdEnum.DayVolumeTime,
+        ElementIdEnum.Vwap,
+        ElementIdEnum.ExecutionVolume,
+        ElementIdEnum.Turnover,
+        ElementIdEnum.TradeUnit,
+        ElementIdEnum.MarketCap,
+        ElementIdEnum.EarningsPerShare,
+        ElementIdEnum.Cper,
+        ElementIdEnum.Per,
+        ElementIdEnum.Pbr,
+        ElementIdEnum.YearHighPrice,
+        ElementIdEnum.YearLowPrice,
+        ElementIdEnum.AskSize,
+        ElementIdEnum.Ask,
+        ElementIdEnum.AskTime,
+        ElementIdEnum.AskQuoteFlag,
+        ElementIdEnum.AskMarketSize,
+        ElementIdEnum.AskSize1,
+        ElementIdEnum.AskSize2,
+        ElementIdEnum.AskSize3,
+        ElementIdEnum.AskSize4,
+        ElementIdEnum.AskSize5,
+        ElementIdEnum.AskSize6,
+        ElementIdEnum.AskSize7,
+        ElementIdEnum.AskSize8,
+        ElementIdEnum.AskSize9,
+        ElementIdEnum.AskSize10,
+        ElementIdEnum.Ask1,
+        ElementIdEnum.Ask2,
+        ElementIdEnum.Ask3,
+        ElementIdEnum.Ask4,
+        ElementIdEnum.Ask5,
+        ElementIdEnum.Ask6,
+        ElementIdEnum.Ask7,
+        ElementIdEnum.Ask8,
+        ElementIdEnum.Ask9,
+        ElementIdEnum.Ask10,
+        ElementIdEnum.BidSize,
+        ElementIdEnum.Bid,
+        ElementIdEnum.BidTime,
+        ElementIdEnum.BidQuoteFlag,
+        ElementIdEnum.BidMarketSize,
+        ElementIdEnum.BidSize1,
+        ElementIdEnum.BidSize2,
+        ElementIdEnum.BidSize3,
+        ElementIdEnum.BidSize4,
+        ElementIdEnum.BidSize5,
+        ElementIdEnum.BidSize6,
+        ElementIdEnum.BidSize7,
+        ElementIdEnum.BidSize8,
+        ElementIdEnum.BidSize9,
+        ElementIdEnum.BidSize10,
+        ElementIdEnum.Bid1,
+        ElementIdEnum.Bid2,
+        ElementIdEnum.Bid3,
+        ElementIdEnum.Bid4,
+        ElementIdEnum.Bid5,
+        ElementIdEnum.Bid6,
+        ElementIdEnum.Bid7,
+        ElementIdEnum.Bid8,
+        ElementIdEnum.Bid9,
+        ElementIdEnum.Bid10
     ];
     private CancellationTokenSource _cancellationTokenSource;
     private Task _streamTask;
@@ -552,7 +552,7 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
                         securityType != null &&
                         Constants.FUTURE_SYMBOL_MAPPING.TryGetValue(securityType, out var mapping))
                     {
-                        baseSymbol = mapping.baseSymbol;
+                        baseSymbol = mapping.Id;
                     }
                     else
                     {
@@ -568,7 +568,7 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
                     // skipped.
                     if (Constants.INDEX_MAPPING.TryGetValue(data.Symbol, out var mapping))
                     {
-                        baseSymbol = mapping.baseSymbol;
+                        baseSymbol = mapping.Id;
                     }
                 }
 
@@ -592,7 +592,7 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
                 {
                     switch (data.ElementId)
                     {
-                        case ElementIdEnum.LASTPRICE:
+                        case ElementIdEnum.Price:
                             marketData.Price = value;
                             // Open, High and Low are derived from LASTPRICE whenever explicit
                             // values have not arrived yet. For example, prices 100, 105 and 98
@@ -603,299 +603,299 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
                             if (!marketData.Low.HasValue || value < marketData.Low) marketData.Low = value;
                             break;
 
-                        case ElementIdEnum.PRICETIME:
+                        case ElementIdEnum.PriceTime:
                             marketData.PriceTime = value;
                             break;
 
-                        case ElementIdEnum.PRICECLOSE:
+                        case ElementIdEnum.Close:
                             marketData.Close = value;
                             break;
 
-                        case ElementIdEnum.CLOSETIME:
+                        case ElementIdEnum.CloseTime:
                             marketData.CloseTime = value;
                             break;
 
-                        case ElementIdEnum.CHANGE:
+                        case ElementIdEnum.Change:
                             marketData.Change = value;
                             break;
 
-                        case ElementIdEnum.PERCENTCHANGE:
+                        case ElementIdEnum.PercentChange:
                             marketData.PercentChange = value;
                             break;
 
-                        case ElementIdEnum.OPEN:
+                        case ElementIdEnum.Open:
                             marketData.Open = value;
                             break;
 
-                        case ElementIdEnum.OPENTIME:
+                        case ElementIdEnum.OpenTime:
                             marketData.OpenTime = value;
                             break;
 
-                        case ElementIdEnum.HIGHPRICE:
+                        case ElementIdEnum.High:
                             marketData.High = value;
                             break;
 
-                        case ElementIdEnum.HIGHTIME:
+                        case ElementIdEnum.HighTime:
                             marketData.HighTime = value;
                             break;
 
-                        case ElementIdEnum.LOWPRICE:
+                        case ElementIdEnum.Low:
                             marketData.Low = value;
                             break;
 
-                        case ElementIdEnum.LOWTIME:
+                        case ElementIdEnum.LowTime:
                             marketData.LowTime = value;
                             break;
 
-                        case ElementIdEnum.EXEC_DAYVOLUME:
+                        case ElementIdEnum.DayVolume:
                             marketData.DayVolume = value;
                             break;
 
-                        case ElementIdEnum.EXEC_DAYVOLUMETIME:
+                        case ElementIdEnum.DayVolumeTime:
                             marketData.DayVolumeTime = value;
                             break;
 
-                        case ElementIdEnum.EXEC_VWAP:
+                        case ElementIdEnum.Vwap:
                             marketData.Vwap = value;
                             break;
 
-                        case ElementIdEnum.EXEC_PRICE:
+                        case ElementIdEnum.ExecutionVolume:
                             marketData.ExecutionVolume = value;
                             break;
 
-                        case ElementIdEnum.EXEC_VOLUME:
+                        case ElementIdEnum.Turnover:
                             marketData.Turnover = value;
                             break;
 
-                        case ElementIdEnum.TRADE_UNIT:
+                        case ElementIdEnum.TradeUnit:
                             marketData.TradeUnit = value;
                             break;
 
-                        case ElementIdEnum.MARKET_CAP:
+                        case ElementIdEnum.MarketCap:
                             marketData.MarketCap = value;
                             break;
 
-                        case ElementIdEnum.EPS:
+                        case ElementIdEnum.EarningsPerShare:
                             marketData.EarningsPerShare = value;
                             break;
 
-                        case ElementIdEnum.CPER:
+                        case ElementIdEnum.Cper:
                             marketData.Cper = value;
                             break;
 
-                        case ElementIdEnum.PER:
+                        case ElementIdEnum.Per:
                             marketData.Per = value;
                             break;
 
-                        case ElementIdEnum.PBR:
+                        case ElementIdEnum.Pbr:
                             marketData.Pbr = value;
                             break;
 
-                        case ElementIdEnum.YEARHIGHPRICE:
+                        case ElementIdEnum.YearHighPrice:
                             marketData.YearHighPrice = value;
                             break;
 
-                        case ElementIdEnum.YEARLOWPRICE:
+                        case ElementIdEnum.YearLowPrice:
                             marketData.YearLowPrice = value;
                             break;
 
-                        case ElementIdEnum.ASKQTY:
+                        case ElementIdEnum.AskSize:
                             marketData.AskSize = value;
                             break;
 
-                        case ElementIdEnum.ASKPRICE:
+                        case ElementIdEnum.Ask:
                             marketData.Ask = value;
                             break;
 
-                        case ElementIdEnum.ASK_TIME:
+                        case ElementIdEnum.AskTime:
                             marketData.AskTime = value;
                             break;
 
-                        case ElementIdEnum.ASKQUOTEFLAG:
+                        case ElementIdEnum.AskQuoteFlag:
                             marketData.AskQuoteFlag = value;
                             break;
 
-                        case ElementIdEnum.MARKETORDER_ASKQTY:
+                        case ElementIdEnum.AskMarketSize:
                             marketData.AskMarketSize = value;
                             break;
 
-                        case ElementIdEnum.ASKQTY1:
+                        case ElementIdEnum.AskSize1:
                             marketData.AskSize1 = value;
                             break;
 
-                        case ElementIdEnum.ASKQTY2:
+                        case ElementIdEnum.AskSize2:
                             marketData.AskSize2 = value;
                             break;
 
-                        case ElementIdEnum.ASKQTY3:
+                        case ElementIdEnum.AskSize3:
                             marketData.AskSize3 = value;
                             break;
 
-                        case ElementIdEnum.ASKQTY4:
+                        case ElementIdEnum.AskSize4:
                             marketData.AskSize4 = value;
                             break;
 
-                        case ElementIdEnum.ASKQTY5:
+                        case ElementIdEnum.AskSize5:
                             marketData.AskSize5 = value;
                             break;
 
-                        case ElementIdEnum.ASKQTY6:
+                        case ElementIdEnum.AskSize6:
                             marketData.AskSize6 = value;
                             break;
 
-                        case ElementIdEnum.ASKQTY7:
+                        case ElementIdEnum.AskSize7:
                             marketData.AskSize7 = value;
                             break;
 
-                        case ElementIdEnum.ASKQTY8:
+                        case ElementIdEnum.AskSize8:
                             marketData.AskSize8 = value;
                             break;
 
-                        case ElementIdEnum.ASKQTY9:
+                        case ElementIdEnum.AskSize9:
                             marketData.AskSize9 = value;
                             break;
 
-                        case ElementIdEnum.ASKQTY10:
+                        case ElementIdEnum.AskSize10:
                             marketData.AskSize10 = value;
                             break;
 
-                        case ElementIdEnum.ASKPRICE1:
+                        case ElementIdEnum.Ask1:
                             marketData.Ask1 = value;
                             break;
 
-                        case ElementIdEnum.ASKPRICE2:
+                        case ElementIdEnum.Ask2:
                             marketData.Ask2 = value;
                             break;
 
-                        case ElementIdEnum.ASKPRICE3:
+                        case ElementIdEnum.Ask3:
                             marketData.Ask3 = value;
                             break;
 
-                        case ElementIdEnum.ASKPRICE4:
+                        case ElementIdEnum.Ask4:
                             marketData.Ask4 = value;
                             break;
 
-                        case ElementIdEnum.ASKPRICE5:
+                        case ElementIdEnum.Ask5:
                             marketData.Ask5 = value;
                             break;
 
-                        case ElementIdEnum.ASKPRICE6:
+                        case ElementIdEnum.Ask6:
                             marketData.Ask6 = value;
                             break;
 
-                        case ElementIdEnum.ASKPRICE7:
+                        case ElementIdEnum.Ask7:
                             marketData.Ask7 = value;
                             break;
 
-                        case ElementIdEnum.ASKPRICE8:
+                        case ElementIdEnum.Ask8:
                             marketData.Ask8 = value;
                             break;
 
-                        case ElementIdEnum.ASKPRICE9:
+                        case ElementIdEnum.Ask9:
                             marketData.Ask9 = value;
                             break;
 
-                        case ElementIdEnum.ASKPRICE10:
+                        case ElementIdEnum.Ask10:
                             marketData.Ask10 = value;
                             break;
 
-                        case ElementIdEnum.BIDQTY:
+                        case ElementIdEnum.BidSize:
                             marketData.BidSize = value;
                             break;
 
-                        case ElementIdEnum.BIDPRICE:
+                        case ElementIdEnum.Bid:
                             marketData.Bid = value;
                             break;
 
-                        case ElementIdEnum.BID_TIME:
+                        case ElementIdEnum.BidTime:
                             marketData.BidTime = value;
                             break;
 
-                        case ElementIdEnum.BIDQUOTEFLAG:
+                        case ElementIdEnum.BidQuoteFlag:
                             marketData.BidQuoteFlag = value;
                             break;
 
-                        case ElementIdEnum.MARKETORDER_BIDQTY:
+                        case ElementIdEnum.BidMarketSize:
                             marketData.BidMarketSize = value;
                             break;
 
-                        case ElementIdEnum.BIDQTY1:
+                        case ElementIdEnum.BidSize1:
                             marketData.BidSize1 = value;
                             break;
 
-                        case ElementIdEnum.BIDQTY2:
+                        case ElementIdEnum.BidSize2:
                             marketData.BidSize2 = value;
                             break;
 
-                        case ElementIdEnum.BIDQTY3:
+                        case ElementIdEnum.BidSize3:
                             marketData.BidSize3 = value;
                             break;
 
-                        case ElementIdEnum.BIDQTY4:
+                        case ElementIdEnum.BidSize4:
                             marketData.BidSize4 = value;
                             break;
 
-                        case ElementIdEnum.BIDQTY5:
+                        case ElementIdEnum.BidSize5:
                             marketData.BidSize5 = value;
                             break;
 
-                        case ElementIdEnum.BIDQTY6:
+                        case ElementIdEnum.BidSize6:
                             marketData.BidSize6 = value;
                             break;
 
-                        case ElementIdEnum.BIDQTY7:
+                        case ElementIdEnum.BidSize7:
                             marketData.BidSize7 = value;
                             break;
 
-                        case ElementIdEnum.BIDQTY8:
+                        case ElementIdEnum.BidSize8:
                             marketData.BidSize8 = value;
                             break;
 
-                        case ElementIdEnum.BIDQTY9:
+                        case ElementIdEnum.BidSize9:
                             marketData.BidSize9 = value;
                             break;
 
-                        case ElementIdEnum.BIDQTY10:
+                        case ElementIdEnum.BidSize10:
                             marketData.BidSize10 = value;
                             break;
 
-                        case ElementIdEnum.BIDPRICE1:
+                        case ElementIdEnum.Bid1:
                             marketData.Bid1 = value;
                             break;
 
-                        case ElementIdEnum.BIDPRICE2:
+                        case ElementIdEnum.Bid2:
                             marketData.Bid2 = value;
                             break;
 
-                        case ElementIdEnum.BIDPRICE3:
+                        case ElementIdEnum.Bid3:
                             marketData.Bid3 = value;
                             break;
 
-                        case ElementIdEnum.BIDPRICE4:
+                        case ElementIdEnum.Bid4:
                             marketData.Bid4 = value;
                             break;
 
-                        case ElementIdEnum.BIDPRICE5:
+                        case ElementIdEnum.Bid5:
                             marketData.Bid5 = value;
                             break;
 
-                        case ElementIdEnum.BIDPRICE6:
+                        case ElementIdEnum.Bid6:
                             marketData.Bid6 = value;
                             break;
 
-                        case ElementIdEnum.BIDPRICE7:
+                        case ElementIdEnum.Bid7:
                             marketData.Bid7 = value;
                             break;
 
-                        case ElementIdEnum.BIDPRICE8:
+                        case ElementIdEnum.Bid8:
                             marketData.Bid8 = value;
                             break;
 
-                        case ElementIdEnum.BIDPRICE9:
+                        case ElementIdEnum.Bid9:
                             marketData.Bid9 = value;
                             break;
 
-                        case ElementIdEnum.BIDPRICE10:
+                        case ElementIdEnum.Bid10:
                             marketData.Bid10 = value;
                             break;
                     }
@@ -966,13 +966,13 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
         return (sender, data) =>
         {
             // 主要な価格データのみを処理
-            if (data.ElementId == ElementIdEnum.LASTPRICE ||
-                data.ElementId == ElementIdEnum.OPEN ||
-                data.ElementId == ElementIdEnum.HIGHPRICE ||
-                data.ElementId == ElementIdEnum.LOWPRICE ||
-                data.ElementId == ElementIdEnum.EXEC_DAYVOLUME ||
-                data.ElementId == ElementIdEnum.ASKPRICE ||
-                data.ElementId == ElementIdEnum.BIDPRICE)
+            if (data.ElementId == ElementIdEnum.Price ||
+                data.ElementId == ElementIdEnum.Open ||
+                data.ElementId == ElementIdEnum.High ||
+                data.ElementId == ElementIdEnum.Low ||
+                data.ElementId == ElementIdEnum.DayVolume ||
+                data.ElementId == ElementIdEnum.Ask ||
+                data.ElementId == ElementIdEnum.Bid)
             {
                 string elementSymbolType = "";
                 switch (data.ElementSymbolType)
@@ -1004,7 +1004,7 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
                             ElementId = data.ElementId,
                             ElementSymbolType = data.ElementSymbolType,
                             Exchange = data.Exchange,
-                            Symbol = mapping.baseSymbol,
+                            Symbol = mapping.Id,
                             Value = data.Value
                         };
                     }
@@ -1025,14 +1025,14 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
     {
         return elementId switch
         {
-            ElementIdEnum.LASTPRICE => "現在値",
-            ElementIdEnum.OPEN => "始値",
-            ElementIdEnum.HIGHPRICE => "高値",
-            ElementIdEnum.LOWPRICE => "安値",
-            ElementIdEnum.EXEC_DAYVOLUME => "出来高",
-            ElementIdEnum.ASKPRICE => "最良売気配",
-            ElementIdEnum.BIDPRICE => "最良買気配",
-            ElementIdEnum.SYMBOLNAME => "銘柄略称",
+            ElementIdEnum.Price => "現在値",
+            ElementIdEnum.Open => "始値",
+            ElementIdEnum.High => "高値",
+            ElementIdEnum.Low => "安値",
+            ElementIdEnum.DayVolume => "出来高",
+            ElementIdEnum.Ask => "最良売気配",
+            ElementIdEnum.Bid => "最良買気配",
+            ElementIdEnum.SymbolShortName => "銘柄略称",
             _ => elementId.ToString()
         };
     }
@@ -1040,7 +1040,7 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
     private ElementIdEnum LogAndReturnDefault(string elementCode)
     {
         Logger.Error($"ストリーミング処理でエラーが発生しました。不明なelementCode: '{elementCode}'", null);
-        return ElementIdEnum.LASTPRICE;
+        return ElementIdEnum.Price;
     }
 
     /// <summary>
@@ -1097,81 +1097,81 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
                 // throwing.
                 requestedElement = colCode switch
                 {
-                    "Price"             => ElementIdEnum.LASTPRICE,
-                    "PriceTime"         => ElementIdEnum.PRICETIME,
-                    "Close"             => ElementIdEnum.PRICECLOSE,
-                    "CloseTime"         => ElementIdEnum.CLOSETIME,
-                    "Change"            => ElementIdEnum.CHANGE,
-                    "PercentChange"     => ElementIdEnum.PERCENTCHANGE,
-                    "Open"              => ElementIdEnum.OPEN,
-                    "OpenTime"          => ElementIdEnum.OPENTIME,
-                    "High"              => ElementIdEnum.HIGHPRICE,
-                    "HighTime"          => ElementIdEnum.HIGHTIME,
-                    "Low"               => ElementIdEnum.LOWPRICE,
-                    "LowTime"           => ElementIdEnum.LOWTIME,
-                    "DayVolume"         => ElementIdEnum.EXEC_DAYVOLUME,
-                    "DayVolumeTime"     => ElementIdEnum.EXEC_DAYVOLUMETIME,
-                    "Vwap"              => ElementIdEnum.EXEC_VWAP,
-                    "ExecutionVolume"   => ElementIdEnum.EXEC_PRICE,
-                    "Turnover"          => ElementIdEnum.EXEC_VOLUME,
-                    "TradeUnit"         => ElementIdEnum.TRADE_UNIT,
-                    "MarketCap"         => ElementIdEnum.MARKET_CAP,
-                    "EarningsPerShare"  => ElementIdEnum.EPS,
-                    "Cper"              => ElementIdEnum.CPER,
-                    "Per"               => ElementIdEnum.PER,
-                    "Pbr"               => ElementIdEnum.PBR,
-                    "YearHighPrice"     => ElementIdEnum.YEARHIGHPRICE,
-                    "YearLowPrice"      => ElementIdEnum.YEARLOWPRICE,
-                    "AskSize"           => ElementIdEnum.ASKQTY,
-                    "Ask"               => ElementIdEnum.ASKPRICE,
-                    "AskTime"           => ElementIdEnum.ASK_TIME,
-                    "AskQuoteFlag"      => ElementIdEnum.ASKQUOTEFLAG,
-                    "AskMarketSize"     => ElementIdEnum.MARKETORDER_ASKQTY,
-                    "AskSize1"          => ElementIdEnum.ASKQTY1,
-                    "AskSize2"          => ElementIdEnum.ASKQTY2,
-                    "AskSize3"          => ElementIdEnum.ASKQTY3,
-                    "AskSize4"          => ElementIdEnum.ASKQTY4,
-                    "AskSize5"          => ElementIdEnum.ASKQTY5,
-                    "AskSize6"          => ElementIdEnum.ASKQTY6,
-                    "AskSize7"          => ElementIdEnum.ASKQTY7,
-                    "AskSize8"          => ElementIdEnum.ASKQTY8,
-                    "AskSize9"          => ElementIdEnum.ASKQTY9,
-                    "AskSize10"         => ElementIdEnum.ASKQTY10,
-                    "Ask1"              => ElementIdEnum.ASKPRICE1,
-                    "Ask2"              => ElementIdEnum.ASKPRICE2,
-                    "Ask3"              => ElementIdEnum.ASKPRICE3,
-                    "Ask4"              => ElementIdEnum.ASKPRICE4,
-                    "Ask5"              => ElementIdEnum.ASKPRICE5,
-                    "Ask6"              => ElementIdEnum.ASKPRICE6,
-                    "Ask7"              => ElementIdEnum.ASKPRICE7,
-                    "Ask8"              => ElementIdEnum.ASKPRICE8,
-                    "Ask9"              => ElementIdEnum.ASKPRICE9,
-                    "Ask10"             => ElementIdEnum.ASKPRICE10,
-                    "BidSize"           => ElementIdEnum.BIDQTY,
-                    "Bid"               => ElementIdEnum.BIDPRICE,
-                    "BidTime"           => ElementIdEnum.BID_TIME,
-                    "BidQuoteFlag"      => ElementIdEnum.BIDQUOTEFLAG,
-                    "BidMarketSize"     => ElementIdEnum.MARKETORDER_BIDQTY,
-                    "BidSize1"          => ElementIdEnum.BIDQTY1,
-                    "BidSize2"          => ElementIdEnum.BIDQTY2,
-                    "BidSize3"          => ElementIdEnum.BIDQTY3,
-                    "BidSize4"          => ElementIdEnum.BIDQTY4,
-                    "BidSize5"          => ElementIdEnum.BIDQTY5,
-                    "BidSize6"          => ElementIdEnum.BIDQTY6,
-                    "BidSize7"          => ElementIdEnum.BIDQTY7,
-                    "BidSize8"          => ElementIdEnum.BIDQTY8,
-                    "BidSize9"          => ElementIdEnum.BIDQTY9,
-                    "BidSize10"         => ElementIdEnum.BIDQTY10,
-                    "Bid1"              => ElementIdEnum.BIDPRICE1,
-                    "Bid2"              => ElementIdEnum.BIDPRICE2,
-                    "Bid3"              => ElementIdEnum.BIDPRICE3,
-                    "Bid4"              => ElementIdEnum.BIDPRICE4,
-                    "Bid5"              => ElementIdEnum.BIDPRICE5,
-                    "Bid6"              => ElementIdEnum.BIDPRICE6,
-                    "Bid7"              => ElementIdEnum.BIDPRICE7,
-                    "Bid8"              => ElementIdEnum.BIDPRICE8,
-                    "Bid9"              => ElementIdEnum.BIDPRICE9,
-                    "Bid10"             => ElementIdEnum.BIDPRICE10,
+                    "Price"             => ElementIdEnum.Price,
+                    "PriceTime"         => ElementIdEnum.PriceTime,
+                    "Close"             => ElementIdEnum.Close,
+                    "CloseTime"         => ElementIdEnum.CloseTime,
+                    "Change"            => ElementIdEnum.Change,
+                    "PercentChange"     => ElementIdEnum.PercentChange,
+                    "Open"              => ElementIdEnum.Open,
+                    "OpenTime"          => ElementIdEnum.OpenTime,
+                    "High"              => ElementIdEnum.High,
+                    "HighTime"          => ElementIdEnum.HighTime,
+                    "Low"               => ElementIdEnum.Low,
+                    "LowTime"           => ElementIdEnum.LowTime,
+                    "DayVolume"         => ElementIdEnum.DayVolume,
+                    "DayVolumeTime"     => ElementIdEnum.DayVolumeTime,
+                    "Vwap"              => ElementIdEnum.Vwap,
+                    "ExecutionVolume"   => ElementIdEnum.ExecutionVolume,
+                    "Turnover"          => ElementIdEnum.Turnover,
+                    "TradeUnit"         => ElementIdEnum.TradeUnit,
+                    "MarketCap"         => ElementIdEnum.MarketCap,
+                    "EarningsPerShare"  => ElementIdEnum.EarningsPerShare,
+                    "Cper"              => ElementIdEnum.Cper,
+                    "Per"               => ElementIdEnum.Per,
+                    "Pbr"               => ElementIdEnum.Pbr,
+                    "YearHighPrice"     => ElementIdEnum.YearHighPrice,
+                    "YearLowPrice"      => ElementIdEnum.YearLowPrice,
+                    "AskSize"           => ElementIdEnum.AskSize,
+                    "Ask"               => ElementIdEnum.Ask,
+                    "AskTime"           => ElementIdEnum.AskTime,
+                    "AskQuoteFlag"      => ElementIdEnum.AskQuoteFlag,
+                    "AskMarketSize"     => ElementIdEnum.AskMarketSize,
+                    "AskSize1"          => ElementIdEnum.AskSize1,
+                    "AskSize2"          => ElementIdEnum.AskSize2,
+                    "AskSize3"          => ElementIdEnum.AskSize3,
+                    "AskSize4"          => ElementIdEnum.AskSize4,
+                    "AskSize5"          => ElementIdEnum.AskSize5,
+                    "AskSize6"          => ElementIdEnum.AskSize6,
+                    "AskSize7"          => ElementIdEnum.AskSize7,
+                    "AskSize8"          => ElementIdEnum.AskSize8,
+                    "AskSize9"          => ElementIdEnum.AskSize9,
+                    "AskSize10"         => ElementIdEnum.AskSize10,
+                    "Ask1"              => ElementIdEnum.Ask1,
+                    "Ask2"              => ElementIdEnum.Ask2,
+                    "Ask3"              => ElementIdEnum.Ask3,
+                    "Ask4"              => ElementIdEnum.Ask4,
+                    "Ask5"              => ElementIdEnum.Ask5,
+                    "Ask6"              => ElementIdEnum.Ask6,
+                    "Ask7"              => ElementIdEnum.Ask7,
+                    "Ask8"              => ElementIdEnum.Ask8,
+                    "Ask9"              => ElementIdEnum.Ask9,
+                    "Ask10"             => ElementIdEnum.Ask10,
+                    "BidSize"           => ElementIdEnum.BidSize,
+                    "Bid"               => ElementIdEnum.Bid,
+                    "BidTime"           => ElementIdEnum.BidTime,
+                    "BidQuoteFlag"      => ElementIdEnum.BidQuoteFlag,
+                    "BidMarketSize"     => ElementIdEnum.BidMarketSize,
+                    "BidSize1"          => ElementIdEnum.BidSize1,
+                    "BidSize2"          => ElementIdEnum.BidSize2,
+                    "BidSize3"          => ElementIdEnum.BidSize3,
+                    "BidSize4"          => ElementIdEnum.BidSize4,
+                    "BidSize5"          => ElementIdEnum.BidSize5,
+                    "BidSize6"          => ElementIdEnum.BidSize6,
+                    "BidSize7"          => ElementIdEnum.BidSize7,
+                    "BidSize8"          => ElementIdEnum.BidSize8,
+                    "BidSize9"          => ElementIdEnum.BidSize9,
+                    "BidSize10"         => ElementIdEnum.BidSize10,
+                    "Bid1"              => ElementIdEnum.Bid1,
+                    "Bid2"              => ElementIdEnum.Bid2,
+                    "Bid3"              => ElementIdEnum.Bid3,
+                    "Bid4"              => ElementIdEnum.Bid4,
+                    "Bid5"              => ElementIdEnum.Bid5,
+                    "Bid6"              => ElementIdEnum.Bid6,
+                    "Bid7"              => ElementIdEnum.Bid7,
+                    "Bid8"              => ElementIdEnum.Bid8,
+                    "Bid9"              => ElementIdEnum.Bid9,
+                    "Bid10"             => ElementIdEnum.Bid10,
                     _                   => LogAndReturnDefault(colCode)
                 };
                 var symKey = (s, exchange);
@@ -1182,9 +1182,9 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
                 }
                 hs.Add(requestedElement.Value);
                 // Requesting Price also subscribes to PRICECLOSE.
-                if (requestedElement == ElementIdEnum.LASTPRICE)
+                if (requestedElement == ElementIdEnum.Price)
                 {
-                    hs.Add(ElementIdEnum.PRICECLOSE);
+                    hs.Add(ElementIdEnum.Close);
                 }
             }
             else
@@ -1630,7 +1630,7 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
 
             var request = new QuotesRequest
             {
-                Command = QuotesRequestCommandEnum.Start
+                Command = QuotesRequestCommandEnum.Streaming
             };
 
             foreach (var (symbol, exchange, elementIds) in symbols)
@@ -1758,7 +1758,7 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
         {
             switch (response.ResponseType)
             {
-                case ResponseTypeEnum.Disconnect:
+                case ResponseTypeEnum.DisconnectBefore:
                     string disconnectReason = GetDisconnectReasonMessage(response.DisconnectReason);
                     OnDisconnected?.Invoke(this, disconnectReason);
                     Logger.Info($"切断通知を受信: {disconnectReason}");
@@ -1778,7 +1778,7 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
                     }
                     break;
 
-                case ResponseTypeEnum.HeartBeat:
+                case ResponseTypeEnum.KeepAlive:
                     _lastMessageTime = DateTime.Now;  // ハートビートも受信は受信として扱う
                     break;
             }
@@ -1926,10 +1926,10 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
     {
         return reason switch
         {
-            DisconnectReasonEnum.InvalidRequestParameter => "無効なリクエストパラメータ",
-            DisconnectReasonEnum.AuthenticationFailed => "認証エラー",
-            DisconnectReasonEnum.ServiceUnavailable => "サービスは現在利用できません",
-            DisconnectReasonEnum.CriticalError => "重大なエラーが発生しました",
+            DisconnectReasonEnum.IllegalRequest => "無効なリクエストパラメータ",
+            DisconnectReasonEnum.AuthorizationError => "認証エラー",
+            DisconnectReasonEnum.OutOfService => "サービスは現在利用できません",
+            DisconnectReasonEnum.FatalError => "重大なエラーが発生しました",
             _ => $"不明な切断理由: {reason}"
         };
     }

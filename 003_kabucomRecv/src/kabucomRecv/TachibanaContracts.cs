@@ -62,3 +62,8 @@ public record FutureSymbol : BaseSymbol
     [JsonPropertyName("exchanges")]
     public List<FutureExchange> Exchanges { get; init; }
 }
+
+/// <summary>
+/// One exchange a future trades on (an element of FutureSymbol.Exchanges).
+/// </summary>
+public record FutureExchange;

@@ -72,6 +72,8 @@ LogoutEnd:
 
 
 
+    ' OrderEntryT is built from ClassMatsuiE.3.vb, the complete copy; this older one stays out.
+#If False Then
     Public Async Function OrderEntryT(aCode, aMarket, aNum,
                                                  a執行, aValue, a取引区分, a逆指値発動後指値, a子1執行,
                                                  a追跡トリガー, a追跡予約値段, a返済予約指値, a返済予約逆指値,
@@ -456,5 +458,6 @@ LogoutEnd:
         DebugPrint("Finish", "明細")
 
     End Function
+#End If
 
 End Class

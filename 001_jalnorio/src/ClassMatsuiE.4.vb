@@ -13,6 +13,8 @@ Partial Public Class ClassMatsuiE
     Public Async Function OrderExitT(aCode As Object, aMarket As Object, aNum As Object, a執行 As Object, aValue As Object, a取引区分 As Object, a逆指値発動後指値 As Object, a追跡トリガー As Object, a追跡予約値段 As Object, a注文期限 As Object) As Task
         Dim anLower As Double
         Dim anHigher As Double
+        Dim tkbn As String, tate As String
+        Dim imax As Integer, i As Integer
         If AssignForm("松井", m_userid, m_pass, m_meigi, Me) = True Then
             Await InitializeAsync()
         End If

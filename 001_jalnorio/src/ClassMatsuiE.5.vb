@@ -27,6 +27,7 @@ StartApp:
         Dim mode As Integer
         Dim pagemax As Integer
         Dim page As Integer
+        Dim imax As Integer
 
         Try
 

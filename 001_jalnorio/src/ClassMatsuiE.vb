@@ -9,6 +9,158 @@ Imports Newtonsoft.Json.JsonSerializationException
 
 Partial Public Class ClassMatsuiE
     Inherits ClassBase
+
+    ''' <summary>
+    ''' Shared across all instances and set by SetUserInfo.
+    ''' </summary>
+    Protected Shared m_userid As String = ""
+    Protected Shared m_pass As String = ""
+    Protected Shared m_pin As String = ""
+    Protected Shared m_meigi As String = ""
+    Protected Shared m_Genbutsu_Url As String = ""
+    Protected Shared m_Shinyou_Url As String = ""
+
+    Public Sub SetUserInfo(id As String, pass As String, pin As String, meigi As String) Implements IClassMatsuiE.SetUserInfo
+        m_userid = id
+        m_pass = pass
+        m_pin = pin
+        m_meigi = meigi
+    End Sub
+
+    Public Function Login() As Integer Implements IClassMatsuiE.Login
+        RunJob("Login", Function() LoginT(), True)
+        Return ReturnCd
+    End Function
+
+    Public Sub Logout() Implements IClassMatsuiE.Logout
+        RunJob("Logout", Function() logoutT(), True)
+    End Sub
+
+    Public Function OrderEntry(aCode As String, aMarket As String, aNum As Integer, a執行 As String, aValue As Double,
+                               a取引区分 As String, a逆指値発動後指値 As Double, a子1執行 As String, a追跡トリガー As Double,
+                               a追跡予約値段 As Double, a返済予約指値 As Double, a返済予約逆指値 As Double, a注文期限 As String,
+                               a返済注文期限 As String, a口座 As String, ByRef out状態 As String) As Integer Implements IClassMatsuiE.OrderEntry
+        RunJob("OrderEntry", Function() OrderEntryT(aCode, aMarket, aNum, a執行, aValue, a取引区分, a逆指値発動後指値, a子1執行,
+                                                    a追跡トリガー, a追跡予約値段, a返済予約指値, a返済予約逆指値, a注文期限, a返済注文期限, a口座))
+        out状態 = mess
+        Return result
+    End Function
+
+    Public Function OrderExit(aCode As String, aMarket As String, aNum As Integer, a執行 As String, aValue As Double,
+                              a取引区分 As String, a逆指値発動後指値 As Double, a追跡トリガー As Double, a追跡予約値段 As Double,
+                              a注文期限 As String, ByRef out状態 As String) As Integer Implements IClassMatsuiE.OrderExit
+        RunJob("OrderExit", Function() OrderExitT(aCode, aMarket, aNum, a執行, aValue, a取引区分, a逆指値発動後指値,
+                                                  a追跡トリガー, a追跡予約値段, a注文期限))
+        out状態 = mess
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' The cancel worker writes mess only when it fails (login, page error, exception, where result
+    ''' is -2), so the run succeeded when mess is still empty or holds the login's "成功".
+    ''' </summary>
+    Public Function OrderAllCancel(aMode As Integer, ByRef OUT状態 As String) As Boolean Implements IClassMatsuiE.OrderAllCancel
+        RunJob("OrderAllCancel", Function() OrderAllCancelT(aMode))
+        OUT状態 = mess
+        Return result >= 0 And (mess = "" Or mess = "成功")
+    End Function
+
+    Public Function GetPositionList(ByRef OUT状態 As String) As String Implements IClassMatsuiE.GetPositionList
+        RunJob("GetPositionList", Function() GetPositionListT())
+        OUT状態 = mess
+        Return Plist
+    End Function
+
+#Region "IClassMatsuiE: ClassBase の共通メンバー"
+    Private Sub I_ClrDebugPrint() Implements IClassMatsuiE.ClrDebugPrint
+        ClrDebugPrint()
+    End Sub
+    Private Sub I_DebugPrint(mess As String) Implements IClassMatsuiE.DebugPrint
+        DebugPrint(mess)
+    End Sub
+    Private Sub I_DebugPrint(mess As String, dummy As String) Implements IClassMatsuiE.DebugPrint
+        DebugPrint(mess, dummy)
+    End Sub
+    Private Sub I_GetDebugPrint(ByRef result As String) Implements IClassMatsuiE.GetDebugPrint
+        GetDebugPrint(result)
+    End Sub
+    Private Sub I_SetOptionSleep(ms As Integer) Implements IClassMatsuiE.SetOptionSleep
+        SetOptionSleep(ms)
+    End Sub
+    Private Sub I_SetOptionMultiEdge(flag As Boolean) Implements IClassMatsuiE.SetOptionMultiEdge
+        SetOptionMultiEdge(flag)
+    End Sub
+    Private Sub I_SetOptionIEView(flag As Boolean) Implements IClassMatsuiE.SetOptionIEView
+        SetOptionIEView(flag)
+    End Sub
+    Private Sub I_SetOptionTimeout(ms As Integer) Implements IClassMatsuiE.SetOptionTimeout
+        SetOptionTimeout(ms)
+    End Sub
+    Private Sub I_SetOptionslipnum(n As Integer) Implements IClassMatsuiE.SetOptionslipnum
+        SetOptionslipnum(n)
+    End Sub
+    Private Sub I_SetOptionslipunit(unit As String) Implements IClassMatsuiE.SetOptionslipunit
+        SetOptionslipunit(unit)
+    End Sub
+    Private Sub I_SetOptionslipShikkoukubun(kubun As String) Implements IClassMatsuiE.SetOptionslipShikkoukubun
+        SetOptionslipShikkoukubun(kubun)
+    End Sub
+    Private Sub I_SetOptionTestmode(flag As Boolean) Implements IClassMatsuiE.SetOptionTestmode
+        SetOptionTestmode(flag)
+    End Sub
+    Private Sub I_SetOptionKISEISOTI(flag As Boolean) Implements IClassMatsuiE.SetOptionKISEISOTI
+        SetOptionKISEISOTI(flag)
+    End Sub
+    Private Sub I_SetOptionYORYOKUAbort(flag As Boolean) Implements IClassMatsuiE.SetOptionYORYOKUAbort
+        SetOptionYORYOKUAbort(flag)
+    End Sub
+    Private Sub I_SetOptionMonexFurikae(furikae As String) Implements IClassMatsuiE.SetOptionMonexFurikae
+        SetOptionMonexFurikae(furikae)
+    End Sub
+    Private Sub I_SetDownLoadFolder(Path As String) Implements IClassMatsuiE.SetDownLoadFolder
+        SetDownLoadFolder(Path)
+    End Sub
+    Private Sub I_SetOptionSashinejidouchousei(flag As Boolean) Implements IClassMatsuiE.SetOptionSashinejidouchousei
+        SetOptionSashinejidouchousei(flag)
+    End Sub
+    Private Sub I_SetAutoLogoutMode(mode As Integer) Implements IClassMatsuiE.SetAutoLogoutMode
+        SetAutoLogoutMode(mode)
+    End Sub
+    Private Sub I_SetOptionDialogSkip(flag As Boolean) Implements IClassMatsuiE.SetOptionDialogSkip
+        SetOptionDialogSkip(flag)
+    End Sub
+    Private Sub I_SetOptionNyousatsuRyoukin(flag As Boolean) Implements IClassMatsuiE.SetOptionNyousatsuRyoukin
+        SetOptionNyousatsuRyoukin(flag)
+    End Sub
+    Private Sub I_SetOptionOrderVisualConfirm(flag As Boolean) Implements IClassMatsuiE.SetOptionOrderVisualConfirm
+        SetOptionOrderVisualConfirm(flag)
+    End Sub
+    Private Sub I_Excelを手前に設定() Implements IClassMatsuiE.Excelを手前に設定
+        Excelを手前に設定()
+    End Sub
+    Private Function I_Getmessage() As String Implements IClassMatsuiE.Getmessage
+        Return Getmessage()
+    End Function
+    Private Function I_last_message() As String Implements IClassMatsuiE.last_message
+        Return last_message()
+    End Function
+    Private Function I_GetVersion() As String Implements IClassMatsuiE.GetVersion
+        Return GetVersion()
+    End Function
+    Private Sub I_DebugMsgBox_PupupCtrl(popupdisable As Boolean) Implements IClassMatsuiE.DebugMsgBox_PupupCtrl
+        DebugMsgBox_PupupCtrl(popupdisable)
+    End Sub
+    Private Sub I_DebugMsgBox_MailCtrl(mailenable As Boolean) Implements IClassMatsuiE.DebugMsgBox_MailCtrl
+        DebugMsgBox_MailCtrl(mailenable)
+    End Sub
+    Private Sub I_SetResultURL(aURL As String) Implements IClassMatsuiE.SetResultURL
+        SetResultURL(aURL)
+    End Sub
+    Private Sub I_Close() Implements IClassMatsuiE.Close
+        Close()
+    End Sub
+#End Region
+
     ''' <summary>
     ''' Signs in and reports the outcome through ReturnCd and mess, not a return value: 1 is
     ''' success, 8 a system error, 9 a page-load timeout, -1 a timeout or missing button, and -2 bad

@@ -105,10 +105,12 @@ LogoutEnd:
         ' 口座種類選択カウンタ
         Dim Taccount As Dictionary(Of String, Integer),
          emcount As Integer, issucount As Integer, productcount As Integer
+        result = 1
+        mess = ""
         Try
             DebugPrint("ClassMonexE::OrderEntryT R:000")
             ' These copies convert the Object arguments to String. A failed conversion lands in
-            ' the outer Catch, which swallows it and still removes the account.
+            ' the outer Catch, which reports it and still removes the account.
             strCode = aCode
             strMarket = aMarket
             strNum = aNum
@@ -146,7 +148,7 @@ LogoutEnd:
             Await WaitHtmlCompleteTimeout("document.querySelector('input#bar6').getAttribute('class') !== null", 5000)
 
             '入力ボタンが表示されていなければ、何故か現物株式が即時売りになっているので、もう一度クリックして表示させる
-            str取引区分 = DispatchByHtml("input#bar6", "class")
+            str取引区分 = DispatchByHtml("input#bar6", "class", 0, 1)
             If InStr(str取引区分, ">> 売")= 0 Then
                 str取引区分 = DispatchByValue("input#bar6", 0) '現物株式買（成行）
                 '以下、JQworksで作られたサイトではHTMLが更新されないための待機処理。
@@ -154,7 +156,7 @@ LogoutEnd:
                 Await WaitHtmlComplete("document.querySelector('#btn-reload') !== null")
                 Await WaitHtmlCompleteTimeout("document.querySelector('input#bar6').getAttribute('class') !== null", 5000)
             End If
-            str取引区分 = DispatchByHtml("input#bar6", "class")
+            str取引区分 = DispatchByHtml("input#bar6", "class", 0, 1)
 
             ' 画面のHTML読み込み
             strHtml = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').outerHTML;"))
@@ -251,7 +253,7 @@ LogoutEnd:
 
             '確認画面へ
             Try
-                OrderBtn = DispatchByHtml("input.next-btn", "order")
+                OrderBtn = DispatchByHtml("input.next-btn", "order", 0, 1)
                 Await WaitMinMicroSecond(2000) '普通に押せない
                 Await EdgeComplete()
             Catch ex As Exception
@@ -264,7 +266,7 @@ LogoutEnd:
             If failureflg = "3" Then
                 ' 発注
                 Try
-                    DispatchByHtml("button#safeHtml(btnOrderOK.ID Is Nothing, " & "Nothing" & ", btnOrderOK.ID)", "ok-btn")
+                    DispatchByHtml("button#safeHtml(btnOrderOK.ID Is Nothing, " & "Nothing" & ", btnOrderOK.ID)", "ok-btn", 0, 1)
                     Await WaitMinMicroSecond(2000) '普通に押せない
                     Await EdgeComplete()
                     ' Cleared only when the fallback button press completes without throwing.
@@ -290,11 +292,12 @@ LogoutEnd:
             End If
 
         Catch ex As Exception
+            mess = HandleOrderException("OrderEntryT", "発注処理", ex, True, True)
         End Try
 
         ' アカウントリストから削除
         If Accounts IsNot Nothing Then
-            ' Runs whether or not logout succeeded, even after a swallowed exception, unlike
+            ' Runs whether or not logout succeeded, even after a reported exception, unlike
             ' logoutT, which keeps the account listed on failure.
             For i = 1 To Accounts.Count
                 If Accounts(i - 1) = account Then
@@ -302,6 +305,7 @@ LogoutEnd:
                 End If
             Next
         End If
+        FinishSW = 1
     End Function ' 実装クラス_発注入力
 
 #Region "メニュー_プロパティ(公開)"

@@ -6,6 +6,172 @@ Imports Newtonsoft.Json
 Partial Public Class ClassMonexE
     Inherits ClassBase
     Implements IClassMonexE
+
+    ''' <summary>
+    ''' Shared across all instances and set by SetUserInfo.
+    ''' </summary>
+    Protected Shared m_userid As String = ""
+    Protected Shared m_pass As String = ""
+    Protected Shared m_pin As String = ""
+    Protected Shared m_meigi As String = ""
+    Protected Shared m_Genbutsu_Url As String = ""
+    Protected Shared m_Shinyou_Url As String = ""
+
+    ' What EdgeComplete waits for after a move inside the site: the logout button that LoginT and
+    ' logoutT take as the mark of a signed-in page.
+    Private Const 確認文 As String = "btn_logout"
+
+    ' Set by OrderEntryT when the button to the confirmation page could not be pressed.
+    Private failureflg As String = ""
+
+    Public Sub SetUserInfo(id As String, pass As String, pin As String, meigi As String) Implements IClassMonexE.SetUserInfo
+        m_userid = id
+        m_pass = pass
+        m_pin = pin
+        m_meigi = meigi
+    End Sub
+
+    Public Function Login() As Integer Implements IClassMonexE.Login
+        RunJob("Login", Function() LoginT(), True)
+        Return ReturnCd
+    End Function
+
+    Public Sub Logout() Implements IClassMonexE.Logout
+        RunJob("Logout", Function() logoutT(), True)
+    End Sub
+
+    Public Function OrderEntry(aCode As String, aMarket As String, aNum As Integer, a執行 As String, aValue As Double,
+                               a取引区分 As String, a口座種類 As String, a発動後指値 As Double, aトリガー対象 As String,
+                               aトリガー指標 As String, aトリガー As Double, aUターンNum As String, aUターン執行 As String,
+                               aUターン指値 As Double, aUターントリガー執行 As String, aUターントリガー As Double,
+                               aUターン発動後執行 As String, aUターン発動後指値 As Double, a注文期限 As String, aSOR As Boolean,
+                               ByRef out状態 As String) As Integer Implements IClassMonexE.OrderEntry
+        RunJob("OrderEntry", Function() OrderEntryT(aCode, aMarket, aNum, a執行, aValue, a取引区分, a口座種類, a発動後指値,
+                                                    aトリガー対象, aトリガー指標, aトリガー, aUターンNum, aUターン執行, aUターン指値,
+                                                    aUターントリガー執行, aUターントリガー, aUターン発動後執行, aUターン発動後指値, a注文期限, aSOR))
+        out状態 = mess
+        Return result
+    End Function
+
+    Public Function OrderExit(aCode As String, aMarket As String, aNum As Integer, a執行 As String, aValue As Double,
+                              a取引区分 As String, a口座種類 As String, a発動後指値 As Double, aトリガー対象 As String,
+                              aトリガー指標 As String, aトリガー As Double, aUターンNum As String, aUターン執行 As String,
+                              aUターン指値 As Double, aUターントリガー執行 As String, aUターントリガー As Double,
+                              aUターン発動後執行 As String, aUターン発動後指値 As Double, a注文期限 As String, aSOR As Boolean,
+                              ByRef out状態 As String) As Integer Implements IClassMonexE.OrderExit
+        RunJob("OrderExit", Function() OrderExitT(aCode, aMarket, aNum, a執行, aValue, a取引区分, a口座種類, a発動後指値,
+                                                  aトリガー対象, aトリガー指標, aトリガー, aUターンNum, aUターン執行, aUターン指値,
+                                                  aUターントリガー執行, aUターントリガー, aUターン発動後執行, aUターン発動後指値, a注文期限, aSOR))
+        out状態 = mess
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' The cancel worker writes mess only when the cancel is refused or fails ("成功" when it went
+    ''' through, nothing when no order was open) and stops a failed login with result -2.
+    ''' </summary>
+    Public Function OrderAllCancel(aMode As Integer, ByRef OUT状態 As String) As Boolean Implements IClassMonexE.OrderAllCancel
+        RunJob("OrderAllCancel", Function() OrderAllCancelT(aMode))
+        OUT状態 = mess
+        Return result >= 0 And (mess = "" Or mess = "成功")
+    End Function
+
+    Public Function GetPositionList(ByRef OUT状態 As String) As String Implements IClassMonexE.GetPositionList
+        RunJob("GetPositionList", Function() GetPositionListT())
+        OUT状態 = mess
+        Return Plist
+    End Function
+
+#Region "IClassMonexE: ClassBase の共通メンバー"
+    Private Sub I_ClrDebugPrint() Implements IClassMonexE.ClrDebugPrint
+        ClrDebugPrint()
+    End Sub
+    Private Sub I_DebugPrint(mess As String) Implements IClassMonexE.DebugPrint
+        DebugPrint(mess)
+    End Sub
+    Private Sub I_DebugPrint(mess As String, dummy As String) Implements IClassMonexE.DebugPrint
+        DebugPrint(mess, dummy)
+    End Sub
+    Private Sub I_GetDebugPrint(ByRef result As String) Implements IClassMonexE.GetDebugPrint
+        GetDebugPrint(result)
+    End Sub
+    Private Sub I_SetOptionSleep(ms As Integer) Implements IClassMonexE.SetOptionSleep
+        SetOptionSleep(ms)
+    End Sub
+    Private Sub I_SetOptionMultiEdge(flag As Boolean) Implements IClassMonexE.SetOptionMultiEdge
+        SetOptionMultiEdge(flag)
+    End Sub
+    Private Sub I_SetOptionIEView(flag As Boolean) Implements IClassMonexE.SetOptionIEView
+        SetOptionIEView(flag)
+    End Sub
+    Private Sub I_SetOptionTimeout(ms As Integer) Implements IClassMonexE.SetOptionTimeout
+        SetOptionTimeout(ms)
+    End Sub
+    Private Sub I_SetOptionslipnum(n As Integer) Implements IClassMonexE.SetOptionslipnum
+        SetOptionslipnum(n)
+    End Sub
+    Private Sub I_SetOptionslipunit(unit As String) Implements IClassMonexE.SetOptionslipunit
+        SetOptionslipunit(unit)
+    End Sub
+    Private Sub I_SetOptionslipShikkoukubun(kubun As String) Implements IClassMonexE.SetOptionslipShikkoukubun
+        SetOptionslipShikkoukubun(kubun)
+    End Sub
+    Private Sub I_SetOptionTestmode(flag As Boolean) Implements IClassMonexE.SetOptionTestmode
+        SetOptionTestmode(flag)
+    End Sub
+    Private Sub I_SetOptionKISEISOTI(flag As Boolean) Implements IClassMonexE.SetOptionKISEISOTI
+        SetOptionKISEISOTI(flag)
+    End Sub
+    Private Sub I_SetOptionYORYOKUAbort(flag As Boolean) Implements IClassMonexE.SetOptionYORYOKUAbort
+        SetOptionYORYOKUAbort(flag)
+    End Sub
+    Private Sub I_SetOptionMonexFurikae(furikae As String) Implements IClassMonexE.SetOptionMonexFurikae
+        SetOptionMonexFurikae(furikae)
+    End Sub
+    Private Sub I_SetDownLoadFolder(Path As String) Implements IClassMonexE.SetDownLoadFolder
+        SetDownLoadFolder(Path)
+    End Sub
+    Private Sub I_SetOptionSashinejidouchousei(flag As Boolean) Implements IClassMonexE.SetOptionSashinejidouchousei
+        SetOptionSashinejidouchousei(flag)
+    End Sub
+    Private Sub I_SetAutoLogoutMode(mode As Integer) Implements IClassMonexE.SetAutoLogoutMode
+        SetAutoLogoutMode(mode)
+    End Sub
+    Private Sub I_SetOptionDialogSkip(flag As Boolean) Implements IClassMonexE.SetOptionDialogSkip
+        SetOptionDialogSkip(flag)
+    End Sub
+    Private Sub I_SetOptionNyousatsuRyoukin(flag As Boolean) Implements IClassMonexE.SetOptionNyousatsuRyoukin
+        SetOptionNyousatsuRyoukin(flag)
+    End Sub
+    Private Sub I_SetOptionOrderVisualConfirm(flag As Boolean) Implements IClassMonexE.SetOptionOrderVisualConfirm
+        SetOptionOrderVisualConfirm(flag)
+    End Sub
+    Private Sub I_Excelを手前に設定() Implements IClassMonexE.Excelを手前に設定
+        Excelを手前に設定()
+    End Sub
+    Private Function I_Getmessage() As String Implements IClassMonexE.Getmessage
+        Return Getmessage()
+    End Function
+    Private Function I_last_message() As String Implements IClassMonexE.last_message
+        Return last_message()
+    End Function
+    Private Function I_GetVersion() As String Implements IClassMonexE.GetVersion
+        Return GetVersion()
+    End Function
+    Private Sub I_DebugMsgBox_PupupCtrl(popupdisable As Boolean) Implements IClassMonexE.DebugMsgBox_PupupCtrl
+        DebugMsgBox_PupupCtrl(popupdisable)
+    End Sub
+    Private Sub I_DebugMsgBox_MailCtrl(mailenable As Boolean) Implements IClassMonexE.DebugMsgBox_MailCtrl
+        DebugMsgBox_MailCtrl(mailenable)
+    End Sub
+    Private Sub I_SetResultURL(aURL As String) Implements IClassMonexE.SetResultURL
+        SetResultURL(aURL)
+    End Sub
+    Private Sub I_Close() Implements IClassMonexE.Close
+        Close()
+    End Sub
+#End Region
+
     ''' <summary>
     ''' Signs in through the embedded browser and leaves ReturnCd at 1 on success, -1 on a reported
     ''' failure, or 8 on an exception. The order-list URLs are read at finishsection on every exit

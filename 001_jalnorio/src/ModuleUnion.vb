@@ -389,6 +389,30 @@ Partial Module ModuleUnion
             ConvMarketCode = "s"
         End If
     End Function
+
+    ''' <summary>
+    ''' Names that match no market are returned unchanged. Option Compare Text makes the InStr and
+    ''' "=" checks case-insensitive. Tokyo is tested first, so a name containing several exchange
+    ''' names maps to "t".
+    ''' </summary>
+    Public Function ConvMarketCode_monex(ByVal aMarket As String) As String
+        ConvMarketCode_monex = aMarket
+        If InStr(aMarket, "東証") <> 0 Or aMarket = "マザーズ" Or
+            aMarket = "ﾏｻﾞｰｽﾞ" Or LCase(aMarket) = "t" Then
+            ConvMarketCode_monex = "t"
+        ElseIf InStr(aMarket, "大証") <> 0 Or LCase(aMarket) = "o" Then
+            ConvMarketCode_monex = "o"
+        ElseIf LCase(aMarket) = "jasdaq" Or LCase(aMarket) = "jq" Or LCase(aMarket) = "q" Or
+                InStr(aMarket, "ジャスダック") > 0 Or InStr(aMarket, "ｼﾞｬｽﾀﾞｯｸ") > 0 Then
+            ConvMarketCode_monex = "q"
+        ElseIf InStr(aMarket, "名証") <> 0 Or LCase(aMarket) = "n" Then
+            ConvMarketCode_monex = "n"
+        ElseIf LCase(aMarket) = "福証" Or LCase(aMarket) = "f" Then
+            ConvMarketCode_monex = "f"
+        ElseIf LCase(aMarket) = "札証" Or LCase(aMarket) = "s" Then
+            ConvMarketCode_monex = "s"
+        End If
+    End Function
     ''' <summary>
     ''' Branches are tested in order. For example, "一般信用(14日)" matches "一般" first and gives "無期限",
     ''' not "14日". Unmatched input is returned unchanged.

@@ -24,14 +24,15 @@ Partial Module ModuleUnion
     End Function
 
     ' Runs the script on the chosen element (held in e) and hands back what it returns as text: ""
-    ' when no element was chosen. acts marks the time of an action on the page.
+    ' when no element was chosen or it returns null. acts marks the time of an action on the page.
     Private Function RunOnElement(selector As String, i As Integer, n As Integer, test As String, script As String,
                                   Optional acts As Boolean = True) As String
         Dim ret As String = RunScript("(()=>{const e=[...document.querySelectorAll(" & JsonConvert.ToString(selector) & ")]" &
-            ".slice(" & i & ").filter(" & test & ")[" & (n - 1) & "];if(!e)return null;" & script & "})();")
-        If ret = "null" Then Return ""
+            ".slice(" & i & ").filter(" & test & ")[" & (n - 1) & "];if(!e)return [];return [(()=>{" & script & "})()];})();")
+        Dim found = JsonConvert.DeserializeObject(Of List(Of String))(ret)
+        If found Is Nothing OrElse found.Count = 0 Then Return ""
         If acts Then m_lastAction = timeGetTime()
-        Return CStr(JsonConvert.DeserializeObject(ret))
+        Return If(found(0), "")
     End Function
 
     Private Const CLICK_E As String = "e.dispatchEvent(new MouseEvent('click',{bubbles:true,cancelable:true,view:window}));"

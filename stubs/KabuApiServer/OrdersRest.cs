@@ -44,7 +44,8 @@ public static class OrdersRest
     private static RestResponse Cancel(Store store, RestRequest r)
     {
         string orderId = Text(JsonNode.Parse(r.Body).AsObject(), "orderId");
-        if (!store.CancelOrder(orderId, out string error)) return RestResponse.Error(400, 100002, error);
+        bool margin = r.RouteValues["kind"].Equals("margin", StringComparison.OrdinalIgnoreCase);
+        if (!store.CancelOrder(orderId, margin, out string error)) return RestResponse.Error(400, 100002, error);
         return RestResponse.Ok(new { Result = 0, OrderId = orderId });
     }
 

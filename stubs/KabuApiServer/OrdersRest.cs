@@ -44,8 +44,7 @@ public static class OrdersRest
     private static RestResponse Cancel(Store store, RestRequest r)
     {
         string orderId = Text(JsonNode.Parse(r.Body).AsObject(), "orderId");
-        bool margin = r.RouteValues["kind"].Equals("margin", StringComparison.OrdinalIgnoreCase);
-        if (!store.CancelOrder(orderId, margin, out string error)) return RestResponse.Error(400, 100002, error);
+        if (!store.CancelOrder(orderId, r.RouteValues["kind"].ToLowerInvariant(), out string error)) return RestResponse.Error(400, 100002, error);
         return RestResponse.Ok(new { Result = 0, OrderId = orderId });
     }
 

@@ -157,15 +157,15 @@ public partial class Store
         touched.Add(position);
     }
 
-    /// <summary>Cancels a waiting cash or margin order; false with the reason when there is none to cancel.</summary>
-    public bool CancelOrder(string orderId, bool margin, out string error)
+    /// <summary>Cancels a waiting order of the kind (stock, margin or future); false with the reason when there is none to cancel.</summary>
+    public bool CancelOrder(string orderId, string kind, out string error)
     {
         error = null;
         StubOrder order;
         var touched = new List<StubPosition>();
         lock (_ordersLock)
         {
-            order = _orders.FirstOrDefault(o => o.OrderId == orderId && o.Margin == margin);
+            order = _orders.FirstOrDefault(o => o.OrderId == orderId && o.Kind == kind);
             if (order == null) { error = "注文がありません"; return false; }
             if (order.State == 5) { error = "終了した注文です"; return false; }
             order.State = 5;

@@ -46,8 +46,8 @@ namespace kabucomRTD.Tests
             Assert.StartsWith("Ver ", (string)excel.Connect("ver").Value);
             var status = excel.Connect("serverstatus");
             Assert.Equal("OK", "OK".Equals(status.Value) ? status.Value : excel.WaitFor(status.Topic, v => "OK".Equals(v)));
-            Assert.True((long)excel.Connect("callrestapicnt").Value > 0);
-            Assert.True(DateTime.TryParse((string)excel.Connect("now").Value, out _));
+            Assert.InRange((long)excel.Connect("callrestapicnt").Value, 1, long.MaxValue);
+            Assert.Equal(DateTime.Now.ToString().Length, ((string)excel.Connect("now").Value).Length);
             Assert.Equal(4L, excel.Connect("rtdcellcnt").Value);
         }
 
@@ -86,7 +86,7 @@ namespace kabucomRTD.Tests
             }
             finally
             {
-                excel.Connect("option", "rtcellmaxcnt", "10000");
+                Option.SetOption("rtcellmaxcnt", "10000");
             }
         }
 

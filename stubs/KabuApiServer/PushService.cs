@@ -50,7 +50,7 @@ public partial class PushService : QuotesDistributionService.QuotesDistributionS
             await responseStream.WriteAsync(new QuotesResponse { ResponseType = ResponseTypeEnum.DisconnectBefore, DisconnectReason = DisconnectReasonEnum.AuthorizationError });
             return;
         }
-        if (request.QuotesTickets.Count == 0 || request.QuotesTickets.Any(t => t.Symbol == "" || t.Exchange == ExchangeEnum.UnknownExchange))
+        if (request.QuotesTickets.Count == 0 || request.QuotesTickets.Any(t => t.Symbol == ""))
         {
             await responseStream.WriteAsync(new QuotesResponse { ResponseType = ResponseTypeEnum.DisconnectBefore, DisconnectReason = DisconnectReasonEnum.IllegalRequest });
             return;
@@ -65,9 +65,8 @@ public partial class PushService : QuotesDistributionService.QuotesDistributionS
         _store.QuoteAdded += OnQuote;
         try
         {
-            foreach (var ticket in request.QuotesTickets)
-                foreach (var quote in _store.LastQuotes(type.ToString(), ticket.Symbol, ExchangeCode(ticket.Exchange)))
-                    OnQuote(quote);
+            foreach (var quote in _store.AllQuotes())
+                OnQuote(quote);
 
             var token = context.CancellationToken;
             while (!token.IsCancellationRequested)
@@ -108,12 +107,14 @@ public partial class PushService : QuotesDistributionService.QuotesDistributionS
         foreach (var ticket in request.QuotesTickets)
         {
             bool symbol = ticket.Symbol == "*" || ticket.Symbol == quote.Symbol;
-            bool exchange = ticket.Exchange == ExchangeEnum.Indices || ExchangeCode(ticket.Exchange).Equals(quote.Exchange, StringComparison.OrdinalIgnoreCase);
+            // No exchange (UnknownExchange) leaves the choice to the server: any exchange the symbol has.
+            bool exchange = ticket.Exchange == ExchangeEnum.Indices || ticket.Exchange == ExchangeEnum.UnknownExchange
+                            || ExchangeCode(ticket.Exchange).Equals(quote.Exchange, StringComparison.OrdinalIgnoreCase);
             bool wanted = ticket.ElementIdList.Count == 0 || ticket.ElementIdList.Contains(element);
             if (symbol && exchange && wanted)
                 return new QuotesElementData
                 {
-                    ElementSymbolType = type, Symbol = quote.Symbol, Exchange = ticket.Exchange,
+                    ElementSymbolType = type, Symbol = quote.Symbol, Exchange = ExchangeOf(quote.Exchange),
                     ElementId = element, Value = quote.Value,
                 };
         }

@@ -32,6 +32,9 @@ public partial class Store
                         && q.Exchange.Equals(exchange, StringComparison.OrdinalIgnoreCase))
             .ToList();
 
+    /// <summary>The last value of every element held.</summary>
+    public List<Quote> AllQuotes() => _quotes.Values.ToList();
+
     public void AddHoliday(string yyyyMMdd) => _holidays[yyyyMMdd] = true;
 
     /// <summary>Weekdays that are not holidays.</summary>

@@ -576,7 +576,7 @@ Partial Public Class ClassRakutenE
                 End If
             End If
             DebugPrint("ClassRakutenE::OrderEntryT R:012", "Log.txt")
-            口座指定(a口座)
+            Await 口座指定(a口座)
             If errmess <> "" Then
                 DebugPrint("ClassRakutenE::OrderEntryT R:012-1", "Log.txt")
                 ModuleUnion.result = 0
@@ -602,7 +602,7 @@ Partial Public Class ClassRakutenE
                     ElseIf a返済執行 = "不成" Then
                         Await ModuleUnion.view2.ExecuteScriptAsync("document.querySelector('select#setExecCondCd>option[value=""6""]').selected=true;")
                     ElseIf a返済注文期限 <> "" And a取引区分 <> "1日" Then
-                        期間指定(a返済注文期限, 2)
+                        Await 期間指定(a返済注文期限, 2)
                     Else
                         Await ModuleUnion.view2.ExecuteScriptAsync("document.querySelector('select#setExecCondCd>option[value=""1""]').selected=true;")
                     End If

@@ -19,7 +19,7 @@ Partial Public Class ClassRakutenE
       ' forms are removed.
       txt = Replace(txt, "\n", "", , , vbTextCompare)
       txt = Replace(txt, "\t", "", , , vbTextCompare)
-      txt = Replace(txt, """""", "", , , vbTextCompare)
+      txt = Replace(txt, """", "", , , vbTextCompare)
       errmess = txt
       ' The first message found wins and the popup is not checked.
       Return
@@ -31,7 +31,7 @@ Partial Public Class ClassRakutenE
       result = ResultMode.Err
       txt = Replace(txt, "\n", "", , , vbTextCompare)
       txt = Replace(txt, "\t", "", , , vbTextCompare)
-      txt = Replace(txt, """""", "", , , vbTextCompare)
+      txt = Replace(txt, """", "", , , vbTextCompare)
       errmess = txt
     Else
       errmess = ""
@@ -120,7 +120,7 @@ Partial Public Class ClassRakutenE
     ' The session ID is taken from the address and, failing that, from the page body.
     session_id = cutoff(view2.CoreWebView2.Source, "SessionID=", "?", 1, 0, 0)
     If session_id = "" Then
-      html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("=document.querySelector('body').innerHTML;"))
+      html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerHTML;"))
       session_id = cutoff(html, "SessionID=", "?eventtype", 1, 0, 0)
     End If
     m_Genbutsu_Url = "https://member.rakuten-sec.co.jp/app/ord_jp_stk_req_lst.do;BV_SessionID=" & session_id & "?eventType=init&gmn=J&smn=05&lmn=01&fmn=01"

@@ -359,7 +359,7 @@ Partial Public Class ClassRakutenUS
             '-----------------------------------------------------------------------------------------------------------------
             DebugPrint("OrderEntryT R:010", "Log.txt")
 
-            Call 口座指定(a預かり区分)
+            Await 口座指定(a預かり区分)
             If errmess <> "" Then
                 DebugPrint("OrderEntryT R:0111", "Log.txt")
                 result = 0

@@ -81,7 +81,7 @@ PAA0:
             End If
 
             DebugPrint("OrderAllCancelT R:002", "Log.txt")
-            DispatchByText("a", "注文照会（米国株）", 1)
+            Await DispatchByText("a", "注文照会（米国株）", 1)
             Await EdgeComplete(確認文, 0, 0)
             Thread.Sleep(m_option_sleep)
             If aMode = 0 Then

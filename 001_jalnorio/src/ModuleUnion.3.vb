@@ -348,6 +348,7 @@ Partial Module ModuleUnion
     ''' <summary>
     ''' Removes the tables nested in a table's HTML: their table, tbody, thead, tr, td and th tags go
     ''' and their text stays in the outer cell, so GetTableCells sees only the outer rows and cells.
+    ''' The end of a nested row or cell becomes a &lt;br&gt;, a line of the outer cell's text.
     ''' </summary>
     Public Function RemoveNestTable(tbl As String) As String
         Dim depth As Integer = 0
@@ -358,6 +359,7 @@ Partial Module ModuleUnion
                 If isTable And Not closing Then depth += 1
                 Dim inner = depth > 1
                 If isTable And closing Then depth -= 1
+                If inner And closing And {"tr", "td", "th"}.Contains(LCase(m.Groups(2).Value)) Then Return "<br>"
                 Return If(inner, " ", m.Value)
             End Function)
     End Function

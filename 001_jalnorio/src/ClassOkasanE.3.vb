@@ -29,7 +29,7 @@ Partial Public Class ClassOkasanE
             result = -1
             Excelを手前に設定()
             mess = "失敗(市場不正)"
-
+            GoTo OrderEnd
         End If
 
         a取引区分 = Conv取引区分(a取引区分)
@@ -563,6 +563,7 @@ end_of_Web口座区分処理:
 
         End Try
 
+OrderEnd:
         DebugPrint("ClassOkasanE::OrderEntryT R:041", "Log.txt")
         FinishSW = 1
 

@@ -154,7 +154,7 @@ ReOrder:
                     Me.DebugPrint("ClassOkasanE::OrderExitT R:032", "Log.txt")
                     ' The first order without this confirmation text stops the loop with result
                     ' -2. Orders already cancelled stay cancelled.
-                    ret = InStr(html, "下記の内容で、注文取消を受け付けました", 1)
+                    ret = InStr(html, "下記の内容で、注文取消を受け付けました", CompareMethod.Text)
                     If ret <> 0 And Not IsDBNull(ret) Then
                         Me.DebugPrint("ClassOkasanE::OrderExitT R:034", "Log.txt")
                         result = 1

@@ -1,0 +1,49 @@
+' ClassGmoE の各ジョブ (IClassGmoE 経由): ブラウザーに触れる前に終わる道と、ページを読めないときの道
+Public Class ClassGmoETests
+
+    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、ブラウザー (CreateEnv) を起動しない
+    Private Shared Function NewGmo() As IClassGmoE
+        Dim gmo As New ClassGmoE
+        gmo.SetOptionDialogSkip(True)
+        gmo.SetOptionTestmode(True)
+        gmo.SetOptionOrderVisualConfirm(False)
+        CType(gmo, IClassGmoE).SetUserInfo("gmo-user", "pass", "1234", "")
+        AssignForm("GMO", "gmo-user", "pass", "", gmo)
+        Return gmo
+    End Function
+
+    <Theory>
+    <InlineData("SOR", 100, "寄成", "エラー(SORでは指定できない執行(寄成))")>
+    <InlineData("東証", 0, "成行", "エラー(株数が0)")>
+    Public Sub OrderEntry_refuses_bad_input_before_the_page(market As String, num As Integer, exec As String, expected As String)
+        Dim state As String = Nothing
+        Assert.Equal(-1, NewGmo().OrderEntry("7203", market, num, exec, 0, "現物", 0, "", "特定", state))
+        Assert.Equal(expected, state)
+    End Sub
+
+    <Theory>
+    <InlineData("SOR", 100, "引成", "エラー(SORでは指定できない執行(引成))")>
+    <InlineData("東証", 0, "成行", "エラー(株数が0)")>
+    <InlineData("名証", 100, "成行", "失敗(取引市場が不正です)")>
+    Public Sub OrderExit_refuses_bad_input_before_the_page(market As String, num As Integer, exec As String, expected As String)
+        Dim state As String = Nothing
+        Assert.Equal(-1, NewGmo().OrderExit("7203", market, num, exec, 0, "制度", 0, "", state))
+        Assert.Equal(expected, state)
+    End Sub
+
+    ' 割り当て済みフォームのブラウザーは起動していないので、ページを読むところで例外になる
+    <Fact>
+    Public Sub OrderAllCancel_reports_failure_when_the_page_cannot_be_read()
+        Dim state As String = Nothing
+        Assert.False(NewGmo().OrderAllCancel(0, state))
+        Assert.StartsWith("予期しないエラーが発生しました。", state)
+    End Sub
+
+    <Fact>
+    Public Sub GetPositionList_hands_back_the_error_in_OUT状態()
+        Dim state As String = Nothing
+        Assert.Equal("", NewGmo().GetPositionList(state))
+        Assert.StartsWith("予期しないエラーが発生しました。", state)
+    End Sub
+
+End Class

@@ -81,6 +81,14 @@ namespace kabucomRTD.Tests
             Assert.True((double)JArray.Parse(RestApiClient.RestAPI_QuotesStock("7203@T")).Single()["price"] > 0);
         }
 
+        [Fact]
+        public void Chart_legs_of_the_prices_given()
+        {
+            standIn.Quote("Stock", "7203", "T", "Price", "3020");
+            var legs = JArray.Parse(RestApiClient.ChartLegStock("7203@T", LegType.day.ToString()));
+            Assert.Equal(3020, (double)legs.Last["close"]);
+        }
+
         private static long Day(DateTime d) => long.Parse(d.ToString("yyyyMMdd"));
 
         private static DateTime Weekday(DateTime d, int step)

@@ -35,17 +35,8 @@ public partial class PushService
             var token = context.CancellationToken;
             while (!token.IsCancellationRequested)
             {
-                using var wait = CancellationTokenSource.CreateLinkedTokenSource(token);
-                wait.CancelAfter(TimeSpan.FromSeconds(_options.HeartbeatSeconds));
-                try
-                {
-                    await pending.Reader.WaitToReadAsync(wait.Token);
-                }
-                catch (OperationCanceledException) when (!token.IsCancellationRequested)
-                {
-                    await responseStream.WriteAsync(new OrderNotifyResponse { ResponseType = ResponseTypeEnum.KeepAlive });
+                if (!await WaitOrKeepAlive(pending.Reader, () => responseStream.WriteAsync(new OrderNotifyResponse { ResponseType = ResponseTypeEnum.KeepAlive }), token))
                     continue;
-                }
                 while (pending.Reader.TryRead(out var response)) await responseStream.WriteAsync(response);
             }
         }

@@ -71,17 +71,8 @@ public partial class PushService : QuotesDistributionService.QuotesDistributionS
             var token = context.CancellationToken;
             while (!token.IsCancellationRequested)
             {
-                using var wait = CancellationTokenSource.CreateLinkedTokenSource(token);
-                wait.CancelAfter(TimeSpan.FromSeconds(_options.HeartbeatSeconds));
-                try
-                {
-                    await pending.Reader.WaitToReadAsync(wait.Token);
-                }
-                catch (OperationCanceledException) when (!token.IsCancellationRequested)
-                {
-                    await responseStream.WriteAsync(new QuotesResponse { ResponseType = ResponseTypeEnum.KeepAlive });
+                if (!await WaitOrKeepAlive(pending.Reader, () => responseStream.WriteAsync(new QuotesResponse { ResponseType = ResponseTypeEnum.KeepAlive }), token))
                     continue;
-                }
                 var response = new QuotesResponse { ResponseType = ResponseTypeEnum.Execution };
                 while (pending.Reader.TryRead(out var data)) response.ElementDataList.Add(data);
                 response.NumberOfQuotes = response.ElementDataList.Count;
@@ -95,6 +86,26 @@ public partial class PushService : QuotesDistributionService.QuotesDistributionS
         finally
         {
             _store.QuoteAdded -= OnQuote;
+        }
+    }
+
+    /// <summary>
+    /// Waits for something to send; true when it came, false when HeartbeatSeconds passed first and
+    /// a KeepAlive was sent instead.
+    /// </summary>
+    private async Task<bool> WaitOrKeepAlive<T>(System.Threading.Channels.ChannelReader<T> pending, Func<Task> keepAlive, CancellationToken token)
+    {
+        using var wait = CancellationTokenSource.CreateLinkedTokenSource(token);
+        wait.CancelAfter(TimeSpan.FromSeconds(_options.HeartbeatSeconds));
+        try
+        {
+            await pending.WaitToReadAsync(wait.Token);
+            return true;
+        }
+        catch (OperationCanceledException) when (!token.IsCancellationRequested)
+        {
+            await keepAlive();
+            return false;
         }
     }
 

@@ -81,7 +81,8 @@ Public Class ClassBase
             Application.DoEvents()
             Threading.Thread.Sleep(1)
         Loop
-        HandleOrderTaskFault(t, methodName, "worker")
+        ' A login worker that faulted has not signed in, whatever ReturnCd it set before.
+        If HandleOrderTaskFault(t, methodName, "worker") And login Then ReturnCd = 8
     End Sub
     Private Const DIAGNOSTIC_BUFFER_LIMIT As Integer = 65536
     Private Const ORDER_TRACE_DIRECTORY As String = "C:\izaRSSAddin\logs"

@@ -8,6 +8,105 @@ Imports Newtonsoft.Json
 Partial Public Class ClassKabucomE2
     Inherits ClassBase
 
+    ''' <summary>
+    ''' A password of "PASSKEY" selects sign-in with the site's passkey button.
+    ''' </summary>
+    Private Function IsPasskeyLoginMode() As Boolean
+        Return m_pass = "PASSKEY"
+    End Function
+
+    ''' <summary>
+    ''' The trading password the order pages ask for: SetUserInfo's pin.
+    ''' </summary>
+    Private ReadOnly Property m_orderPassword As String
+        Get
+            Return m_pin
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' The script SetAutoOrderFieldAsync runs on the order form. "radio" clicks the radio named
+    ''' field whose value is value, "select" picks that option of the select named field, and any
+    ''' other action types value into the input named field. Bubbling input and change events let
+    ''' the page's scripts see it. The script answers 'ok', or 'missing' when the control or the
+    ''' option is not on the page.
+    ''' </summary>
+    Private Function BuildAutoOrderFieldScript(action As String, field As String, value As String) As String
+        Return "(function(action,field,value){" &
+            "var e=Array.from(document.getElementsByName(field)).find(function(x){return action!=='radio'||x.value===value;});" &
+            "if(!e)return 'missing';" &
+            "if(action==='radio'){e.click();e.checked=true;}" &
+            "else if(action==='select'){if(!Array.from(e.options).some(function(o){return o.value===value;}))return 'missing';e.value=value;}" &
+            "else{Object.getOwnPropertyDescriptor(HTMLInputElement.prototype,'value').set.call(e,value);}" &
+            "e.dispatchEvent(new Event('input',{bubbles:true}));" &
+            "e.dispatchEvent(new Event('change',{bubbles:true}));" &
+            "return 'ok';})('" & System.Web.HttpUtility.JavaScriptStringEncode(action) & "','" &
+            System.Web.HttpUtility.JavaScriptStringEncode(field) & "','" &
+            System.Web.HttpUtility.JavaScriptStringEncode(value) & "');"
+    End Function
+
+    ''' <summary>
+    ''' The markup of one row of a table's HTML, counted from 1 as GetTableCells2 counts them
+    ''' (header row included); "" past the last row.
+    ''' </summary>
+    Private Function GetTRHTML(tbl As String, row As Integer) As String
+        Dim p As Integer = 1
+        Dim p1 As Integer
+        Dim p2 As Integer
+        Dim tr As String = ""
+        For n As Integer = 1 To row
+            tr = cutoff(tbl, "<TR", "/TR>", p, p1, p2)
+            If p2 = 0 Then Return ""
+            p = p2
+        Next
+        Return tr
+    End Function
+
+    ''' <summary>
+    ''' OrderEntryT's record of an order: 発注完了 is 1 once the order page was reached.
+    ''' </summary>
+    Private Structure 発注状況
+        Public 発注完了 As Integer
+    End Structure
+    Private map_position(0, 0) As 発注状況
+
+    ''' <summary>
+    ''' For the index code (1001) the order page is reached by address alone: str with the address,
+    ''' the code and the market as its query.
+    ''' </summary>
+    Private Function NikkoExchange(src As String, dst As String, code As String, market As String, str As String) As String
+        DebugPrint("ClassKabucomE2::NikkoExchange 遷移元:" & src, "Log.txt")
+        Return str & dst & "?meigCd=" & code & "&sijyo=" & ConvMarketCode(market)
+    End Function
+
+    ''' <summary>
+    ''' After the login: waits until the page in hand has loaded.
+    ''' </summary>
+    Private Async Function Yahooinput1T() As Task
+        Await EdgeComplete(確認文)
+        Await Sleep(m_option_sleep)
+    End Function
+
+    ''' <summary>
+    ''' The order page's address with the market as its query; the address alone when no market
+    ''' is given.
+    ''' </summary>
+    Private Function Yahooinput2T(src As String, dst As String, market As String) As String
+        DebugPrint("ClassKabucomE2::Yahooinput2T 遷移元:" & src, "Log.txt")
+        If ConvMarketCode(market) = "" Then Return dst
+        Return dst & "?sijyo=" & ConvMarketCode(market)
+    End Function
+
+    ''' <summary>
+    ''' Waits for the page to settle and hands back the address to go to; Nothing when the page has
+    ''' already left src by itself, so there is nowhere to go.
+    ''' </summary>
+    Private Async Function Yahooinput3T(src As String, dst As String) As Task(Of String)
+        Await EdgeComplete(確認文)
+        If view2.CoreWebView2.Source <> src Then Return Nothing
+        Return dst
+    End Function
+
     Private Async Function SetAutoOrderFieldAsync(action As String, field As String, value As String) As Task
         Dim result As Object = Await view2.ExecuteScriptAsync(BuildAutoOrderFieldScript(action, field, value))
         ' ExecuteScriptAsync returns the script's value as JSON, so a successful "ok" arrives with

@@ -581,7 +581,7 @@ Partial Public Class ClassSmbcE
 
 ' Odd-lot orders rejoin the common path here.
 chumon_kakunin_id:
-            CheckKofuAsync()
+            Await CheckKofuAsync()
 
             Await view2.ExecuteScriptAsync("e=document.querySelector('input[alt=""注文内容を確認する""]');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
 

@@ -460,7 +460,7 @@ err:
                     Await view2.ExecuteScriptAsync("document.querySelector('input#k').checked = true;")
                 End If
             End If
-            CheckKofuAsync() '交付確認
+            Await CheckKofuAsync() '交付確認
 
             Await view2.ExecuteScriptAsync("e=document.querySelector('input[alt=""注文内容を確認する""]');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
 

@@ -106,14 +106,15 @@ namespace kabucomRTD.Tests
         [Fact]
         public void Token_reflash_signs_in_anew_and_without_a_browser_clears_the_tokens()
         {
-            using var excel = new Excel();
             try
             {
+                using var excel = new Excel();
                 Assert.Equal("", excel.Connect("token_reflash").Value);
                 Assert.Equal("", ACGAccessToken.Get(false, "account wallet order").Item1);
             }
             finally
             {
+                // After ServerTerminate, so that no REST poll finds the tokens gone and stores "" again.
                 standIn.SignIn();
             }
         }

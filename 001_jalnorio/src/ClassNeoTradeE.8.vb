@@ -78,4 +78,34 @@ Partial Public Class ClassNeoTradeE
         Loop
     End Function
 
+    ''' <summary>
+    ''' EdgeCompleteN's wait for a page load: set while no navigation is under way.
+    ''' </summary>
+    Private ReadOnly condition As New Threading.ManualResetEventSlim(True)
+
+    ''' <summary>
+    ''' With aキャッシュクリア, clears the browser's disk cache so the next pages come fresh from the
+    ''' site (the order pages must not show a cached state). A failure leaves ReturnCd 8.
+    ''' </summary>
+    Private Sub CashClear(aキャッシュクリア As Boolean)
+        If Not aキャッシュクリア Then Return
+        DebugPrint("ClassNeoTradeE::CashClear", "Log.txt")
+        Try
+            view2.CoreWebView2.Profile.ClearBrowsingDataAsync(CoreWebView2BrowsingDataKinds.DiskCache)
+        Catch ex As Exception
+            DebugPrint("ClassNeoTradeE::CashClear " & ex.Message, "Log.txt")
+            ReturnCd = 8
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Selects the execution code (010 成行, 011 指値, 271 不成 ...) in the order form's
+    ''' {mode}_ecop_limit list; an execution without a code leaves the list as the page has it.
+    ''' </summary>
+    Private Async Function SetEcopLimitAsync(mode As String, time As String, a執行 As String, caller As String) As Task
+        DebugPrint("ClassNeoTradeE::" & caller & " ecop_limit=" & time & " 執行=" & a執行, "Log.txt")
+        If time = "" Then Return
+        Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_ecop_limit')[0].value='" & time & "';")
+    End Function
+
 End Class

@@ -22,7 +22,7 @@ Partial Public Class ClassTachibanaE
         End If
 
         Dim i As Object
-        Dim str As String
+        Dim sourceUrl As String
 
         mess = ""
         ' A zero quantity is rejected before any browser work.
@@ -117,8 +117,8 @@ Partial Public Class ClassTachibanaE
 
                 RetStr = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
-                str = view2.CoreWebView2.Source
-                If InStr(RetStr, "e支店証券口座にログイン", vbTextCompare) = 0 And InStr(str, "https://tr2.e-shiten.jp/", vbTextCompare) > 0 Then
+                sourceUrl = view2.CoreWebView2.Source
+                If InStr(RetStr, "e支店証券口座にログイン", vbTextCompare) = 0 And InStr(sourceUrl, "https://tr2.e-shiten.jp/", vbTextCompare) > 0 Then
                     RetCd = 1
                 End If
             End If
@@ -236,7 +236,7 @@ Partial Public Class ClassTachibanaE
 
             RetStr = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').outerHTML;")
             ' This text is the site's empty-list notice. It ends the call with result 0.
-            If InStr(ConvHTML(RetStr), "表示対象データはございません", 1) > 0 Then
+            If InStr(ConvHTML(RetStr), "表示対象データはございません", CompareMethod.Text) > 0 Then
 
                 DebugPrint("ClassTachibanaE::OrderExitT R:011", "Log.txt")
 

@@ -14,6 +14,173 @@ Partial Public Class ClassTachibanaE
     Implements IClassTachibanaE
 
     ''' <summary>
+    ''' Shared across all instances and set by SetUserInfo.
+    ''' </summary>
+    Protected Shared m_userid As String = "" 'ユーザーID
+    Protected Shared m_pass As String = "" 'パスワード
+    Protected Shared m_pin As String = "" '第二暗証番号
+    Protected Shared m_meigi As String = "" '名義
+
+    ''' <summary>
+    ''' The footer text every page load of the site is waited for.
+    ''' </summary>
+    Private Const 確認文 As String = "Copyright(C)"
+
+    ''' <summary>
+    ''' The ReturnCd values EdgeComplete and LoginT leave on a failure: 8 an error, 9 a timeout.
+    ''' </summary>
+    Private Enum ResultCode
+        ERROR_LOGIN = 8
+        ERROR_LOGIN_TIMEOUT = 9
+    End Enum
+
+    Public Sub SetUserInfo(id As String, pass As String, pin As String, meigi As String) Implements IClassTachibanaE.SetUserInfo
+        m_userid = id
+        m_pass = pass
+        m_pin = pin
+        m_meigi = meigi
+    End Sub
+
+    Public Function Login() As Integer Implements IClassTachibanaE.Login
+        RunJob("Login", Function() LoginT(), True)
+        Return ReturnCd
+    End Function
+
+    Public Sub Logout() Implements IClassTachibanaE.Logout
+        RunJob("Logout", Function() logoutT(), True)
+    End Sub
+
+    Public Function OrderEntry(aCode As String, aMarket As String, aNum As Integer, a執行 As String, aValue As Double, a取引区分 As String,
+                               a発動後指値 As Double, aOCO執行 As String, aOCOValue As Double, a注文期限 As String, a口座 As String,
+                               ByRef OUT状態 As String) As Integer Implements IClassTachibanaE.OrderEntry
+        RunJob("OrderEntry", Function() OrderEntryT(aCode, aMarket, aNum, a執行, aValue, a取引区分, a発動後指値, aOCO執行, aOCOValue, a注文期限, a口座))
+        OUT状態 = mess
+        Return result
+    End Function
+
+    Public Function OrderExit(aCode As String, aMarket As String, aNum As Integer, a執行 As String, aValue As Double, a取引区分 As String,
+                              a発動後指値 As Double, aOCO執行 As String, aOCOValue As Double, a注文期限 As String,
+                              ByRef OUT状態 As String) As Integer Implements IClassTachibanaE.OrderExit
+        RunJob("OrderExit", Function() OrderExitT(aCode, aMarket, aNum, a執行, aValue, a取引区分, a発動後指値, aOCO執行, aOCOValue, a注文期限))
+        OUT状態 = mess
+        Return result
+    End Function
+
+    Public Function OrderRenzoku(aOyaCode As String, aOyaMarket As String, aOyaNum As Integer, aOyaDateTime As String, aOya取引区分 As String,
+                                 aCode As String, aMarket As String, aNum As Integer, a執行 As String, aValue As Double, a取引区分 As String,
+                                 ByRef OUT状態 As String) As Integer Implements IClassTachibanaE.OrderRenzoku
+        RunJob("OrderRenzoku", Function() OrderRenzokuT(aOyaCode, aOyaMarket, aOyaNum, aOyaDateTime, aOya取引区分, aCode, aMarket, aNum, a執行, aValue, a取引区分))
+        OUT状態 = mess
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' The cancel worker sets mess where it stops on a failure, and ReturnCd 8 or 9 where the
+    ''' login or a page stopped it; a login on the way leaves mess at 成功.
+    ''' </summary>
+    Public Function OrderAllCancel(aMode As Integer, ByRef OUT状態 As String) As Boolean Implements IClassTachibanaE.OrderAllCancel
+        RunJob("OrderAllCancel", Function() OrderAllCancelT(aMode))
+        OUT状態 = mess
+        Return (mess = "" Or mess = "成功") And ReturnCd <> ResultCode.ERROR_LOGIN And ReturnCd <> ResultCode.ERROR_LOGIN_TIMEOUT
+    End Function
+
+    Public Function GetPositionList(ByRef OUT状態 As String) As String Implements IClassTachibanaE.GetPositionList
+        RunJob("GetPositionList", Function() GetPositionListT())
+        OUT状態 = mess
+        Return Plist
+    End Function
+
+#Region "IClassTachibanaE: ClassBase の共通メンバー"
+    Private Sub I_ClrDebugPrint() Implements IClassTachibanaE.ClrDebugPrint
+        ClrDebugPrint()
+    End Sub
+    Private Sub I_DebugPrint(mess As String) Implements IClassTachibanaE.DebugPrint
+        DebugPrint(mess)
+    End Sub
+    Private Sub I_DebugPrint(mess As String, dummy As String) Implements IClassTachibanaE.DebugPrint
+        DebugPrint(mess, dummy)
+    End Sub
+    Private Sub I_GetDebugPrint(ByRef result As String) Implements IClassTachibanaE.GetDebugPrint
+        GetDebugPrint(result)
+    End Sub
+    Private Sub I_SetOptionSleep(ms As Integer) Implements IClassTachibanaE.SetOptionSleep
+        SetOptionSleep(ms)
+    End Sub
+    Private Sub I_SetOptionMultiEdge(flag As Boolean) Implements IClassTachibanaE.SetOptionMultiEdge
+        SetOptionMultiEdge(flag)
+    End Sub
+    Private Sub I_SetOptionIEView(flag As Boolean) Implements IClassTachibanaE.SetOptionIEView
+        SetOptionIEView(flag)
+    End Sub
+    Private Sub I_SetOptionTimeout(ms As Integer) Implements IClassTachibanaE.SetOptionTimeout
+        SetOptionTimeout(ms)
+    End Sub
+    Private Sub I_SetOptionslipnum(n As Integer) Implements IClassTachibanaE.SetOptionslipnum
+        SetOptionslipnum(n)
+    End Sub
+    Private Sub I_SetOptionslipunit(unit As String) Implements IClassTachibanaE.SetOptionslipunit
+        SetOptionslipunit(unit)
+    End Sub
+    Private Sub I_SetOptionslipShikkoukubun(kubun As String) Implements IClassTachibanaE.SetOptionslipShikkoukubun
+        SetOptionslipShikkoukubun(kubun)
+    End Sub
+    Private Sub I_SetOptionTestmode(flag As Boolean) Implements IClassTachibanaE.SetOptionTestmode
+        SetOptionTestmode(flag)
+    End Sub
+    Private Sub I_SetOptionKISEISOTI(flag As Boolean) Implements IClassTachibanaE.SetOptionKISEISOTI
+        SetOptionKISEISOTI(flag)
+    End Sub
+    Private Sub I_SetOptionYORYOKUAbort(flag As Boolean) Implements IClassTachibanaE.SetOptionYORYOKUAbort
+        SetOptionYORYOKUAbort(flag)
+    End Sub
+    Private Sub I_SetOptionMonexFurikae(furikae As String) Implements IClassTachibanaE.SetOptionMonexFurikae
+        SetOptionMonexFurikae(furikae)
+    End Sub
+    Private Sub I_SetDownLoadFolder(Path As String) Implements IClassTachibanaE.SetDownLoadFolder
+        SetDownLoadFolder(Path)
+    End Sub
+    Private Sub I_SetOptionSashinejidouchousei(flag As Boolean) Implements IClassTachibanaE.SetOptionSashinejidouchousei
+        SetOptionSashinejidouchousei(flag)
+    End Sub
+    Private Sub I_SetAutoLogoutMode(mode As Integer) Implements IClassTachibanaE.SetAutoLogoutMode
+        SetAutoLogoutMode(mode)
+    End Sub
+    Private Sub I_SetOptionDialogSkip(flag As Boolean) Implements IClassTachibanaE.SetOptionDialogSkip
+        SetOptionDialogSkip(flag)
+    End Sub
+    Private Sub I_SetOptionNyousatsuRyoukin(flag As Boolean) Implements IClassTachibanaE.SetOptionNyousatsuRyoukin
+        SetOptionNyousatsuRyoukin(flag)
+    End Sub
+    Private Sub I_SetOptionOrderVisualConfirm(flag As Boolean) Implements IClassTachibanaE.SetOptionOrderVisualConfirm
+        SetOptionOrderVisualConfirm(flag)
+    End Sub
+    Private Sub I_Excelを手前に設定() Implements IClassTachibanaE.Excelを手前に設定
+        Excelを手前に設定()
+    End Sub
+    Private Function I_Getmessage() As String Implements IClassTachibanaE.Getmessage
+        Return Getmessage()
+    End Function
+    Private Function I_last_message() As String Implements IClassTachibanaE.last_message
+        Return last_message()
+    End Function
+    Private Function I_GetVersion() As String Implements IClassTachibanaE.GetVersion
+        Return GetVersion()
+    End Function
+    Private Sub I_DebugMsgBox_PupupCtrl(popupdisable As Boolean) Implements IClassTachibanaE.DebugMsgBox_PupupCtrl
+        DebugMsgBox_PupupCtrl(popupdisable)
+    End Sub
+    Private Sub I_DebugMsgBox_MailCtrl(mailenable As Boolean) Implements IClassTachibanaE.DebugMsgBox_MailCtrl
+        DebugMsgBox_MailCtrl(mailenable)
+    End Sub
+    Private Sub I_SetResultURL(aURL As String) Implements IClassTachibanaE.SetResultURL
+        SetResultURL(aURL)
+    End Sub
+    Private Sub I_Close() Implements IClassTachibanaE.Close
+        Close()
+    End Sub
+#End Region
+
+    ''' <summary>
     ''' Signs in through the embedded browser. The outcome is left in ReturnCd and mess: 1 means
     ''' signed in, -1 means a failure the user was told about, -2 means the passkey view or form
     ''' went away, and 8 means an exception. FinishSWL is set on every path, including early exits.

@@ -2,9 +2,6 @@ Option Compare Text
 
 Imports System.Runtime.InteropServices
 Imports MSHTML
-Imports mshtml.HTMLDocument
-Imports mshtml.DispHTMLBody
-Imports mshtml.DispHTMLInputElement
 Imports System.Threading
 
 Partial Public Class ClassGMO

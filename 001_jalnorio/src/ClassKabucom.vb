@@ -21,6 +21,7 @@ Partial Public Class ClassKabucom
     Protected Shared m_Shinyou_Url As String = ""
 
     Shared kurlpass As String = ""
+    Private Const m_LogFileName As String = "Log.txt"
 
     Dim meisai(,) As String = New String(10000, 17) {}
     Dim OutTbl(,) As String = New String(10000, 11) {}

@@ -66,11 +66,11 @@ Public Class ClassMatsuiPCOneDay
         Dim input As MSHTML.HTMLInputElement
         Dim button As MSHTML.HTMLButtonElement
 
-        ' ObjIE_livestarPC is dropped when its Document is Nothing. Resume Next keeps a dead
+        ' ObjIE_MatsuiPCOneDay is dropped when its Document is Nothing. Resume Next keeps a dead
         ' window from raising.
         On Error Resume Next
-        If IsNothing(ObjIE_livestarPC.Document) = True Then
-            ObjIE_livestarPC = Nothing
+        If IsNothing(ObjIE_MatsuiPCOneDay.Document) = True Then
+            ObjIE_MatsuiPCOneDay = Nothing
         End If
 
         On Error GoTo L0

@@ -12,24 +12,6 @@ Imports MSHTML
 Partial Public Class ClassSmbc
     Inherits ClassBase
 
-    ''' <summary>
-    ''' Page text that every wait below looks for to decide that a page has finished loading.
-    ''' </summary>
-    Const 確認文 As String = "金融商品取引法に基づく表示"
-
-    ''' <summary>
-    ''' This is shared by all instances. It is compared with the current page and used as the
-    ''' navigation target.
-    ''' </summary>
-    Shared top_url As String
-
-    Dim inisw As Integer
-    Dim ErrCD As Integer
-
-    Dim meisai(,) As String
-    Dim OutTbl(,) As String
-    Dim ret As Integer
-    Dim errsw As Integer
 
     ''' <summary>
     ''' Cancels every open order found through the order-list pages, logging in again if needed. It

@@ -59,7 +59,7 @@ Public Class ClassNeoTradeETests
     Public Sub GetPositionList_hands_back_the_error_in_OUT状態()
         Dim state As String = Nothing
         Assert.Equal("", NewNeo(hidden:=True).GetPositionList(state))
-        Assert.NotEqual("", state)
+        Assert.StartsWith("予期しないエラーが発生しました。", state)
     End Sub
 
 End Class

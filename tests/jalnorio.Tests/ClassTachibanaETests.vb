@@ -71,6 +71,26 @@ Public Class ClassTachibanaETests
         Assert.StartsWith("システムエラー(", state)
     End Sub
 
+    ' 注文確認画面のメッセージ: 余力不足は SetOptionYORYOKUAbort のとき中断 (-2)、でなければこの注文だけの失敗 (-1)
+    <Theory>
+    <InlineData("第二暗証番号が誤っています。", False, -2, "失敗(第二暗証番号不正)")>
+    <InlineData("この銘柄の買付可能額は10,000円不足しているため、このご注文はお受けできません。", True, -2, "失敗(買付余力不足)")>
+    <InlineData("この銘柄の買付可能額は10,000円不足しているため、このご注文はお受けできません。", False, -1, "失敗(買付余力不足)")>
+    <InlineData("ただいま混み合っております。", False, 0, "失敗(ただいま混み合っております。)")>
+    Public Sub The_confirmation_message_decides_the_order_result(message As String, abortOnShortFunds As Boolean, code As Integer, expected As String)
+        Dim t As New ClassTachibanaE
+        Dim result As Integer = 1
+        Dim state As String = ""
+        t.SetOptionYORYOKUAbort(abortOnShortFunds)
+        Try
+            ClassTachibanaE.ErrorMessageResult1(message, result, state)
+        Finally
+            t.SetOptionYORYOKUAbort(False)
+        End Try
+        Assert.Equal(code, result)
+        Assert.Equal(expected, state)
+    End Sub
+
     <Fact>
     Public Sub GetPositionList_hands_back_no_list_when_the_login_fails()
         Dim state As String = Nothing

@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Threading;
 using kabucomRTD;
 using Newtonsoft.Json.Linq;
@@ -44,6 +45,9 @@ namespace kabucomRTD.Tests
             DateTime recv = default;
             Assert.True(PushClient.GetRecvDateTimefromOrderNotification(ids[ids.Count - 1], ref recv));
             Assert.True(Math.Abs((DateTime.Now - recv).TotalMinutes) < 5);
+            string executionId = (string)JArray.Parse(RestApiClient.PositionListStock("7203")).First(p => (string)p["orderID"] == ids[ids.Count - 1])["executionID"];
+            Assert.Contains(executionId, PushClient.GetPositionListJson());
+            Assert.Contains(ids[ids.Count - 1], PushClient.GetOrderListJson());
         }
 
         [Fact]

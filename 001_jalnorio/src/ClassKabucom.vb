@@ -90,10 +90,10 @@ Partial Public Class ClassKabucom
 
             'ブラウザに手入力したら？
             If IE_CompleteM(ObjIE_auKabucom, "", 10, 10) = 1 Then
-                timeout_flag = 1
                 DebugMsgBox("ログインエラーが発生しました。", MsgBoxStyle.OkOnly, "")
                 ClearTmpLogininfo("Kabucom")
                 Call Logout()
+                timeout_flag = 1
                 Return False
             End If
 

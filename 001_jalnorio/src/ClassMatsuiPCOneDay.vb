@@ -98,10 +98,10 @@ Public Class ClassMatsuiPCOneDay
 
             cnt = IE_CompleteM(ObjIE_MatsuiPCOneDay, 確認文, 10, 10000)
             If cnt Then
-                timeout_flag = 1
                 Call DebugMsgBox("ログインエラーが発生しました。", MsgBoxStyle.OkOnly, "")
                 Call ClearTmpLogininfo("Matsui")
                 Logout()
+                timeout_flag = 1
                 Return False
             End If
             System.Threading.Thread.Sleep(m_option_sleep)
@@ -174,11 +174,11 @@ Public Class ClassMatsuiPCOneDay
             ' title.
             cnt = IE_CompleteM(ObjIE_MatsuiPCOneDay, "", 100, 10)
             If cnt = 1 Then
-                timeout_flag = 1
                 Excelを手前に設定()
                 Call DebugMsgBox("松井証券へのログインでタイムアウトになりました", MsgBoxStyle.OkOnly, "")
                 Call ClearTmpLogininfo("Matsui")
                 Logout()
+                timeout_flag = 1
                 Return False
             End If
 

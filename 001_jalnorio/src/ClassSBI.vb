@@ -127,12 +127,12 @@ Public Class ClassSBI
                 Case 1
                     DebugPrint("Login   R:001-4", "Log.txt")
 
-                    ErrCD = 1
                     DebugMsgBox("ログイン画面表示でタイムアウトが発生しました。", 262160, "")
                     Call ClearTmpLogininfo("SBI")
 
                     ObjIE_SBI = Nothing
                     Logout() '呼出側のLogoutコールは不要になった
+                    ErrCD = 1
                     Return False
                 Case 2
                     DebugPrint("Login   R:001-5", "Log.txt")

@@ -110,12 +110,12 @@ Partial Public Class ClassSmbc
             If ret = 1 Then
                 '時間切が発生
                 DebugPrint("Login   R:002-1 " & intrvl(), "Log.txt")
-                ErrCD = 1
                 DebugMsgBox("ログイン画面表示でタイムアウトが発生しました。", vbCritical + CType(&H40000, MsgBoxStyle))
                 ClearTmpLogininfo("smbc")
                 ' Only this timeout path calls Logout to quit the browser. The later failure paths
                 ' just drop the reference.
                 Logout()
+                ErrCD = 1
                 Login = False
                 Exit Function
             ElseIf ret = 2 Then

@@ -87,10 +87,10 @@ Public Class ClasskabucomPC
             ' A return of 1 is treated as a timeout. timeout_flag = 1 lets callers report "失敗(IE
             ' TimeOut)" instead of showing the login error dialog.
             If IE_CompleteM(ObjIE_auKabucomPC, "", 10, 10) = 1 Then
-                timeout_flag = 1
                 DebugMsgBox("ログインエラーが発生しました。", vbOKOnly, "")
                 ClearTmpLogininfo("kabucom")
                 Logout()
+                timeout_flag = 1
                 Login = False
                 Exit Function
             End If

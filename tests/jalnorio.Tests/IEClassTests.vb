@@ -13,6 +13,7 @@ Public Class IEClassTests
 
     Private Shared Function Account(Of T As {ClassBase, New})() As Object
         Dim c As Object = New T
+        c.SetOptionTestmode(False)
         c.SetUserInfo("user1", "pass1", "1234")
         Return c
     End Function

@@ -32,10 +32,7 @@ namespace mshtml
         int sourceIndex { get; }
         object onclick { get; set; }
         object all { get; }
-        object children { get; }
         void click();
-        object getAttribute(string strAttributeName, int lFlags = 0);
-        void setAttribute(string strAttributeName, object AttributeValue, int lFlags = 1);
         bool FireEvent(string bstrEventName, object pvarEventObject = null);
         IHTMLElementCollection getElementsByTagName(string v);
         // input, anchor, select, option, image, form, table parts
@@ -47,12 +44,7 @@ namespace mshtml
         string alt { get; set; }
         string src { get; set; }
         string href { get; set; }
-        int selectedIndex { get; set; }
         string text { get; set; }
-        int rowSpan { get; set; }
-        object options { get; }
-        object rows { get; }
-        object cells { get; }
         void submit();
     }
 
@@ -91,7 +83,6 @@ namespace mshtml
         IHTMLElementCollection forms { get; }
         IHTMLElementCollection getElementsByTagName(string v);
         IHTMLElementCollection getElementsByName(string v);
-        IHTMLElementCollection getElementsByClassName(string v);
         IHTMLElement getElementById(string v);
     }
 
@@ -170,7 +161,6 @@ namespace mshtml
         public string href { get => Attr("href"); set => Attr("href", value); }
         public bool @checked { get; set; }
         public bool selected { get; set; }
-        public int rowSpan { get; set; } = 1;
         public object onclick { get; set; }
 
         public string innerText
@@ -206,27 +196,7 @@ namespace mshtml
         public IHTMLElement parentElement => Parent;
         public int sourceIndex => Page.Everything().IndexOf(this);
         public object all => new ElementCollection(Descendants());
-        public object children => new ElementCollection(Children);
         public IHTMLElementCollection getElementsByTagName(string v) => new ElementCollection(Descendants().Where(e => e.tagName == v.ToUpperInvariant()));
-        public object options => getElementsByTagName("option");
-        public object rows => getElementsByTagName("tr");
-        public object cells => new ElementCollection(Children.Where(e => e.tagName == "TD" || e.tagName == "TH"));
-
-        public int selectedIndex
-        {
-            get => Descendants().Where(e => e.tagName == "OPTION").ToList().FindIndex(e => e.selected);
-            set
-            {
-                var opts = Descendants().Where(e => e.tagName == "OPTION").ToList();
-                for (int i = 0; i < opts.Count; i++) opts[i].selected = i == value;
-            }
-        }
-
-        public object getAttribute(string strAttributeName, int lFlags = 0) =>
-            attributes.TryGetValue(strAttributeName, out var v) ? v : null;
-
-        public void setAttribute(string strAttributeName, object AttributeValue, int lFlags = 1) =>
-            Attr(strAttributeName, Convert.ToString(AttributeValue));
 
         // A page has no script or network behind it: a click changes nothing.
         public void click() { }
@@ -258,7 +228,6 @@ namespace mshtml
         public IHTMLElementCollection forms => new ElementCollection(Everything().Where(e => e.tagName == "FORM"));
         public IHTMLElementCollection getElementsByTagName(string v) => new ElementCollection(Everything().Where(e => e.tagName == v.ToUpperInvariant()));
         public IHTMLElementCollection getElementsByName(string v) => new ElementCollection(Everything().Where(e => e.name == v));
-        public IHTMLElementCollection getElementsByClassName(string v) => new ElementCollection(Everything().Where(e => e.className.Split(' ').Contains(v)));
         public IHTMLElement getElementById(string v) => Everything().FirstOrDefault(e => e.id == v);
     }
 }

@@ -54,8 +54,9 @@ Partial Module ModuleUnion
     ''' </summary>
     Public Function IE_CompleteL(ByVal objIE As SHDocVw.InternetExplorer, Optional ByVal 確認文 As String = "", Optional ByVal intrvl As Integer = 10, Optional ByVal timeout As Integer = 10000) As Integer
         Try
+            Dim ret As Integer = IE_CompleteM(objIE, 確認文, intrvl, timeout)
             If objIE.LocationURL Like "res://*" Then Return 2
-            Return IE_CompleteM(objIE, 確認文, intrvl, timeout)
+            Return ret
         Catch ex As Exception
             Return 2
         End Try

@@ -100,4 +100,15 @@ Public Class IEClassTests
         Assert.Equal("失敗(市場指定エラー)", state)
     End Sub
 
+    ' 利用者が閉じたブラウザーは手放して (CheckObjIE) 開き直し、公開ページを読む
+    <Fact>
+    Public Sub Okasan_GetIPOPOInfo_opens_a_closed_browser_again()
+        Dim closed As Object = CreateObject("InternetExplorer.Application")
+        closed.Quit()
+        ObjIE_okasan = closed
+        Dim err As String = Nothing
+        Assert.Equal("銘柄無し", Account(Of ClassOkasan)().GetIPOPOInfo("IPO", err))
+        Assert.Equal("失敗(銘柄無し)", err)
+    End Sub
+
 End Class

@@ -59,6 +59,10 @@ Public Class IEClassTests
     <Fact>
     Public Sub Order_jobs_report_a_failed_login()
         Dim state As String = Nothing
+        Assert.Equal(-2, Account(Of ClassOkasan)().OrderEntry("7203", "東証", 100, "成行", 0, "現物", 0, "", "", state))
+        Assert.Equal("ログインエラー", state)
+        Assert.Equal(-2, Account(Of ClassOkasan)().OrderExit("7203", "東証", 100, "成行", 0, "現物", 0, "", state))
+        Assert.Equal("ログインエラー", state)
         Assert.Equal(-2, Account(Of ClassGMO)().OrderEntry("7203", "東証", 100, "成行", 0, "現物", 0, "", "", state))
         Assert.Equal("ログインエラー", state)
         Assert.Equal(-2, Account(Of ClassGMO)().OrderExit("7203", "東証", 100, "成行", 0, "現物", 0, "", state))

@@ -8,8 +8,6 @@ namespace KabuApiServer;
 
 public class RestRequest
 {
-    public string Method { get; init; }
-    public string Path { get; init; }
     /// <summary>Path segments matched by "{name}" in the route pattern.</summary>
     public Dictionary<string, string> RouteValues { get; init; } = new();
     public System.Collections.Specialized.NameValueCollection Query { get; init; }
@@ -77,8 +75,7 @@ public class RestServer : IDisposable
                 if (method != req.HttpMethod || !Match(pattern, path, out var values)) continue;
                 response = handler(new RestRequest
                 {
-                    Method = req.HttpMethod, Path = req.Url.AbsolutePath, RouteValues = values,
-                    Query = req.QueryString, Headers = req.Headers, Body = body,
+                    RouteValues = values, Query = req.QueryString, Headers = req.Headers, Body = body,
                 });
                 break;
             }

@@ -3,6 +3,7 @@
 // legs, answered from what Store holds (Store.Orders.cs, Store.ObtaTra.cs).
 using System.Globalization;
 using System.Text.Json.Nodes;
+using static KabuApiServer.OrdersRest;
 
 namespace KabuApiServer;
 
@@ -17,11 +18,6 @@ public static class ObtaTraRest
         rest.Map("GET", "/v1/wallet/cash", r => QuotesRest.Authorized(r, options) ?? RestResponse.Ok(new { stockAccountWallet = store.Cash() }));
         rest.Map("GET", "/v1/chart-leg/{kind}", r => QuotesRest.Authorized(r, options) ?? ChartLeg(store, r));
     }
-
-    private static string Text(JsonObject body, string key) => body[key]?.ToString() ?? "";
-
-    private static double Number(JsonObject body, string key)
-        => double.TryParse(Text(body, key), NumberStyles.Float, CultureInfo.InvariantCulture, out var v) ? v : 0;
 
     /// <summary>An odd-lot order is a stock order at the market.</summary>
     private static RestResponse PlacePetit(Store store, RestRequest r)

@@ -18,9 +18,9 @@ public static class OrdersRest
         rest.Map("GET", "/v1/position-list/{kind}", r => QuotesRest.Authorized(r, options) ?? RestResponse.Ok(PositionList(store, r)));
     }
 
-    private static string Text(JsonObject body, string key) => body[key]?.ToString() ?? "";
+    internal static string Text(JsonObject body, string key) => body[key]?.ToString() ?? "";
 
-    private static double Number(JsonObject body, string key)
+    internal static double Number(JsonObject body, string key)
         => double.TryParse(Text(body, key), NumberStyles.Float, CultureInfo.InvariantCulture, out var v) ? v : 0;
 
     private static RestResponse Place(Store store, RestRequest r, bool margin, bool future = false)

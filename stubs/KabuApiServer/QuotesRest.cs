@@ -11,7 +11,6 @@ public static class QuotesRest
         rest.Map("GET", "/v1/date/businessday", r => Authorized(r, options) ?? BusinessDays(r, store));
         rest.Map("GET", "/v1/quotes/stock", r => Authorized(r, options) ?? StockQuotes(r, store));
         rest.Map("POST", "/stub/quotes", r => { foreach (var q in r.BodyAs<List<Quote>>()) store.AddQuote(q); return RestResponse.Ok(new { Result = 0 }); });
-        rest.Map("POST", "/stub/holidays", r => { foreach (var d in r.BodyAs<List<string>>()) store.AddHoliday(d); return RestResponse.Ok(new { Result = 0 }); });
     }
 
     /// <summary>Null when the request carries "Authorization: Bearer token" and "x-api-key"; else the 401 answer.</summary>

@@ -14,8 +14,6 @@ public class StubOptions
     public string KeyPath { get; set; } = "kabustub.key.pem";
     /// <summary>JSON file of quotes (an array of Quote records) played to the server from its start.</summary>
     public string TicksPath { get; set; } = "";
-    /// <summary>Time between two ticks of the ticks file (0: all at once, one time).</summary>
-    public int TickMs { get; set; } = 1000;
     /// <summary>Holidays (yyyyMMdd, comma separated) left out of the business days.</summary>
     public string Holidays { get; set; } = "";
     public int HeartbeatSeconds { get; set; } = 5;
@@ -35,7 +33,6 @@ public class StubOptions
                 case "--cert": o.CertPath = v; break;
                 case "--key": o.KeyPath = v; break;
                 case "--ticks": o.TicksPath = v; break;
-                case "--tick-ms": o.TickMs = int.Parse(v); break;
                 case "--holidays": o.Holidays = v; break;
                 case "--heartbeat": o.HeartbeatSeconds = int.Parse(v); break;
                 default: throw new ArgumentException($"unknown option {args[i]}");

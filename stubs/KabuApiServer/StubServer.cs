@@ -44,20 +44,19 @@ public class StubServer : IDisposable
     }
 
     /// <summary>
-    /// Hands the server the quotes of the ticks file one by one, TickMs apart, over and over (all at
-    /// once, one time, when TickMs is 0).
+    /// Hands the server the quotes of the ticks file one by one, a second apart, over and over.
     /// </summary>
     private async Task PlayTicks(CancellationToken token)
     {
         var ticks = System.Text.Json.JsonSerializer.Deserialize<List<Quote>>(File.ReadAllText(Options.TicksPath), RestServer.Json);
-        do
+        while (!token.IsCancellationRequested)
         {
             foreach (var quote in ticks)
             {
                 Store.AddQuote(quote);
-                if (Options.TickMs > 0) await Task.Delay(Options.TickMs, token);
+                await Task.Delay(1000, token);
             }
-        } while (Options.TickMs > 0 && !token.IsCancellationRequested);
+        }
     }
 
     public void Dispose()

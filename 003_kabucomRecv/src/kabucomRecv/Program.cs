@@ -10,7 +10,7 @@ namespace kabucomRecv;
 ///   --db                       SQLite file of the MarketData table (default MarketData.db)
 ///   --token, --api-key         access token and API key (quote stream and REST)
 ///   --rest-url                 base URL of the REST API (default: the broker's)
-///   --stocks                   stock tickers, e.g. 7203,6758@T or 7203@T_Price (also what the lock file must hold)
+///   --stocks                   stock tickers, e.g. 7203,6758 or 7203@T_Price (also what the lock file must hold)
 ///   --futures                  JSON file of the future symbols (FutureSymbol records) to stream
 ///   --indexes                  index symbols, e.g. 101,151
 ///   --locks                    folder of the clients' lock files

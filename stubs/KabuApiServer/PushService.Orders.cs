@@ -9,10 +9,6 @@ namespace KabuApiServer;
 
 public partial class PushService
 {
-    /// <summary>The ExchangeEnum of a broker's exchange code ("T" is Tosho ...).</summary>
-    public static ExchangeEnum ExchangeOf(string code)
-        => Enum.GetValues<ExchangeEnum>().FirstOrDefault(e => ExchangeCode(e).Equals(code, StringComparison.OrdinalIgnoreCase));
-
     public override async Task OrderNotifyStream(OrderNotifyRequest request, IServerStreamWriter<OrderNotifyResponse> responseStream, ServerCallContext context)
     {
         if (context.RequestHeaders.GetValue("authorization") != _options.Token)

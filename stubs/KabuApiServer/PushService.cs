@@ -38,6 +38,10 @@ public partial class PushService : QuotesDistributionService.QuotesDistributionS
         _ => exchange.ToString(),
     };
 
+    /// <summary>The ExchangeEnum of a broker's exchange code ("T" is Tosho ...).</summary>
+    public static ExchangeEnum ExchangeOf(string code)
+        => Enum.GetValues<ExchangeEnum>().FirstOrDefault(e => ExchangeCode(e).Equals(code, StringComparison.OrdinalIgnoreCase));
+
     /// <summary>
     /// Checks the authorization metadata and the tickets (a Disconnect answers a bad one), then
     /// sends the last values held for the tickets and every new quote that matches them, as

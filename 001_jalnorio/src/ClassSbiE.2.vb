@@ -314,11 +314,7 @@ eend:
             mess = "エラー(株数が0)"
             Return True
         End If
-        Dim ready As Task(Of Boolean) = OpenOrderPageT(newForm, company)
-        Do Until ready.IsCompleted
-            Application.DoEvents()
-        Loop
-        Return Not ready.Result
+        Return Not PumpUntilDone(OpenOrderPageT(newForm, company))
     End Function
 
     Private Async Function OpenOrderPageT(newForm As Boolean, company As String) As Task(Of Boolean)

@@ -14,13 +14,17 @@ Partial Module ModuleUnion
     ' timeGetTime of the last click, input or key sent to the page; WaitMinMicroSecond counts from it.
     Private m_lastAction As Long
 
-    Private Function RunScript(script As String) As String
-        Dim t As Task(Of String) = view2.ExecuteScriptAsync(script)
-        Do Until t.IsCompleted
+    ''' <summary>Waits for the task while pumping messages and hands back its result.</summary>
+    Friend Function PumpUntilDone(Of T)(task As Task(Of T)) As T
+        Do Until task.IsCompleted
             Application.DoEvents()
             Thread.Sleep(10)
         Loop
-        Return t.Result
+        Return task.Result
+    End Function
+
+    Private Function RunScript(script As String) As String
+        Return PumpUntilDone(view2.ExecuteScriptAsync(script))
     End Function
 
     ' Runs the script on the chosen element (held in e) and hands back what it returns as text: ""

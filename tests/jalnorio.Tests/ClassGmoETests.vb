@@ -1,14 +1,9 @@
 ' ClassGmoE の各ジョブ (IClassGmoE 経由): ブラウザーに触れる前に終わる道と、ページを読めないときの道
 Public Class ClassGmoETests
 
-    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、ブラウザー (CreateEnv) を起動しない
     Private Shared Function NewGmo() As IClassGmoE
-        Dim gmo As New ClassGmoE
-        gmo.SetOptionDialogSkip(True)
-        gmo.SetOptionTestmode(True)
-        gmo.SetOptionOrderVisualConfirm(False)
-        CType(gmo, IClassGmoE).SetUserInfo("gmo-user", "pass", "1234", "")
-        AssignForm("GMO", "gmo-user", "pass", "", gmo)
+        Dim gmo As IClassGmoE = Prepared(New ClassGmoE, "GMO", "gmo-user")
+        gmo.SetUserInfo("gmo-user", "pass", "1234", "")
         Return gmo
     End Function
 

@@ -1,13 +1,9 @@
 ' ClassKabucomE2 の各ジョブ (IClassKabucomE2 経由): ブラウザーに触れる前に終わる道と、ページを読めないときの道
 Public Class ClassKabucomE2Tests
 
-    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、ブラウザー (CreateEnv) を起動しない
     Private Shared Function NewKabucom(Optional user As String = "kabucom-user") As IClassKabucomE2
-        Dim kabucom As New ClassKabucomE2
-        kabucom.SetOptionDialogSkip(True)
-        kabucom.SetOptionTestmode(True)
-        CType(kabucom, IClassKabucomE2).SetUserInfo(user, "pass", "1234", "")
-        If user <> "" Then AssignForm("三菱UFJ eスマート証券", user, "pass", "", kabucom)
+        Dim kabucom As IClassKabucomE2 = Prepared(New ClassKabucomE2, "三菱UFJ eスマート証券", user)
+        kabucom.SetUserInfo(user, "pass", "1234", "")
         Return kabucom
     End Function
 

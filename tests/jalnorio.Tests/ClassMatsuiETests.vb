@@ -1,14 +1,9 @@
 ' ClassMatsuiE の各ジョブ (IClassMatsuiE 経由): ブラウザーに触れる前に終わる道と、ページを読めないときの道
 Public Class ClassMatsuiETests
 
-    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、ブラウザー (CreateEnv) を起動しない
     Private Shared Function NewMatsui(Optional user As String = "matsui-user") As IClassMatsuiE
-        Dim matsui As New ClassMatsuiE
-        matsui.SetOptionDialogSkip(True)
-        matsui.SetOptionTestmode(True)
-        matsui.SetOptionOrderVisualConfirm(False)
-        CType(matsui, IClassMatsuiE).SetUserInfo(user, "pass", "1234", "")
-        If user <> "" Then AssignForm("松井", user, "pass", "", matsui)
+        Dim matsui As IClassMatsuiE = Prepared(New ClassMatsuiE, "松井", user)
+        matsui.SetUserInfo(user, "pass", "1234", "")
         Return matsui
     End Function
 

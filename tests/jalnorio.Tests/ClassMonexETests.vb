@@ -1,14 +1,9 @@
 ' ClassMonexE の各ジョブ (IClassMonexE 経由): ブラウザーに触れる前に終わる道と、ページを読めないときの道
 Public Class ClassMonexETests
 
-    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、ブラウザー (CreateEnv) を起動しない
     Private Shared Function NewMonex(Optional user As String = "monex-user") As IClassMonexE
-        Dim monex As New ClassMonexE
-        monex.SetOptionDialogSkip(True)
-        monex.SetOptionTestmode(True)
-        monex.SetOptionOrderVisualConfirm(False)
-        CType(monex, IClassMonexE).SetUserInfo(user, "pass", "1234", "")
-        If user <> "" Then AssignForm("マネックス", user, "pass", "", monex)
+        Dim monex As IClassMonexE = Prepared(New ClassMonexE, "マネックス", user)
+        monex.SetUserInfo(user, "pass", "1234", "")
         Return monex
     End Function
 

@@ -1,15 +1,10 @@
 ' ClassNeoTradeE の各ジョブ (IClassNeoTradeE 経由): ブラウザーに触れる前に終わる道と、ブラウザーが起動できないときの道
 Public Class ClassNeoTradeETests
 
-    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、CreateEnv を通らない。
     ' hidden: フォームを隠すとジョブはログインから始め、そこでブラウザーを起動できずに止まる
     Private Shared Function NewNeo(Optional user As String = "neo-user", Optional hidden As Boolean = False) As IClassNeoTradeE
-        Dim n As New ClassNeoTradeE
-        n.SetOptionDialogSkip(True)
-        n.SetOptionTestmode(True)
-        n.SetOptionOrderVisualConfirm(False)
-        CType(n, IClassNeoTradeE).SetUserInfo(user, "pass", "1234", "")
-        If user <> "" Then AssignForm("ネオトレード", user, "pass", "", n)
+        Dim n As IClassNeoTradeE = Prepared(New ClassNeoTradeE, "ネオトレード", user)
+        n.SetUserInfo(user, "pass", "1234", "")
         If hidden Then ModuleUnion.Form.Hide()
         Return n
     End Function

@@ -1,14 +1,9 @@
 ' ClassOkasanE の各ジョブ (IClassOkasanE 経由): ブラウザーに触れる前に終わる道と、ページを読めないときの道
 Public Class ClassOkasanETests
 
-    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、ブラウザー (CreateEnv) を起動しない
     Private Shared Function NewOkasan(Optional user As String = "okasan-user") As IClassOkasanE
-        Dim okasan As New ClassOkasanE
-        okasan.SetOptionDialogSkip(True)
-        okasan.SetOptionTestmode(True)
-        okasan.SetOptionOrderVisualConfirm(False)
-        CType(okasan, IClassOkasanE).SetUserInfo(user, "pass", "1234", "")
-        If user <> "" Then AssignForm("岡三", user, "pass", "", okasan)
+        Dim okasan As IClassOkasanE = Prepared(New ClassOkasanE, "岡三", user)
+        okasan.SetUserInfo(user, "pass", "1234", "")
         Return okasan
     End Function
 

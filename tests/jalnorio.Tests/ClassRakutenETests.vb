@@ -1,14 +1,9 @@
 ' ClassRakutenE の各ジョブ (IClassRakutenE 経由): ブラウザーに触れる前に終わる道と、ページを読めないときの道
 Public Class ClassRakutenETests
 
-    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、ブラウザー (CreateEnv) を起動しない
     Private Shared Function NewRakuten(Optional user As String = "rakuten-user") As IClassRakutenE
-        Dim rakuten As New ClassRakutenE
-        rakuten.SetOptionDialogSkip(True)
-        rakuten.SetOptionTestmode(True)
-        rakuten.SetOptionOrderVisualConfirm(False)
-        CType(rakuten, IClassRakutenE).SetUserInfo(user, "pass", "1234", "")
-        If user <> "" Then AssignForm("楽天", user, "pass", "", rakuten)
+        Dim rakuten As IClassRakutenE = Prepared(New ClassRakutenE, "楽天", user)
+        rakuten.SetUserInfo(user, "pass", "1234", "")
         Return rakuten
     End Function
 

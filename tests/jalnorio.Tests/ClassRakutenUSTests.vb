@@ -1,14 +1,9 @@
 ' ClassRakutenUS の各ジョブ (IClassRakutenUS 経由): ブラウザーに触れる前に終わる道と、ページを読めないときの道
 Public Class ClassRakutenUSTests
 
-    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、ブラウザー (CreateEnv) を起動しない
     Private Shared Function NewRakutenUs(Optional user As String = "rakutenus-user", Optional pin As String = "1234") As IClassRakutenUS
-        Dim rakuten As New ClassRakutenUS
-        rakuten.SetOptionDialogSkip(True)
-        rakuten.SetOptionTestmode(True)
-        rakuten.SetOptionOrderVisualConfirm(False)
-        CType(rakuten, IClassRakutenUS).SetUserInfo(user, "pass", pin, "")
-        If user <> "" Then AssignForm("楽天", user, "pass", "", rakuten)
+        Dim rakuten As IClassRakutenUS = Prepared(New ClassRakutenUS, "楽天", user)
+        rakuten.SetUserInfo(user, "pass", pin, "")
         Return rakuten
     End Function
 

@@ -1,14 +1,9 @@
 ' ClassSBIUS の各ジョブ (IClassSBIUS 経由): ブラウザーに触れる前に終わる道と、ページを読めないときの道
 Public Class ClassSBIUSTests
 
-    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、ブラウザー (CreateEnv) を起動しない
     Private Shared Function NewSbiUs(Optional user As String = "sbius-user", Optional pin As String = "1234") As IClassSBIUS
-        Dim sbi As New ClassSBIUS
-        sbi.SetOptionDialogSkip(True)
-        sbi.SetOptionTestmode(True)
-        sbi.SetOptionOrderVisualConfirm(False)
-        CType(sbi, IClassSBIUS).SetUserInfo(user, "pass", pin, "")
-        If user <> "" Then AssignForm("SBI", user, "pass", "", sbi)
+        Dim sbi As IClassSBIUS = Prepared(New ClassSBIUS, "SBI", user)
+        sbi.SetUserInfo(user, "pass", pin, "")
         Return sbi
     End Function
 

@@ -1,15 +1,10 @@
 ' ClassSbiE の各ジョブ (IClassSbiE 経由): ブラウザーに触れる前に終わる道と、ページを読めないときの道
 Public Class ClassSbiETests
 
-    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、ブラウザー (CreateEnv) を起動しない
     Private Shared Function NewSbi(Optional user As String = "sbi-user", Optional sbi As ClassSbiE = Nothing) As IClassSbiE
-        If sbi Is Nothing Then sbi = New ClassSbiE
-        sbi.SetOptionDialogSkip(True)
-        sbi.SetOptionTestmode(True)
-        sbi.SetOptionOrderVisualConfirm(False)
-        CType(sbi, IClassSbiE).SetUserInfo(user, "pass", "1234", "")
-        If user <> "" Then AssignForm("SBI", user, "pass", "", sbi)
-        Return sbi
+        Dim broker As IClassSbiE = Prepared(If(sbi, New ClassSbiE), "SBI", user)
+        broker.SetUserInfo(user, "pass", "1234", "")
+        Return broker
     End Function
 
     <Fact>

@@ -1,14 +1,9 @@
 ' ClassSmbcE の各ジョブ (IClassSmbcE 経由): ブラウザーに触れる前に終わる道と、ページを読めないときの道
 Public Class ClassSmbcETests
 
-    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、ブラウザー (CreateEnv) を起動しない
     Private Shared Function NewSmbc(Optional user As String = "123-4567890") As IClassSmbcE
-        Dim smbc As New ClassSmbcE
-        smbc.SetOptionDialogSkip(True)
-        smbc.SetOptionTestmode(True)
-        smbc.SetOptionOrderVisualConfirm(False)
-        CType(smbc, IClassSmbcE).SetUserInfo(user, "pass", "1234", "")
-        If user <> "" Then AssignForm("SMBC", user, "pass", "", smbc)
+        Dim smbc As IClassSmbcE = Prepared(New ClassSmbcE, "SMBC", user)
+        smbc.SetUserInfo(user, "pass", "1234", "")
         Return smbc
     End Function
 

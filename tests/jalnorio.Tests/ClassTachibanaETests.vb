@@ -1,15 +1,10 @@
 ' ClassTachibanaE の各ジョブ (IClassTachibanaE 経由): ブラウザーに触れる前に終わる道と、ブラウザーが起動できないときの道
 Public Class ClassTachibanaETests
 
-    ' 口座のフォームを先に割り当てておく: ジョブはそれを使い回し、CreateEnv を通らない。
     ' hidden: フォームを隠すとジョブはログインから始め、そこでブラウザーを起動できずに止まる
     Private Shared Function NewTachibana(Optional user As String = "tachibana-user", Optional hidden As Boolean = False) As IClassTachibanaE
-        Dim t As New ClassTachibanaE
-        t.SetOptionDialogSkip(True)
-        t.SetOptionTestmode(True)
-        t.SetOptionOrderVisualConfirm(False)
-        CType(t, IClassTachibanaE).SetUserInfo(user, "pass", "1234", "")
-        If user <> "" Then AssignForm("立花", user, "pass", "", t)
+        Dim t As IClassTachibanaE = Prepared(New ClassTachibanaE, "立花", user)
+        t.SetUserInfo(user, "pass", "1234", "")
         If hidden Then ModuleUnion.Form.Hide()
         Return t
     End Function

@@ -35,7 +35,7 @@ public class StreamTests
         Assert.True(StandIn.WaitFor(() => StandIn.Read(_db, "7203", "Tosho", "Ask1") != null, 10));
         Assert.Equal(2500m, StandIn.Read(_db, "7203", "Tosho", "Price"));
         Assert.Equal(2501.5m, StandIn.Read(_db, "7203", "Tosho", "Ask1"));
-        // with no OPEN element yet, the open is the first price
+        // with no Open element yet, the open is the first price
         Assert.Equal(2500m, StandIn.Read(_db, "7203", "Tosho", "Open"));
     }
 

@@ -594,10 +594,10 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
                     {
                         case ElementIdEnum.Price:
                             marketData.Price = value;
-                            // Open, High and Low are derived from LASTPRICE whenever explicit
+                            // Open, High and Low are derived from Price whenever explicit
                             // values have not arrived yet. For example, prices 100, 105 and 98
-                            // give Open 100, High 105 and Low 98. A later OPEN, HIGHPRICE or
-                            // LOWPRICE element overwrites these values outright.
+                            // give Open 100, High 105 and Low 98. A later Open, High or
+                            // Low element overwrites these values outright.
                             if (!marketData.Open.HasValue) marketData.Open = value;
                             if (!marketData.High.HasValue || value > marketData.High) marketData.High = value;
                             if (!marketData.Low.HasValue || value < marketData.Low) marketData.Low = value;
@@ -1093,7 +1093,7 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
 
                 // "_" 直後が ElementIdEnum
                 var colCode = p.Substring(underIdx+1);
-                // An unknown column name is logged and falls back to LASTPRICE rather than
+                // An unknown column name is logged and falls back to Price rather than
                 // throwing.
                 requestedElement = colCode switch
                 {
@@ -1181,7 +1181,7 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
                     symbolMap[symKey] = hs;
                 }
                 hs.Add(requestedElement.Value);
-                // Requesting Price also subscribes to PRICECLOSE.
+                // Requesting Price also subscribes to Close.
                 if (requestedElement == ElementIdEnum.Price)
                 {
                     hs.Add(ElementIdEnum.Close);

@@ -42,7 +42,6 @@ namespace SHDocVw
                 if (quit) throw new COMException("The object invoked has disconnected from its clients.", unchecked((int)0x80010108));
                 return document;
             }
-            private set => document = value;
         }
         public bool Visible { get; set; }
         public bool Busy => false;
@@ -52,13 +51,13 @@ namespace SHDocVw
         public void Navigate(string URL, object Flags = null, object TargetFrameName = null, object PostData = null, object Headers = null)
         {
             if (document != null) history.Push(LocationURL);
-            Document = new mshtml.Page(URL);
+            document = new mshtml.Page(URL);
         }
 
         public void GoBack()
         {
             if (history.Count == 0) throw new COMException("Unspecified error", unchecked((int)0x80004005));
-            Document = new mshtml.Page(history.Pop());
+            document = new mshtml.Page(history.Pop());
         }
 
         public void Quit()

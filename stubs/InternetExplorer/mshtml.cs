@@ -54,7 +54,6 @@ namespace mshtml
     public interface IHTMLTableRow : IHTMLElement { }
     public interface IHTMLTableCell : IHTMLElement { }
     public interface HTMLInputElement : IHTMLInputElement { }
-    public interface DispHTMLInputElement : IHTMLInputElement { }
     public interface HTMLAnchorElement : IHTMLAnchorElement { }
     public interface HTMLSelectElement : IHTMLElement { }
     public interface HTMLOptionElement : IHTMLElement { }
@@ -67,7 +66,6 @@ namespace mshtml
     public interface HTMLLinkElement : IHTMLElement { }
     public interface HTMLBody : IHTMLElement { }
     public interface HTMLImg : IHTMLElement { }
-    public interface DispHTMLBody : IHTMLElement { }
     public interface HTMLTable : IHTMLElement { }
     public interface HTMLTableElement : IHTMLElement { }
     public interface HTMLTableRow : IHTMLTableRow { }
@@ -95,19 +93,12 @@ namespace mshtml
 
         public int length => items.Count;
 
-        // item(n) is the n-th element; item("x") the first whose id or name is x,
-        // item("x", n) the n-th of those.
+        // item(n) is the n-th element; item("x") the first whose id or name is x.
         public object this[object name, object index = null]
         {
             get
             {
-                if (name is string s && !int.TryParse(s, out _))
-                {
-                    var hits = items.Where(e => e.id == s || e.name == s).ToList();
-                    if (index == null || index is System.Reflection.Missing) return hits.FirstOrDefault();
-                    int n = Convert.ToInt32(index);
-                    return n >= 0 && n < hits.Count ? hits[n] : null;
-                }
+                if (name is string s && !int.TryParse(s, out _)) return items.FirstOrDefault(e => e.id == s || e.name == s);
                 int i = Convert.ToInt32(name);
                 return i >= 0 && i < items.Count ? items[i] : null;
             }
@@ -117,9 +108,9 @@ namespace mshtml
     }
 
     /// <summary>One element of a page: a tag, its attributes and its children.</summary>
-    public class Element : HTMLInputElement, DispHTMLInputElement, HTMLAnchorElement, HTMLSelectElement,
+    public class Element : HTMLInputElement, HTMLAnchorElement, HTMLSelectElement,
         HTMLOptionElement, HTMLButtonElement, HTMLFormElement, HTMLDivElement, HTMLSpanElement, HTMLLabelElement,
-        HTMLHeadElement, HTMLLinkElement, HTMLBody, HTMLImg, DispHTMLBody, HTMLTable, HTMLTableElement, HTMLTableRow,
+        HTMLHeadElement, HTMLLinkElement, HTMLBody, HTMLImg, HTMLTable, HTMLTableElement, HTMLTableRow,
         HTMLTableCell, IHTMLTableSection
     {
         internal readonly Page Page;

@@ -63,11 +63,11 @@ Partial Module ModuleUnion
     End Function
 
     ''' <summary>
-    ''' Waits for the page to load, with no marker. 0 for intrvl or timeout takes 10 ms and
-    ''' m_option_timeout.
+    ''' Waits for the page to load, with no marker. 0 for intrvl takes 10 ms; with a timeout of 0
+    ''' the load is waited for up to m_option_timeout ms, as IE_CompleteM does.
     ''' </summary>
     Public Function IE_Complete(ByVal objIE As SHDocVw.InternetExplorer, ByVal intrvl As Integer, ByVal timeout As Integer) As Integer
-        Return IE_CompleteM(objIE, "", If(intrvl = 0, 10, intrvl), If(timeout = 0, ClassBase.m_option_timeout, timeout))
+        Return IE_CompleteM(objIE, "", If(intrvl = 0, 10, intrvl), timeout)
     End Function
 
     ''' <summary>

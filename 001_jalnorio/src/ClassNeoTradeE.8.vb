@@ -79,7 +79,8 @@ Partial Public Class ClassNeoTradeE
     End Function
 
     ''' <summary>
-    ''' EdgeCompleteN's wait for a page load: set while no navigation is under way.
+    ''' EdgeCompleteN's wait for a page load. Nothing resets it, so that wait passes at once and
+    ''' EdgeCompleteN's own pause and keyword loop do the waiting.
     ''' </summary>
     Private ReadOnly condition As New Threading.ManualResetEventSlim(True)
 

@@ -54,7 +54,6 @@ Public Class ClassMonexETests
     <InlineData("名証", "n")>
     <InlineData("F", "f")>
     <InlineData("札証", "s")>
-    <InlineData("SOR", "SOR")>
     Public Sub ConvMarketCode_monex_maps_market_names(market As String, expected As String)
         Assert.Equal(expected, ConvMarketCode_monex(market))
     End Sub

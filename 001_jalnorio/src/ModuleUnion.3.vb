@@ -60,10 +60,8 @@ Partial Module ModuleUnion
     Public g_okasan_pincode As String
     Public g_monex_username As String
     Public g_monex_password As String
-    Public g_monex_pincode As String
     Public g_rakuten_username As String
     Public g_rakuten_password As String
-    Public g_rakuten_pincode As String
     Public g_smbc_username As String
     Public g_smbc_password As String
     Public g_smbc_pincode As String

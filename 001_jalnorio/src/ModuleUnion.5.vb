@@ -51,10 +51,6 @@ Partial Module ModuleUnion
         Return HttpUtility.JavaScriptStringEncode(s)
     End Function
 
-    Public Sub TestLog(s As String)
-        Trace.WriteLine(s)
-    End Sub
-
     Public Async Function InitializeAsync() As Task
 
         ' WebView Initialize -----------------------

@@ -32,9 +32,7 @@ namespace FlaUI.Core.Definitions
 {
     public enum ControlType
     {
-        Unknown,
         Edit,
-        Window,
     }
 }
 
@@ -42,19 +40,13 @@ namespace FlaUI.Core.Conditions
 {
     public class ConditionBase
     {
-        public ControlType ControlType { get; }
-
-        public ConditionBase(ControlType controlType)
-        {
-            ControlType = controlType;
-        }
     }
 
     public class ConditionFactory
     {
         public ConditionBase ByControlType(ControlType controlType)
         {
-            return new ConditionBase(controlType);
+            return new ConditionBase();
         }
     }
 }
@@ -63,22 +55,21 @@ namespace FlaUI.Core.AutomationElements
 {
     public class AutomationElement
     {
-        public string Name { get; set; } = "";
+        public string Name { get; } = "";
 
         public AutomationElement FindFirstDescendant(Func<ConditionFactory, ConditionBase> conditionFunc)
         {
-            conditionFunc(new ConditionFactory());
             return null;
         }
 
         public Window AsWindow()
         {
-            return new Window { Name = Name };
+            return new Window();
         }
 
         public TextBox AsTextBox()
         {
-            return new TextBox { Name = Name };
+            return new TextBox();
         }
     }
 
@@ -91,6 +82,6 @@ namespace FlaUI.Core.AutomationElements
 
     public class TextBox : AutomationElement
     {
-        public string Text { get; set; } = "";
+        public string Text { get; } = "";
     }
 }

@@ -1,4 +1,4 @@
-// ClassLog: the log writer that kabucomRTD and ObtaTra (linked into its project) share, on log4net.
+// ClassLog: the log writer that kabucomRTD and ObtaTra (through its reference on kabucomRTD) share, on log4net.
 // One instance per process; lines go to <temp folder>/<assembly name>.log while logging is active.
 using System;
 using System.Diagnostics;

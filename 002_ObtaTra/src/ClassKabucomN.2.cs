@@ -14,6 +14,7 @@ using System.Linq;
 
 using Newtonsoft.Json.Linq;
 using Newtonsoft.Json;
+using ClosePosition = kabucomRTD.RestApiClient.ClosePosition;
 
 namespace ObtaTra
 {

@@ -1,6 +1,7 @@
 using System.Collections.Generic;
 using System.Net.Http;
 using System.Text.RegularExpressions;
+using ClosePosition = kabucomRTD.RestApiClient.ClosePosition;
 
 namespace ObtaTra
 {
@@ -16,15 +17,6 @@ namespace ObtaTra
         private List<ClosePosition> m_closepositions_future = new List<ClosePosition>();
 
         private const int frontOrderType_指値 = (int)frontOrderType.指値;
-
-        /// <summary>
-        /// One position to close, sent as positionID and quantity inside closePositions.
-        /// </summary>
-        private struct ClosePosition
-        {
-            public string positionID;
-            public double quantity;
-        }
 
         /// <summary>
         /// Prepares the shared client and the base URL once, before the first request.

@@ -14,8 +14,7 @@ namespace ObtaTra
     {
         // The base URL of the REST API, ending in "/". The setting KABUCOM_RESTAPI_URL (an environment
         // variable) points it elsewhere, for example at the stand-in server on this machine.
-        internal static readonly string RESTAPI_URL =
-            Environment.GetEnvironmentVariable("KABUCOM_RESTAPI_URL") ?? "https://prod.rest.api.kabu.co.jp/v1/";
+        internal static readonly string RESTAPI_URL = kabucomRTD.Option.GetSetting("KABUCOM_RESTAPI_URL", "https://prod.rest.api.kabu.co.jp/v1/");
 
         internal static readonly HttpClient http_client = new HttpClient();
 

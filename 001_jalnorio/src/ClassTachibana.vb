@@ -2612,7 +2612,7 @@ err:
 
             temp_div = htdoc.getElementById("errorMessageArea")
             Dim sw As String = temp_div.innerText
-            ClassTachibanaE.ErrorMessageResult1(sw, result, Out状態)
+            ErrorMessageResult1(sw, result, Out状態)
 
             '【注文確認】
             Exit Sub
@@ -2624,6 +2624,78 @@ err:
             ' Neither an error area nor the pledge text is shown, so the page is unknown and the
             ' order counts as failed.
             Out状態 = "失敗(005)"
+            result = 0
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' The result and status text of a message the confirmation page shows after the order button
+    ''' (ClassTachibanaE reads it too).
+    ''' </summary>
+    Friend Shared Sub ErrorMessageResult1(sw As String, ByRef result As Integer, ByRef Out状態 As String)
+        If InStr(sw, "第二暗証番号が誤っています") > 0 Then
+            Out状態 = "失敗(第二暗証番号不正)"
+            result = -2
+        ElseIf InStr(sw, "当該銘柄の一般信用の新規買建注文はできません") > 0 Then
+            Out状態 = "失敗(信用不可)"
+            result = 0
+        ElseIf InStr(sw, "当該銘柄の制度信用の新規買建注文はできません") > 0 Then
+            Out状態 = "失敗(信用不可)"
+            result = 0
+        ElseIf InStr(sw, "当該銘柄ではご指定の弁済区分はお取り扱いできません") > 0 Then
+            Out状態 = "失敗(非対応売買/弁済区分)"
+            result = 0
+        ElseIf InStr(sw, "ご注文の数量が、最低単位を満たしていません") > 0 Then
+            Out状態 = "失敗(注文数量が最低単位未満)"
+            result = -1
+        ElseIf InStr(sw, "ご注文の数量の単位をお間違えです") > 0 Then
+            Out状態 = "失敗(注文単位不正)"
+            result = -1
+        ElseIf InStr(sw, "ご注文単価が未指定です") > 0 Then
+            Out状態 = "失敗(注文単価が未指定)"
+            result = -1
+        ElseIf InStr(sw, "注文単価が0以下") > 0 Then
+            Out状態 = "失敗(注文単価不正)"
+            result = -1
+        ElseIf InStr(sw, "この銘柄の買付可能額は") > 0 And
+            InStr(sw, "不足しているため、このご注文はお受けできません") > 0 Then
+            Out状態 = "失敗(買付余力不足)"
+            If m_option_余力不足時中断 Then
+                result = -2
+            Else
+                result = -1
+            End If
+        ElseIf InStr(sw, "返済可能株数を超えています") > 0 Then
+            Out状態 = "失敗(建玉数量不足)"
+            result = -1
+        ElseIf InStr(sw, "売付可能な株数が不足") > 0 Then
+            Out状態 = "失敗(保有株数不足)"
+            result = -1
+        ElseIf InStr(sw, "新規建余力は") > 0 And
+           InStr(sw, "不足しています") > 0 Then
+            Out状態 = "失敗(新規建可能額不足)"
+            If m_option_余力不足時中断 Then
+                result = -2
+            Else
+                result = -1
+            End If
+        ElseIf InStr(sw, "当該銘柄の値幅制限内の単価を入力してください") > 0 Then
+            Out状態 = "失敗(値幅制限エラー)"
+            result = -1
+        ElseIf InStr(sw, "正しい呼値の単位で単価を入力してください") > 0 Then
+            Out状態 = "失敗(注文単価の呼値不正)"
+            result = -1
+        ElseIf InStr(sw, "当該銘柄の制度信用の新規売建注文はできません") > 0 Then
+            Out状態 = "失敗(新規売建禁止銘柄)"
+            result = -1
+        ElseIf InStr(sw, "当該銘柄の一般信用の新規売建注文はできません") > 0 Then
+            Out状態 = "失敗(新規売建禁止銘柄)"
+            result = -1
+        ElseIf InStr(sw, "只今の時間帯は受付できません") > 0 Then
+            Out状態 = "失敗(受付時間外)"
+            result = -2
+        Else
+            Out状態 = "失敗(" & sw & ")"
             result = 0
         End If
     End Sub

@@ -78,7 +78,7 @@ Public Class ClassTachibanaETests
         Dim state As String = ""
         t.SetOptionYORYOKUAbort(abortOnShortFunds)
         Try
-            ClassTachibanaE.ErrorMessageResult1(message, result, state)
+            ClassTachibana.ErrorMessageResult1(message, result, state)
         Finally
             t.SetOptionYORYOKUAbort(False)
         End Try

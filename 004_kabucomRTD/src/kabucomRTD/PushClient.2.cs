@@ -920,8 +920,8 @@ namespace kabucomRTD
             return true;
         }
         /// <summary>
-        /// Returns the notification order as a one-element JSON array of OrderInfo.ToString(), or ""
-        /// when the ID is unknown.
+        /// Returns the notification order as produced by OrderInfo.ToString(), or "" when the ID is
+        /// unknown.
         /// </summary>
         public static string GetOrderInfoJsonfromOrderNotification(string aOrderID)
         {
@@ -938,7 +938,7 @@ namespace kabucomRTD
                 info = dic_orderinfo[aOrderID];
             }
             // ToString is called after the lock is released.
-            return "[" + info.ToString() + "]";
+            return info.ToString();
         }
 
         // 以下RestAPIから取得した注文データを抜き出す

@@ -135,7 +135,8 @@ M000E:
             If (m_option_Testmode = True) Then
                 Excelを手前に設定()
                 DebugMsgBox($"テスト中のため取り消し処理しません", MsgBoxStyle.OkOnly, "")
-                GoTo M003E
+                ' Test mode jumps past M003E, so FinishSW is not set to 1.
+                GoTo M005E
             End If
 
             For u2 As Integer = 1 To u1

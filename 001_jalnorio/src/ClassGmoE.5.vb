@@ -118,7 +118,7 @@ Partial Public Class ClassGmoE
                     Excelを手前に設定()
                     DebugMsgBox("メンテナンス時間中です。", vbCritical Or &H40000, "")
                     mess = "失敗(メンテナンス時間中)"
-                    Exit Try
+                    Exit Function
                 End If
 
                 DebugPrint("ClassGmoE::GetPositionListT   R:D005 i_check =" & i_check, "Log.txt")

@@ -259,7 +259,7 @@ err1:
                     out状態 = "失敗(IE TimeOut)"
                 End If
                 OrderEntry = -2
-                Return OrderEntry
+                GoTo exit_hhhhh
             End If
 
         End If
@@ -737,7 +737,7 @@ err1:
             out状態 = "テスト成功"
             System.Threading.Thread.Sleep(m_option_sleep)
         End If
-' Every path after login, including success, returns to the stock search page. A timeout here replaces any
+' Every path, including success, returns to the stock search page. A timeout here replaces any
 ' earlier result with -2.
 exit_hhhhh:
 
@@ -809,7 +809,7 @@ err1:
                     out状態 = "失敗(IE TimeOut)"
                 End If
                 OrderExit = -2
-                Return OrderExit
+                GoTo exit_hhhhh
             End If
         End If
 

@@ -62,20 +62,20 @@ OrderNotFound: '画面が見つからなかった場合
                     result = -2
                     GoTo EndFunction
                 End If
-                Await Sleep(m_option_sleep)
+                Sleep(m_option_sleep)
             Else
                 DebugPrint("ClassOkasanE::OrderExitT R:004", "Log.txt")
                 If InStr(view2.CoreWebView2.Source, "https://trading.okasan-online.co.jp/web/", CompareMethod.Text) > 0 Then
                     Await view2.ExecuteScriptAsync("document.querySelector('a[title=""取引""]').click();")
                     Await EdgeComplete("現物買注文", 0, 0)
-                    Await Sleep(m_option_sleep)
+                    Sleep(m_option_sleep)
                 Else
                     Await LoginT()
                     If ReturnCd = 8 OrElse ReturnCd = 9 Then
                         result = -2
                         GoTo EndFunction
                     End If
-                    Await Sleep(m_option_sleep)
+                    Sleep(m_option_sleep)
                 End If
             End If
 
@@ -87,14 +87,14 @@ OrderNotFound: '画面が見つからなかった場合
                     "https://trading.okasan-online.co.jp/web/trdStkActSelInputAction.do?migrCd=" & aCode &
                     "&trhkSjuKbn=" & "TOKYO")
                 Await EdgeComplete("現物売注文", 0, 0)
-                Await Sleep(m_option_sleep)
+                Sleep(m_option_sleep)
             ElseIf a取引区分 = "単元未満株" Then
                 view2.CoreWebView2.Navigate(
                     "https://trading.okasan-online.co.jp/web/trdStkOddSelInputAction.do?trhkSjuKbn=YUUSEN" &
                     "&migrCd=" & aCode
                 )
                 Await EdgeComplete("単元未満株売注文", 0, 0)
-                Await Sleep(m_option_sleep)
+                Sleep(m_option_sleep)
             ElseIf aNum > 0 Then
                 If a取引区分 = "制度" Then
                     view2.CoreWebView2.Navigate(
@@ -106,7 +106,7 @@ OrderNotFound: '画面が見つからなかった場合
                         "&trhkSjuKbn=" & "TOKYO" & "&ttBibiKbn=URI&ippnSidSnyuKbn=IPPAN")
                 End If
                 Await EdgeComplete("信用返済買注文", 0, 0)
-                Await Sleep(m_option_sleep)
+                Sleep(m_option_sleep)
             Else
                 If a取引区分 = "制度" Then
                     view2.CoreWebView2.Navigate(
@@ -118,7 +118,7 @@ OrderNotFound: '画面が見つからなかった場合
                         "&trhkSjuKbn=" & "TOKYO" & "&ttBibiKbn=KAI&ippnSidSnyuKbn=IPPAN")
                 End If
                 Await EdgeComplete("信用返済売注文", 0, 0)
-                Await Sleep(m_option_sleep)
+                Sleep(m_option_sleep)
             End If
 
             ' ReturnCd 8 after loading the order page is treated as a rejected symbol. The page
@@ -550,13 +550,13 @@ OrderConfirm:
                 "e.dispatchEvent(evt);"
             )
             Await EdgeComplete("", 0, 0)
-            Await Sleep(m_option_sleep)
+            Sleep(m_option_sleep)
 
             '画面遷移待ち
             For i = 0 To 5
                 html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
                 If InStr(html, "取引パスワード」を入力し「注文発注」ボタンを押してください", CompareMethod.Text) <> 0 Then Exit For
-                Await Sleep(100)
+                Sleep(100)
             Next
 
             If InStr(html, "取引パスワード」を入力し「注文発注」ボタンを押してください", CompareMethod.Text) <> 0 Then
@@ -684,7 +684,7 @@ OrderConfirm:
                     "e.dispatchEvent(evt);"
                 )
                 Await EdgeComplete("", 0, 0)
-                Await Sleep(m_option_sleep)
+                Sleep(m_option_sleep)
 
                 html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
 
@@ -716,7 +716,7 @@ OrderConfirm:
                 result = 0
             Else
                 DebugPrint("ClassOkasanE::OrderExitT R:036", "Log.txt")
-                result = 1 : mess = "テスト成功" : Await Sleep(m_option_sleep)
+                result = 1 : mess = "テスト成功" : Sleep(m_option_sleep)
             End If
 
         Catch ex As Exception

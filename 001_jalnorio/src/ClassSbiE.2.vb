@@ -443,7 +443,7 @@ eend:
             mess = errmess
             Exit Function
         End If
-        If ReturnCd = 9 Then
+        If ReturnCd = 8 Then
             result = -2
             mess = "Timeout(注文確認画面表示)"
             Exit Function

@@ -168,8 +168,8 @@ Partial Public Class ClassSmbcE
 
     ''' <summary>
     ''' Signs in on the site's login page (branch code, account number, password) and reports
-    ''' through ReturnCd and mess: 1 success or already signed in, 9 a timeout, 8 any other
-    ''' failure (mess tells which); the workers stop on 8 and 9. FinishSWL is set on every exit.
+    ''' through ReturnCd and mess: 1 success or already signed in, 8 a page not shown in time or
+    ''' any other failure (mess tells which); the workers stop on 8. FinishSWL is set on every exit.
     ''' </summary>
     Public Async Function LoginT() As Task
 
@@ -202,7 +202,7 @@ Partial Public Class ClassSmbcE
             DebugPrint("ClassSmbcE::LoginT R:001", "Log.txt")
             view2.CoreWebView2.Navigate("https://trade.smbcnikko.co.jp/Login/0/login/ipan_web/hyoji/")
             Await EdgeComplete(確認文, 0, 0)
-            If ReturnCd = 9 Then
+            If ReturnCd = 8 Then
                 mess = "失敗(Login画面表示タイムアウト)"
                 DebugMsgBox("ログイン画面表示でタイムアウトが発生しました。", vbCritical + CType(&H40000, MsgBoxStyle), "")
                 GoTo LastTag
@@ -220,7 +220,7 @@ Partial Public Class ClassSmbcE
             Await view2.ExecuteScriptAsync("document.getElementsByName('passwd')[0].value='" & EscapeJavaScriptString(m_pass) & "';")
             Await view2.ExecuteScriptAsync("e=document.querySelector('input[alt=""ログイン""]');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
             Await EdgeComplete(確認文, 0, 0)
-            If ReturnCd = 9 Then
+            If ReturnCd = 8 Then
                 mess = "失敗(Loginタイムアウト)"
                 DebugMsgBox("ログイン処理でタイムアウトが発生しました。", vbCritical + CType(&H40000, MsgBoxStyle), "")
                 GoTo LastTag

@@ -858,7 +858,7 @@ loop20:
                     If errmess <> """""" And errmess <> "null" Then
                         Error_Check1(errmess, result, mess)
                         If result <> 1 Then
-                            GoTo Encl
+                            Exit Function
                         End If
                     End If
 
@@ -878,7 +878,7 @@ loop20:
                         If errmess <> """""" And errmess <> "null" Then
                             Error_Check2(errmess, result, mess)
                             If result <> 1 Then
-                                GoTo Encl
+                                Exit Function
                             End If
                         End If
 

@@ -27,7 +27,7 @@ Partial Public Class ClassTachibanaE
     Private Const 確認文 As String = "Copyright(C)"
 
     ''' <summary>
-    ''' The ReturnCd values EdgeComplete and LoginT leave on a failure: 8 an error, 9 a timeout.
+    ''' The ReturnCd values LoginT leaves on a failure, as the workers read them: 8 an error, 9 a timeout.
     ''' </summary>
     Private Enum ResultCode
         ERROR_LOGIN = 8

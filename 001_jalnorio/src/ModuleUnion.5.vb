@@ -84,7 +84,9 @@ Partial Module ModuleUnion
         Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
         If src <> view2.CoreWebView2.Source Then
-            Await Sleep(WaitTimeout)
+            Await Task.Run(Sub()
+                               Sleep(WaitTimeout)
+                           End Sub)
         End If
         Thread.Sleep(500)
         WTS = timeGetTime
@@ -96,7 +98,7 @@ RETURN_TOP:
             ReturnCd = 1
         Else
             If timeGetTime - WTS > Timeout2 Then
-                ReturnCd = 9   '2023-07-17
+                ReturnCd = 8   '2023-07-17
                 Exit Function
             End If
             GoTo RETURN_TOP
@@ -120,7 +122,9 @@ RETURN_TOP:
         Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
         If src <> view2.CoreWebView2.Source Then
-            Await Sleep(WaitTimeout)
+            Await Task.Run(Sub()
+                               Sleep(WaitTimeout)
+                           End Sub)
         End If
         Thread.Sleep(500)
         WTS = timeGetTime
@@ -134,10 +138,10 @@ RETURN_TOP:
             ReturnCd = 1
         Else
             tm = timeGetTime - WTS
-            ' ReturnCd 9 means timed out and 1 means found. Time is counted after the 500 ms
+            ' ReturnCd 8 means timed out and 1 means found. Time is counted after the 500 ms
             ' pause.
             If timeGetTime - WTS > Timeout2 Then
-                ReturnCd = 9
+                ReturnCd = 8
                 Exit Function
             End If
             GoTo RETURN_TOP

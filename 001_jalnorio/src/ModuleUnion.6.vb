@@ -183,13 +183,13 @@ Partial Module ModuleUnion
         Do While True
             body = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
             ' keyword1 is checked first, so it wins when both keywords are present. Codes are 1
-            ' for keyword1, 2 for keyword2 and 9 for timeout (ms).
+            ' for keyword1, 2 for keyword2 and 8 for timeout (ms).
             If CompareHTML(body, keyword1) Then
                 ReturnCd = 1
             ElseIf (keyword2 <> "") And CompareHTML(body, keyword2) Then
                 ReturnCd = 2
             ElseIf (timeGetTime() - Start2) > Timeout Then
-                ReturnCd = 9
+                ReturnCd = 8
             Else
                 Continue Do
             End If

@@ -10,6 +10,7 @@ Partial Public Class ClassRakutenE
     ''' Closes a cash or margin position through the embedded browser. On return, result is 1 for
     ''' success or test success, 0 for order-condition failures, -1 for rejected input or page
     ''' errors, and -2 for login, PIN, confirmation or exception failures; mess carries the text.
+    ''' Paths that jump to SubExit2 skip setting FinishSW.
     ''' </summary>
     Public Async Function OrderExitT(ByVal aCode As Object, ByVal aMarket As Object, ByVal aNum As Object, ByVal a執行 As Object, ByVal aValue As Object, ByVal a取引区分 As Object, ByVal a逆指値発動後指値 As Object, ByVal a逆指通常逆指値 As Object, ByVal a逆指通常逆指方向 As Object, ByVal a注文期限 As Object, ByVal a口座 As Object, ByVal aSOR As Object) As Task
 
@@ -876,7 +877,7 @@ skip1:
                 DebugPrint("ClassRakutenE::OrderExitT R:017-1", "Log.txt")
                 result = 1
                 mess = "テスト成功"
-                GoTo SubExit
+                GoTo SubExit2
             End If
             ' This click is the actual order submission.
             Await view2.ExecuteScriptAsync("e=document.querySelector('input#sbm');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
@@ -910,7 +911,7 @@ skip1:
                     DebugPrint("ClassRakutenE::OrderExitT R:018", "Log.txt")
                     result = 1
                     mess = "成功"
-                    GoTo SubExit
+                    GoTo SubExit2
                 End If
 
                 Await Check_ErrorDisplay()
@@ -927,7 +928,7 @@ skip1:
                     DebugPrint("ClassRakutenE::OrderExitT R:018-2", "Log.txt")
                     result = 0
                     mess = "失敗(0005) ※注文が成功している可能性もあります"
-                    GoTo SubExit
+                    GoTo SubExit2
                 End If
             End While
 
@@ -942,8 +943,8 @@ skip1:
             GoTo SubExit2
         End Try
 
-' Every path lands here and sets FinishSW; only the Catch, which sets it itself, jumps straight to
-' SubExit2.
+' Failure paths land here and set FinishSW; the paths that set it themselves, or not at all, jump
+' straight to SubExit2.
 SubExit:
         DebugPrint("ClassRakutenE::OrderExitT R:099", "Log.txt")
         FinishSW = 1

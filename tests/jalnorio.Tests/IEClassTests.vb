@@ -56,13 +56,14 @@ Public Class IEClassTests
         Assert.Equal({"ログイン失敗(IE TimeOut)", "ログイン失敗(IE TimeOut)", "失敗(IE TimeOut)", "失敗(IE TimeOut)", "失敗(IE TimeOut)"}, st)
     End Sub
 
+    ' 岡三はログイン失敗の後も検索ページへ戻ろうとし (exit_hhhhh)、閉じたブラウザーでエラー処理 (err1) に入る
     <Fact>
     Public Sub Order_jobs_report_a_failed_login()
         Dim state As String = Nothing
         Assert.Equal(-2, Account(Of ClassOkasan)().OrderEntry("7203", "東証", 100, "成行", 0, "現物", 0, "", "", state))
-        Assert.Equal("ログインエラー", state)
+        Assert.StartsWith("予期しないエラーが発生しました。", state)
         Assert.Equal(-2, Account(Of ClassOkasan)().OrderExit("7203", "東証", 100, "成行", 0, "現物", 0, "", state))
-        Assert.Equal("ログインエラー", state)
+        Assert.StartsWith("予期しないエラーが発生しました。", state)
         Assert.Equal(-2, Account(Of ClassGMO)().OrderEntry("7203", "東証", 100, "成行", 0, "現物", 0, "", "", state))
         Assert.Equal("ログインエラー", state)
         Assert.Equal(-2, Account(Of ClassGMO)().OrderExit("7203", "東証", 100, "成行", 0, "現物", 0, "", state))

@@ -86,7 +86,7 @@ namespace ObtaTra
             // before-hit price of 0 cannot be sent.
             if (beforeHitPrice_w != 0)
             {
-                postbody += ",\"doubleLimitOrder \":{";
+                postbody += ",\"doubleLimitOrder\":{";
                 postbody += "\"beforeHitPrice\":" + beforeHitPrice_w.ToString() + " ";
                 postbody += ",\"triggerSec\":" + triggerSec_w.ToString() + " ";
                 postbody += ",\"triggerPrice\":" + triggerPrice_w.ToString() + " ";
@@ -130,7 +130,7 @@ namespace ObtaTra
 
             if (beforeHitPrice_w != 0)
             {
-                work_post_body += ",\"doubleLimitOrder \":{";
+                work_post_body += ",\"doubleLimitOrder\":{";
                 work_post_body += "\"beforeHitPrice\":" + beforeHitPrice_w.ToString() + " ";
                 work_post_body += ",\"triggerSec\":" + triggerSec_w.ToString() + " ";
                 work_post_body += ",\"triggerPrice\":" + triggerPrice_w.ToString() + " ";
@@ -296,7 +296,7 @@ namespace ObtaTra
 
             if (beforeHitPrice_w != 0)
             {
-                postbody += ",\"doubleLimitOrder \":{";
+                postbody += ",\"doubleLimitOrder\":{";
                 postbody += "\"beforeHitPrice\":" + beforeHitPrice_w.ToString() + " ";
                 postbody += ",\"triggerSec\":" + triggerSec_w.ToString() + " ";
                 postbody += ",\"triggerPrice\":" + triggerPrice_w.ToString() + " ";
@@ -367,7 +367,7 @@ namespace ObtaTra
 
             if (beforeHitPrice_w != 0)
             {
-                work_post_body += ",\"doubleLimitOrder \":{";
+                work_post_body += ",\"doubleLimitOrder\":{";
                 work_post_body += "\"beforeHitPrice\":" + beforeHitPrice_w.ToString() + " ";
                 work_post_body += ",\"triggerSec\":" + triggerSec_w.ToString() + " ";
                 work_post_body += ",\"triggerPrice\":" + triggerPrice_w.ToString() + " ";
@@ -601,7 +601,7 @@ namespace ObtaTra
             // beforeHitPrice_w is nonzero.
             if (beforeHitPrice_w != 0)
             {
-                postbody += ",\"doubleLimitOrder \":{";
+                postbody += ",\"doubleLimitOrder\":{";
                 postbody += "\"beforeHitPrice\":" + beforeHitPrice_w.ToString() + " ";
                 postbody += ",\"triggerPrice\":" + triggerPrice_w.ToString() + " ";
                 postbody += ",\"underOver\":" + underOver_w.ToString() + " ";

@@ -154,15 +154,15 @@ namespace kabucomRecv
 		/// <returns></returns>
 		private async Task InitializeDatabase()
         {
+            // The semaphore is static, so all database work from every instance in the process
+            // runs one operation at a time.
+            if (!await _semaphore.WaitAsync(TimeSpan.FromSeconds(SEMAPHORE_TIMEOUT_SECONDS)))
+            {
+                throw new TimeoutException("データベース初期化のためのロック取得がタイムアウトしました");
+            }
+
             try
             {
-                // The semaphore is static, so all database work from every instance in the process
-                // runs one operation at a time.
-                if (!await _semaphore.WaitAsync(TimeSpan.FromSeconds(SEMAPHORE_TIMEOUT_SECONDS)))
-                {
-                    throw new TimeoutException("データベース初期化のためのロック取得がタイムアウトしました");
-                }
-
                 using var connection = new SqliteConnection(_connectionString);
                 await connection.OpenAsync();
 
@@ -280,13 +280,13 @@ namespace kabucomRecv
                 return;
             }
 
+            if (!await _semaphore.WaitAsync(TimeSpan.FromSeconds(SEMAPHORE_TIMEOUT_SECONDS)))
+            {
+                throw new TimeoutException("データリセットのためのロック取得がタイムアウトしました");
+            }
+
             try
             {
-                if (!await _semaphore.WaitAsync(TimeSpan.FromSeconds(SEMAPHORE_TIMEOUT_SECONDS)))
-                {
-                    throw new TimeoutException("データリセットのためのロック取得がタイムアウトしました");
-                }
-
                 using var connection = new SqliteConnection(_connectionString);
                 await connection.OpenAsync();
 
@@ -461,13 +461,13 @@ namespace kabucomRecv
                 return;
             }
 
+            if (!await _semaphore.WaitAsync(TimeSpan.FromSeconds(SEMAPHORE_TIMEOUT_SECONDS)))
+            {
+                throw new TimeoutException("指定銘柄のデータリセットのためのロック取得がタイムアウトしました");
+            }
+
             try
             {
-                if (!await _semaphore.WaitAsync(TimeSpan.FromSeconds(SEMAPHORE_TIMEOUT_SECONDS)))
-                {
-                    throw new TimeoutException("指定銘柄のデータリセットのためのロック取得がタイムアウトしました");
-                }
-
                 using var connection = new SqliteConnection(_connectionString);
                 await connection.OpenAsync();
 
@@ -885,12 +885,15 @@ namespace kabucomRecv
                     var dataToUpdate = new List<MarketData>();
                     var keysToRemove = new List<string>();
 
-                    // The loop takes a snapshot of the entries present now. Updates merged after
-                    // this point into the same instances may or may not be in this save.
+                    // The loop takes each entry present now out of the cache. Updates arriving
+                    // after this point start a new entry that a later cycle saves.
                     foreach (var kvp in _dataCache)
                     {
-                        dataToUpdate.Add(kvp.Value);
-                        keysToRemove.Add(kvp.Key);
+                        if (_dataCache.TryRemove(kvp.Key, out var taken))
+                        {
+                            dataToUpdate.Add(taken);
+                            keysToRemove.Add(kvp.Key);
+                        }
                     }
 
                     // When the cache is empty, no connection is opened and nothing is logged.
@@ -904,22 +907,30 @@ namespace kabucomRecv
                         List<string> summary = groupedData.Select(g => $"{g.Key}: {g.Value.Count}件").ToList();
 
                         // データベースに保存
-                        await SaveBatchAsync(dataToUpdate);
+                        try
+                        {
+                            await SaveBatchAsync(dataToUpdate);
+                        }
+                        catch
+                        {
+                            // If the save throws, every taken entry goes back into the cache with
+                            // any newer values merged over it, so the next cycle saves it again.
+                            for (int i = 0; i < keysToRemove.Count; i++)
+                            {
+                                _ = _dataCache.TryRemove(keysToRemove[i], out var newer);
+                                UpdateMarketData(dataToUpdate[i]);
+                                if (newer != null)
+                                {
+                                    UpdateMarketData(newer);
+                                }
+                            }
+                            throw;
+                        }
                         // The running total counts entries saved per cycle, not individual
                         // updates. One instrument updated many times within an interval counts
                         // once.
                         _totalProcessedCount += dataToUpdate.Count;
                         Logger.Info($"バッチ処理完了: {dataToUpdate.Count}件保存 ({string.Join(", ", summary)}), 累計{_totalProcessedCount}件");
-
-                        // キャッシュから削除
-                        foreach (var key in keysToRemove)
-                        {
-                            // Keys are removed only after SaveBatchAsync returns. If the save
-                            // throws, control jumps to the catch below and every entry stays in
-                            // the cache, so the next cycle saves it again together with any newer
-                            // merged values.
-                            _ = _dataCache.TryRemove(key, out _);
-                        }
                     }
                 }
                 catch (OperationCanceledException)
@@ -983,15 +994,15 @@ namespace kabucomRecv
         /// <returns></returns>
         private async Task SaveBatchAsync(List<MarketData> batch)
         {
+            // This shares the same process-wide semaphore as initialization and the resets, so
+            // a save waits while a reset is running, for up to 30 seconds.
+            if (!await _semaphore.WaitAsync(TimeSpan.FromSeconds(30)))
+            {
+                throw new TimeoutException("データ保存のためのロック取得がタイムアウトしました");
+            }
+
             try
             {
-                // This shares the same process-wide semaphore as initialization and the resets, so
-                // a save waits while a reset is running, for up to 30 seconds.
-                if (!await _semaphore.WaitAsync(TimeSpan.FromSeconds(30)))
-                {
-                    throw new TimeoutException("データ保存のためのロック取得がタイムアウトしました");
-                }
-
                 // 銘柄タイプごとに件数集計して、情報ログだけに出力する
                 var groupedData = batch
                     .GroupBy(d => GetDataTypeName(d.Symbol))
@@ -1126,10 +1137,10 @@ namespace kabucomRecv
                             // NULLチェックを追加
                             if (string.IsNullOrEmpty(data.Symbol) || string.IsNullOrEmpty(data.Exchange))
                             {
-                                // Throwing here aborts the whole batch. The outer catch rolls the
-                                // transaction back, so no row in this batch is saved, not even
-                                // rows already executed.
-                                throw new InvalidOperationException("Symbol または Exchange が null または空です。");
+                                // An entry without a key cannot be stored, so it is logged and
+                                // skipped while the rest of the batch is still saved.
+                                Logger.Error("Symbol または Exchange が null または空です。", null);
+                                continue;
                             }
 
                             command.Parameters.AddWithValue("@Symbol", data.Symbol);
@@ -1318,7 +1329,7 @@ namespace kabucomRecv
                 {
                     Logger.Error($"データベース更新エラー: {ex.Message}", null);
                     // The transaction is rolled back on any row failure or commit failure. The
-                    // exception is rethrown so ProcessCacheAsync skips its cache removal.
+                    // exception is rethrown so ProcessCacheAsync puts the batch back into the cache.
                     await transaction.RollbackAsync();
                     throw;
                 }

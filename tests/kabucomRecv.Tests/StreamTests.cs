@@ -40,6 +40,17 @@ public class StreamTests
     }
 
     [Fact]
+    public void TheDefaultWildcardStreamsEverySymbol()
+    {
+        var client = Client(ElementSymbolTypeEnum.Stock);
+        client.StartStreamingAsync(StandIn.Token);
+        _standIn.Server.Store.AddQuote(new Quote("Stock", "9432", "T", "Price", "150"));
+
+        Assert.True(StandIn.WaitFor(() => StandIn.Read(_db, "9432", "Tosho", "Price") != null, 10));
+        Assert.Equal(150m, StandIn.Read(_db, "9432", "Tosho", "Price"));
+    }
+
+    [Fact]
     public void FuturesAndIndexesAreStoredUnderTheirIds()
     {
         MarketPriceStreamClient.InitializeFutureSymbols([new FutureSymbol { Symbol = "NK225F2603", SecurityType = "901" }]);

@@ -1059,10 +1059,10 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
             var p = raw.Trim();
             // Only the first four characters are used as the symbol code. Anything longer is
             // ignored unless it contains "@".
-            if (p.Length < 4)
+            if (p.Length < 4 && p != "*")
                 throw new ArgumentException($"Invalid symbol format: '{p}'");
 
-            var s        = p.Substring(0,4);
+            var s        = p.Substring(0, Math.Min(4, p.Length));
             var exchange = defaultExchange;
             ElementIdEnum? requestedElement = null;
 
@@ -1624,6 +1624,7 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
             // Expiry is assumed to be 14400 seconds (4 hours) from the start of streaming, not
             // read from the token. CheckTokenExpiration compares against this value.
             _tokenExpirationTime = DateTime.Now.AddSeconds(14400);  // 認証トークンの有効期限は4時間
+            _tokenRefreshTimer?.Change(_tokenExpirationTime.AddMinutes(-TOKEN_REFRESH_BUFFER_MINUTES) - DateTime.Now, TimeSpan.FromMinutes(TOKEN_REFRESH_BUFFER_MINUTES));
             _currentSymbols = symbols;
             _cancellationTokenSource = new CancellationTokenSource();
             _lastMessageTime = DateTime.Now;

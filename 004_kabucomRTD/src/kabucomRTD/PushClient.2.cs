@@ -695,12 +695,15 @@ namespace kabucomRTD
                         m_recvstatus_index = eRecvStatus.EscapeRecv;
                         log.Info("", "StartIndexInfoStreaming");
                     }
+                    // 再接続前に待機
+                    await Task.Delay(1000, cancelToken).ContinueWith(t => { });
                 }
                 catch (Exception ex)
                 {
-                    // Failures while setting up the call are logged and retried at once, with no
-                    // delay between attempts.
+                    // Failures while setting up the call are logged and retried after a short
+                    // delay.
                     log.Fatal(ex.ToString(), "StartIndexInfoStreaming");
+                    await Task.Delay(1000, cancelToken).ContinueWith(t => { });
                     continue;
                 }
             }

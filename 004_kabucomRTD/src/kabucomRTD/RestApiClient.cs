@@ -981,7 +981,7 @@ namespace kabucomRTD
 
             if (beforeHitPrice_w != 0)
             {
-                body = body + ",\"doubleLimitOrder \":{";
+                body = body + ",\"doubleLimitOrder\":{";
                 body = body + "\"beforeHitPrice\":" + beforeHitPrice_w.ToString() + " ";
                 body = body + ",\"triggerSec\":" + triggerSec_w.ToString() + " ";
                 body = body + ",\"triggerPrice\":" + triggerPrice_w.ToString() + " ";
@@ -1122,7 +1122,7 @@ namespace kabucomRTD
 
             if (beforeHitPrice_w != 0)
             {
-                body = body + ",\"doubleLimitOrder \":{";
+                body = body + ",\"doubleLimitOrder\":{";
                 body = body + "\"beforeHitPrice\":" + beforeHitPrice_w.ToString() + " ";
                 body = body + ",\"triggerSec\":" + triggerSec_w.ToString() + " ";
                 body = body + ",\"triggerPrice\":" + triggerPrice_w.ToString() + " ";
@@ -1631,7 +1631,7 @@ namespace kabucomRTD
 
             if (beforeHitPrice_w != 0)
             {
-                body = body + ",\"doubleLimitOrder \":{";
+                body = body + ",\"doubleLimitOrder\":{";
                 body = body + "\"beforeHitPrice\":" + beforeHitPrice_w.ToString() + " ";
                 body = body + ",\"triggerSec\":" + triggerSec_w.ToString() + " ";
                 body = body + ",\"triggerPrice\":" + triggerPrice_w.ToString() + " ";

@@ -382,15 +382,17 @@ namespace kabucomRTD {
 
                     {
                         // The pass ends only when the response stream finishes or throws. After
-                        // that the loop reconnects at once with a rebuilt request.
+                        // that the loop waits a moment and reconnects with a rebuilt request.
                         await receiveStockInfoData(stockstreamingCall.ResponseStream, cancelToken);
                     }
 
                 } catch (Exception e) {
                     // Errors from building the request, the call or the receive are logged, and
-                    // the loop retries immediately with no delay.
+                    // the loop retries after a short delay.
                     log.Fatal("StartStockInfoStreamingで例外発生(" + e.ToString() + ")");
                 }
+                // 再接続前に待機
+                await Task.Delay(1000, cancelToken).ContinueWith(t => { });
             }
 
             // Clearing the flag lets a later call to StartStockInfoStreaming start a new loop.

@@ -51,6 +51,17 @@ public class StreamTests
     }
 
     [Fact]
+    public void AQuoteWithoutASymbolIsSkippedAndTheRestAreSaved()
+    {
+        var client = Client(ElementSymbolTypeEnum.Stock);
+        client.StartStreamingAsync(StandIn.Token);
+        _standIn.Server.Store.AddQuote(new Quote("Stock", "", "T", "Price", "1"));
+        _standIn.Server.Store.AddQuote(new Quote("Stock", "9433", "T", "Price", "4000"));
+
+        Assert.True(StandIn.WaitFor(() => StandIn.Read(_db, "9433", "Tosho", "Price") != null, 15));
+    }
+
+    [Fact]
     public void FuturesAndIndexesAreStoredUnderTheirIds()
     {
         MarketPriceStreamClient.InitializeFutureSymbols([new FutureSymbol { Symbol = "NK225F2603", SecurityType = "901" }]);

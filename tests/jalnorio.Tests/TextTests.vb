@@ -1,4 +1,4 @@
-' 文字列の切り出しと表の読み取り (ModuleUnion.3.vb, ModuleUnion.4.vb)
+' 文字列の切り出しと表の読み取り (ModuleUnion.TextAndMatching.vb, ModuleUnion.TablesAndDownloads.vb)
 Public Class TextTests
 
     <Fact>

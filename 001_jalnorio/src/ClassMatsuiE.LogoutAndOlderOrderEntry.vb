@@ -72,7 +72,7 @@ LogoutEnd:
 
 
 
-    ' OrderEntryT is built from ClassMatsuiE.3.vb, the complete copy; this older one stays out.
+    ' OrderEntryT is built from ClassMatsuiE.OrderEntry.vb, the complete copy; this older one stays out.
 #If False Then
     Public Async Function OrderEntryT(aCode, aMarket, aNum,
                                                  a執行, aValue, a取引区分, a逆指値発動後指値, a子1執行,

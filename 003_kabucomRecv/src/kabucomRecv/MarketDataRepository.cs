@@ -996,7 +996,7 @@ namespace kabucomRecv
         {
             // This shares the same process-wide semaphore as initialization and the resets, so
             // a save waits while a reset is running, for up to 30 seconds.
-            if (!await _semaphore.WaitAsync(TimeSpan.FromSeconds(30)))
+            if (!await _semaphore.WaitAsync(TimeSpan.FromSeconds(SEMAPHORE_TIMEOUT_SECONDS)))
             {
                 throw new TimeoutException("データ保存のためのロック取得がタイムアウトしました");
             }

@@ -223,7 +223,6 @@
             {
                 Dispose(true);
                 GC.SuppressFinalize(this);
-                Terminate();
             }
 
             protected virtual void Dispose(bool disposing)
@@ -237,8 +236,6 @@
                     }
                     _disposed = true;
                 }
-                // 明示的にTerminateを呼ぶことで確実にクリーンアップを実行
-                Terminate();
             }
         }
     }

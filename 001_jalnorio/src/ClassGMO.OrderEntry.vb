@@ -56,7 +56,8 @@ Partial Public Class ClassGMO
                 End If
 
                 i = -2
-                GoTo ENDROUTE
+                OrderEntry = i
+                Exit Function
             End If
 
         End If
@@ -76,6 +77,7 @@ Partial Public Class ClassGMO
 
         ' Login is called on every order, including right after the fresh login above.
         If Not Login() Then
+            i = -2
             out状態 = "失敗(ログイン失敗)"
             DebugPrint("rderEntry   R:D0031", "Log.txt")
             GoTo ENDROUTE
@@ -125,6 +127,7 @@ Partial Public Class ClassGMO
 
         If InStr(bodyContent, "メンテナンス時間中のため", CompareMethod.Text) Then
             i = -2
+            out状態 = "失敗(メンテナンス時間中)"
             Excelを手前に設定()
             DebugMsgBox("メンテナンス時間中です。", MsgBoxStyle.OkOnly Or MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground, "")
             GoTo ENDROUTE
@@ -431,7 +434,8 @@ POST下限逆指値上限調整:
 
         If ipos <> 0 And m_option_規制措置 Then
 
-            ipos = InStr(objDoc.body.innerHTML, "この銘柄の規制措置一覧</div>", CompareMethod.Text)
+            Dim iposDiv As Integer = InStr(objDoc.body.innerHTML, "この銘柄の規制措置一覧</div>", CompareMethod.Text)
+            If iposDiv <> 0 Then ipos = iposDiv
 
             iend = InStr(ipos, objDoc.body.innerHTML, "</ul>", CompareMethod.Text)
 

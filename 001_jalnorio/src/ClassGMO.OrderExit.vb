@@ -68,7 +68,8 @@ Partial Public Class ClassGMO
                     Out状態 = "失敗(IE TimeOut)"
                 End If
                 R = -2
-                GoTo EndRoutine
+                OrderExit = R
+                Exit Function
             End If
         End If
 
@@ -125,9 +126,9 @@ Partial Public Class ClassGMO
         Dim top_info As String
         top_info = LCase(objhtmldoc.body.innerHTML)
 
-        ' Out状態 is left as 処理中 on this path, while R is -2.
         If InStr(top_info, "メンテナンス時間中のため", CompareMethod.Text) Then
             R = -2
+            Out状態 = "失敗(メンテナンス時間中)"
             Call Excelを手前に設定()
             Call DebugMsgBox("メンテナンス時間中です。", vbCritical Or CType(&H40000, MsgBoxStyle))
             GoTo EndRoutine
@@ -149,6 +150,7 @@ Partial Public Class ClassGMO
                 Exit Function
             End If
             Threading.Thread.Sleep(m_option_sleep)
+            objhtmldoc = ObjIE_GMO.Document
             '銘柄コード入力
             objhtmlelement = objhtmldoc.getElementById("securityCode")
             objhtmlelement.value = aCode
@@ -165,6 +167,7 @@ Partial Public Class ClassGMO
                 Exit Function
             End If
             Threading.Thread.Sleep(m_option_sleep)
+            objhtmldoc = ObjIE_GMO.Document
 
             Dim flag As Integer
             flag = 0
@@ -193,6 +196,7 @@ Partial Public Class ClassGMO
                 R = -1
                 GoTo EndRoutine
             End If
+            objhtmldoc = ObjIE_GMO.Document
         Else
             '銘柄コード入力
             objhtmlelement = objhtmldoc.getElementById("searchKey")

@@ -103,6 +103,7 @@ Partial Public Class ClassGMO
             Dim str_start_check As String
 
 
+            objDoc = ObjIE_GMO.Document
             Data = objDoc.body.innerHTML
             ' Positions found in this lowercased copy are used to cut text from Data. This relies
             ' on LCase leaving every character at the same index.
@@ -139,6 +140,7 @@ Partial Public Class ClassGMO
             System.Threading.Thread.Sleep(m_option_sleep)
 
 
+            objDoc = ObjIE_GMO.Document
             Data = objDoc.body.innerHTML
             check = LCase(Data)
 
@@ -162,9 +164,10 @@ Partial Public Class ClassGMO
                     ' setting obj_input2.value fails and the call ends through L1.
                     If Not IsNothing(objDoc.getElementById("displayNumber")) Then Exit For
 
-                    ' This timeout returns without setting OUT状態, unlike the navigation timeouts.
+                    ' This timeout sets OUT状態 the same way as the navigation timeouts.
                     If IE_CompleteM(ObjIE_GMO) = 1 Then
                         GetPositionList = ""
+                        OUT状態 = "失敗(IE TimeOut)"
                         Exit Function
                     End If
                     System.Threading.Thread.Sleep(m_option_sleep)
@@ -186,6 +189,7 @@ Partial Public Class ClassGMO
 
                     If IE_CompleteM(ObjIE_GMO) = 1 Then
                         GetPositionList = ""
+                        OUT状態 = "失敗(IE TimeOut)"
                         Exit Function
                     End If
                     System.Threading.Thread.Sleep(m_option_sleep)
@@ -201,15 +205,18 @@ Partial Public Class ClassGMO
             End If
             If IE_CompleteM(ObjIE_GMO) = 1 Then
                 GetPositionList = ""
+                OUT状態 = "失敗(IE TimeOut)"
                 Exit Function
             End If
             System.Threading.Thread.Sleep(m_option_sleep)
 
             DebugPrint("GetPositionList   R:D006 i_check =" & i_seido0)
 
+            objDoc = ObjIE_GMO.Document
             Data = objDoc.body.innerHTML
             check = LCase(Data)
 
+            offset = 1
             Do
                 offset = InStr(offset, check, LCase("brand"))
                 If offset = 0 Then Exit Do
@@ -270,8 +277,10 @@ Partial Public Class ClassGMO
                 Do
                     Dim check_baibai As String
                     Dim check_seido As String
+                    Dim check_sijou As String
                     check_baibai = ""
                     check_seido = ""
+                    check_sijou = ""
                     total_Volume = 0
                     Do
                         ' Keeps the start of the row so it can be read again when it opens a new
@@ -398,10 +407,12 @@ Partial Public Class ClassGMO
                         ' already been read from the new row.
                         If check_seido <> "" And check_seido <> seido Then
                             seido = check_seido
+                            sijou = check_sijou
                             offset = o_s
                             Exit Do
                         End If
                         check_seido = seido
+                        check_sijou = sijou
 
                         Dim offset_s3 As Integer
 

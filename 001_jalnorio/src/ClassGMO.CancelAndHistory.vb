@@ -80,6 +80,7 @@ Partial Public Class ClassGMO
         Threading.Thread.Sleep(m_option_sleep)
 
         Dim strHTML As String
+        ObjDoc = ObjIE_GMO.Document
         strHTML = ObjDoc.body.innerHTML
         Dim sTmp As String
         sTmp = LCase(strHTML)
@@ -139,6 +140,7 @@ Partial Public Class ClassGMO
 
         DebugPrint("OrderAllCancel   R:D004-2", "Log.txt")
 
+        ObjDoc = ObjIE_GMO.Document
         strHTML = ObjDoc.body.innerHTML
         sTmp = LCase(strHTML)
 
@@ -220,6 +222,7 @@ Partial Public Class ClassGMO
             ' Polls up to five times for the PIN field. If it never appears, the assignment below
             ' fails on Nothing and goes to Err.
             For i = 1 To 5
+                ObjDoc = ObjIE_GMO.Document
                 If Not (IsNothing(ObjDoc.getElementById("pinCode"))) Then Exit For
                 Threading.Thread.Sleep(m_option_sleep)
             Next
@@ -239,6 +242,7 @@ Partial Public Class ClassGMO
                 Exit Function
             End If
             Threading.Thread.Sleep(m_option_sleep)
+            ObjDoc = ObjIE_GMO.Document
 
             Dim pos_pin As Integer
             ' Stops at the first wrong-PIN reply so the PIN is not sent again for each remaining
@@ -337,6 +341,7 @@ Err:
         ' GetTempFileName creates an empty .tmp file. The CSV is written to a new path with .tmp
         ' replaced by .csv, and the function then returns that path instead of the content.
         aTempFileName = System.IO.Path.GetTempFileName()
+        System.IO.File.Delete(aTempFileName)
         aTempFileName = aTempFileName.Replace(".tmp", ".csv")
         ' StreamWriter with no encoding argument writes UTF-8 without a byte-order mark.
         sw = New System.IO.StreamWriter(aTempFileName)
@@ -401,6 +406,7 @@ Err2:
 
         Dim Input11 As MSHTML.HTMLInputElement
         DebugPrint("GetRirekiList   R:D005", "Log.txt")
+        ObjDoc = ObjIE_GMO.Document
         ' all.item finds the element by its name or its id.
         Input11 = ObjDoc.all.item("displaySpanFrom")
         DebugPrint("GetRirekiList   R:D006", "Log.txt")

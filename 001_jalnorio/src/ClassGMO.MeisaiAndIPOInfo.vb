@@ -49,6 +49,7 @@ Partial Public Class ClassGMO
         Dim nextpage As Integer = 0
 
         Do
+            wdoc = ObjIE_GMO.Document
 
             For Each wtable In wdoc.getElementsByTagName("table")
                 If Left(wtable.innerText, 2) = "銘柄" Then
@@ -149,6 +150,7 @@ Partial Public Class ClassGMO
 
                             If IE_CompleteM(ObjIE_tmp, "", 10, 10) = 1 Then
                                 OUT状態 = "失敗(IE TimeOut)"
+                                ObjIE_tmp.Quit()
                                 Exit Sub
                             End If
                             System.Threading.Thread.Sleep(m_option_sleep)
@@ -259,6 +261,7 @@ Partial Public Class ClassGMO
 
                         If IE_CompleteM(ObjIE_GMO, "", 10, 10) = 1 Then
                             OUT状態 = "失敗(IE TimeOut)"
+                            ObjIE_tmp.Quit()
                             Exit Sub
                         End If
                         System.Threading.Thread.Sleep(m_option_sleep)
@@ -280,6 +283,7 @@ Partial Public Class ClassGMO
 ERR_:
 
         PutErrorMessage(System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.FullName, System.Reflection.MethodBase.GetCurrentMethod.Name, last_message(), Err.Description, OUT状態)
+        If ObjIE_tmp IsNot Nothing Then ObjIE_tmp.Quit()
         On Error GoTo 0
 
     End Sub
@@ -347,6 +351,7 @@ ERR_:
         ' After each click, a fixed one-second wait follows the load check.
         IE_Complete(ObjIE_GMO, 0, 0)
         System.Threading.Thread.Sleep(1000)
+        w00 = ObjIE_GMO.Document
 
         DebugPrint("GetIPOPOInfo R:002", "Log.txt")
 
@@ -358,6 +363,7 @@ ERR_:
         Next
         IE_Complete(ObjIE_GMO, 0, 0)
         System.Threading.Thread.Sleep(1000)
+        w00 = ObjIE_GMO.Document
 
         DebugPrint("GetIPOPOInfo R:003", "Log.txt")
         Dim wcnt As Integer = 0
@@ -430,7 +436,9 @@ ERR_:
 
         ' GetTempFileName creates an empty .tmp file, and the .csv is a separate name beside it.
         ' StreamWriter writes UTF-8 without a byte order mark.
-        wname = System.IO.Path.GetTempFileName.Replace(".tmp", ".csv")
+        Dim wtmp As String = System.IO.Path.GetTempFileName
+        wname = wtmp.Replace(".tmp", ".csv")
+        System.IO.File.Delete(wtmp)
         Dim w6 As System.IO.StreamWriter
         w6 = New System.IO.StreamWriter(wname)
         w6.Write(GetIPOPOInfo)

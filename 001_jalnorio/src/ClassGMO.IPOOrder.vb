@@ -84,6 +84,7 @@ Partial Public Class ClassGMO
         Next
         IE_Complete(ObjIE_GMO, 0, 0)
         Thread.Sleep(1000)
+        myDoc = ObjIE_GMO.Document
 
         DebugPrint("OrderIPOPO R:004", "Log.txt")
 
@@ -96,6 +97,7 @@ Partial Public Class ClassGMO
         Next
         IE_Complete(ObjIE_GMO, 0, 0)
         Thread.Sleep(1000)
+        myDoc = ObjIE_GMO.Document
 
         DebugPrint("OrderIPOPO R:005", "Log.txt")
 
@@ -157,6 +159,7 @@ Partial Public Class ClassGMO
             End If
             Exit Function
         End If
+        myDoc = ObjIE_GMO.Document
 
         ''urlフレームからhrefを取り出します
         ''TBL ipo_table_confirmation mgt24
@@ -214,10 +217,12 @@ Partial Public Class ClassGMO
                         "ポップアップがブロックされている場合は" + vbCr +
                         "このサイトのポップアップブロックを外してから再試行してください。", 262144 + 16, "")
             aErr = "ポップアップブロック"
+            myIE.Quit()
+            myIE = Nothing
             Exit Function
         End If
 
-        On Error GoTo 0
+        On Error GoTo ERROR_HANDLER
         'printWin
         Dim strUrl As Object
         ' The popup is a frameset. Its first frame is opened in a separate InternetExplorer
@@ -295,6 +300,7 @@ Partial Public Class ClassGMO
         sEinp1.click()
         IE_Complete(ObjIE_GMO, 0, 0)
         Thread.Sleep(1000)
+        myDoc = ObjIE_GMO.Document
 
         DebugPrint("OrderIPOPO R:015", "Log.txt")
         ' The confirm step reports range errors in messageBlock. Stopping here keeps an
@@ -332,6 +338,9 @@ ERROR_HANDLER:
 
         On Error GoTo 0
         ObjIE_GMO = Nothing
+        If myIE IsNot Nothing Then
+            myIE.Quit()
+        End If
     End Function
 
 

@@ -72,6 +72,7 @@ Partial Public Class ClassGMO
 
         IE_Complete(ObjIE_GMO, 0, 0) '読み込み完了待ち
         System.Threading.Thread.Sleep(1000)
+        objDocument = CType(ObjIE_GMO.Document, MSHTML.HTMLDocument)
 
         DebugPrint("OrderAllCancelIPOPO R:002", "Log.txt")
 
@@ -85,13 +86,25 @@ Partial Public Class ClassGMO
 
         IE_Complete(ObjIE_GMO, 0, 0) '読み込み完了待ち
         System.Threading.Thread.Sleep(1000)
+        objDocument = CType(ObjIE_GMO.Document, MSHTML.HTMLDocument)
         DebugPrint("OrderAllCancelIPOPO R:003", "Log.txt")
 
         i = 0
+        Dim n取消件数 As Integer
+        n取消件数 = 0
+        For Each obj2 In objDocument.getElementsByTagName("input")
+            If obj2.className = "ipo_btn_confirm" Then
+                n取消件数 = n取消件数 + 1
+            End If
+        Next
         ' Each pass cancels at most one order, then goes back to the IPO list. The loop ends on
-        ' the first pass that finds no "ipo_btn_confirm" button, so i ends up holding the number
-        ' of orders cancelled.
+        ' the first pass that finds no "ipo_btn_confirm" button, or once as many attempts have
+        ' been made as buttons were listed at the start, so i holds the number of attempts.
         While True
+
+            If i >= n取消件数 Then
+                Exit While
+            End If
 
             Dim b取消有 As Integer
             b取消有 = 0
@@ -106,6 +119,7 @@ Partial Public Class ClassGMO
 
                     IE_Complete(ObjIE_GMO, 0, 0) '読み込み完了待ち
                     System.Threading.Thread.Sleep(1000)
+                    objDocument = CType(ObjIE_GMO.Document, MSHTML.HTMLDocument)
                     DebugPrint("OrderAllCancelIPOPO R:005", "Log.txt")
 
                     ' The cancel confirmation page takes the PIN from g_gmo_pincode, not from
@@ -118,6 +132,7 @@ Partial Public Class ClassGMO
 
                     IE_Complete(ObjIE_GMO, 0, 0) '読み込み完了待ち
                     System.Threading.Thread.Sleep(1000)
+                    objDocument = CType(ObjIE_GMO.Document, MSHTML.HTMLDocument)
                     DebugPrint("OrderAllCancelIPOPO R:005", "Log.txt")
 
                     For Each obj1 In objDocument.getElementsByTagName("a")
@@ -131,6 +146,7 @@ Partial Public Class ClassGMO
                     Next
                     IE_Complete(ObjIE_GMO, 0, 0) '読み込み完了待ち
                     System.Threading.Thread.Sleep(1000)
+                    objDocument = CType(ObjIE_GMO.Document, MSHTML.HTMLDocument)
                     DebugPrint("OrderAllCancelIPOPO R:003", "Log.txt")
                     ' Stops scanning the inputs after one cancellation, because the click has
                     ' moved the browser to other pages since this scan began.
@@ -199,11 +215,11 @@ Err:
 
         url = RESUTPHP_URL
         objHTTPHeaders = "Content-Type: application/x-www-form-urlencoded " & vbCrLf
-        ' Gives "company=gmo&url=" & m_Shinyou_Url & "&url2=" & m_Genbutsu_Url, sent as ASCII
-        ' bytes.
+        ' Gives "company=gmo&url=" & m_Shinyou_Url & "&url2=" & m_Genbutsu_Url, with both URLs
+        ' escaped, sent as ASCII bytes.
         sbi_url = "company=gmo&" & _
-                  "url=" & m_Shinyou_Url & "&" & _
-                  "url2=" & m_Genbutsu_Url
+                  "url=" & System.Uri.EscapeDataString("" & m_Shinyou_Url) & "&" & _
+                  "url2=" & System.Uri.EscapeDataString("" & m_Genbutsu_Url)
         postData = System.Text.Encoding.ASCII.GetBytes(sbi_url)
 
         'ページジャンプ
@@ -255,6 +271,7 @@ Err:
 
         IE_Complete(ObjIE_GMO, 0, 0) '読み込み完了待ち
         System.Threading.Thread.Sleep(1000)
+        objDocument = CType(ObjIE_GMO.Document, MSHTML.HTMLDocument)
 
         For Each obj1 In objDocument.getElementsByTagName("a")
             strCss = obj1.innerText

@@ -80,7 +80,7 @@ Partial Public Class ClassGMO
             On Error Resume Next
             ObjIE_GMO = CreateObject("InternetExplorer.application")
 
-            If IsDBNull(ObjIE_GMO) Then
+            If ObjIE_GMO Is Nothing Or IsDBNull(ObjIE_GMO) Then
 
                 Login = False
                 Excelを手前に設定()
@@ -236,6 +236,7 @@ Partial Public Class ClassGMO
             For i = 1 To 10
                 DebugPrint("Login   R:008", "Log.txt")
 
+                objHTMLDocument = ObjIE_GMO.Document
                 If Not IsNothing(objHTMLDocument.body) Then
                     Exit For
                 End If
@@ -309,6 +310,7 @@ L0:
         On Error GoTo 0
 
         DebugPrint("Login R:011", "Log.txt")
+        Login = False
 
         Excelを手前に設定()
         DebugMsgBox("GMOクリック証券へのログインに失敗しました｡", vbCritical Or &H40000, "")
@@ -337,6 +339,8 @@ L0:
 
             ObjIE_GMO.Navigate("https://sec-sso.click-sec.com/loginweb/sso-logout", 4)
             If IE_CompleteM(ObjIE_GMO, "", 10, 10) = 1 Then
+                ObjIE_GMO.Quit()
+                ObjIE_GMO = Nothing
                 Exit Sub
             End If
 

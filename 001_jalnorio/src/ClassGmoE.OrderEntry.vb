@@ -171,7 +171,8 @@ Partial Public Class ClassGmoE
             ' user, and answering No skips the order with -1.
             Dim w2 As Integer = InStr(html, "この銘柄の規制措置一覧</a>", CompareMethod.Text)
             If w2 <> 0 And m_option_規制措置 Then
-                w2 = InStr(html, "この銘柄の規制措置一覧</div>", CompareMethod.Text)
+                Dim w3 As Integer = InStr(html, "この銘柄の規制措置一覧</div>", CompareMethod.Text)
+                If w3 <> 0 Then w2 = w3
                 Dim w1 = InStr(w2, html, "</ul>", CompareMethod.Text)
                 If w1 <> 0 Then
                     'テキスト取得
@@ -487,6 +488,7 @@ Partial Public Class ClassGmoE
                         DebugPrint("ClassGmoE::OrderEntryT   R:D020)", "Log.txt")
 
                         DebugMsgBox("指値条件が呼値単位でありません。", MsgBoxStyle.Critical Or CType(262144, MsgBoxStyle), "")
+                        GoTo ExitOrder
 
                     End If
 
@@ -624,6 +626,7 @@ Partial Public Class ClassGmoE
 
                     ret = InStr(html, "立会時間中に執行区分「寄付」", CompareMethod.Text)
                     If ret <> 0 Then
+                        result = -1
                         mess = "失敗(立会時間中に執行区分「寄付」)"
                         DebugPrint("ClassGmoE::OrderEntryT   R:D033", "Log.txt")
                         GoTo ExitOrder
@@ -636,6 +639,7 @@ Partial Public Class ClassGmoE
                         result = -1
                         mess = "失敗(対当売買)"
                         DebugPrint("ClassGmoE::OrderEntryT   R:D035", "Log.txt")
+                        GoTo ExitOrder
 
                     End If
 

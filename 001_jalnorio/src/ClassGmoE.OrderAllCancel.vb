@@ -43,11 +43,11 @@ M000E:
             Else
                 DebugPrint($"ClassGmoE::OrderAllCancelT R:002", "Log.txt")
 
-                ' If the browser is already on this site, clicking the home link replaces a second
+                ' If the browser is already on this site, clicking the 株式 link replaces a second
                 ' login.
-                If (InStr(view2.CoreWebView2.Source, "https://snt01.sbineotrade.jp/webbroker3", vbTextCompare) > 0) Then
-                    Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""ホーム""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
-                    Await EdgeComplete("最終ログイン日時", 0, 0)
+                If (InStr(view2.CoreWebView2.Source, "https://kabu.click-sec.com/", vbTextCompare) > 0) Then
+                    Await DispatchByText("a", "株式", 1)
+                    Await EdgeComplete(確認文, 0, 0)
                 Else
                     Await LoginT()
                     If (ReturnCd = 8) Then
@@ -98,7 +98,7 @@ M000E:
             Await EdgeComplete(確認文, 0, 0)
             Await Sleep(m_option_sleep)
 
-            ' The count of orange cancel buttons bounds the row loop below.
+            ' With no orange cancel buttons there is nothing to collect.
             Dim r As Integer = CInt(Await view2.ExecuteScriptAsync("document.getElementsByClassName('m-btn-01 -convex -sm -orn').length;"))
             Dim arr() As String
             ' Holds at most 1024 links, stored from index 1; index 0 stays unused.
@@ -112,16 +112,17 @@ M000E:
             End If
 
             Dim u1% = 0
+            Dim n As Integer = CInt(Await view2.ExecuteScriptAsync("document.querySelectorAll('tr.is-selectable').length;"))
 
-            For i As Integer = 0 To (r - 1)
+            For i As Integer = 0 To (n - 1)
                 html = Await view2.ExecuteScriptAsync("document.querySelectorAll('tr.is-selectable')[" & CStr(i) & "].outerHTML;")
                 html = ConvHTML(html)
                 If InStr(html, "取消", vbTextCompare) > 0 Then
-                    u = Await view2.ExecuteScriptAsync("document.querySelectorAll('a.m-btn-01.-convex.-sm.-orn')[" & CStr(i) & "].href;")
+                    u = Await view2.ExecuteScriptAsync("(function(){var a=document.querySelectorAll('tr.is-selectable')[" & CStr(i) & "].querySelector('a.m-btn-01.-convex.-sm.-orn');return a?a.href:'';})();")
                     u = Replace(u, """", "")
                     ' Mode 0 takes every cancellable row, 1 only cash rows, and 2 standard margin
                     ' rows.
-                    If aMode = 0 Or aMode = 1 And InStr(html, ">現物<", vbTextCompare) > 0 Or aMode = 2 And InStr(html, ">制度<", vbTextCompare) Or aMode = 2 And InStr(html, ">制度(6ヶ月)<", vbTextCompare) > 0 Then
+                    If u <> "" AndAlso (aMode = 0 Or aMode = 1 And InStr(html, ">現物<", vbTextCompare) > 0 Or aMode = 2 And InStr(html, ">制度<", vbTextCompare) Or aMode = 2 And InStr(html, ">制度(6ヶ月)<", vbTextCompare) > 0) Then
                         u1 = u1 + 1
                         ' All links are collected before any cancel, because navigating away
                         ' leaves the list page.

@@ -60,10 +60,10 @@ Partial Public Class ClassGmoE
                 DebugPrint("ClassGmoE::GetPositionListT R:002", "Log.txt")
                 ' A window already on this site is sent back to the home page. Any other page gets
                 ' a fresh login.
-                If InStr(view2.CoreWebView2.Source, "https://snt01.sbineotrade.jp/webbroker3") > 0 Then
-                    ' 「ホーム」選択
-                    Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""ホーム""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
-                    Await EdgeComplete("最終ログイン日時", 0, 0)
+                If InStr(view2.CoreWebView2.Source, "https://kabu.click-sec.com/") > 0 Then
+                    ' 「株式」選択
+                    Await DispatchByText("a", "株式", 1)
+                    Await EdgeComplete(確認文, 0, 0)
                 Else
                     Await LoginT()
 
@@ -118,7 +118,8 @@ Partial Public Class ClassGmoE
                     Excelを手前に設定()
                     DebugMsgBox("メンテナンス時間中です。", vbCritical Or &H40000, "")
                     mess = "失敗(メンテナンス時間中)"
-                    Exit Function
+                    ReturnCd = 8
+                    Exit Try
                 End If
 
                 DebugPrint("ClassGmoE::GetPositionListT   R:D005 i_check =" & i_check, "Log.txt")

@@ -32,7 +32,7 @@ Partial Public Class ClassGmoE
 		If Form.Visible Then
 			Dim source As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
-			If InStr(view2.CoreWebView2.Source, "click-sec.com") <> 0 And CompareHTML(html, "logout") Then
+			If InStr(view2.CoreWebView2.Source, "click-sec.com") <> 0 And CompareHTML(source, "logout") Then
 				ReturnCd = 1
 				GoTo endProc
 			End If

@@ -382,6 +382,8 @@ bye1:
                     DebugPrint("ClassGmoE::OrderExitT   R:D020)", "Log.txt")
 
                     DebugMsgBox("指値条件が呼値単位でありません。", vbCritical + &H40000, "")
+
+                    GoTo bye
                 End If
 
                 ret = InStr(html, "逆指値条件が呼値単位でありません", vbTextCompare)
@@ -454,6 +456,7 @@ bye1:
 
                 ret = InStr(html, "立会時間中に執行区分「寄付」", vbTextCompare)
                 If ret <> 0 Then
+                    result = -1     '復帰値
                     mess = "失敗(立会時間中に執行区分「寄付」)"
                     DebugPrint("ClassGmoE::OrderExitT   R:D033", "Log.txt")
 

@@ -1936,7 +1936,7 @@ form000A:
                     If l_timeout_flag = 1 Then
                         GoTo catch_jump
                     End If
-                    If aUターン追跡指値補正値 >= 0 Then
+                    If aUターン追跡指値補正値 = 0 Then
                         RadioClick(l_hDoc, "InputModel.ExecDoubleLimitOrderTerms.AfterHitFrontOrderType.Value", "NARIYUKI", l_timeout_flag)
                         If l_timeout_flag = 1 Then
                             GoTo catch_jump

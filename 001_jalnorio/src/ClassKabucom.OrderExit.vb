@@ -909,7 +909,7 @@ Partial Public Class ClassKabucom
             ElseIf InStr(HTML_Doc.body.innerHTML, "数量は単位株の倍数で入力して下さい。", CompareMethod.Text) Then
                 DebugPrint("OrderExit R:029", "Log.txt")
                 rc = -1
-                out状態 = "失敗(可能株数オーバー)"
+                out状態 = "失敗(売買単位不正)"
                 GoTo STRATEGY_EXIT
 
             ElseIf InStr(HTML_Doc.body.innerHTML, "数量は単位株の倍数で入力して下さい。", CompareMethod.Text) Then

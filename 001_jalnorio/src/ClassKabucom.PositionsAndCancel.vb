@@ -89,6 +89,7 @@ Partial Public Class ClassKabucom
             Return code
         End If
         Thread.Sleep(m_option_sleep)
+        document = ObjIE_auKabucom.Document
 
         Dim strTarget As String
 
@@ -151,6 +152,7 @@ Partial Public Class ClassKabucom
                         ' back and the scan stops.
                         If InStr(strings, "該当するお取引情報はございません。") Then
                             ct2 = ct2 - 1
+                            j = ct2
                             Exit For
                         Else
                             GoTo NEXT9
@@ -198,6 +200,7 @@ NEXT9:
                         Return code
                     End If
                     Thread.Sleep(m_option_sleep)
+                    document = ObjIE_auKabucom.Document
                     Exit For
                 End If
             Next
@@ -214,6 +217,7 @@ NEXT9:
             Return code
         End If
         Thread.Sleep(m_option_sleep)
+        document = ObjIE_auKabucom.Document
 
         ' "0件／0件" means there are no margin positions, so the margin pages are not scanned.
         If InStr(LCase$(document.body.innerHTML), "0件／0件") = 0 Then
@@ -319,6 +323,7 @@ NEXT9:
                             Return code
                         End If
                         Thread.Sleep(m_option_sleep)
+                        document = ObjIE_auKabucom.Document
                         Exit For
                     End If
                 Next
@@ -428,6 +433,7 @@ NEXT9:
                 Return code
             End If
             Thread.Sleep(m_option_sleep)
+            document = ObjIE_auKabucom.Document
 
             DebugPrint("OrderAllCancel R:003", "Log.txt")
 
@@ -470,6 +476,7 @@ NEXT9:
                             Return code
                         End If
                         Thread.Sleep(m_option_sleep)
+                        document = ObjIE_auKabucom.Document
                         Exit For
                     End If
                 Next
@@ -498,6 +505,7 @@ NEXT1:
                     Return code
                 End If
                 Thread.Sleep(m_option_sleep)
+                document = ObjIE_auKabucom.Document
 
                 ' The password is filled in only when the page does not show that password entry
                 ' is being skipped.

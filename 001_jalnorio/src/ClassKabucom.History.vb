@@ -23,7 +23,7 @@ Partial Public Class ClassKabucom
 		
 		sStart = aStart.ToString
 		Dim y As Integer = CInt(aStart \ 10000)
-		Dim m As Integer = CInt(aStart Mod 10000 \ 100)
+		Dim m As Integer = CInt((aStart Mod 10000) \ 100)
 		Dim d As Integer = CInt(aStart Mod 100)
 		' With aStart 0, sStart1 is "0", and every date string compares greater, so all rows are
 		' kept.
@@ -68,7 +68,6 @@ Partial Public Class ClassKabucom
 					OUT状態 = "失敗(IE TimeOut)"
 				End If
 				GetTradeHistory = ""
-				OUT状態 = "失敗(IE TimeOut)"
 				Exit Function
 			End If
 		End If
@@ -127,13 +126,15 @@ Partial Public Class ClassKabucom
 		DebugPrint("GetTradeHistory R:008", "Log.txt")
 		' GetTempFileName creates its own .tmp file. The .csv path next to it is created, or
 		' overwritten, by the StreamWriter.
-		g = System.IO.Path.GetTempFileName.Replace(".tmp", ".csv")
+		Dim gTmp As String = System.IO.Path.GetTempFileName
+		g = gTmp.Replace(".tmp", ".csv")
 		objWriter = New System.IO.StreamWriter(g)
 		
 		'書き込み
 		objWriter.Write(GetTradeHistory)
 		'StreamWriterを閉じる
 		objWriter.Close()
+		System.IO.File.Delete(gTmp)
 		
 		' From here on the return value is the file path, not the CSV text.
 		GetTradeHistory = g
@@ -206,6 +207,7 @@ ErrorReturn:
 			Exit Sub
 		End If
 		System.Threading.Thread.Sleep(m_option_sleep)
+		oDoc = ObjIE_auKabucom.Document
 		
 		findtag(oDoc, "select", "outerhtml", "name=PeriodType", 0, r)
 		
@@ -225,6 +227,7 @@ ErrorReturn:
 		
 		If aMode = 0 Or aMode = 1 Then
 			For k = 1 To iSel
+				oDoc = ObjIE_auKabucom.Document
 				aSelect = oDoc.getElementsByName("PeriodType.Value").item(0)
 				wf = "Year" & CInt(k - 1)
 				
@@ -257,6 +260,7 @@ ErrorReturn:
 		DebugPrint("GetRirekiList   R:D005", "Log.txt")
 		
 		If aMode = 0 Or aMode = 2 Then
+			oDoc = ObjIE_auKabucom.Document
 			findtag(oDoc, "a", "innertext", "信用取引", 0, r)
 			oAncr = oDoc.all.item(r)
 			oAncr.click()
@@ -269,6 +273,7 @@ ErrorReturn:
 			System.Threading.Thread.Sleep(m_option_sleep)
 			
 			For k = 1 To iSel
+				oDoc = ObjIE_auKabucom.Document
 				aSelect = oDoc.getElementsByName("PeriodType.Value").item(0)
 				wf = "Year" & CInt(k - 1)
 				
@@ -553,6 +558,7 @@ ErrorHandler:
 					DebugPrint("GetmeisaiList R:003", "Log.txt")
 					Exit Sub
 				End If
+				oDoc = ObjIE_auKabucom.Document
 			Else
 				Exit Do
 			End If

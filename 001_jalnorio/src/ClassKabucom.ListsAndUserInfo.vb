@@ -74,6 +74,7 @@ Partial Public Class ClassKabucom
                     DebugPrint("GetDetailList R:002", "Log.txt")
                     Exit Sub
                 End If
+                instance = ObjIE_auKabucom.Document
 
                 xtmp = instance.getElementsByTagName("td").length
                 x1 = 0
@@ -111,6 +112,7 @@ Partial Public Class ClassKabucom
                             DebugPrint("GetDetailList R:003", "Log.txt")
                             Exit Sub
                         End If
+                        instance = ObjIE_auKabucom.Document
                     End If
                     ' x1 starts one cell past the "▼建玉詳細" cell and moves 5 cells per link, so a
                     ' header at cell 20 gives quantity cells 26, 31, 36.
@@ -129,6 +131,7 @@ Partial Public Class ClassKabucom
                         DebugPrint("GetDetailList R:004", "Log.txt")
                         Exit Sub
                     End If
+                    instance = ObjIE_auKabucom.Document
 
                     Dim i5 As Long
                     i5 = 0
@@ -211,8 +214,8 @@ L0:
         Dim xRst As String
         xtmp1 = RESUTPHP_URL
         Headers = "Content-Type: application/x-www-form-urlencoded " & vbCrLf
-        xtmp2 = "company=" & "kabucom" & "&url=" & m_Shinyou_Url & "&url2=" & m_Genbutsu_Url
-        ' Encoding.ASCII turns any non-ASCII character in the URLs into "?".
+        xtmp2 = "company=" & "kabucom" & "&url=" & Uri.EscapeDataString(m_Shinyou_Url & "") & "&url2=" & Uri.EscapeDataString(m_Genbutsu_Url & "")
+        ' The URLs are percent-escaped, so the form body is plain ASCII.
         PostData = System.Text.Encoding.ASCII.GetBytes(xtmp2)
 
         ' The form data is posted only when RESUTPHP_URL equals RESUTPHP_URL_BASE, and otherwise

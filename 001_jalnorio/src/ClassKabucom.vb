@@ -72,7 +72,7 @@ Partial Public Class ClassKabucom
             DebugPrint("Login   R:001-1", m_LogFileName)
             On Error Resume Next
             ObjIE_auKabucom = CreateObject("InternetExplorer.Application")
-            If IsDBNull(ObjIE_auKabucom) Then
+            If ObjIE_auKabucom Is Nothing Or IsDBNull(ObjIE_auKabucom) Then
                 Login = False
                 Excelを手前に設定()
                 DebugMsgBox("ログインでCreateObject(""InternetExplorer.application"")に失敗しました。接続リセットをお試しください。", MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground, "")
@@ -150,6 +150,7 @@ Partial Public Class ClassKabucom
 
             ' Success is judged by the stock trading page text appearing after submit.
             If IE_CompleteM(ObjIE_auKabucom, "現物株式", 500, 10) = 1 Then
+                Call Logout()
                 timeout_flag = 1
                 Return False
             End If
@@ -157,6 +158,7 @@ Partial Public Class ClassKabucom
 
 
             'URLを取得
+            objDom = CType(ObjIE_auKabucom.Document, MSHTML.HTMLDocument)
             Dim Kurl As String = objDom.url
 
             ' Logout builds its URL from this prefix, so it must be set before Logout can reach
@@ -183,6 +185,7 @@ Partial Public Class ClassKabucom
         Exit Function
 L0:
         On Error GoTo 0
+        Login = False
         DebugPrint("Login R:009", m_LogFileName)
         DebugMsgBox("カブドットコム証券へのログインに失敗しました｡", MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground, "")
         ClearTmpLogininfo("kabucom")
@@ -205,6 +208,8 @@ L0:
 
             If IE_CompleteM(ObjIE_auKabucom, "", 10, 10) = 1 Then
                 timeout_flag = 1
+                ObjIE_auKabucom.Quit()
+                ObjIE_auKabucom = Nothing
                 Exit Sub
             End If
             System.Threading.Thread.Sleep(m_option_sleep)

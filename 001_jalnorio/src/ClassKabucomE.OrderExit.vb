@@ -111,7 +111,7 @@ Partial Public Class ClassKabucomE
             sUrlNow = ModuleUnion.cutoff(FormE.view2.CoreWebView2.Source, "", "iPhone/", 1, 0, 0) & "iPhone/TradeTool/StockDetail.asp?StockCode=" & sStockCode & "&Market=1"
             FormE.view2.CoreWebView2.Navigate(sUrlNow)
             Await FormE.EdgeComplete("", 0, 0)
-            System.Threading.Thread.Sleep(m_option_sleep)
+            Await ModuleUnion.Sleep(m_option_sleep)
             ' A ReturnCd of 9 after the wait is treated as a page-load timeout.
             If ModuleUnion.ReturnCd = 9 Then
                 ModuleUnion.result = -2
@@ -121,6 +121,8 @@ Partial Public Class ClassKabucomE
             html = ModuleUnion.ConvHTML(Await FormE.view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
             If InStr(html, "選択された条件に該当するデータはありません。", CompareMethod.Text) > 0 Then
                 ModuleUnion.mess = "失敗(銘柄コードエラー)"
+                ModuleUnion.result = -1
+                GoTo J1440
             ElseIf InStr(html, "▼ 注文", CompareMethod.Text) = 0 Then
                 ModuleUnion.mess = "失敗(銘柄コード検索エラー)"
                 GoTo J1440
@@ -373,7 +375,7 @@ Partial Public Class ClassKabucomE
                         End If
                     Case "Ｗ指値不成", "W指値不成"
                         DebugPrint("ClassKabucomE::OrderExitT R:026", "Log.txt")
-                        Await FormE.view2.ExecuteScriptAsync("document.querySelector('input#InputModel_WebOrderType_Value_WSASHINE').checked = true;")
+                        Await FormE.view2.ExecuteScriptAsync("e=document.querySelector('input#InputModel_WebOrderType_Value_WSASHINE');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                         Await FormE.view2.ExecuteScriptAsync("document.querySelector('input#InputModel_WSashine_SubPriceCondition_Value_FUNARI').checked = true;")
                         Await FormE.view2.ExecuteScriptAsync("document.querySelector('input#InputModel_WSashine_Funari_BeforeTriggerHitPrice').value = " & Trim(Str(lSasinee)) & ";")
                         Await FormE.view2.ExecuteScriptAsync("document.querySelector('input#InputModel_WSashine_FunariTradingSession_CommonSelect_Value_GOBA').checked = true;")
@@ -421,7 +423,7 @@ Partial Public Class ClassKabucomE
                         ' A relative limit price after the trigger is set only for the 始値 or 終値
                         ' base; any other value places a market order after the trigger.
                         If sPlusMinusKijun = "始値" Or sPlusMinusKijun = "終値" Then
-                            Await FormE.view2.ExecuteScriptAsync("document.querySelector('input#InputModel_PlusMinusSashine_AfterHitFrontOrderType_Value').checked = true;")
+                            Await FormE.view2.ExecuteScriptAsync("document.querySelector('input#InputModel_PlusMinusSashine_AfterHitFrontOrderType_Value_SASHINE').checked = true;")
                             If sPlusMinusKijun = "終値" Then
                                 Await FormE.view2.ExecuteScriptAsync("document.querySelector('select#InputModel_PlusMinusSashine_AfterHitBasePriceType_Value>option:nth-child(2)').selected=true;")
                             Else
@@ -517,6 +519,7 @@ Partial Public Class ClassKabucomE
                         DebugPrint("ClassKabucomE::OrderExitT R:0321", "Log.txt")
                         ModuleUnion.result = -1
                         ModuleUnion.mess = "失敗(指定時間エラー)"
+                        GoTo J1440
                     End If
                     If sJikanshiteiNariyuki = "成行" Then
                         Await FormE.view2.ExecuteScriptAsync("e=document.querySelector('input#InputModel_JikanshiteiTeisei_AfterHitConditions_AfterHitFrontOrderType_Value_NARIYUKI');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
@@ -568,7 +571,7 @@ Partial Public Class ClassKabucomE
             ' order, even when an expiry was given.
             If sExpire0 = "" Then
                 Await FormE.view2.ExecuteScriptAsync("document.querySelector('input#InputModel_TimeLimitType_Value_TOUJITU').checked = true;")
-            ElseIf sNariyuki0 <> "成行" And sNariyuki0 <> "指値" And sNariyuki0 <> "逆指" And sNariyuki0 <> "Ｗ指値" And sNariyuki0 <> "Ｗ指値指値" And sNariyuki0 <> "Ｗ指値指成行" Then
+            ElseIf sNariyuki0 <> "成行" And sNariyuki0 <> "指値" And sNariyuki0 <> "逆指" And sNariyuki0 <> "Ｗ指値" And sNariyuki0 <> "Ｗ指値指値" And sNariyuki0 <> "Ｗ指値成行" Then
                 Await FormE.view2.ExecuteScriptAsync("document.querySelector('input#InputModel_TimeLimitType_Value_TOUJITU').checked = true;")
             Else
                 Await FormE.view2.ExecuteScriptAsync("document.querySelector('input#InputModel_TimeLimitType_Value_SHITEI').checked = true;")
@@ -758,6 +761,7 @@ J1430:
             DebugPrint("ClassKabucomE::OrderExitT R:0150", "Log.txt")
             ModuleUnion.ReturnCd = 8
             ModuleUnion.mess = "システムエラー(" & ex.Message & ")"
+            ModuleUnion.result = -1
             FinishSW = 1
             Exit Function
         End Try

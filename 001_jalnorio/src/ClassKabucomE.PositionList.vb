@@ -77,7 +77,7 @@ example03:
                         mess = "失敗(返済注文画面表示)"
                         GoTo example99
                     End If
-                    If ReturnCd = 9 Then result = 0 : mess = "TimeOut(返済注文画面表示)"
+                    If ReturnCd = 9 Then result = 0 : mess = "TimeOut(返済注文画面表示)" : GoTo example99
                 End If
                 ' ***************************************
                 res = Await FormE.view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.innerText;")

@@ -289,11 +289,21 @@ LoopTag3:
 
                 '二段階認証
                 If InStr(Me.html, "ワンタイム認証コードを送信") > 0 Then
-                    ' This wait has no timeout. It ends when the code prompt disappears, or when a
-                    ' script call throws.
+                    ' This wait has no timeout. It ends when the code prompt disappears, when the
+                    ' form is closed, or when a script call throws.
                     DebugMsgBox("恐れ入りますがこのダイアログを閉じてから、ワンタイム認証コードの入力を手作業でお願い致します。", MsgBoxStyle.OkOnly, "")
 
 SubTag13:
+
+                    If Not Form.Visible Then
+                        '中止された
+
+                        mess = "失敗(Login認証エラー)"
+                        ReturnCd = -1
+
+                        GoTo LastTag
+
+                    End If
 
                     Try
 
@@ -330,6 +340,16 @@ SkipTag13:
                 ElseIf InStr(Me.html, "認証アプリにプッシュ通知") > 0 Then
                     '認証アプリにプッシュ通知
 SubTag11:
+
+                    If Not Form.Visible Then
+                        '中止された
+
+                        mess = "失敗(Login認証エラー)"
+                        ReturnCd = -1
+
+                        GoTo LastTag
+
+                    End If
 
                     Try
 
@@ -369,7 +389,7 @@ SkipTag11:
                         mess = "失敗(システムメンテナンス中)"
                         ReturnCd = -1
 
-                        GoTo SkipTag2
+                        GoTo LastTag
 
                     End If
                     'ここまで2021.10.21

@@ -141,7 +141,7 @@ Partial Public Class ClassKabucomE2
                     ' the cancel was accepted.
                     Await view2.ExecuteScriptAsync("e=document.querySelector('input[name=""B3""]');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                     Await EdgeComplete("受付番号", 0, 0)
-                    Thread.Sleep(m_option_sleep)
+                    Await Sleep(m_option_sleep)
                     If ReturnCd = 8 Then
                         DebugPrint("ClassKabucomE2::OrderAllCancelT R:091", "Log.txt")
                         result = -2

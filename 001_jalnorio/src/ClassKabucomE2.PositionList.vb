@@ -419,7 +419,7 @@ SKIP_RPLLOOP:
 
                 End If
             Next
-            GoTo RPL_LOOP
+            GoTo EXIT_SUB
 
 EXIT_SUB:
 

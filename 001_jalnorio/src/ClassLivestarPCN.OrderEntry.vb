@@ -52,10 +52,12 @@ Partial Public Class ClassLivestarPCN  : Inherits ClassBase
         On Error Resume Next
         htmlDoc = ObjIE_livestarPCN.Document
         If InStr(LCase(htmlDoc.url), "sbineotrade.jp", CompareMethod.Text) = 0 Then
+            ObjIE_livestarPCN.Quit()
             ObjIE_livestarPCN = Nothing
         Else
             TagClick(htmlDoc, "ホーム", i, OUT状態)
             If i <> 1 Or InStr(htmlDoc.body.innerText, "システムエラー", CompareMethod.Text) > 0 Then
+                ObjIE_livestarPCN.Quit()
                 ObjIE_livestarPCN = Nothing
             End If
         End If
@@ -155,12 +157,22 @@ Partial Public Class ClassLivestarPCN  : Inherits ClassBase
 
         If InStr(htmlDoc.body.innerHTML, "重複ログイン", CompareMethod.Text) Then
             Logout()
-            Login()
+            If Not Login() Then
+                OUT状態 = "失敗(ログインエラー)"
+                i = -2
+                GoTo CatchFin
+            End If
+            htmlDoc = ObjIE_livestarPCN.Document
         End If
 
         If InStr(htmlDoc.body.innerHTML, "二重起動を検知", CompareMethod.Text) Then
             Logout()
-            Login()
+            If Not Login() Then
+                OUT状態 = "失敗(ログインエラー)"
+                i = -2
+                GoTo CatchFin
+            End If
+            htmlDoc = ObjIE_livestarPCN.Document
         End If
 
         On Error GoTo 0
@@ -238,7 +250,7 @@ Partial Public Class ClassLivestarPCN  : Inherits ClassBase
         ' The loop waits for the code field for at most m_option_timeout milliseconds. DoEvents
         ' keeps the browser processing while it waits.
         aStartTime = Environment.TickCount
-        Do While htmlDoc.getElementsByName(objのTHISページ名 & "_pdcd") Is Nothing
+        Do While htmlDoc.getElementsByName(objのTHISページ名 & "_pdcd").length = 0
             If m_option_timeout < Environment.TickCount - aStartTime Then
                 i = -2
                 OUT状態 = "失敗 (取引画面表示でタイムアウトが発生しました)"
@@ -258,6 +270,7 @@ Partial Public Class ClassLivestarPCN  : Inherits ClassBase
             sbinet2.UseShellExecute = False
             Prs2 = System.Diagnostics.Process.Start(sbinet2)
             Prs2.WaitForExit()
+            Prs2.Dispose()
         End If
 
         '注文入力画面が表示されていることを確認
@@ -265,7 +278,7 @@ Partial Public Class ClassLivestarPCN  : Inherits ClassBase
 
 
         'ここでIEエラーが発生します
-        If IsDBNull(CType(htmlDoc.forms, System.Collections.IEnumerable).Cast(Of Object).ElementAtOrDefault(0)) Then
+        If IsNothing(CType(htmlDoc.forms, System.Collections.IEnumerable).Cast(Of Object).ElementAtOrDefault(0)) Then
             i = 0
             OUT状態 = "失敗 (R:004)"
             GoTo CatchFin
@@ -405,6 +418,7 @@ Partial Public Class ClassLivestarPCN  : Inherits ClassBase
 
                 ' An OCO accepts only 指値 or 不成 for child 1.
                 If a子1執行 <> "指値" And a子1執行 <> "不成" Then
+                    i = -1
                     OUT状態 = "失敗(子1執行が指値/不成以外)"
                     DebugMsgBox("執行が指値/不成以外です。 = " & a子1執行, vbExclamation Or CType(&H40000, MsgBoxStyle))
                     GoTo CatchFin
@@ -908,6 +922,7 @@ Partial Public Class ClassLivestarPCN  : Inherits ClassBase
                 sbinet2.UseShellExecute = False
                 Prs2 = System.Diagnostics.Process.Start(sbinet2)
                 Prs2.WaitForExit()
+                Prs2.Dispose()
             End If
 
 
@@ -1019,6 +1034,7 @@ Partial Public Class ClassLivestarPCN  : Inherits ClassBase
                         sbinet2.UseShellExecute = False
                         Prs2 = System.Diagnostics.Process.Start(sbinet2)
                         Prs2.WaitForExit()
+                        Prs2.Dispose()
                     End If
                     '*-----------------------*
                     '*   4:注文発注確認画面  *

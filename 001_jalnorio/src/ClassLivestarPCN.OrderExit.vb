@@ -40,6 +40,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
         objDoc = ObjIE_livestarPCN.Document
         ' Any page outside the broker's site is treated as a lost session.
         If InStr(LCase(objDoc.url), "sbineotrade") = 0 Then
+            ObjIE_livestarPCN.Quit()
             ObjIE_livestarPCN = Nothing
         Else
             TagClick(objDoc, "ホーム", retv, OUT状態)
@@ -47,6 +48,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
             ' Only the result of the second home click is tested. A system error page also forces
             ' a fresh login.
             If retv <> 1 Or InStr(objDoc.body.innerText, "システムエラー") > 0 Then
+                ObjIE_livestarPCN.Quit()
                 ObjIE_livestarPCN = Nothing
             End If
         End If
@@ -155,12 +157,22 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
             ' out and back in.
             If InStr(objDoc.body.innerHTML, "重複ログイン") <> 0 Then
                 Logout()
-                Login()
+                If Login() = False Then
+                    retv = -2
+                    OUT状態 = "失敗(ログインエラー)"
+                    GoTo EXIT_LABEL
+                End If
+                objDoc = ObjIE_livestarPCN.Document
             End If
 
             If InStr(objDoc.body.innerHTML, "二重起動を検知") <> 0 Then
                 Logout()
-                Login()
+                If Login() = False Then
+                    retv = -2
+                    OUT状態 = "失敗(ログインエラー)"
+                    GoTo EXIT_LABEL
+                End If
+                objDoc = ObjIE_livestarPCN.Document
             End If
 
             On Error GoTo 0
@@ -203,6 +215,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
             End If
 
             If InStr(objDoc.body.innerHTML, "バッチ処理中のため") <> 0 Then
+                retv = -2
                 OUT状態 = "失敗(バッチ処理中)"
                 Excelを手前に設定()
                 DebugMsgBox("現在、バッチ処理中のためお取扱できません。", MsgBoxStyle.OkOnly, "")
@@ -216,6 +229,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
             mess = objDoc.getElementById("error_display").innerText
             On Error GoTo 0
             If mess <> "" Then
+                retv = 0
                 OUT状態 = "失敗(" + mess + ")"
                 GoTo EXIT_LABEL
             End If
@@ -235,7 +249,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
             start_tick = Environment.TickCount
             ' Polls until the code field exists, pumping messages so the browser can keep loading.
             ' Gives up after m_option_timeout milliseconds, measured with Environment.TickCount.
-            Do While objDoc.getElementsByName(発注対象 + "_spdcd") Is Nothing
+            Do While objDoc.getElementsByName(発注対象 + "_spdcd").length = 0
                 If m_option_timeout < (Environment.TickCount - start_tick) Then
                     retv = -2
                     OUT状態 = "失敗 (取引画面表示でタイムアウトが発生しました)"
@@ -261,6 +275,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
             ' repeats only while that click succeeds. Running out of pages ends as "not found"
             ' with retv 0.
             Do
+                objDoc = ObjIE_livestarPCN.Document
                 cnt2 = 0
 
                 ' The position list is taken to be the second table whose trimmed text starts with
@@ -361,6 +376,7 @@ HOSYU2:
                 Dim pip As Process = Process.Start(PSI2)
                 ' 起動したアプリケーションの終了を待つ
                 pip.WaitForExit()
+                pip.Dispose()
             End If
             ' The cash quantity field is a single element, while the margin field is taken as the
             ' first element of a collection.
@@ -409,6 +425,7 @@ HOSYU2:
                    a子1執行 = "不成" _
                 Then
                 Else
+                    retv = 0
                     OUT状態 = "失敗(子1執行が指値/不成以外)"
                     DebugMsgBox("執行が指値/不成以外です。 = " + a子1執行, MsgBoxStyle.Exclamation Or &H40000, "")
                     GoTo EXIT_LABEL
@@ -488,6 +505,7 @@ HOSYU2:
                         ObjinputField = objDoc.all.item(発注対象 + "_stopdcpr")
                     End If
                     If IsNothing(ObjinputField) Then
+                        retv = -2
                         OUT状態 = "失敗(逆指値Sエラー:HTMLコード変化)"
                         GoTo EXIT_LABEL
                     End If
@@ -647,6 +665,7 @@ HOSYU2:
                 Dim pip As Process = Process.Start(PSI2)
                 ' 起動したアプリケーションの終了を待つ
                 pip.WaitForExit()
+                pip.Dispose()
             End If
 
             ObjinputField.click()
@@ -766,6 +785,7 @@ HOSYU2:
                 Dim pip As Process = Process.Start(PSI2)
                 ' 起動したアプリケーションの終了を待つ
                 pip.WaitForExit()
+                pip.Dispose()
             End If
 
             OUT状態 = "成功"
@@ -809,6 +829,7 @@ HOSYU2:
 
                 DebugPrint(Reflection.MethodBase.GetCurrentMethod().Name + " R:025", "Log.txt")
                 retv = 0
+                OUT状態 = "失敗(発注確認エラー)"
                 ' Each later match overrides the status and code set before it. A non-empty text
                 ' in error_display has the final say on the status.
                 cnt3 = InStr(objDoc.body.innerHTML, "売買単位が正しくありません")

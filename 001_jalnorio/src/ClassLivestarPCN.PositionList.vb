@@ -47,6 +47,7 @@ Partial Public Class ClassLivestarPCN
         ' If the browser is not on the brokerage site, it is discarded so that the block below
         ' logs in again.
         If InStr(doc.url, "sbineotrade.jp", CompareMethod.Text) = 0 Then
+            ObjIE_livestarPCN.Quit()
             ObjIE_livestarPCN = Nothing
             DebugPrint("GetPositionList R:001 " & Err.Number, "Log.txt")
         Else
@@ -55,6 +56,7 @@ Partial Public Class ClassLivestarPCN
 
             If ret_code <> 1 Or InStr(doc.body.innerText, "システムエラー", CompareMethod.Text) > 0 Then
                 DebugPrint("GetPositionList R:003 " & Me.timeout_flag & Err.Number, "Log.txt")
+                ObjIE_livestarPCN.Quit()
                 ObjIE_livestarPCN = Nothing
             End If
         End If
@@ -177,11 +179,18 @@ Partial Public Class ClassLivestarPCN
             End If
 
             DebugPrint("GetPositionList R:015 " & Err.Number, "Log.txt")
-            ' A duplicate-session page is handled by logging in again, then reading on.
+            ' A duplicate-session page is handled by logging in again, then reopening this list.
             If InStr(doc.body.innerHTML, "二重起動を検知", CompareMethod.Text) Then
                 DebugPrint("GetPositionList R:0151 " & Err.Number, "Log.txt")
                 Logout()
-                Login()
+                If Login() = False Then
+                    OUT状態 = "失敗(ログインエラー)"
+                    GoTo Finish
+                End If
+                doc = ObjIE_livestarPCN.Document
+                On Error GoTo EndSection
+                idx = idx - 1
+                Continue For
             End If
 
             On Error GoTo EndSection
@@ -190,6 +199,7 @@ Partial Public Class ClassLivestarPCN
                 Dim con As Long = 0
 
                 Dim objTable As HTMLTable = Nothing
+                doc = ObjIE_livestarPCN.Document
 
                 DebugPrint("GetPositionList R:016 " & Err.Number, "Log.txt")
                 ' Positions are taken from the second table whose text starts with コード. With fewer

@@ -33,12 +33,13 @@ Partial Public Class ClassLivestarPCN
         On Error Resume Next
         ObjHTML = ObjIE_livestarPCN.Document
         If InStr(ObjHTML.url, "sbineotrade.jp", vbTextCompare) = 0 Then
+            ObjIE_livestarPCN.Quit()
             ObjIE_livestarPCN = Nothing
         Else
             Call TagClick(ObjHTML, "ホーム", objID, OUT状態)
             ' The session counts as unusable if the home link can't be clicked or the page shows a
             ' system error.
-            If objID <> 1 Or InStr(ObjHTML.body.innerText, "システムエラー", vbTextCompare) > 0 Then ObjIE_livestarPCN = Nothing
+            If objID <> 1 Or InStr(ObjHTML.body.innerText, "システムエラー", vbTextCompare) > 0 Then ObjIE_livestarPCN.Quit() : ObjIE_livestarPCN = Nothing
         End If
         On Error GoTo L1
         If ObjIE_livestarPCN Is Nothing Or IsDBNull(ObjIE_livestarPCN) Then
@@ -78,6 +79,7 @@ Partial Public Class ClassLivestarPCN
             OUT状態 = "失敗(バッチ処理中)"
             Call Excelを手前に設定()
             Call DebugMsgBox("現在、バッチ処理中のためお取扱できません。", MsgBoxStyle.OkOnly, "")
+            OrderAllCancel = False
             Exit Function
         End If
         Dim ObjInpE As HTMLInputElement
@@ -270,11 +272,11 @@ Partial Public Class ClassLivestarPCN
                 End If
             End While
         End If
-' Every path that reaches here reports success and clears OUT状態, even when a failure message was
-' set above.
+' A path that reaches here after a cancel failure leaves i_kesu at 1 and keeps its failure message;
+' otherwise it reports success and clears OUT状態.
 L0:
-        OrderAllCancel = True
-        OUT状態 = ""
+        OrderAllCancel = (i_kesu = 0)
+        If i_kesu = 0 Then OUT状態 = ""
         On Error GoTo 0
         Call DebugMsgBox("取り消し処理終了", 262144, "")
         Exit Function
@@ -293,7 +295,7 @@ L1:
         Dim ObjHTML As HTMLDocument
         On Error Resume Next
         ObjHTML = ObjIE_livestarPCN.Document
-        If InStr(ObjHTML.url, "sbineotrade.jp", vbTextCompare) = 0 Then ObjIE_livestarPCN = Nothing
+        If InStr(ObjHTML.url, "sbineotrade.jp", vbTextCompare) = 0 Then ObjIE_livestarPCN.Quit() : ObjIE_livestarPCN = Nothing
         On Error GoTo L0
         ' Unlike OrderAllCancel, this path logs in without logging out first and doesn't check the
         ' home page.
@@ -311,6 +313,8 @@ L1:
                             Call DebugMsgBox("エラーが発生しました。接続リセットをお試しください", 16 + 262144, "")
                             OUT状態 = "失敗(ログインエラー)"
                         End If
+                    Else
+                        OUT状態 = "失敗(IE TimeOut)"
                     End If
                 End If
                 ' The session is logged out after any failed login.
@@ -349,9 +353,11 @@ L1:
         '仮ファイル作成
         Dim strOutFile1 As String
         Dim sw1 As System.IO.StreamWriter
-        ' GetTempFileName creates a zero-byte .tmp file. The CSV is written under the same name
-        ' with a .csv extension, so the .tmp file stays on disk.
-        strOutFile1 = System.IO.Path.GetTempFileName.Replace(".tmp", ".csv")
+        ' GetTempFileName creates a zero-byte .tmp file, which is removed once its name is taken.
+        ' The CSV is written under the same name with a .csv extension.
+        Dim strTmpFile1 As String = System.IO.Path.GetTempFileName
+        strOutFile1 = strTmpFile1.Replace(".tmp", ".csv")
+        File.Delete(strTmpFile1)
         ' StreamWriter without an encoding argument writes UTF-8 with no byte order mark.
         sw1 = New StreamWriter(strOutFile1)
         sw1.Write(GetTradeHistory)
@@ -392,9 +398,11 @@ L1:
             End If
         Next
         If IE_CompleteL(ObjIE_livestarPCN, "取引履歴が照会できます", 10, 10) = 1 Then
+            OUT状態 = "失敗(IE TimeOut)"
             Exit Sub
         End If
         Thread.Sleep(m_option_sleep)
+        objHT = ObjIE_livestarPCN.Document
         Dim cnt_th As Integer
         Dim Yyyy As String
 
@@ -441,6 +449,7 @@ L1:
             End If
         Next
         If IE_CompleteL(ObjIE_livestarPCN, 確認文, 10, 10000) = 1 Then
+            OUT状態 = "失敗(IE TimeOut)"
             Exit Sub
         End If
         Thread.Sleep(m_option_sleep)

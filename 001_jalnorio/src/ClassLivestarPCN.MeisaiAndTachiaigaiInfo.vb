@@ -34,9 +34,12 @@ Partial Public Class ClassLivestarPCN
 
 
         Do
+            htdoc = CType(ObjIE_livestarPCN.Document, mshtml.HTMLDocument)
+            strTemp = ""
+            imax = 0
             For Each ObjTable In htdoc.getElementsByTagName("table")
                 ' The trade table is the one whose text starts with the header 受渡日約定日. If none
-                ' matches on a page, strTemp keeps its previous value.
+                ' matches on a page, strTemp stays empty and no rows are read.
                 If Left(trimx(ObjTable.innerText, 0), 6) = "受渡日約定日" Then
 
                     DebugPrint("GetmeisaiList   R:D0011", "Log.txt")
@@ -45,7 +48,7 @@ Partial Public Class ClassLivestarPCN
                 End If
             Next
 
-            GetTableCells(strTemp, table_out, aCelli_out, imax)
+            If strTemp <> "" Then GetTableCells(strTemp, table_out, aCelli_out, imax)
             DebugPrint("GetmeisaiList   R:D0012 imax=" & imax, "Log.txt")
             ' Each trade takes two table rows, starting at row 3. Row i holds dates, product,
             ' code/name, quantity and price. Row i+1 holds the trade type in column 5 and the
@@ -133,7 +136,7 @@ Partial Public Class ClassLivestarPCN
                 Else
                     If amode <> 1 Then
                         DebugPrint("GetmeisaiList   R:D0012-15 imax=" & imax, "Log.txt")
-                        If (InStr(table_out(i + 1, 5), "新規") And InStr(table_out(i + 1, 5), "返済")) = 0 Then
+                        If InStr(table_out(i + 1, 5), "新規") > 0 Or InStr(table_out(i + 1, 5), "返済") > 0 Then
                             m = m + 1
                             DebugPrint("GetmeisaiList   R:D0012-16 imax=" & imax, "Log.txt")
                             meisai(m, 1) = cutoff(table_out(i, 4), "", "&", 1, 0, 0)
@@ -335,7 +338,7 @@ err_:
         Exit Sub
     End Sub
 
-    Public Function GetTachiaigaibunbaiInfo(ByVal aErr As String) As String
+    Public Function GetTachiaigaibunbaiInfo(ByRef aErr As String) As String
         Dim ret_urls_Temp As String
         Dim objElement As MSHTML.HTMLAnchorElement
         Dim htdoc As MSHTML.HTMLDocument
@@ -357,6 +360,7 @@ err_:
         ' If the open page is not on the site, the browser reference is dropped so a fresh login
         ' happens below. Errors while reading the document are ignored here.
         If InStr(htdoc.URL, "sbineotrade.jp") = 0 Then
+            ObjIE_livestarPCN.Quit()
             ObjIE_livestarPCN = Nothing
         End If
         On Error GoTo 0
@@ -424,6 +428,7 @@ err_:
         Else
 
             System.Threading.Thread.Sleep(1000)
+            htdoc = CType(ObjIE_livestarPCN.Document, mshtml.HTMLDocument)
 
             For Each objElement In htdoc.getElementsByTagName("a")
                 DebugPrint("GetTachiaigaibunbaiInfo   R:D003", "Log.txt")
@@ -445,6 +450,7 @@ err_:
             Else
 
                 System.Threading.Thread.Sleep(m_option_sleep)
+                htdoc = CType(ObjIE_livestarPCN.Document, mshtml.HTMLDocument)
 
                 k = 0
 

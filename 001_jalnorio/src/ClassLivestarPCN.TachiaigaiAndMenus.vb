@@ -25,6 +25,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
     Dim htdoc As HTMLDocument
     htdoc = ObjIE_livestarPCN.Document
     If InStr(htdoc.url, "sbineotrade.jp") = 0 Then
+      ObjIE_livestarPCN.Quit()
       ObjIE_livestarPCN = Nothing
     End If
     On Error GoTo 0
@@ -83,6 +84,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
       Return OrderTachiaigaibunbai
     End If
     System.Threading.Thread.Sleep(1000)
+    htdoc = ObjIE_livestarPCN.Document
 
     For Each ahref In htdoc.getElementsByTagName("a")
       DebugPrint("OrderTachiaigaibunbai   R:D003", "Log.txt")
@@ -98,6 +100,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
       Return OrderTachiaigaibunbai
     End If
     System.Threading.Thread.Sleep(m_option_sleep)
+    htdoc = ObjIE_livestarPCN.Document
 
     ' The page announcing that no offerings are handled ends the call before any row scan.
     If InStr(htdoc.body.innerText, "現在取扱中の銘柄はございません") > 0 Then
@@ -115,6 +118,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
           ' The first anchor in the matched row is taken as the buy link.
           ahref = CType(trobj.getElementsByTagName("a").item(0), HTMLAnchorElement)
           ahref.click()
+          i = 2
 
           If IE_CompleteL(ObjIE_livestarPCN, 確認文, 10, 10000) = 1 Then
             DebugPrint("OrderTachiaigaibunbai R:004", "Log.txt")
@@ -141,7 +145,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
       Return OrderTachiaigaibunbai
     End If
 
-    If i = 0 Then
+    If i = 1 Then
       aErr = "失敗(現在申込を受付けていません)"
       Return OrderTachiaigaibunbai
     End If
@@ -152,7 +156,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
       Return OrderTachiaigaibunbai
     End If
 
-    If InStr(htdoc.body.innerText, "注文入力（立会外分売）") > 0 Then
+    If InStr(htdoc.body.innerText, "注文入力（立会外分売）") = 0 Then
         aErr = "失敗(申込画面遷移エラー)"
         Return OrderTachiaigaibunbai
     End If
@@ -313,7 +317,7 @@ End Function
 
     End Function
 
-    Public Function GetTachiaigaibunbaiSubscribeStatus(aErr As String) As String
+    Public Function GetTachiaigaibunbaiSubscribeStatus(ByRef aErr As String) As String
         GetTachiaigaibunbaiSubscribeStatus = ""
 
         timeout_flag = 0
@@ -326,6 +330,7 @@ End Function
         Dim htdoc As HTMLDocument
         htdoc = ObjIE_livestarPCN.Document
         If InStr(htdoc.url, "sbineotrade.jp") = 0 Then
+            ObjIE_livestarPCN.Quit()
             ObjIE_livestarPCN = Nothing
         End If
         On Error GoTo 0
@@ -379,6 +384,7 @@ End Function
             Return GetTachiaigaibunbaiSubscribeStatus
         End If
         System.Threading.Thread.Sleep(1000)
+        htdoc = ObjIE_livestarPCN.Document
 
         For Each ahref In htdoc.getElementsByTagName("a")
             DebugPrint("GetTachiaigaibunbaiSubscribeStatus   R:D003", "Log.txt")
@@ -394,6 +400,7 @@ End Function
             Return GetTachiaigaibunbaiSubscribeStatus
         End If
         System.Threading.Thread.Sleep(m_option_sleep)
+        htdoc = ObjIE_livestarPCN.Document
 
         i = 0
         For Each table1 In htdoc.getElementsByTagName("table")
@@ -475,7 +482,7 @@ End Function
 
         m_URL = RESUTPHP_URL
         m_Header = "Content-Type: application/x-www-form-urlencoded " & vbCrLf
-        data = "company=" + "livestarpc" + "&url=" + m_Shinyou_Url + "&url2=" + m_Genbutsu_Url
+        data = "company=" + "livestarpc" + "&url=" + System.Uri.EscapeDataString(m_Shinyou_Url & "") + "&url2=" + System.Uri.EscapeDataString(m_Genbutsu_Url & "")
 
         m_PostDataArray = System.Text.Encoding.ASCII.GetBytes(data)
         ' The stored URLs are posted only when m_URL equals RESUTPHP_URL_BASE; otherwise the page

@@ -209,6 +209,7 @@ Partial Public Class ClassLivestarPCN
             Threading.Thread.Sleep(m_option_sleep)
             '-----------------------------------------------------------------------
             DebugPrint("Login   R:005", "Log.txt")
+            d = ObjIE_livestarPCN.Document
 
             '重要事項
             t0 = InStr(d.body.innerHTML, "重要事項確認画面", vbTextCompare)

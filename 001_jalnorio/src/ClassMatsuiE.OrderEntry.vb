@@ -17,8 +17,9 @@ Partial Public Class ClassMatsuiE
     '戻り値　1=成功    0=失敗  -1=システムエラー  -2=中断
     Private Async Function OrderEntryT(aCode As Object, aMarket As Object, aNum As Object, a執行 As Object, aValue As Object, a取引区分 As Object, a逆指値発動後指値 As Object, a子1執行 As Object, a追跡トリガー As Object, a追跡予約値段 As Object, a返済予約指値 As Object, a返済予約逆指値 As Object, a注文期限 As Object, a返済注文期限 As Object, a口座 As Object) As Task
         ' Places one order and reports through result (1 success, 0 failure, -1 system error, -2
-        ' aborted) and mess instead of through the Task. Every exit except the Catch block passes
-        ' pend, which closes any leftover modal dialog, and okend, which sets FinishSW.
+        ' aborted) and mess instead of through the Task. Every exit except the Catch block ends at
+        ' okend, which sets FinishSW; all but the two form-closing failures pass pend first, which
+        ' closes any leftover modal dialog.
         Dim preHtml As Object
         Dim stopwatch As System.Diagnostics.Stopwatch
         Dim tt1 As String
@@ -820,13 +821,13 @@ OrderStart:
             '失敗画面
             result = -1
             ' A second request for the PIN after it was entered means the confirmation did not
-            ' take. The form is closed and the whole order is entered again from login. The -1 set
-            ' above is overwritten when the next pass starts.
+            ' take. The form is closed and the run ends with the -1 set above.
             If InStr(html, "取引暗証番号を入力してください") Then
                 DebugPrint("ClassMatsuiE::OrderEntryT R:E001", "Log.txt")
+                mess = "失敗(システムエラー)"
                 view2.Stop()
                 Form.Close()
-                GoTo I
+                GoTo okend
             End If
             If InStr(html, "新規建余力が不足しています") Then
                 DebugPrint("ClassMatsuiE::OrderEntryT R:E002", "Log.txt")
@@ -900,12 +901,13 @@ OrderStart:
             End If
 
             ' The page matched no known result. The browser is stopped, the form is closed, and
-            ' control falls into label I, so the order is attempted again from the start.
+            ' the run ends with -1.
             DebugPrint("ClassMatsuiE::OrderEntryT R:E008", "Log.txt")
             result = -1
             mess = "失敗(システムエラー)"
             view2.Stop()
             Form.Close()
+            GoTo okend
             DebugPrint("ClassMatsuiE::OrderEntryT R:Retry", "Log.txt")
 I:
             GoTo OrderStart

@@ -18,8 +18,6 @@ Partial Public Class ClassMatsuiE
         If AssignForm("松井", m_userid, m_pass, m_meigi, Me) = True Then
             Await InitializeAsync()
         End If
-' Both retry paths below jump back here after closing the form, so result and mess are reset at
-' the start of every pass.
 RETRY:
         DebugPrint("ClassMatsuiE::OrderExitT R:000", "Log.txt")
         result = 1
@@ -191,7 +189,7 @@ RETRY1:
                             Call 指値自動調整(aValue, a執行, aNum, anHigher, anLower)
                         Case "逆指"
                             Call 逆指値自動調整(aValue, a逆指値発動後指値, a執行, aNum, anHigher, anLower)
-                        Case "a追跡指値"
+                        Case "追跡指値"
                             Call OCO自動調整(aValue, a追跡トリガー, a追跡予約値段, a執行, aNum, anHigher, anLower)
                     End Select
                 End If
@@ -396,7 +394,7 @@ RETRY3:
                             Call 指値自動調整(aValue, a執行, aNum, anHigher, anLower)
                         Case "逆指"
                             Call 逆指値自動調整(aValue, a逆指値発動後指値, a執行, aNum, anHigher, anLower)
-                        Case "a追跡指値"
+                        Case "追跡指値"
                             Call OCO自動調整(aValue, a追跡トリガー, a追跡予約値段, a執行, aNum, anHigher, anLower)
                     End Select
                 End If
@@ -626,16 +624,18 @@ Merge:
             End If
 
             ' These defaults stay in place unless a branch below overrides them. Pages not
-            ' recognised below end in the error-display check or the system-error retry.
+            ' recognised below end in the error-display check or the system-error stop.
             result = -1
             ReturnCd = -1
             ' The broker asked for the PIN again. The browser is stopped and the form closed, and
-            ' the whole order is re-entered from RETRY.
+            ' the run ends with -1.
             If InStr(html, "取引暗証番号を入力してください") <> 0 Then
                 DebugPrint("ClassMatsuiE::OrderExitT R:E001", "Log.txt")
+                mess = "失敗(システムエラー)"
                 view2.Stop()
                 Form.Close()
-                GoTo RETRY
+                FinishSW = 1
+                Exit Function
             ElseIf InStr(html, "新規建余力が不足しています") <> 0 Then
                 DebugPrint("ClassMatsuiE::OrderExitT R:E002", "Log.txt")
                 mess = "失敗(新規建余力不足)"
@@ -686,7 +686,8 @@ Merge:
                 view2.Stop()
                 Form.Close()
                 DebugPrint("ClassMatsuiE::OrderExitT R:Retry", "Log.txt")
-                GoTo RETRY
+                FinishSW = 1
+                Exit Function
             End If
 
         Catch ex As Exception
@@ -700,8 +701,9 @@ Merge:
         End Try
 
 Finish:
-        ' Every path except the Catch block ends here. ExecuteScriptAsync returns the text "null"
-        ' when the modal OK button is absent, so a click is made only when a notice modal is open.
+        ' Every path except the Catch block and the two form-closing stops ends here.
+        ' ExecuteScriptAsync returns the text "null" when the modal OK button is absent, so a click
+        ' is made only when a notice modal is open.
         DebugPrint("ClassMatsuiE::OrderExitT R:090", "Log.txt")
         '2023/8/2 LP会社連絡画面専用
         If Await view2.ExecuteScriptAsync("document.querySelector('div.common-modal-ok-btn').outerHTML;") = "null" Then

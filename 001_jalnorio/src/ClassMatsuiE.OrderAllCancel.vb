@@ -196,10 +196,11 @@ StartApp:
                                 DebugPrint("ClassMatsuiE::OrderAllCancelT R:013-2", "Log.txt")
                                 view2.Stop()
                                 Form.Close()
-                                ' Closing the form leaves it hidden, so the restart from the top
-                                ' takes the login branch again before retrying the whole cancel
-                                ' run.
-                                GoTo StartApp
+                                ' Closing the form leaves it hidden, so the next run takes the
+                                ' login branch again; this run ends as a failure.
+                                mess = "失敗(取引暗証番号)"
+                                FinishSW = 1
+                                Exit Function
                             End If
 
                             Dim tmpsu As Integer
@@ -271,7 +272,7 @@ CancelContinue:
             mess = HandleOrderException("OrderAllCancelT", "注文取消処理", ex, True, True)
         End Try
 
-' Every exit comes here, including errors and the exception handler.
+' Every exit but the PIN stop comes here, including errors and the exception handler.
 FinishApp:
 
         DebugPrint("ClassMatsuiE::OrderAllCancelT R:090", "Log.txt")

@@ -120,7 +120,7 @@ Partial Public Class ClassMatsuiE
             Next csvFile
 
             If DLfile <> "" Then
-                Dim sr As New System.IO.StreamReader(DLfile, System.Text.Encoding.GetEncoding("Shift-JIS"))
+                Using sr As New System.IO.StreamReader(DLfile, System.Text.Encoding.GetEncoding("Shift-JIS"))
                 ' Index 0 is unused in both dimensions. A line with more than 30 fields overflows
                 ' the array, and the Catch sets ReturnCd 8.
                 Dim objRec(9000, 30) As Object
@@ -163,7 +163,7 @@ Partial Public Class ClassMatsuiE
                         Plist = Plist & Plist1(ps) & vbTab
                     Next ps
                 Next Rec
-                sr.Close()
+                End Using
                 File.Delete(DLfile)
             Else
                 DebugPrint("ClassMatsuiE::GetPositionListT R:009-1", "Log.txt")
@@ -215,7 +215,7 @@ Partial Public Class ClassMatsuiE
             Next csvFile
 
             If DLfile <> "" Then
-                Dim sr As New System.IO.StreamReader(DLfile, System.Text.Encoding.GetEncoding("Shift-JIS"))
+                Using sr As New System.IO.StreamReader(DLfile, System.Text.Encoding.GetEncoding("Shift-JIS"))
                 Dim objRec(9000, 30) As Object
                 Rec = 0
 
@@ -265,7 +265,7 @@ Partial Public Class ClassMatsuiE
                         Plist = Plist & Plist1(ps) & vbTab
                     Next ps
                 Next Rec
-                sr.Close()
+                End Using
                 File.Delete(DLfile)
             Else
                 DebugPrint("ClassMatsuiE::GetPositionListT R:013-1", "Log.txt")

@@ -91,7 +91,7 @@ Partial Public Class ClassMatsuiE
 
                 ' The script's last expression is sw, so the result is "1" only after a key was
                 ' clicked. The loop exits only then.
-                If CInt(Await view2.ExecuteScriptAsync(sb.ToString())) = 1 Then Exit Do
+                If Await view2.ExecuteScriptAsync(sb.ToString()) = "1" Then Exit Do
 
                 System.Threading.Thread.Sleep(100)
 

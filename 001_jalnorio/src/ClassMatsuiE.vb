@@ -285,8 +285,9 @@ Partial Public Class ClassMatsuiE
 
                     '遷移待ち後、html を読み直す
                     sw.Restart()
-                    ' This loop has no elapsed-time check. It ends only on logout text,
-                    ' maintenance text, or passkey failure text.
+                    ' This loop ends on logout text, maintenance text, passkey failure text, or
+                    ' the timeout, which is at least 180000 ms to leave time for the OS passkey
+                    ' prompt.
                     Do
                         html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                         If InStr(html, "logout", CompareMethod.Text) <> 0 Or
@@ -309,6 +310,13 @@ Partial Public Class ClassMatsuiE
                             DebugMsgBox("パスキーでのログインに失敗しました。ご確認の上、再度お試し下さい。", MsgBoxStyle.Critical Or &H40000, "")
                             mess = "失敗(パスキー認証エラー)"
                             ReturnCd = -2
+                            GoTo ending
+                        End If
+                        If Math.Max(CLng(m_option_timeout), 180000) < sw.ElapsedMilliseconds Then
+                            DebugPrint("ClassMatsuiE::LoginT R:PASSKEY-003", "Log.txt")
+                            DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。", MsgBoxStyle.OkOnly, "")
+                            mess = "失敗(Loginタイムアウト)"
+                            ReturnCd = -1
                             GoTo ending
                         End If
                         ' DoEvents keeps the form responsive while the page is polled.
@@ -405,9 +413,9 @@ loop_again:
                         Exit Do
                     End If
 
-                    ' sw is not restarted after the click or after a loop_again retry. The limit
-                    ' counts from the start of the login-page wait, including the time the
-                    ' phone-verification message stays open.
+                    ' sw is not restarted after the first click. The limit counts from the start
+                    ' of the login-page wait, or from the close of the phone-verification message
+                    ' before a loop_again retry.
                     If m_option_timeout < sw.ElapsedMilliseconds Then
                         DebugPrint("ClassMatsuiE::LoginT R:005-2", "Log.txt")
                         DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。", MsgBoxStyle.OkOnly, "")
@@ -419,6 +427,7 @@ loop_again:
                         DebugMsgBox("電話番号認証を行ってからOKをクリックしてください", MsgBoxStyle.Critical Or &H40000, "")
                         ' The user completes phone verification while the box is open. The ID and
                         ' password are then filled in again and the login clicked again.
+                        sw.Restart()
                         GoTo loop_again
                     End If
                     If InStr(html, "ログインID、パスワードが異なっています", CompareMethod.Text) > 0 Then

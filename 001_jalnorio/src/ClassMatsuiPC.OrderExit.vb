@@ -10,8 +10,8 @@ Imports System.Web
 Partial Public Class ClassMatsuiPC
 	Inherits ClassBase
 	''' <summary>
-	''' Closes a position by driving the browser page by page. Returns 1 when the order reached
-	''' confirmation (or test mode stopped there), 0 or -1 for refusals and bad input, and -2 for
+	''' Closes a position by driving the browser page by page. Returns 1 when the order was placed
+	''' (or test mode stopped at confirmation), 0 or -1 for refusals and bad input, and -2 for
 	''' timeouts, session loss or runtime errors. out状態 carries the matching status text.
 	''' </summary>
 	Public Function OrderExitSP(ByVal aCode As String, ByVal aMarket As String, ByVal aNum As Integer, ByVal a執行 As String, ByVal aValue As Double, ByVal a取引区分 As String, ByVal a逆指値発動後指値 As Double, ByVal a追跡トリガー As Double, ByVal a追跡予約値段 As Double, ByVal a注文期限 As String, ByRef out状態 As String) As Integer
@@ -65,10 +65,9 @@ Partial Public Class ClassMatsuiPC
 
 		ObjIE_matsuiPC.Visible = False
 		ObjIE_matsuiPC.Navigate(urlf)
-		' This timeout returns OrderExitSP, which is still 0 at this point, not -2.
 		If IE_CompleteM(ObjIE_matsuiPC, 確認文2, 10, 10000) <> 0 Then
 			out状態 = "失敗(IE TimeOut)"
-			Return (OrderExitSP)
+			Return (-2)
 		End If
 		Thread.Sleep(m_option_sleep)
 
@@ -117,7 +116,7 @@ Partial Public Class ClassMatsuiPC
 		ObjIE_matsuiPC.Navigate(comm_url)
 		If IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000) <> 0 Then
 			out状態 = "失敗(IE TimeOut)"
-			Return (OrderExitSP)
+			Return (-2)
 		End If
 
 		Thread.Sleep(m_option_sleep)
@@ -246,7 +245,7 @@ Partial Public Class ClassMatsuiPC
 								If IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000) <> 0 Then
 									RET = -2
 									out状態 = "失敗(IE TimeOut)"
-									Return (OrderExitSP)
+									Return (RET)
 								End If
 								Thread.Sleep(m_option_sleep)
 								GoTo ContinueMei
@@ -546,8 +545,8 @@ ContinueMei:
 							out状態 = "テスト成功"
 							DebugPrint("OrderExit R:025", "Log.txt")
 						Else
-							' RET keeps 1 from the confirmation step. Only the PIN error below
-							' changes it, and the final page text otherwise sets only out状態.
+							' RET keeps 1 from the confirmation step unless the PIN error or a
+							' missing completion text below changes it.
 							out状態 = "成功"
 							For Each inp In doc.getElementsByTagName("INPUT")
 								If inp.alt = "注文する" Then
@@ -574,6 +573,7 @@ ContinueMei:
 									DebugPrint("OrderExit R:028", "Log.txt")
 									out状態 = "成功"
 								Else
+									RET = 0
 									out状態 = "失敗(0017)"
 								End If
 

@@ -97,6 +97,7 @@ Partial Public Class ClassMatsuiPC
                     End If
                 End If
                 On Error GoTo err
+                _html = DirectCast(ObjIE_matsuiPC.Document, MSHTML.HTMLDocument)
                 urlf = _html.getElementsByTagName("frame").item(0).src
             End If
             On Error GoTo err
@@ -147,6 +148,7 @@ Partial Public Class ClassMatsuiPC
             ObjIE_matsuiPC.Navigate(url(page_index))
             If IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000) <> 0 Then
                 OUT状態 = "失敗(IE TimeOut)"
+                GetPositionList = ""
                 Exit Function
             End If
             Thread.Sleep(m_option_sleep)
@@ -521,6 +523,7 @@ err:
                 Thread.Sleep(m_option_sleep)
 
                 lp += 1
+                j_value = 0
                 '注文照会
                 For Each tmp_a In _html.getElementsByTagName("A")
                     'ボタンのname名は前回呼び出し時の時刻が末尾についているので、完全一致は無理。
@@ -535,14 +538,15 @@ err:
                         Thread.Sleep(m_option_sleep)
                         j_value = 1
                         Exit For
-                    Else
-                        OrderAllCancel = False
-                        Excelを手前に設定()
-                        DebugMsgBox("エラーが発生しました。取消処理を中断します", vbCritical Or vbMsgBoxSetForeground)
-                        OUT状態 = "失敗(エラーが発生)"
-                        Exit Function
                     End If
                 Next
+                If j_value = 0 Then
+                    OrderAllCancel = False
+                    Excelを手前に設定()
+                    DebugMsgBox("エラーが発生しました。取消処理を中断します", vbCritical Or vbMsgBoxSetForeground)
+                    OUT状態 = "失敗(エラーが発生)"
+                    Exit Function
+                End If
             End If
         Loop
 
@@ -576,8 +580,8 @@ err:
         Dim tmpurl As String = RESUTPHP_URL
         Dim Header As Object = "Content-Type: application/x-www-form-urlencoded " & vbCrLf
         Dim postData As String
-        postData = "company=" & "matsui" & "&url=" & m_Shinyou_Url & "&url2=" & m_Genbutsu_Url '注文蘭にジャンプ
-        ' Encoding.ASCII turns any non-ASCII character in the URLs into "?".
+        postData = "company=" & "matsui" & "&url=" & System.Uri.EscapeDataString(m_Shinyou_Url & "") & "&url2=" & System.Uri.EscapeDataString(m_Genbutsu_Url & "") '注文蘭にジャンプ
+        ' The URLs are percent-escaped, so the body is plain ASCII.
         postDataBytes = System.Text.Encoding.ASCII.GetBytes(postData)
         ' A POST body is sent only when RESUTPHP_URL is RESUTPHP_URL_BASE; otherwise only the
         ' header goes with the request.

@@ -7,7 +7,7 @@ Partial Public Class ClassMatsuiPC
 
     Private Const 確認文 As String = "Matsui Securities"
     Private Const 確認文2 As String = "サポート"
-    Private Declare Function FindWindow Lib "User32.dll" Alias "FindWindowA"(ByVal lpClassName As String, ByVal lpWindowName As String) As Long
+    Private Declare Function FindWindow Lib "User32.dll" Alias "FindWindowA"(ByVal lpClassName As String, ByVal lpWindowName As String) As IntPtr
     Private Shared ipo_url As String
 
     Public Function GetShortStockList() As String
@@ -33,7 +33,7 @@ Partial Public Class ClassMatsuiPC
         ObjIE = CreateObject("InternetExplorer.application", "")
         ObjIE.Visible = True
         ObjIE.Navigate("http://www.matsui.co.jp/service/margin/s-margin/list/#01")
-        IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000) 'IE完了チェック
+        IE_CompleteM(ObjIE, 確認文, 10, 10000) 'IE完了チェック
         System.Threading.Thread.Sleep(m_option_sleep)
         m_search = ""
 
@@ -48,7 +48,7 @@ Partial Public Class ClassMatsuiPC
                 System.Threading.Thread.Sleep(3000)
                 ' "#32770" is the standard Windows dialog class, so this finds a dialog titled
                 ' "Internet Explorer"; a non-zero handle means it is showing.
-                i1 = FindWindow("#32770", "Internet Explorer")
+                i1 = If(FindWindow("#32770", "Internet Explorer") = IntPtr.Zero, 0, 1)
                 If i1 <> 0 Then    '表示されていた！        
                     ' SendWait goes to whichever window has focus, so the dialog must still be in
                     ' front when Alt+S is sent.
@@ -88,8 +88,8 @@ Partial Public Class ClassMatsuiPC
 
         fr = New System.IO.StreamReader(csv_filename, System.Text.Encoding.Default)
 
-        ' A line must have at most three fields, since the second bound is 3. Lines past 9000 stop
-        ' the read.
+        ' Only the first three fields of a line are kept, since the second bound is 3. Lines past
+        ' 9000 stop the read.
         ReDim mArr(50000, 3)
         i = 0
         Do Until fr.Peek() < 0
@@ -97,12 +97,13 @@ Partial Public Class ClassMatsuiPC
             sLine = fr.ReadLine()
             If i > 9000 Then Exit Do
             vColmlist = Split(sLine, ",")
-            For mGY = 1 To vColmlist.Length()
+            For mGY = 1 To Math.Min(vColmlist.Length(), 3)
                 ' Double quotes are held as % and restored at the end, so a % already in the file
                 ' also comes out as a quote.
                 mArr(i, mGY) = Replace(vColmlist(mGY - 1), Chr(34), "%")
             Next
         Loop
+        fr.Close()
 
         Dim m As Integer
         m = i
@@ -111,6 +112,7 @@ Partial Public Class ClassMatsuiPC
         ' Row 1 is the CSV header. Tokyo is tested first, so a market text holding more than one
         ' name maps to t. Each output line is code, tab, letter, with no newline after the last.
         For i = 2 To m
+            new_kasimei = ""
             If InStr(mArr(i, 3), "東") > 0 Then
                 new_kasimei = "t"
             ElseIf InStr(mArr(i, 3), "名") > 0 Then
@@ -130,7 +132,9 @@ Partial Public Class ClassMatsuiPC
         DebugPrint("Getshortstocklist R:0074", "Log.txt")
 
         '作業用一時ファイルに保存
-        strResult2 = System.IO.Path.GetTempFileName.Replace(".tmp", ".csv")
+        strResult2 = System.IO.Path.GetTempFileName
+        System.IO.File.Delete(strResult2)
+        strResult2 = strResult2.Replace(".tmp", ".csv")
         Dim objSW As New System.IO.StreamWriter(strResult2)
         objSW.Write(m_result)
         objSW.Close()
@@ -154,7 +158,7 @@ Partial Public Class ClassMatsuiPC
         ObjIE = CreateObject("InternetExplorer.application", "")
         ObjIE.Visible = True
         ObjIE.Navigate("http://www.matsui.co.jp/service/margin/g_margin_list.csv")
-        IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000) 'IE完了チェック
+        IE_CompleteM(ObjIE, 確認文, 10, 10000) 'IE完了チェック
         System.Threading.Thread.Sleep(m_option_sleep)
         m_csv = DirectCast(ObjIE.Document, MSHTML.HTMLDocument).body.outerHTML
         ' The CSV text sits inside <pre>. Element 0 is the header, and the last element is dropped
@@ -163,6 +167,7 @@ Partial Public Class ClassMatsuiPC
         m_result = ""
         For i = 1 To vCol.Length() - 2
             vKasiCol = Split(vCol(i), ",")
+            new_kasimei = ""
             If InStr(vKasiCol(2), "東") > 0 Then
                 new_kasimei = "t"
             ElseIf InStr(vKasiCol(2), "名") > 0 Then
@@ -263,8 +268,8 @@ Partial Public Class ClassMatsuiPC
             End If
         Next aAnchorElm
 
-        ' A timeout here returns "" while aErr stays empty.
         If IE_CompleteM(ObjIE_matsuiPC, 確認文2, 10, 10000) <> 0 Then
+            aErr = "失敗(IE TimeOut)"
             Exit Function
         End If
         System.Threading.Thread.Sleep(m_option_sleep)
@@ -272,12 +277,14 @@ Partial Public Class ClassMatsuiPC
         DebugPrint("GetIPOPOInfo R:004", "Log.txt")
 
         ' The text after ".jsp" in the URL carries the session part appended to the IPO list URL.
+        thedocument = DirectCast(ObjIE_matsuiPC.Document, MSHTML.HTMLDocument)
         session_ID = cutoff(thedocument.url, ".jsp", "", 1, 0, 0)
         ipo_url = "https://www.deal.matsui.co.jp/servlet/ITS/stock/IpoDescList" + session_ID
         ObjIE_matsuiPC.Navigate(ipo_url)
         IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000)
         System.Threading.Thread.Sleep(m_option_sleep)
         ObjIE_matsuiPC.Visible = True
+        thedocument = DirectCast(ObjIE_matsuiPC.Document, MSHTML.HTMLDocument)
         '2020-07
         aTableElm = Nothing
 
@@ -376,7 +383,9 @@ Partial Public Class ClassMatsuiPC
                 m_result = m_result + aKikan1(vi, jjj) + "," + aKikan2(vi, jjj) + vbCrLf
             Next
         Next
-        csv_filename = System.IO.Path.GetTempFileName.Replace(".tmp", ".csv")
+        csv_filename = System.IO.Path.GetTempFileName
+        System.IO.File.Delete(csv_filename)
+        csv_filename = csv_filename.Replace(".tmp", ".csv")
         Dim objSW As New System.IO.StreamWriter(csv_filename)
         objSW.Write(m_result)
         objSW.Close()

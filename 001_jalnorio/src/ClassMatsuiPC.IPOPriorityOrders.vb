@@ -57,8 +57,8 @@ Partial Public Class ClassMatsuiPC
 
         CheckObjIE(ObjIE_matsuiPC) 'ADD 2018
 
-        ' Until the window scan below, runtime errors jump to Err1, which logs them and returns
-        ' "-2".
+        ' Except inside the window scan below, runtime errors jump to Err1, which logs them and
+        ' returns "-2".
         On Error GoTo Err1
 
         DebugPrint("OrderIPOPO R:001", "Log.txt")
@@ -116,6 +116,7 @@ Partial Public Class ClassMatsuiPC
 
         'IE_CompleteM -- Again
         If IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000) <> 0 Then
+            aErr = "失敗(IE TimeOut)"
             Exit Function
         End If
         Thread.Sleep(m_option_sleep)
@@ -124,6 +125,7 @@ Partial Public Class ClassMatsuiPC
 
         ' session_ID is cut from the current URL around ".jsp" and appended to the IPO list
         ' address, so the request stays in the same logged-in session.
+        fDoc = ObjIE_matsuiPC.Document
         session_ID = cutoff(fDoc.url, ".jsp", "", 1, 0, 0)
         ipo_url = "https://www.deal.matsui.co.jp/servlet/ITS/stock/IpoOrderList" & session_ID
 
@@ -133,6 +135,8 @@ Partial Public Class ClassMatsuiPC
         ' cancellation text check or the table search below.
         IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000)
         Thread.Sleep(m_option_sleep)
+
+        fDoc = ObjIE_matsuiPC.Document
 
         ' This page text marks a session dropped after inactivity. The result is -2 with a dialog,
         ' and no new login is tried.
@@ -152,7 +156,7 @@ Partial Public Class ClassMatsuiPC
             ' A row matches when its first cell reads exactly 申込する and its fourth cell contains
             ' aCode. InStr matches substrings, so code "1234" also matches a cell holding "12345".
             For Each myTr In myTable.getElementsByTagName("TR")
-                If Left(Trim(myTable.innerText), 3) <> "申込数" Then
+                If Left(Trim(myTr.innerText), 3) <> "申込数" Then
                     myTd = myTr.getElementsByTagName("TD")(0)
 
                     If myTd.innerText = "申込する" Then
@@ -170,6 +174,7 @@ Partial Public Class ClassMatsuiPC
             Next
 
             If applyFlag Then
+                fDoc = ObjIE_matsuiPC.Document
 
                 ' Any 預り区分 containing 特定 selects spAccKbn_1. Every other value, including an empty
                 ' one, selects spAccKbn_2.
@@ -204,6 +209,8 @@ Partial Public Class ClassMatsuiPC
 
                 w = Nothing
                 wopen = New SHDocVw.InternetExplorer        '新しい空のwebブラウザー（ie）を用意する
+                wopen.Quit()
+                wopen = Nothing
                 ' Shell.Application lists the open shell windows, which is how the window opened
                 ' by the submit is found.
                 obj = CreateObject("Shell.Application")
@@ -218,8 +225,8 @@ Partial Public Class ClassMatsuiPC
                 ' i - 1; with Count 3 the items read are 2, 1, 0.
                 For i = obj.Windows.Count To 1 Step -1
                     w = obj.Windows.Item(i - 1)
-                    ' On Error Resume Next stays in force until On Error GoTo 0 below, so from
-                    ' here errors no longer reach Err1 and retcode stays 0.
+                    ' On Error Resume Next stays in force until the scan ends, so errors
+                    ' inside the scan do not reach Err1.
                     On Error Resume Next
                     If TypeName(w.document) = "HTMLDocumentClass" Then
                         fDoc2 = w
@@ -236,6 +243,7 @@ Partial Public Class ClassMatsuiPC
                     End If
 NexTab:
                 Next i
+                On Error GoTo Err1
 
                 DebugPrint("OrderIPOPO R:012", "Log.txt")
 
@@ -260,6 +268,7 @@ NexTab:
 
                     IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000)
                     Thread.Sleep(m_option_sleep)
+                    fDoc = ObjIE_matsuiPC.Document
 
                     For Each mainPage In fDoc.getElementsByTagName("A")
                         ' Only the link whose href calls wopen for AccLogRegBY.jsp is clicked. If

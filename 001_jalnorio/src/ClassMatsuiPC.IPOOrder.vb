@@ -91,6 +91,7 @@ Partial Public Class ClassMatsuiPC
             End If
         Next
         If IE_CompleteM(ObjIE_matsuiPC, 確認文2, 10, 10000) <> 0 Then
+            aErr = "失敗(IE TimeOut)"
             Exit Function
         End If
         System.Threading.Thread.Sleep(m_option_sleep)
@@ -290,6 +291,10 @@ err:
                              aErr)
         On Error GoTo 0
         ' Dropping the browser object after any error forces a fresh login on the next call.
+        On Error GoTo -1
+        On Error Resume Next
+        ObjIE_matsuiPC.Quit()
+        On Error GoTo 0
         ObjIE_matsuiPC = Nothing
     End Function
     Public Function GetIPOPOSubscribeStatus(ByVal a区分 As String,
@@ -476,6 +481,7 @@ err:
             End If
         Next
         If IE_CompleteM(ObjIE_matsuiPC, 確認文2, 10, 10000) <> 0 Then
+            aErr = "失敗(IE TimeOut)"
             Exit Function
         End If
         System.Threading.Thread.Sleep(m_option_sleep)
@@ -556,6 +562,10 @@ err:
                              last_message,
                              Err.Description,
                              aErr)
+        On Error GoTo 0
+        On Error GoTo -1
+        On Error Resume Next
+        ObjIE_matsuiPC.Quit()
         On Error GoTo 0
         ObjIE_matsuiPC = Nothing
 

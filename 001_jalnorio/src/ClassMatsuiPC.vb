@@ -69,10 +69,10 @@ Partial Public Class ClassMatsuiPC
 
         System.Threading.Thread.Sleep(m_option_sleep)
 
-        ' At this point RetValue is still 0, so a timeout here returns 0 and the caller may
-        ' continue. Later timeouts set -2 before returning.
+        ' Every timeout sets -2 before returning.
         If (IE_CompleteM(ObjIE_matsuiPC, "", 10, 10) > 0) Then
             DebugPrint("OrderEntry R:000-2-1", "Log.txt")
+            RetValue = -2
             out状態 = "失敗(IE TimeOut)"
             OrderEntrySP = RetValue
             Exit Function
@@ -133,6 +133,7 @@ Partial Public Class ClassMatsuiPC
 
         ' The menu pages are checked with 確認文2, and the order pages from here on with 確認文.
         If IE_CompleteM(ObjIE_matsuiPC, 確認文2) > 0 Then
+            RetValue = -2
             out状態 = "失敗(IE TimeOut)"
             OrderEntrySP = RetValue
             Exit Function
@@ -178,6 +179,7 @@ Partial Public Class ClassMatsuiPC
         ObjIE_matsuiPC.Navigate(strSource)
 
         If IE_CompleteM(ObjIE_matsuiPC, 確認文) <> 0 Then
+            RetValue = -2
             out状態 = "失敗(IE TimeOut)"
 
             OrderEntrySP = RetValue
@@ -793,6 +795,7 @@ Partial Public Class ClassMatsuiPC
                         out状態 = "成功"
 
                     Else
+                        RetValue = 0
                         out状態 = "失敗(0017)"
 
                     End If

@@ -208,6 +208,7 @@ Public Class ClassMatsuiPCOneDay
 L0:
         On Error GoTo 0
         DebugPrint("Login   R:009", "Log.txt")
+        Login = False
 
         Call DebugMsgBox("松井証券へのログインに失敗しました｡", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
         Call ClearTmpLogininfo("Matsui")
@@ -306,6 +307,7 @@ L0:
         If retc > 0 Then
 
             DebugPrint("OrderEntry R:000-2-1", "Log.txt")
+            Ret = -2
             out状態 = "失敗(IE TimeOut)"
             OrderEntrySP = Ret
 
@@ -355,6 +357,7 @@ L0:
         retc = IE_CompleteM(ObjIE_MatsuiPCOneDay, "", 10, 10)
         If retc > 0 Then
             DebugPrint("OrderEntry R:000-3-4", "Log.txt")
+            Ret = -2
             out状態 = "失敗(IE TimeOut)"
             OrderEntrySP = Ret
             Exit Function
@@ -396,6 +399,7 @@ L0:
         retc = IE_CompleteM(ObjIE_MatsuiPCOneDay, 確認文, 10, 10000)
 
         If retc Then
+            Ret = -2
             out状態 = "失敗(IE TimeOut)"
             OrderEntrySP = Ret
             Exit Function
@@ -881,6 +885,7 @@ ISOK:
                     DebugPrint("OrderEntry R:021", "Log.txt")
                     out状態 = "成功"
                 Else
+                    Ret = 0
                     out状態 = "失敗(0017)"
                 End If
 
@@ -1008,6 +1013,7 @@ L4:
         Dim retc As Integer
         retc = IE_CompleteM(ObjIE_MatsuiPCOneDay, 確認文2, 10, 10000)
         If retc Then
+            Ret = -2
             out状態 = "失敗(IE TimeOut)"
             OrderExitSP = Ret
             Exit Function
@@ -1042,6 +1048,7 @@ L4:
 
         retc = IE_CompleteM(ObjIE_MatsuiPCOneDay, 確認文, 10, 10000)
         If retc Then
+            Ret = -2
             out状態 = "失敗(IE TimeOut)"
             OrderExitSP = Ret
             Exit Function
@@ -1159,7 +1166,7 @@ L4:
                 If InStr(tr.innerText, ordtype, CompareMethod.Text) > 0 Then
                     jj = jj + 1
 
-                    For Each a In tb1.getElementsByTagName("A")
+                    For Each a In tr.getElementsByTagName("A")
                         If InStr(a.outerHTML, "返済", CompareMethod.Text) > 0 Then
                             a.click()
 
@@ -1513,6 +1520,7 @@ ISTEKI:
                             out状態 = "成功"
 
                         Else
+                            Ret = 0
                             out状態 = "失敗(0017)"
                         End If
                     End If
@@ -1649,7 +1657,7 @@ L3:
 
         If retc > 0 Then
             OUT状態 = "失敗(IE TimeOut)"
-            GetPositionList = False
+            GetPositionList = ""
             Exit Function
         End If
         System.Threading.Thread.Sleep(m_option_sleep)
@@ -1673,7 +1681,7 @@ L3:
             Excelを手前に設定()
             Call DebugMsgBox("しばらく操作が行われていなかったので、接続がキャンセルされました。接続リセットをお試しください。", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
 
-            GetPositionList = False
+            GetPositionList = ""
             Exit Function
         End If
 
@@ -1682,7 +1690,7 @@ L3:
             Excelを手前に設定()
             Call DebugMsgBox("エラーが発生しました。接続リセットをお試しください", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
 
-            GetPositionList = False
+            GetPositionList = ""
             Exit Function
         End If
         DebugPrint("GetPositionList R:003", "Log.txt")
@@ -2038,12 +2046,13 @@ loop1:
         End If
         System.Threading.Thread.Sleep(m_option_sleep)
         cancelsu = cancelsu + 1
+        sw = 0
 
 
         For Each a In doc.getElementsByTagName("A")
 
-            ' Only the first anchor on the page is examined. If it is not the link back to
-            ' 【一日信用注文照会】, the Else branch stops the whole cancel run with 失敗(エラーが発生).
+            ' The first link back to 【一日信用注文照会】 is clicked. If the page has no such link,
+            ' the whole cancel run stops with 失敗(エラーが発生).
             If 0 < InStr(a.innerText, "【一日信用注文照会】", CompareMethod.Text) Then
                 a.Click()
 
@@ -2058,15 +2067,16 @@ loop1:
                 System.Threading.Thread.Sleep(m_option_sleep)
                 sw = 1
                 Exit For
-            Else
-                OrderAllCancel = False
-                Excelを手前に設定()
-                Call DebugMsgBox("エラーが発生しました。取消処理を中断します", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
-                OUT状態 = "失敗(エラーが発生)"
-
-                Exit Function
             End If
         Next
+        If sw = 0 Then
+            OrderAllCancel = False
+            Excelを手前に設定()
+            Call DebugMsgBox("エラーが発生しました。取消処理を中断します", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
+            OUT状態 = "失敗(エラーが発生)"
+
+            Exit Function
+        End If
         ' After every cancellation the list is filtered and scanned again, because the cancelled
         ' order changes it. The loop ends on a page that has neither a cancel link nor 次へ.
         GoTo loop1
@@ -2336,9 +2346,9 @@ L0:
         Dim PP As String
 
         Dim postdata
-        ' Post body for the results page: the company key plus the two stored menu URLs. ASCII
-        ' encoding turns any non-ASCII character into "?".
-        PP = "company=matsui" + "&url=" + m_Shinyou_Url + "&url2=" + m_Genbutsu_Url
+        ' Post body for the results page: the company key plus the two stored menu URLs. The URLs
+        ' are percent-escaped, so the body is plain ASCII.
+        PP = "company=matsui" + "&url=" + System.Uri.EscapeDataString(m_Shinyou_Url) + "&url2=" + System.Uri.EscapeDataString(m_Genbutsu_Url)
         postdata = System.Text.Encoding.ASCII.GetBytes(PP)
 
         ' The body is posted only when RESUTPHP_URL equals RESUTPHP_URL_BASE; otherwise the

@@ -13,7 +13,7 @@ Partial Public Class ClassMatsuiPC
 	
 	Private Delegate Function D_EnumChildWindowsProc(ByVal hWnd As IntPtr, ByVal lParam As IntPtr) As IntPtr
 	
-	Public Function GetTachiaigaibunbaiSubscribeStatus(ByVal aErr As String) As String '立会外分売申込状況取得関数
+	Public Function GetTachiaigaibunbaiSubscribeStatus(ByRef aErr As String) As String '立会外分売申込状況取得関数
 		
 		Dim i As Integer
 		Dim j As Integer
@@ -110,6 +110,7 @@ dns2:
 		
 		Thread.Sleep(m_option_sleep)
 		
+		doc1 = ObjIE_matsuiPC.Document
 		For Each aDOC1x In doc1.getElementsByTagName("A")
 			If InStr(aDOC1x.innerText, "株式取引") > 0 Then
 				aDOC1x.click()
@@ -126,6 +127,7 @@ dns2:
 		
 		Thread.Sleep(m_option_sleep)
 		
+		doc1 = ObjIE_matsuiPC.Document
 		session_ID = cutoff(doc1.url, ".jsp", "", 1, 0, 0)
 		max_uri = "https://www.deal.matsui.co.jp/servlet/ITS/stock/StkOrderLst" & session_ID
 		ObjIE_matsuiPC.Navigate(max_uri)
@@ -141,6 +143,7 @@ dns2:
 		
 		ObjIE_matsuiPC.Visible = True
 		
+		doc1 = ObjIE_matsuiPC.Document
 		i = InStr(doc1.body.outerHTML, "接続がキャンセルされました。")
 		If Not i = 0 Then
 			Call Excelを手前に設定()

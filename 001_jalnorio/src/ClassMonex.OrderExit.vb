@@ -630,7 +630,7 @@ Partial Public Class ClassMonex
                 Case "Ｗ指値", "Ｗ不成", "±Ｗ指値", "±Ｗ不成"
                     DebugPrint("OrderExitSP R:024", "Log.txt")
                     'Ｗ指値指値とＷ指値
-                    For Each htmlInput In htmlDoc.getElementsByName("childnariSasiKbn")
+                    For Each htmlInput In htmlDoc.getElementsByName("childNariSasiKbn")
                         If htmlInput.value = "4" Then
                             htmlInput.Click()
                             Exit For
@@ -697,8 +697,9 @@ Partial Public Class ClassMonex
         End If
 
 
-        ' The expiry is set only for these execution types. All others keep the page's default.
-        If a執行 = "" Or a執行 = "成行" Or a執行 = "指値" Or a執行 = "逆指" Or a執行 = "Ｗ指値" Or a執行 = "Ｗ指値指値" Or a執行 = "Ｗ指値成行" Then
+        ' The expiry is set only for these execution types, and for 引成/引指 when an expiry is
+        ' requested. All others keep the page's default.
+        If a執行 = "" Or a執行 = "成行" Or a執行 = "指値" Or a執行 = "逆指" Or a執行 = "Ｗ指値" Or a執行 = "Ｗ指値指値" Or a執行 = "Ｗ指値成行" Or ((a執行 = "引成" Or a執行 = "引指") And a注文期限 <> "") Then
             ' With no requested expiry, option "0" is chosen.
             If a注文期限 = "" Then
                 Call SelectItem(htmlDoc, "validDt", "0", pos)

@@ -78,13 +78,15 @@ Partial Public Class ClassMonex
         DebugPrint("GetPositionList R:002")
         ' A page without a body must not jump to catch1 here.
         On Error Resume Next
-        If InStr(oDoc.body.innerHTML, "システムエラーが発生", vbTextCompare) <> 0 Then
+        Dim sBodyHtml As String = ""
+        sBodyHtml = oDoc.body.innerHTML
+        If InStr(sBodyHtml, "システムエラーが発生", vbTextCompare) <> 0 Then
             Excelを手前に設定()
             DebugMsgBox("システムエラーが発生しました。接続リセットをお試し下さい。")
             OUT状態 = "失敗(システムエラーが発生しました。接続リセットをお試しください)"
             Exit Function
         End If
-        On Error GoTo 0
+        On Error GoTo catch1
 
         For Each oTR In oDoc.getElementsByTagName("tr")
             If InStr(oTR.innerText, "現在値", vbTextCompare) > 0 Then
@@ -187,8 +189,8 @@ Partial Public Class ClassMonex
                     End If
                 Next
                 If col > 0 Then
-                    If hKabuCode = aKabumei And hMeigaraTensu = aMeigaraTensu And hKigen = aKigen And hBasho = aToriatsukaiCode Then
-                        ' Adjacent rows with matching name, 3rd-column value, term and side are
+                    If hKabuCode = aKabuCode And hMeigaraTensu = aMeigaraTensu And hKigen = aKigen And hBasho = aToriatsukaiCode Then
+                        ' Adjacent rows with matching code, 3rd-column value, term and side are
                         ' merged by summing quantities; for example, 100 and 200 give Str(300),
                         ' which is " 300" with a leading space. Only the row directly before is
                         ' compared, so matching rows that are not adjacent stay separate. A
@@ -205,7 +207,7 @@ Partial Public Class ClassMonex
                         list(cnt, 6) = aToriatsukaiCode
                         list(cnt, 7) = ""
 
-                        hKabuCode = aKabumei
+                        hKabuCode = aKabuCode
                         hMeigaraTensu = aMeigaraTensu
                         hKigen = aKigen
                         hBasho = aToriatsukaiCode

@@ -156,7 +156,10 @@ Partial Public Class ClassMonex
             ' line per table row.
             ret = ret & "■■■" & vbCrLf & "銘柄コード," & sCode(iMaxUrl) & vbCrLf
             ObjIE_monex.Navigate(sUrl(iMaxUrl))
-            If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
+            If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then
+                ret = ""
+                GoTo ret4
+            End If
             Threading.Thread.Sleep(m_option_sleep)
             Dim td01 As MSHTML.HTMLTableCell
             For Each td01 In d.getElementsByTagName("td")
@@ -192,10 +195,12 @@ Partial Public Class ClassMonex
         Dim csvtext As String = ret
         ' The caller gets the .csv path, not the .tmp file GetTempFileName created. StreamWriter
         ' writes UTF-8 here.
-        Dim tempPath As String = System.IO.Path.GetTempFileName.Replace(".tmp", ".csv")
+        Dim tmpFile As String = System.IO.Path.GetTempFileName
+        Dim tempPath As String = tmpFile.Replace(".tmp", ".csv")
         Dim rd As New System.IO.StreamWriter(tempPath)
         rd.Write(csvtext)
         rd.Close()
+        System.IO.File.Delete(tmpFile)
         ret = tempPath
 
         Call DebugPrint("GetIPOPOInfo R:0018", "Log.txt")
@@ -317,7 +322,6 @@ ret4:
             If a5.sourceIndex > end_index Then
                 Exit For
             End If
-            iFlgAa = 0
 
             If a5.innerText = "詳細情報" Then
                 iFlgAa = 1
@@ -408,16 +412,17 @@ ret4:
                 End If
             Next
 
-            Call DebugPrint("OrderIPOPO R:0011-8", "Log.txt")
-
-            Dim a4 As MSHTML.HTMLAnchorElement
-            For Each a4 In d.getElementsByTagName("a")
-                If InStr(a4.innerText, "ブックビルディングに参加") > 0 Then
-                    a4.click()
-                    Exit For
-                End If
-            Next
         End If
+
+        Call DebugPrint("OrderIPOPO R:0011-8", "Log.txt")
+
+        Dim a4 As MSHTML.HTMLAnchorElement
+        For Each a4 In d.getElementsByTagName("a")
+            If InStr(a4.innerText, "ブックビルディングに参加") > 0 Then
+                a4.click()
+                Exit For
+            End If
+        Next
 
         If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
         Threading.Thread.Sleep(1000)
@@ -503,7 +508,7 @@ ret4:
             GoTo ret4
         End If
 
-        Dim x4 As MSHTML.HTMLParamElement
+        Dim x4 As MSHTML.IHTMLElement
         For Each x4 In d.getElementsByTagName("p")
             If x4.className = "errormessage" Then
                 aErr = "失敗(" & x4.innerText & ")"
@@ -576,7 +581,7 @@ ret4:
                 GoTo ret4
             End If
 
-            Dim x7 As MSHTML.HTMLParamElement
+            Dim x7 As MSHTML.IHTMLElement
             For Each x7 In d.getElementsByTagName("p")
                 If x7.className = "errormessage" Then
                     aErr = "失敗(" & x7.innerText & ")"

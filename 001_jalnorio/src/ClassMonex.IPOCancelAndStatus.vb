@@ -306,14 +306,14 @@ gError:
     ''' Returns one block per off-floor distribution, each starting with a "■■■" line. Returns
     ''' "銘柄無し" when no "分売予定日" header is found.
     ''' </summary>
-    Public Function GetTachiaigaibunbaiInfo(aErr As String) As String
+    Public Function GetTachiaigaibunbaiInfo(ByRef aErr As String) As String
 
         Dim doc As MSHTML.HTMLDocument
         Dim y As MSHTML.HTMLAnchorElement
 
         Dim tr1 As MSHTML.HTMLTableRow
         Dim div As MSHTML.HTMLDivElement
-        Dim table As MSHTML.HTMLTable
+        Dim table As Object
         Dim td2, td3 As MSHTML.HTMLTableCell
 
         Dim s As String

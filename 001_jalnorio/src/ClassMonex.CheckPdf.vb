@@ -124,6 +124,8 @@ Partial Public Class ClassMonex
 		' and the browser is quit.
 		On Error GoTo L0
 L0:
+		On Error GoTo -1
+		On Error GoTo L0
 		If 10 < crnt Then
 
 		Else
@@ -136,6 +138,7 @@ L0:
 
 			System.Threading.Thread.Sleep(1000)
 			DebugPrint("CheckPDF_Monex R:0007", "Log.txt")
+			doc8 = objBrowser.Document
 			' The first link in document order containing either text is clicked.
 			For Each link In doc8.getElementsByTagName("a")
 				If InStr(link.outerhtml, "確認しました", CompareMethod.Text) > 0 Then

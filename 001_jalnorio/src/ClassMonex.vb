@@ -656,7 +656,7 @@ Partial Public Class ClassMonex
                     Case "Ｗ指値", "Ｗ不成", "±Ｗ指値", "±Ｗ不成"
                         Call DebugPrint("OrderEntrySP R:024", "Log.txt")
 
-                        For Each input In .getElementsByName("childnariSasiKbn")
+                        For Each input In .getElementsByName("childNariSasiKbn")
                             If input.value = "4" Then
                                 input.click()
                                 Exit For

@@ -154,6 +154,7 @@ SKIP_OBJECT:
                         GoTo SKIP
                     ElseIf ReturnCd = 9 Then
                         result = -2
+                        GoTo SKIP
                     End If
 
                     Await Sleep(m_option_sleep)
@@ -295,7 +296,7 @@ SKIP7:
                     Await view2.ExecuteScriptAsync("document.querySelector('select#methodKbn').value='1';")
                 ElseIf Kubun = "無期限" Then
                     Await view2.ExecuteScriptAsync("document.querySelector('select#methodKbn').value='2';")
-                ElseIf Kubun = "日計り" Then
+                ElseIf Kubun = "1日" Then
                     Await view2.ExecuteScriptAsync("document.querySelector('select#methodKbn').value='3';")
                 End If
 
@@ -353,6 +354,8 @@ SKIP7:
                             st = "*（半年）*" & ichiba2 & "*"
                         ElseIf Kubun = "無期限" Then
                             st = "*一般*" & ichiba2 & "*"
+                        ElseIf Kubun = "1日" Then
+                            st = "*" & ichiba2 & "*"
                         End If
 
                         If html Like st = False Then
@@ -390,7 +393,7 @@ SKIP4:
             If Kubun = "単元未満株" Then
                 DebugPrint(
                     "ClassMonexE::OrderExitT R:0051", "Log.txt")
-                html = Await view2.ExecuteScriptAsync("document.getElementsByName('orderNominal')[0].outerHML")
+                html = Await view2.ExecuteScriptAsync("document.getElementsByName('orderNominal')[0].outerHTML")
 
                 If InStr(html, "disable", CompareMethod.Text) > 0 Then
                     Await view2.ExecuteScriptAsync("e=document.getElementsByName('allSale')[0];e.click();")
@@ -740,7 +743,7 @@ SKIP4:
                             Await view2.ExecuteScriptAsync("document.getElementsByName('childCnd15')[0].click();")
 
                         ElseIf 決済条件1 = "ＩＯＣ指" Then
-                            Await view2.ExecuteScriptAsync("document.getElementsByName('childCnd16')[0].cclick();")
+                            Await view2.ExecuteScriptAsync("document.getElementsByName('childCnd16')[0].click();")
 
                         End If
                     Case "逆指", "±逆指"
@@ -1052,7 +1055,7 @@ SKIP5:
 
                     System.Threading.Thread.Sleep(100)
 
-                    Await view2.ExecuteScriptAsync("document.getElementsByClassName('key_all'))[0].click();")
+                    Await view2.ExecuteScriptAsync("document.getElementsByClassName('key_all')[0].click();")
                     ' Maps each on-screen key label to its position in the key_all list, so digits
                     ' are clicked wherever the page renders them. For example, keys shown as
                     ' 7,3,0,... give 7→0 and 3→1, so PIN 37 clicks index 1 then index 0. A

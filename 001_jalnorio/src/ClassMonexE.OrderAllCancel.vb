@@ -91,7 +91,7 @@ L_10:
             End If
 
             With Me
-                For idx = 0 To i
+                For idx = 0 To i - 1
                     html = ModuleUnion.ConvHTML(Await view2.ExecuteScriptAsync("document.getElementsByTagName('input')[" & idx & "].outerHTML"))
                     If InStr(Me.html, "form-check_01 cancelSelect") > 0 Then
                         cnt = 0
@@ -139,7 +139,7 @@ L_10:
                     System.Threading.Thread.Sleep(100)
                     Await ModuleUnion.DispatchByText("a", "セキュリティキーボードで入力", 1)
                     System.Threading.Thread.Sleep(100)
-                    Await view2.ExecuteScriptAsync("document.getElementsByClassName('key_all'))[0].click();")
+                    Await view2.ExecuteScriptAsync("document.getElementsByClassName('key_all')[0].click();")
                     ' Maps each on-screen key label to its index. Key positions are read from the
                     ' page rather than assumed. A duplicate label makes Add throw.
                     dict = New Dictionary(Of String, Integer)
@@ -189,7 +189,7 @@ L_10:
                 End If
 
                 DebugPrint("OrderAllCancelTR:005", "Log.txt")
-                errmess = Await view2.CoreWebView2.ExecuteScriptAsync("document.getElementsByClassName('alert-group act-alert s-mb-20')｡innerTextL;")
+                errmess = Await view2.CoreWebView2.ExecuteScriptAsync("document.getElementsByClassName('alert-group act-alert s-mb-20')[0].innerText;")
                 mess = "失敗(" & errmess & ")"
             End If
 L_FIN:

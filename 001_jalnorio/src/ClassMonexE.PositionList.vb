@@ -261,7 +261,7 @@ Loop1:
                         a(7) = ""
                         a(8) = yakujyo
                         num = num + 1
-                        If num > 1 Then Plist = Plist & vbCrLf
+                        If Plist <> "" Then Plist = Plist & vbCrLf
                         For j = 1 To 8
                             Plist = Plist & a(j) & vbTab
                         Next j

@@ -259,11 +259,11 @@ retrysection:
                         Await view2.ExecuteScriptAsync("document.getElementsByName('passwd')[0].value=" & JsonConvert.ToString(m_pass) & ";")
                         Await Sleep(m_option_sleep)
                         Dim id As Object = Await view2.ExecuteScriptAsync("document.getElementsByName('loginid')[0].value;")
-                        ' ExecuteScriptAsync returns the value JSON-encoded, so the surrounding
-                        ' quotes are stripped before comparing.
-                        id = Replace(id, """", "")
+                        ' ExecuteScriptAsync returns the value JSON-encoded, so it is decoded
+                        ' before comparing.
+                        id = JsonConvert.DeserializeObject(Of String)(CStr(id))
                         Dim pass As Object = Await view2.ExecuteScriptAsync("document.getElementsByName('passwd')[0].value;")
-                        pass = Replace(pass, """", "")
+                        pass = JsonConvert.DeserializeObject(Of String)(CStr(pass))
                         If m_userid = id And pass = m_pass Then
                             Exit Do
                         Else

@@ -128,8 +128,8 @@ Repeat_Login:
                         If Await StopOnLoginLockAsync() = True Then GoTo Exit_Function
 
                         ' A read that returns the JSON text "null" holds no page markup, so it is
-                        ' treated as "not ready" and polled again rather than checked for markers.
-                        If Me.html = "null" Then
+                        ' treated as "not ready" and polled again until the time limit is reached.
+                        If Me.html = "null" AndAlso Math.Max(m_option_timeout, 300000) >= sw.ElapsedMilliseconds Then
                             'SLEEPしてCONTINUE
                             Await Sleep(m_option_sleep)
                             Continue Do
@@ -215,7 +215,7 @@ Repeat_0:
 
                 If Await StopOnLoginLockAsync() = True Then GoTo Exit_Function
 
-                If Me.html = "null" Then
+                If Me.html = "null" AndAlso Math.Max(m_option_timeout, 300000) >= sw.ElapsedMilliseconds Then
                     'SLEEPしてCONTINUE
                     Await Sleep(m_option_sleep)
                     GoTo Repeat_0

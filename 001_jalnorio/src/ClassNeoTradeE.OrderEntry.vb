@@ -408,7 +408,7 @@ Partial Public Class ClassNeoTradeE
                     Await SetEcopLimitAsync(mode, time1, a執行, "OrderEntryT")
                     ' Only executions with a limit price write {mode}_lpr_limit. Market executions
                     ' leave it untouched.
-                    If a執行 = "指値" Or a執行 = "寄指" Or a執行 = "引指" Or a執行 = "不成" Or a執行 = "指成" Or a執行 = "IOC指" Then
+                    If a執行 = "指値" Or a執行 = "寄指" Or a執行 = "引指" Or a執行 = "大引指" Or a執行 = "不成" Or a執行 = "大不成" Or a執行 = "指成" Or a執行 = "IOC指" Then
                         Await view2.ExecuteScriptAsync("document.getElementsByName('" + mode + "_lpr_limit')[0].value='" + trimx(Str(aValue), 0) + "';")
                     End If
 

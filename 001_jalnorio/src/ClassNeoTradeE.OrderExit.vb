@@ -353,9 +353,10 @@ R0002:
             End If
             If a注文種別 = "OCO" Then
                 DebugPrint("ClassNeoTradeE::OrderExitTR:009-2", "Log.txt")
-                ' An OCO order can only be built when child 1 is 指値 or 不成. result is not changed
-                ' here, so it stays at its current value.
+                ' An OCO order can only be built when child 1 is 指値 or 不成. Any other value
+                ' fails with -1.
                 If a子1執行 <> "指値" AndAlso a子1執行 <> "不成" Then
+                    result = -1
                     mess = "失敗(子1執行が指値/不成以外)"
                     GoTo endsyori
                 End If
@@ -448,7 +449,7 @@ R0002:
 
                     ' Only limit-style executions have a price written. Market executions leave
                     ' the limit field untouched.
-                    If a執行 = "指値" Or a執行 = "寄指" Or a執行 = "引指" Or a執行 = "不成" Or a執行 = "指成" Or a執行 = "IOC指" Then
+                    If a執行 = "指値" Or a執行 = "寄指" Or a執行 = "引指" Or a執行 = "大引指" Or a執行 = "不成" Or a執行 = "大不成" Or a執行 = "指成" Or a執行 = "IOC指" Then
                         Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_lpr_limit')[0].value='" & trimx(Str(aValue), 0) & "';")
                     End If
 

@@ -96,6 +96,10 @@ Partial Public Class ClassNeoTradeE
                             End If
                             DebugMsgBox("注文訂正・取消メニューに移動できません。メンテナンス時間の可能性があります。処理を中断します。", MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground, "")
                             Exit Try
+                        Else
+                            mess = "失敗(現物注文訂正・取消画面表示)"
+                            DebugMsgBox("処理中にタイムアウトで失敗しました。再度お試し下さい。", MsgBoxStyle.OkOnly, "")
+                            Exit Try
                         End If
                     ElseIf ReturnCd = 9 Then
                         mess = "TimeOut(現物注文訂正・取消画面表示)"
@@ -175,6 +179,10 @@ Partial Public Class ClassNeoTradeE
                                 mess = "失敗(" & errmess & ")"
                             End If
                             DebugMsgBox("注文取消しでエラーが発生しました。処理を中断します。", MsgBoxStyle.Critical Or MsgBoxStyle.MsgBoxSetForeground, "")
+                            Exit Try
+                        Else
+                            mess = "失敗(注文取消)"
+                            DebugMsgBox("処理中にタイムアウトで失敗しました。再度お試し下さい。", MsgBoxStyle.OkOnly, "")
                             Exit Try
                         End If
                     ElseIf ReturnCd = 9 Then

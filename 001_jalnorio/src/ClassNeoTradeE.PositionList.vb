@@ -272,7 +272,14 @@ SKIP:
                 End If
 
                 '次の画面貸一覧に
-                ret = Await view2.ExecuteScriptAsync("e=document.links[i];var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
+
+                Await EdgeComplete("copyright", 0, 0)
+
+                Await Sleep(m_option_sleep)
+
+                If ReturnCd = 8 OrElse ReturnCd = 9 Then
+                    Exit Try
+                End If
 
                 GoTo SKIP
 

@@ -194,6 +194,7 @@ Public Class ClassOkasan
 err1:
 
         DebugPrint("Login R:009", "Log.txt")
+        Login = False
         DebugMsgBox("岡三証券へのログインに失敗しました｡", 16 + 262144)
         ClearTmpLogininfo("okasan")
         Logout()
@@ -241,7 +242,7 @@ err1:
         ' Reading the document can fail on a dead browser. Any failure or any off-site page drops
         ' the reference, which forces a re-login below.
         If InStr(d.url, "okasan-online", CompareMethod.Text) = 0 Then
-            ObjIE_okasan = Nothing
+            Logout()
         End If
         On Error GoTo 0
         On Error GoTo err1
@@ -794,7 +795,7 @@ err1:
         On Error Resume Next
         d = ObjIE_okasan.Document
         If InStr(d.url, "okasan-online", CompareMethod.Text) = 0 Then
-            ObjIE_okasan = Nothing
+            Logout()
         End If
         On Error GoTo 0
         On Error GoTo err1
@@ -970,12 +971,12 @@ err1:
                     Barin = d.getElementById("max" & i + 1).innerText
 
                     If Barin >= mysuu Then
-                        ele = d.all.item("chumnSuryuList")
+                        ele = d.getElementsByName("chumnSuryuList").item(i)
                         ele.value = Str(mysuu)
                         Exit For
                     Else
 
-                        ele = d.all.item("chumnSuryuList")
+                        ele = d.getElementsByName("chumnSuryuList").item(i)
                         ele.value = Str(Barin)
                         mysuu = mysuu - Barin
                     End If
@@ -1309,7 +1310,7 @@ err1:
         On Error Resume Next
         d = ObjIE_okasan.Document
         If InStr(d.url, "okasan", CompareMethod.Text) = 0 Then
-            ObjIE_okasan = Nothing
+            Logout()
         End If
         On Error GoTo 0
         On Error GoTo err2
@@ -1574,7 +1575,7 @@ err2:
         On Error Resume Next
         d = ObjIE_okasan.Document
         If InStr(d.url, "okasan-online", CompareMethod.Text) = 0 Then
-            ObjIE_okasan = Nothing
+            Logout()
         End If
 
         On Error GoTo err1
@@ -1733,7 +1734,7 @@ err1:
         On Error Resume Next
         d = ObjIE_okasan.Document
         If InStr(d.url, "okasan-online", CompareMethod.Text) = 0 Then
-            ObjIE_okasan = Nothing
+            Logout()
         End If
         On Error GoTo 0
 
@@ -1791,6 +1792,7 @@ err1:
         ' GetTempFileName returns a ".tmp" path. The history is written under the same name with
         ' ".csv" instead.
         Dim filename As String = System.IO.Path.GetTempFileName()
+        System.IO.File.Delete(filename)
         filename = filename.Replace(".tmp", ".csv")
 
         Dim objWriter As New System.IO.StreamWriter(filename)
@@ -1839,6 +1841,7 @@ err2:
         Next a
 
         If IE_CompleteM(ObjIE_okasan, "", 10, 10) = 1 Then
+            OUT状態 = "失敗(IE TimeOut)"
             Exit Sub
         End If
 
@@ -1852,6 +1855,7 @@ err2:
         Next a
 
         If IE_CompleteM(ObjIE_okasan, "", 10, 10) = 1 Then
+            OUT状態 = "失敗(IE TimeOut)"
             Exit Sub
         End If
 
@@ -1865,6 +1869,7 @@ err2:
         Next a
 
         If IE_CompleteM(ObjIE_okasan, "", 10, 10) = 1 Then
+            OUT状態 = "失敗(IE TimeOut)"
             Exit Sub
         End If
 
@@ -1908,6 +1913,7 @@ err2:
         Next a
 
         If IE_CompleteM(ObjIE_okasan, "", 10, 10) = 1 Then
+            OUT状態 = "失敗(IE TimeOut)"
             Exit Sub
         End If
 
@@ -1930,6 +1936,7 @@ err2:
             Next a
 
             If IE_CompleteM(ObjIE_okasan, "", 10, 10) = 1 Then
+                OUT状態 = "失敗(IE TimeOut)"
                 Exit Sub
             End If
 
@@ -1955,6 +1962,7 @@ err2:
             Next a
 
             If IE_CompleteM(ObjIE_okasan, "", 10, 10) = 1 Then
+                OUT状態 = "失敗(IE TimeOut)"
                 Exit Sub
             End If
 
@@ -2287,8 +2295,8 @@ err1:
         On Error Resume Next
         DebugPrint("JumpOrderComplatePage_okasan R:000", "Log.txt")
 
-        Dim m As String = "company=okasan&url=" & m_Shinyou_Url & "&url2=" & m_Genbutsu_Url
-        ' ASCII encoding turns any non-ASCII character in the URLs into "?".
+        Dim m As String = "company=okasan&url=" & System.Uri.EscapeDataString("" & m_Shinyou_Url) & "&url2=" & System.Uri.EscapeDataString("" & m_Genbutsu_Url)
+        ' The URLs are escaped, so the body is plain ASCII.
         Dim postdata As Object = System.Text.Encoding.ASCII.GetBytes(m)
         Dim header As Object = "Content-Type: application/x-www-form-urlencoded " & vbCrLf
         ' The form data is posted only to the base result URL. Any other URL gets a plain
@@ -2332,7 +2340,7 @@ err1:
         On Error Resume Next
         d = ObjIE_okasan.Document
         If InStr(d.url, "okasan-online", CompareMethod.Text) = 0 Then
-            ObjIE_okasan = Nothing
+            Logout()
         End If
         On Error GoTo 0
         On Error GoTo err2
@@ -2689,6 +2697,7 @@ err2:
         Next ele1
         DebugPrint("GetIPOPOInfo R:005", "Log.txt")
         Dim filename As String = System.IO.Path.GetTempFileName()
+        System.IO.File.Delete(filename)
         filename = filename.Replace(".tmp", ".csv")
 
         Dim objWriter As New System.IO.StreamWriter(filename)
@@ -2815,7 +2824,7 @@ err1:
         申込数 = ""
         当選数 = ""
         補欠数 = ""
-        For i1 = 0 To total
+        For i1 = 0 To total - 1
             ele2 = d.getElementsByTagName("table").item(i1)
             If ele2.sourceIndex > targetIndex2 Then
                 Exit For
@@ -3095,10 +3104,10 @@ err1:
 
         Dim i As Integer, i1 As Integer, i2 As Integer
 
-        ' Val stops at the first non-numeric character, so "1,000" reads as 1. "--" reads as 0.
-        i = Val(申込数)
-        i1 = Val(当選数)
-        i2 = Val(補欠数)
+        ' Commas are removed before Val, so "1,000" reads as 1000. "--" reads as 0.
+        i = Val(Replace(申込数, ",", ""))
+        i1 = Val(Replace(当選数, ",", ""))
+        i2 = Val(Replace(補欠数, ",", ""))
 
         ' The checks run in order and the first match wins. For example, applied 300 with won 100
         ' gives 一部当選, and applied 300 with won 0 and substitute 0 gives 落選. When nothing matches,

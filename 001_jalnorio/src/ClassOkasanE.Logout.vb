@@ -25,7 +25,13 @@ Partial Public Class ClassOkasanE
                 '未知のエラーが起きそう
                 If InStr(view2.CoreWebView2.Source, "trading.okasan-online.co.jp", vbTextCompare) = 0 Or
                 InStr(html, ">ログアウト<", vbTextCompare) = 0 Then Exit Try
+                Dim logoutDone As New TaskCompletionSource(Of Boolean)
+                Dim onLogoutDone As EventHandler(Of Microsoft.Web.WebView2.Core.CoreWebView2NavigationCompletedEventArgs) =
+                    Sub(s, e) logoutDone.TrySetResult(True)
+                AddHandler view2.CoreWebView2.NavigationCompleted, onLogoutDone
                 view2.CoreWebView2.Navigate("https://trading.okasan-online.co.jp/web/cmnCauSysLgoAction.do")
+                Await logoutDone.Task
+                RemoveHandler view2.CoreWebView2.NavigationCompleted, onLogoutDone
                 view2.Stop()
                 Form.Close()
                 Exit Do

@@ -119,9 +119,15 @@ Partial Public Class ClassOkasanE
                 If a取引区分 = "現物" And InStr(html, "title=現物買", CompareMethod.Text) > 0 Then
                     DebugPrint("ClassOkasanE::OrderEntryT R:0041", "Log.txt")
                     Await view2.ExecuteScriptAsync("e=document.querySelector('a[title=""現物買""]');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
+                ElseIf a取引区分 = "現物" Then
+                    result = -1 : mess = "失敗(現物買不可)"
+                    Exit While
                 ElseIf a取引区分 = "単元未満株" And InStr(html, "title=単未買", CompareMethod.Text) > 0 Then
                     DebugPrint("ClassOkasanE::OrderEntryT R:0042", "Log.txt")
                     Await view2.ExecuteScriptAsync("e=document.querySelector('a[title=""単未買""]');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
+                ElseIf a取引区分 = "単元未満株" Then
+                    result = -1 : mess = "失敗(単未買不可)"
+                    Exit While
                 ElseIf aNum >= 0 And InStr(html, "title=信用新規買", CompareMethod.Text) > 0 Then
                     DebugPrint("ClassOkasanE::OrderEntryT R:005", "Log.txt")
                     Await view2.ExecuteScriptAsync("e=document.querySelector('a[title=""信用新規買""]');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
@@ -321,6 +327,7 @@ Partial Public Class ClassOkasanE
                         Else
                             mess = "失敗(取引区分不正)"
                             result = -1
+                            Exit While
                         End If
 
                     End If

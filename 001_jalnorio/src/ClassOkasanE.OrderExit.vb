@@ -512,7 +512,7 @@ OrderNotFound: '画面が見つからなかった場合
                 i = InStr(html, "<th>信用取引区分</th>", CompareMethod.Text)
                 html = cutoff(html, "<td>", "</td>", i, 0, 0)
                 If InStr(html, a取引区分, CompareMethod.Text) > 0 Then
-                    If InStr(html, "<input>", CompareMethod.Text) > 0 Then
+                    If InStr(html, "<input", CompareMethod.Text) > 0 Then
                         If a取引区分 = "制度" Then
                             Await view2.ExecuteScriptAsync(
                                 "document.querySelector('input#TrdStkMgnBuyInputSnu_RadioS').click();"
@@ -526,7 +526,7 @@ OrderNotFound: '画面が見つからなかった場合
                         ' すでに選択されている
                     End If
                 Else
-                    mess = "失敗(取引区分エラー)" : result = -1
+                    mess = "失敗(取引区分エラー)" : result = -1 : GoTo EndFunction
                 End If
             End If
 

@@ -126,7 +126,6 @@ CancelExit:
                 If ino = -1 Then Exit Do
 
                 'ページング
-                Await view2.ExecuteScriptAsync("e=document.links[i];var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                 Await EdgeComplete("注文取消・訂正", 0, 0)
                 Thread.Sleep(m_option_sleep)
 

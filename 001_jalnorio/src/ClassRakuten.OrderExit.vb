@@ -456,7 +456,7 @@ Partial Public Class ClassRakuten
                         Application.DoEvents()
                     End If
                 Loop
-                On Error GoTo 0
+                On Error GoTo Err_Renamed
             End If
 
             System.Threading.Thread.Sleep(m_option_sleep)
@@ -848,16 +848,17 @@ Partial Public Class ClassRakuten
                         lngReturn = 1
                         OUT状態 = "成功"
                     Else
-                        If Not objHTML.getElementById("err_msg") Is Nothing Then
+                        If Not objHTML.getElementById("err_msg") Is Nothing AndAlso objHTML.getElementById("err_msg").innerText <> "" Then
                             mess = objHTML.getElementById("err_msg").innerText
                             If mess <> "" Then
                                 DebugPrint("OrderExitSP  R:024-3", "Log.txt")
+                                lngReturn = -1
                                 OUT状態 = "失敗(" & mess & ")"
                                 Exit Do
                             End If
                         Else
                             ' This path returns 0 because the page showed neither the acceptance
-                            ' text nor an error element after submit. The order may still have
+                            ' text nor an error message after submit. The order may still have
                             ' gone through.
                             DebugPrint("OrderExitSP  R:024-4", "Log.txt")
                             lngReturn = 0

@@ -226,7 +226,7 @@ Partial Public Class ClassRakuten
             Exit Function
         End If
 
-        oTR001 = oTable001.getElementsByTagName("tr").item(icount4)
+        oTR001 = oTable001.getElementsByTagName("tr").item(icount4 - 1)
         oHref001 = Nothing
         For Each oHref001 In oTR001.getElementsByTagName("a")
             If oHref001.innerText = "参加" Then

@@ -50,7 +50,7 @@ Partial Public Class ClassRakuten
     ''' commas are wrapped in double quotes. Returns "銘柄無し" when no data row was found, and "" after
     ''' an error.
     ''' </summary>
-    Public Function GetTachiaigaibunbaiInfo(ByVal aErr As String) As String
+    Public Function GetTachiaigaibunbaiInfo(ByRef aErr As String) As String
 
         'エラー処理開始
         On Error GoTo ErrHandler
@@ -438,7 +438,7 @@ ErrHandler:
                             ' "申込". e1 records that the form was opened.
                             obj2 = objtr.getElementsByTagName("a").item(0)
 
-                            If obj2.innerText = "申込" Then
+                            If obj2 IsNot Nothing AndAlso obj2.innerText = "申込" Then
 
                                 obj2.Click()
 

@@ -8,7 +8,7 @@ Partial Public Class ClassRakuten
     Protected Shared m_pass As String
     Protected Shared m_pin As String
 
-    Public Function GetTachiaigaibunbaiSubscribeStatus(ByVal aErr As String) As String
+    Public Function GetTachiaigaibunbaiSubscribeStatus(ByRef aErr As String) As String
 
         Dim htdoc As MSHTML.HTMLDocument
         Dim i As Integer, n As Integer
@@ -91,6 +91,7 @@ Partial Public Class ClassRakuten
         ' searched.
         System.Threading.Thread.Sleep(1000)
 
+        htdoc = ObjIE_Rakuten.Document
         htObj = htdoc.getElementById("nav-sub-menu-order-arrow")
 
         For Each anchor In htObj.getElementsByTagName("a")
@@ -107,6 +108,7 @@ Partial Public Class ClassRakuten
 
         System.Threading.Thread.Sleep(1000)
 
+        htdoc = ObjIE_Rakuten.Document
         ' 国内株式ーー立会外分売をクリック
         anchorButtonClick(htdoc, "text", "立会外分売", n)
 
@@ -117,6 +119,7 @@ Partial Public Class ClassRakuten
 
         System.Threading.Thread.Sleep(1000)
 
+        htdoc = ObjIE_Rakuten.Document
         ' 国内株式ーー立会外分売ーー注文照会・取消をクリック
         anchorButtonClick(htdoc, "text", "注文照会・取消", n)
 
@@ -128,6 +131,7 @@ Partial Public Class ClassRakuten
         System.Threading.Thread.Sleep(1000)
 
 
+        htdoc = ObjIE_Rakuten.Document
         ' 一覧表の分析
 
         i = 0

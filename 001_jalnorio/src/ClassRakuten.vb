@@ -338,7 +338,7 @@ Partial Public Class ClassRakuten
             Threading.Thread.Sleep(m_option_sleep)
             Application.DoEvents()
         End While
-        On Error GoTo 0
+        On Error GoTo ErrorHandler
 
         Threading.Thread.Sleep(m_option_sleep)
         DebugPrint("OrderEntrySP R:009", "Log.txt")
@@ -948,8 +948,9 @@ OrderSuccess:
             DebugPrint("OrderEntrySP R:018-1", "Log.txt")
             GoTo OrderEntrySP_Success
         End If
-        If IEDoc.getElementById("err_msg") IsNot Nothing Then
+        If IEDoc.getElementById("err_msg") IsNot Nothing AndAlso IEDoc.getElementById("err_msg").innerText() <> "" Then
             DebugPrint("OrderEntrySP R:018-2", "Log.txt")
+            OrderEntry = 0
             mess = IEDoc.getElementById("err_msg").innerText()
             If mess <> "" Then
                 OUT状態 = "失敗(" & mess & ")"
@@ -957,7 +958,7 @@ OrderSuccess:
         Else
             DebugPrint("OrderEntrySP R:018-3", "Log.txt")
             OrderEntry = 0
-            ' With no result text and no err_msg, the outcome is unknown. The status warns that
+            ' With no result text and no err_msg text, the outcome is unknown. The status warns that
             ' the order may already have been accepted.
             OUT状態 = "失敗(0005) ※注文が成功している可能性もあります"
         End If

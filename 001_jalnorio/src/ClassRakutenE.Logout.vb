@@ -23,7 +23,7 @@ Partial Public Class ClassRakutenE
                 view2.CoreWebView2.Navigate("about:blank")
                 Await EdgeComplete("", m_option_timeout, 0)
             Catch ex As Exception
-                GoTo Final
+                GoTo CloseForm
             End Try
         Catch ex As Exception
             GoTo Final

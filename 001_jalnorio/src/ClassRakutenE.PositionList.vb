@@ -154,9 +154,9 @@ Partial Public Class ClassRakutenE
                                 buf = Await view2.ExecuteScriptAsync("document.querySelector('#poss-tbl-sp > tbody > tr:nth-child(" & 2 + k & ") table a').href;")
 
                                 buf = Replace(buf, Chr(34), "", 1, -1, CompareMethod.Text)
-                                ' Reading the unit size leaves the list page. The list URL is
-                                ' loaded again afterwards so that the next row selector runs
-                                ' against the list.
+                                ' Reading the unit size leaves the list page. The browser goes
+                                ' back to the same list page afterwards so that the next row
+                                ' selector runs against the list.
                                 view2.CoreWebView2.Navigate(buf)
                                 Await EdgeComplete("", 0, 0)
                                 Await Sleep(m_option_sleep)
@@ -168,8 +168,7 @@ Partial Public Class ClassRakutenE
                                 total_su = CInt(cutoff(stbuf, "単元株数\t", "株", 1, 0, 0))
 
                                 '「保有商品一覧表示」に戻る
-                                buf = "https://member.rakuten-sec.co.jp/app/ass_jp_stk_possess_lst.do;BV_SessionID=" & session_id & "?eventType=directInit&gmn=J&smn=01&lmn=01&fmn=01"
-                                view2.CoreWebView2.Navigate(buf)
+                                view2.CoreWebView2.GoBack()
                                 Await EdgeComplete("", 0, 0)
                                 Await Sleep(m_option_sleep)
                             End If
@@ -266,8 +265,7 @@ Partial Public Class ClassRakutenE
                                 swave = CInt(cutoff(stbuf, "単元株数\t", "株", 1, 0, 0))
 
                                 '「保有商品一覧表示」に戻る
-                                buf = "https://member.rakuten-sec.co.jp/app/ass_jp_stk_possess_lst.do;BV_SessionID=" & session_id & "?eventType=directInit&gmn=J&smn=01&lmn=01&fmn=01"
-                                view2.CoreWebView2.Navigate(buf)
+                                view2.CoreWebView2.GoBack()
                                 Await EdgeComplete("", 0, 0)
                                 Await Sleep(m_option_sleep)
                             End If
@@ -476,8 +474,8 @@ Partial Public Class ClassRakutenE
                                 buf2 = Replace(buf2, Chr(34), "")
 
                                 ' Test order matters here. "1日" is a substring of "14日", so 14日
-                                ' must be checked first. If no label matches, OrderItem(5) keeps
-                                ' whatever the previous row, or the spot pass, left in it.
+                                ' must be checked first. If no label matches, OrderItem(5) is left
+                                ' empty.
                                 If InStr(buf2, "制度", CompareMethod.Text) <> 0 Then
                                     OrderItem(5) = "制度"
                                 ElseIf InStr(buf2, "無期限", CompareMethod.Text) <> 0 Then
@@ -488,6 +486,8 @@ Partial Public Class ClassRakutenE
                                     OrderItem(5) = "14日"
                                 ElseIf InStr(buf2, "1日", CompareMethod.Text) <> 0 Then
                                     OrderItem(5) = "1日"
+                                Else
+                                    OrderItem(5) = ""
                                 End If
 
                                 buf = Await view2.ExecuteScriptAsync("document.querySelector('#" & bstrLocation & " > tbody > tr:nth-child(" & k & ") > td:nth-child(5)').innerText;")

@@ -26,8 +26,8 @@ Partial Public Class ClassRakutenUS
             Await EdgeComplete("", m_option_timeout, 0)
 
         Catch ex As Exception
-            ' Any failure skips closing the form and clearing the account; only FinishSWL is set.
-            GoTo EXIT_PROC
+            ' Any failure is logged; the form is still closed and the account cleared.
+            DebugPrint("ClassRakuten:LogoutT R:900 " & ex.Message, "Log.txt")
         End Try
         Form.Close()
 

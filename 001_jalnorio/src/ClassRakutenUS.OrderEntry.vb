@@ -86,7 +86,7 @@ Partial Public Class ClassRakutenUS
         mess = ""
 
         ' Nothing or DBNull becomes 0, so the price fields always receive a number.
-        If (aValue = Nothing) Or IsDBNull(aValue) = True Then
+        If IsDBNull(aValue) OrElse (aValue = Nothing) Then
             aValue = 0
         End If
 
@@ -430,8 +430,8 @@ Partial Public Class ClassRakutenUS
             End If
 
             ' ReturnCd 8 here means the confirmation text never appeared. The page is checked
-            ' first for the DB error retry, then for known messages, and every branch inside ends
-            ' at function_exit.
+            ' first for the DB error retry, then for known messages. Every branch inside ends at
+            ' function_exit unless a retry reaches the confirmation page.
             Dim i2 As Integer
             '暗証番号不整合時、暗証番号を再入力してボタンを押す----------------------------------------------------------
             If ReturnCd = 8 Then
@@ -479,6 +479,8 @@ RetryPin:
                         GoTo function_exit
 
                     End If
+
+                    If ReturnCd = 1 Then GoTo OrderConfirmed
 
                 End If
 
@@ -706,6 +708,7 @@ RetryPin:
             '注文処理
             '-----------------------------------------------------------------------------------
 
+OrderConfirmed:
             DebugPrint("OrderEntryT R:033", "Log.txt")
 
             'ADD START 2019/11/08 目視確認機能
@@ -749,6 +752,7 @@ RetryPin:
                 If ReturnCd = 8 Then
                     Call DebugMsgBox("注文処理でエラーが発生しました。", vbCritical + vbMsgBoxSetForeground, "")
                     mess = "注文処理でエラー"
+                    result = 0
                     GoTo function_exit
 
                 End If
@@ -756,6 +760,7 @@ RetryPin:
                 If ReturnCd = 9 Then
                     Call DebugMsgBox("注文処理でタイムアウトが発生しました。", vbCritical + vbMsgBoxSetForeground, "")
                     mess = "注文処理でタイムアウト"
+                    result = 0
                     GoTo function_exit
 
                 End If
@@ -779,6 +784,7 @@ RetryPin:
                     '----------------------------------------------------------------------------
                     DebugPrint("OrderEntryT R:037", "Log.txt")
 
+                    result = 0
                     mess = "失敗(" & errmess & ")"
                     GoTo function_exit
                 End If

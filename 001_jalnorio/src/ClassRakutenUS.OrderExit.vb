@@ -124,7 +124,7 @@ Partial Public Class ClassRakutenUS
                 result = 1
                 mess = ""
                 ' A missing price becomes 0, so Str(aValue) below always has a number to format.
-                If aValue = Nothing Or IsDBNull(aValue) Then
+                If IsDBNull(aValue) OrElse (aValue = Nothing) Then
                     aValue = 0
                 End If
                 If IsNothing(aValue) Then
@@ -288,7 +288,7 @@ Partial Public Class ClassRakutenUS
                     ' priceTempDisp0. Example: ordering 150 against positions of 100 and 80 enters
                     ' 100, then 50, and stops. Against 100 and 20 it leaves 30 over and fails
                     ' below.
-                    For cnt As Integer = 1 To hoYutei_num
+                    For cnt As Integer = 1 To hoYutei_num \ 2
                         txt = Await view2.ExecuteScriptAsync("document.querySelector('tbody.pcmm-margin-us__table--tbody > tr:nth-child(" & (2 * cnt) & ") > td:nth-child(2)').innerText;")
                         Dim open_num As Integer
                         ' The cell text arrives JSON-quoted with the share unit, such as
@@ -617,11 +617,13 @@ Partial Public Class ClassRakutenUS
                 If ReturnCd = 8 Then
                     Call DebugMsgBox("注文処理でエラーが発生しました。", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
                     mess = "注文処理でエラー"
+                    result = 0
                     Exit Do
                 End If
                 If ReturnCd = 9 Then
                     Call DebugMsgBox("注文処理でタイムアウトが発生しました。", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
                     mess = "注文処理でタイムアウト"
+                    result = 0
                     Exit Do
                 End If
                 Call DebugPrint("OrderExitT R:024", "Log.txt")

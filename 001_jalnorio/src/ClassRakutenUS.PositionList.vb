@@ -228,6 +228,10 @@ Partial Public Class ClassRakutenUS
             System.Threading.Thread.Sleep(m_option_sleep)
 
 
+            If ReturnCd = 8 Then
+                mess = "システムエラー(建玉一覧表示)"
+                GoTo fin_GetPositionListT
+            End If
             If ReturnCd = 9 Then
                 mess = "TimeOut(建玉一覧表示)"
                 GoTo fin_GetPositionListT

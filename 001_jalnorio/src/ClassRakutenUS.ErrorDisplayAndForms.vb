@@ -22,7 +22,7 @@ Partial Public Class ClassRakutenUS
             ' two-character forms.
             txt = Replace(txt, "\n", "")
             txt = Replace(txt, "\t", "")
-            txt = Replace(txt, """""", "")
+            txt = Replace(txt, """", "")
             errmess = txt
         Else
             errmess = ""

@@ -263,7 +263,7 @@ Retry001:
                         GoTo Err001
                     End If
 
-                    If InStr(Me.html, "ユーザーネーム又はパスワードが正しくありません", CompareMethod.Text) > 0 Then
+                    If InStr(Me.html, "書面が未読の取引で", CompareMethod.Text) > 0 Then
                         '「書面が未読の取引で0以上あります。」
                         ReturnCd = -1
                         mess = "失敗(未読の事前交付書面あり)"

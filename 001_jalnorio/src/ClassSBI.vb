@@ -130,6 +130,7 @@ Public Class ClassSBI
                     DebugMsgBox("ログイン画面表示でタイムアウトが発生しました。", 262160, "")
                     Call ClearTmpLogininfo("SBI")
 
+                    ObjIE_SBI.Quit()
                     ObjIE_SBI = Nothing
                     Logout() '呼出側のLogoutコールは不要になった
                     ErrCD = 1
@@ -384,9 +385,9 @@ L1:
             ' errsw starts at 1. Unless the scan below sets it to 0, the instance is discarded.
             errsw = 1
             For Each tmp_a In tmp_html.getElementsByTagName("a")
-                If InStr(StrConv(Replace(LCase(tmp_link.outerHTML), """", ""), vbNarrow), StrConv(LCase("SBI証券　バックアップサイト"), vbNarrow), CompareMethod.Text) > 0 Then
+                If InStr(StrConv(Replace(LCase(tmp_a.outerHTML), """", ""), vbNarrow), StrConv(LCase("SBI証券　バックアップサイト"), vbNarrow), CompareMethod.Text) > 0 Then
                     errsw = 0
-                    tmp_link.click()
+                    tmp_a.click()
                 End If
             Next
 
@@ -1370,9 +1371,9 @@ L2:
 
             errsw = 1
             For Each tmp_a In tmp_html.getElementsByTagName("a")
-                If InStr(StrConv(Replace(LCase(tmp_link.outerHTML), """", ""), vbNarrow), StrConv(LCase("SBI証券　バックアップサイト"), vbNarrow), CompareMethod.Text) > 0 Then
+                If InStr(StrConv(Replace(LCase(tmp_a.outerHTML), """", ""), vbNarrow), StrConv(LCase("SBI証券　バックアップサイト"), vbNarrow), CompareMethod.Text) > 0 Then
                     errsw = 0
-                    tmp_link.click()
+                    tmp_a.click()
                 End If
             Next
 
@@ -1457,6 +1458,7 @@ L2:
                 OrderExit = -1
                 Excelを手前に設定()
                 out状態 = "失敗(取引市場が不正です)"
+                GoTo L0
         End Select
 
         DebugPrint("OrderExit   R:D005", "Log.txt")
@@ -2181,9 +2183,9 @@ L1:
             tmp_link = Nothing
             errsw = 1
             For Each tmp_a In tmp_html.getElementsByTagName("a")
-                If InStr(StrConv(Replace(LCase(tmp_link.outerHTML), """", ""), vbNarrow), StrConv(LCase("SBI証券　バックアップサイト"), vbNarrow), CompareMethod.Text) > 0 Then
+                If InStr(StrConv(Replace(LCase(tmp_a.outerHTML), """", ""), vbNarrow), StrConv(LCase("SBI証券　バックアップサイト"), vbNarrow), CompareMethod.Text) > 0 Then
                     errsw = 0
-                    tmp_link.click()
+                    tmp_a.click()
                 End If
             Next
             If errsw = 1 Then
@@ -2370,7 +2372,7 @@ L1:
                 tmp_str_targetCode = Mid(tmp_str_html, tmp_int_pagestart, Len("xxxx"))
 
 
-                tmp_int_pagestart = tmp_int_tmp1_int_start + Len("xxxx")
+                tmp_int_pagestart = tmp_int_tmp1_int_start
 
                 tmp_int_tmp2_int_start = InStr(tmp_int_pagestart, tmp_str_html, ">", CompareMethod.Text)
                 If tmp_int_tmp2_int_start = 0 Then
@@ -2728,7 +2730,8 @@ L1:
 
     ''' <summary>
     ''' Cancels the open orders on the order list, filtered by aMode. Returns False for a login
-    ''' failure, a page-load failure, test mode or an unexpected error, and OUT状態 holds the reason.
+    ''' failure, a page-load failure, a wrong password, a cancel not accepted, test mode or an
+    ''' unexpected error, and OUT状態 holds the reason.
     ''' </summary>
     Public Function OrderAllCancel(ByVal aMode As Integer, ByRef OUT状態 As String) As Boolean
         'aMode 0:現物/信用すべて 1:現物のみ 2:信用のみ 3:立会外分売のみ
@@ -2761,9 +2764,9 @@ L1:
             tmp_link = Nothing
             errsw = 1
             For Each tmp_a In tmp_html.getElementsByTagName("a")
-                If InStr(StrConv(Replace(LCase(tmp_link.outerHTML), """", ""), vbNarrow), StrConv(LCase("SBI証券　バックアップサイト"), vbNarrow), CompareMethod.Text) > 0 Then
+                If InStr(StrConv(Replace(LCase(tmp_a.outerHTML), """", ""), vbNarrow), StrConv(LCase("SBI証券　バックアップサイト"), vbNarrow), CompareMethod.Text) > 0 Then
                     errsw = 0
-                    tmp_link.click()
+                    tmp_a.click()
                 End If
             Next
             If errsw = 1 Then
@@ -2980,6 +2983,7 @@ L1:
                     Excelを手前に設定()
                     DebugMsgBox("注文取消画面に移動できません。中断します。", 262160, "")
                     OUT状態 = "失敗(注文取消画面に移動できません)"
+                    OrderAllCancel = False
                     Exit Function
                 End If
 
@@ -3011,6 +3015,7 @@ L1:
                     Excelを手前に設定()
                     DebugMsgBox("取引パスワードが違います。", 262160, "")
                     OUT状態 = "失敗(取引パスワードが違います)"
+                    OrderAllCancel = False
                     Exit Function
                 End If
 
@@ -3032,6 +3037,7 @@ L1:
                     Excelを手前に設定()
                     DebugMsgBox("注文が受け付けられませんでした", 262160, "")
                     OUT状態 = "失敗(注文受付不可)"
+                    OrderAllCancel = False
                     Exit Function
                 End If
 
@@ -3081,11 +3087,11 @@ L0:
 
         headers = "Content-Type: application/x-www-form-urlencoded " & vbCrLf
         postdata = "company=sbi&" & _
-        "url=" & m_Shinyou_Url & "&" & _
-        "url2=" & m_Genbutsu_Url
+        "url=" & System.Uri.EscapeDataString("" & m_Shinyou_Url) & "&" & _
+        "url2=" & System.Uri.EscapeDataString("" & m_Genbutsu_Url)
 
-        ' Passing a byte array as PostData makes Navigate send a POST. ASCII.GetBytes turns each
-        ' non-ASCII character into "?".
+        ' Passing a byte array as PostData makes Navigate send a POST. The URLs are escaped, so
+        ' the body is plain ASCII.
         postdata = System.Text.Encoding.ASCII.GetBytes(postdata)
 
         If RESUTPHP_URL = RESUTPHP_URL_BASE Then

@@ -33,7 +33,7 @@ Partial Public Class ClassSBIPC
         If InStr(doc.url, "sbisec.co.jp/ETGate/") = 0 Then
             ObjIE_SBIPC = Nothing
         End If
-        On Error GoTo 0
+        On Error GoTo Err_
         If ObjIE_SBIPC Is Nothing Or IsDBNull(ObjIE_SBIPC) Then
             ' Logging out first resets the session before logging in again. Login leaving ErrCD at
             ' 0 is reported as a login error; any other value is reported as a browser timeout.

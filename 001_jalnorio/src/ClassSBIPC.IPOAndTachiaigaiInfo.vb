@@ -17,10 +17,8 @@ Partial Public Class ClassSBIPC
     Public Function OrderAllCancelIPOPO(ByVal a区分 As String, ByRef aErr As String) As Boolean
 
         On Error GoTo err
-        ' The result starts as True, so exits that only set aErr still return True. These are the
-        ' wrong 区分 exit and the timeout and confirmation failures inside the loop, so check aErr
-        ' as well as the return value.
-        OrderAllCancelIPOPO = True
+        ' The result starts as False and is set to True only after every cancellation succeeds.
+        OrderAllCancelIPOPO = False
         ErrCD = 0
         aErr = ""
 
@@ -295,7 +293,9 @@ err:
         '戻り値  ファイル名をフルパス＋拡張子で返す
         Dim Fname As String
         ' The caller gets the full path of the .csv file, not the CSV text.
-        Fname = IO.Path.GetTempFileName.Replace(".tmp", ".csv")
+        Fname = IO.Path.GetTempFileName
+        IO.File.Delete(Fname)
+        Fname = Fname.Replace(".tmp", ".csv")
         Dim fsfd As New IO.StreamWriter(Fname)
         fsfd.Write(GetIPOPOInfo)
         fsfd.Close()
@@ -318,7 +318,7 @@ err:
     ''' IPO/PO購入状況の取得
     ''' </summary>
     ''' <param name="a区分">"IPO"のみ可</param>
-    Public Function GetIPOPOSubscribeStatus(ByVal a区分 As String, ByVal aErr As String) As String
+    Public Function GetIPOPOSubscribeStatus(ByVal a区分 As String, ByRef aErr As String) As String
 
         ' aErr is passed ByVal here, so the messages assigned to it stay local and the caller only
         ' sees the return value.
@@ -561,7 +561,7 @@ err:
     ''' aErr is passed ByVal, so the caller never sees the messages set below; only the return value
     ''' reports the outcome.
     ''' </summary>
-    Public Function GetTachiaigaibunbaiInfo(ByVal aErr As String) As String
+    Public Function GetTachiaigaibunbaiInfo(ByRef aErr As String) As String
 
         GetTachiaigaibunbaiInfo = ""
         ErrCD = 0
@@ -621,7 +621,8 @@ err:
 
         Thread.Sleep(1000)
 
-        Dim oTable, mainTable As MSHTML.HTMLTable
+        Dim oTable As MSHTML.HTMLTableSection
+        Dim mainTable As MSHTML.HTMLTable
         Dim oTableCell As MSHTML.HTMLTableCell
         ' Each thead marks one offering, and its parent table supplies the cells. They are read by
         ' index 1 to 6 but written out in a different order.

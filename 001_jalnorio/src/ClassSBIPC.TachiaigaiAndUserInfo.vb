@@ -319,12 +319,12 @@ debugend:
 
 #Region "立会外分売照会"
 
-    Public Function GetTachiaigaibunbaiSubscribeStatus(ByVal aErr As String) As String
+    Public Function GetTachiaigaibunbaiSubscribeStatus(ByRef aErr As String) As String
 
         On Error GoTo debugend
 
         GetTachiaigaibunbaiSubscribeStatus = ""
-
+        ErrCD = 0
         aErr = ""
 
         DebugPrint("GetTachiaigaibunbaiSubscribeStatus R:000", "Log.txt")
@@ -394,6 +394,8 @@ debugend:
         End If
         Thread.Sleep(m_option_sleep)
 
+
+        ObjHTMLDocument = ObjIE_SBIPC.Document
 
         '表形式
         k = 0
@@ -516,9 +518,9 @@ debugend:
 
         aURL = RESUTPHP_URL
         header = "Content-Type: " & "application/x-www-form-urlencoded " & vbCrLf
-        ' The form body carries a fixed company key and the two stored URLs. They are encoded as
-        ' ASCII, so any non-ASCII character becomes "?".
-        URLParm = "company=sbi&url=" & m_Shinyou_Url & "&url2=" & m_Genbutsu_Url
+        ' The form body carries a fixed company key and the two stored URLs. The URLs are
+        ' form-encoded, so the body itself is plain ASCII.
+        URLParm = "company=sbi&url=" & HttpUtility.UrlEncode(m_Shinyou_Url) & "&url2=" & HttpUtility.UrlEncode(m_Genbutsu_Url)
 
         bindata = System.Text.Encoding.ASCII.GetBytes(URLParm)
 

@@ -394,7 +394,7 @@ Partial Public Class ClassSBIPC
                     ' reported.
                     RadioClick(doc_Genbutsu, "oco_payment_limit", "9", retIE)
                     If retIE = 1 Then
-                        RadioClick(doc_Genbutsu, "ifdoco_payment_limit", "C", retIE)
+                        RadioClick(doc_Genbutsu, "oco_payment_limit", "C", retIE)
                     End If
                 ElseIf a取引区分 = "1日" Then
                     RadioClick(doc_Genbutsu, "oco_payment_limit", "D", retIE)
@@ -501,7 +501,7 @@ Partial Public Class ClassSBIPC
                 ElseIf a取引区分 = "無期限" Then
                     RadioClick(doc_Genbutsu, "ifd_payment_limit", "9", retIE)
                     If retIE = 1 Then
-                        RadioClick(doc_Genbutsu, "ifdoco_payment_limit", "C", retIE)
+                        RadioClick(doc_Genbutsu, "ifd_payment_limit", "C", retIE)
                     End If
                 ElseIf a取引区分 = "1日" Then
                     RadioClick(doc_Genbutsu, "ifd_payment_limit", "D", retIE)

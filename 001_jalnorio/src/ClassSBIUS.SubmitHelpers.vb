@@ -41,7 +41,7 @@ Partial Public Class ClassSBIUS
     Private Async Function DisableOrderConfirmOmitAsync() As Task
         ' Clicking, rather than setting checked, fires the page's own handlers. A missing or
         ' already clear box is left alone.
-        Const script As String = "const e=document.querySelector('input#omit-check'); if(e && e.checked) e.click();"
+        Const script As String = "(() => { const e=document.querySelector('input#omit-check'); if(e && e.checked) e.click(); })();"
         Await view2.ExecuteScriptAsync(script)
     End Function
 

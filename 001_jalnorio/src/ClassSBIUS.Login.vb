@@ -227,7 +227,7 @@ EXITSUB:
                     GoTo EXITSUB
 
                 ElseIf ReturnCd = 8 Then
-                    errmess = "失敗(ログイン timeout)"
+                    mess = "失敗(ログイン timeout)"
                     ReturnCd = -1
                     GoTo EXITROUTINE
                 ElseIf ReturnCd = 9 Then

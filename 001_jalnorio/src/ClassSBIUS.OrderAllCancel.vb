@@ -121,6 +121,13 @@ Partial Public Class ClassSBIUS
 
                 view2.CoreWebView2.Navigate(s)
                 Await EdgeComplete("取引パスワード", 0, 0)
+                If ReturnCd = 8 Then
+                    mess = "失敗(注文取消画面表示)"
+                    GoTo PROC_EXIT
+                ElseIf ReturnCd = 9 Then
+                    mess = "TimeOut(注文取消画面表示)"
+                    GoTo PROC_EXIT
+                End If
 
                 System.Threading.Thread.Sleep(m_option_sleep)
                 Call Form.Activate()
@@ -128,7 +135,7 @@ Partial Public Class ClassSBIUS
                 ' The PIN is typed with SendKeys into whatever has focus, so the window is
                 ' activated and the field focused first.
                 Await view2.ExecuteScriptAsync("e=document.querySelector('input#trade-password');e.focus();")
-                SendKeys.SendWait(m_pin)
+                SendKeys.SendWait(System.Text.RegularExpressions.Regex.Replace(m_pin, "[+^%~(){}\[\]]", "{$0}"))
 
                 System.Threading.Thread.Sleep(m_option_sleep)
                 ' 確認/注文ボタンクリック

@@ -37,7 +37,7 @@ Partial Public Class ClassSBIUS
         sts = 0
         c = CInt(Await view2.ExecuteScriptAsync("document.getElementsByTagName('input').length;"))
         For i = 0 To c - 1 Step 1
-            txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('input')[" & i & "].innerText;")
+            txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('input')[" & i & "].parentElement.innerText;")
             ' A specific match stops the scan; general matches keep scanning, so each later
             ' general input is clicked too.
             If (kz = "" Or kz = "特定") AndAlso InStr(txt, "特定預り", CompareMethod.Text) > 0 Then

@@ -187,7 +187,7 @@ eend:
                     逆指値方法 = "LST"
                 End If
             Else
-                If InStr(a執行, "逆") > 0 Then '逆指値
+                If InStr(a注文種別, "逆") > 0 Then '逆指値
                     逆指値 = CDbl(aValue)   'コード発動のため逆指値は必要
                     指値 = CDbl(a逆指値発動後指値)
                     逆指値方法 = "MKT" 'オンライン専用指定

@@ -118,7 +118,7 @@ Partial Public Class ClassSbiE
         a子1執行 = StrConv(Conv執行条件(a子1執行, True), VbStrConv.Narrow)
 
         ' A missing or DBNull price becomes 0. Market-type orders never read it.
-        If (aValue = Nothing Or IsDBNull(aValue)) Then
+        If (IsDBNull(aValue) OrElse aValue = Nothing) Then
             aValue = 0
         End If
 
@@ -243,9 +243,9 @@ Partial Public Class ClassSbiE
                 Await view2.ExecuteScriptAsync("Array.from(document.querySelectorAll('a.slc-nav-link')).find(a=>a.textContent.trim().includes('単元未満株(S株)取引'))?.click();")
                 Await EdgeComplete(確認文, 0, 0)
 
-                ' Thread.Sleep blocks the calling thread for the interval, unlike the awaited
-                ' Sleep used elsewhere.
-                Thread.Sleep(m_option_sleep)
+                ' The awaited Sleep keeps the calling thread free during the interval, as it does
+                ' elsewhere.
+                Await Sleep(m_option_sleep)
 
                 Await view2.ExecuteScriptAsync("document.getElementsByName('trade_kbn')[1].checked = true;")
                 Await view2.ExecuteScriptAsync("document.getElementsByName('stock_sec_code')[0].value='" + EscapeJavaScriptString(aCode) + "';")
@@ -606,7 +606,7 @@ Partial Public Class ClassSbiE
                     Else
                         'SOR ON
                         DebugPrint("ClassSbiE::OrderExitT OCO SOR ON", "Log.txt")
-                        chk = Await view2.ExecuteScriptAsync("document.querySelector('#sor_check')")
+                        chk = Await view2.ExecuteScriptAsync("document.querySelector('#sor_check_oco')")
                         If chk = "null" Then
                             result = 0
                             mess = "失敗(SOR指定不可)"
@@ -946,6 +946,9 @@ Partial Public Class ClassSbiE
                             DebugPrint("ClassSbiE::OrderExitT Timeout(注文発注)", "Log.txt")
                             mess = "Timeout(注文発注)"
                             result = -2                 ' 発注待機時間中
+                        Else
+                            mess = "失敗(注文発注)"
+                            result = 0
                         End If
                     End If
 

@@ -156,16 +156,16 @@ Partial Public Class ClassSbiE
                         Await EdgeComplete(確認文, 0, 0)
                         Thread.Sleep(m_option_sleep)
 
-                        txt = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+                        txt = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
 
                         k = InStr(txt, "売買単位", CompareMethod.Text)
-                        k = InStr(txt, "<span", CompareMethod.Text)
+                        k = InStr(Math.Max(k, 1), txt, "<span", CompareMethod.Text)
                         o = cutoff(txt, ">", "<", k, 0, 0)
 
                         ' Mode 1 keeps orders whose value is at least the unit, and mode 4 keeps
                         ' those below it.
-                        If (ordnumber >= o And aMode = 1) Or
-                           (ordnumber < o And aMode = 4) Then
+                        If (Val(Replace(ordnumber, ",", "")) >= Val(Replace(o, ",", "")) And aMode = 1) Or
+                           (Val(Replace(ordnumber, ",", "")) < Val(Replace(o, ",", "")) And aMode = 4) Then
                             log = 1
                         End If
                     Else

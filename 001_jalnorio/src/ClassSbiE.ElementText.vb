@@ -94,14 +94,14 @@ Partial Public Class ClassSbiE
         ' ExecuteScriptAsync itself are not caught here.
         Dim resultString As String = Await view2.ExecuteScriptAsync(script)
 
-        Dim unicodeString As String = resultString
+        Dim unicodeString As String = JsonConvert.DeserializeObject(Of String)(resultString)
         ' Round-tripping through Shift_JIS keeps characters that code page can hold and turns any
         ' others into "?".
         Dim shiftJIS As Encoding = Encoding.GetEncoding("Shift_JIS")
         Dim bytes As Byte() = shiftJIS.GetBytes(unicodeString)
         Dim result As String = shiftJIS.GetString(bytes)
 
-        re = result.Trim(""""c)
+        re = result
 
         Return re
 
@@ -154,12 +154,12 @@ Partial Public Class ClassSbiE
 
         Dim resultString As String = Await view2.ExecuteScriptAsync(script)
 
-        Dim unicodeString As String = resultString
+        Dim unicodeString As String = JsonConvert.DeserializeObject(Of String)(resultString)
         Dim shiftJIS As Encoding = Encoding.GetEncoding("Shift_JIS")
         Dim bytes As Byte() = shiftJIS.GetBytes(unicodeString)
         Dim result As String = shiftJIS.GetString(bytes)
 
-        re = result.Trim(""""c)
+        re = result
 
         Return re
 

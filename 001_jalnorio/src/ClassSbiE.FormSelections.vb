@@ -44,16 +44,16 @@ Partial Public Class ClassSbiE
         Dim kekka As Integer = 0
         Dim N As Integer = CInt(Await view2.ExecuteScriptAsync("document.getElementsByTagName('input').length;")) - 1
         For i = 0 To N
-            Me.txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('input').[" & i & "].innerText;")
+            Me.txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('input')[" & i & "].parentElement.innerText;")
 
             ' A 特定 match exits at once, but a 一般 match keeps looping, so with kz empty a later 特定
             ' input still overrides an earlier 一般 click.
             If (kz = "" Or kz = "特定") AndAlso InStr(Me.txt, "特定預り") > 0 Then
-                Await view2.ExecuteScriptAsync("e=document.getElementsByTagName('input').[" & i & "];var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
+                Await view2.ExecuteScriptAsync("e=document.getElementsByTagName('input')[" & i & "];var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                 kekka = 1
                 Exit For
             ElseIf (kz = "" Or kz = "一般") AndAlso InStr(Me.txt, "一般預り") > 0 Then
-                Await view2.ExecuteScriptAsync("e=document.getElementsByTagName('input').[" & i & "];var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
+                Await view2.ExecuteScriptAsync("e=document.getElementsByTagName('input')[" & i & "];var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                 kekka = 1
             End If
         Next

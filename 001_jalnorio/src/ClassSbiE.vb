@@ -469,7 +469,7 @@ RETRYLOGIN:
                 End If
 
                 If ReturnCd = 8 Then
-                    errmess = "失敗(ログイン timeout)"
+                    mess = "失敗(ログイン timeout)"
 
                     ReturnCd = -1
                     GoTo PASSLOGIN

@@ -105,6 +105,7 @@ Partial Public Class ClassSmbc
                 Exit Function
             End If
             System.Threading.Thread.Sleep(m_option_sleep)
+            hdoc = ObjIE_smbc.Document
         End If
 
         For Each oLink In hdoc.getElementsByTagName("a")
@@ -123,6 +124,7 @@ Partial Public Class ClassSmbc
         End If
         System.Threading.Thread.Sleep(m_option_sleep)
         DebugPrint("GetIPOPOInfo   R:D004 " & intrvl(), "Log.txt")
+        hdoc = ObjIE_smbc.Document
 
         ' Links are stored from index 1, so index 0 stays empty and at most 500 detail links fit.
         ' A 501st goes out of range and ends in Errportion.
@@ -150,14 +152,14 @@ Partial Public Class ClassSmbc
             'ひとまず確認文書から次に行けるとこまで行く
             ObjIE_smbc.Navigate(arr(rowNo), 4)
 
-            hdoc = ObjIE_smbc.Document
-
             If IE_CompleteM(ObjIE_smbc, 確認文, 10, 10000) = 1 Then
                 DebugPrint("GetIPOPOInfo R:0011 " & intrvl(), "Log.txt")
                 aErr = "失敗(IE TimeOut)"
                 Exit Function
             End If
             System.Threading.Thread.Sleep(m_option_sleep)
+
+            hdoc = ObjIE_smbc.Document
 
             ' The prospectus notice page has to be answered with "yes" and then the 回答する button
             ' before the detail table is shown.
@@ -178,6 +180,7 @@ Partial Public Class ClassSmbc
                         End If
                     End If
                 Next
+                hdoc = ObjIE_smbc.Document
 
 
             End If
@@ -228,7 +231,10 @@ Partial Public Class ClassSmbc
                         End If
                     Next
                     ' Drops the comma left after the last cell, then ends the row with CRLF.
-                    GetIPOPOInfo = Left(GetIPOPOInfo, Len(GetIPOPOInfo) - 1) & vbCrLf
+                    If GetIPOPOInfo.EndsWith(",") Then
+                        GetIPOPOInfo = Left(GetIPOPOInfo, Len(GetIPOPOInfo) - 1)
+                    End If
+                    GetIPOPOInfo = GetIPOPOInfo & vbCrLf
 
                 End If
             Next
@@ -241,10 +247,12 @@ Partial Public Class ClassSmbc
         '
         ' 一時出力ファイル作成（初期値テンポラリｰ）
         '
-        Dim wkFileName As String = System.IO.Path.GetTempFileName.Replace(".tmp", ".csv")
+        Dim wkTmpName As String = System.IO.Path.GetTempFileName
+        Dim wkFileName As String = wkTmpName.Replace(".tmp", ".csv")
         Dim sw As System.IO.StreamWriter = New System.IO.StreamWriter(wkFileName)
         sw.Write(GetIPOPOInfo)
         sw.Close()
+        System.IO.File.Delete(wkTmpName)
         GetIPOPOInfo = wkFileName
         DebugPrint("GetIPOPOInfo R:008", "Log.txt")
 
@@ -274,7 +282,7 @@ Errportion:
     '   戻り値  : 　ＩＰＯ・ＰＯ申込状況照会
     '
     '
-    Public Function GetIPOPOSubscribeStatus(a区分 As String, aErr As String) As String
+    Public Function GetIPOPOSubscribeStatus(a区分 As String, ByRef aErr As String) As String
 
         GetIPOPOSubscribeStatus = ""
 
@@ -350,6 +358,7 @@ Errportion:
                 Exit Function
             End If
             System.Threading.Thread.Sleep(m_option_sleep)
+            hdoc = ObjIE_smbc.Document
         End If
 
         For Each oLink In hdoc.getElementsByTagName("a")
@@ -366,16 +375,22 @@ Errportion:
         End If
         System.Threading.Thread.Sleep(m_option_sleep)
         DebugPrint("GetIPOPOSubscribeStatus   R:D004 " & intrvl(), "Log.txt")
+        hdoc = ObjIE_smbc.Document
 
         Dim otable1 As HTMLTable = Nothing
+        Dim tblFound As Boolean = False
 
         For Each otable1 In hdoc.getElementsByTagName("table")
             ' The status table is the one whose text, with line breaks removed, starts with the 6
             ' characters コード/市場.
             If (Left(Replace(otable1.innerText, vbCrLf, "", 1, -1, vbTextCompare), 6)) = "コード/市場" Then
+                tblFound = True
                 Exit For
             End If
         Next
+        If Not tblFound Then
+            Exit Function
+        End If
         Dim rowNo As Integer
         Dim rowNo_max As Integer
         Dim Row As HTMLTableRow
@@ -495,6 +510,7 @@ Errportion:
         IE_CompleteM(ObjIE_smbc, 確認文, 10, 10000)
         System.Threading.Thread.Sleep(m_option_sleep)
         DebugPrint("Test   R:D004 " & intrvl(), "Log.txt")
+        hdoc = CType(ObjIE_smbc.Document, HTMLDocument)
 
         Dim arr(500) As String
         Dim cnt As Integer = 0
@@ -516,9 +532,10 @@ Errportion:
             DebugPrint("GetRirekiList   R:D0022 " & intrvl(), "Log.txt")
 
             Dim flg_ob As Integer = 0
+            Dim waitMs As Integer = 0
             ' Polls every shell window until one has a page whose URL contains
-            ' StockOrderConfirmation. The loop has no limit.
-            While flg_ob = 0
+            ' StockOrderConfirmation, for up to 10 seconds.
+            While flg_ob = 0 And waitMs < 10000
                 For Each oWindow In z_1
                     ' Windows whose document cannot be read raise an error, which is logged at
                     ' ErrSkip before moving to the next window.
@@ -530,16 +547,26 @@ Errportion:
                             Exit For
                         End If
                     End If
-                    On Error GoTo 0
+                    On Error GoTo Errportion
                     Continue For
 ErrSkip:
                     DebugPrint("GetRirekiList   R:D0023 " & "error", "Log.txt")
-                    On Error GoTo 0
+                    On Error GoTo -1
+                    On Error GoTo Errportion
                 Next
+                If flg_ob = 0 Then
+                    System.Threading.Thread.Sleep(1000)
+                    waitMs = waitMs + 1000
+                End If
             End While
+            On Error GoTo Errportion
             DebugPrint("GetRirekiList   R:D003 " & intrvl(), "Log.txt")
+            If flg_ob = 0 Then
+                Exit Sub
+            End If
 
             Dim ie1 As SHDocVw.InternetExplorer = CType(oWindow, SHDocVw.InternetExplorer)
+            ObjIE_smbc = ie1
             ObjIE_smbc.Navigate(arr(rowNo), 4)
             IE_CompleteM(ObjIE_smbc, 確認文, 10, 10000)
             System.Threading.Thread.Sleep(m_option_sleep)
@@ -556,6 +583,7 @@ ErrSkip:
                         Exit For
                     End If
                 Next
+                hdoc = CType(ObjIE_smbc.Document, HTMLDocument)
 
             End If
 
@@ -581,7 +609,7 @@ Errportion:
     End Sub
     Public Sub Test2()
 
-        Dim oIE As New SHDocVw.InternetExplorer
+        Dim oIE As SHDocVw.InternetExplorer
         Dim oShellW As Object
         Dim sURL As String
 

@@ -183,7 +183,7 @@ Partial Public Class ClassSmbc
                 End If
             Next
         Else
-            If aNum > 0 Then
+            If aNum >= 0 Then
                 For Each Btn In htmlObj.getElementsByTagName("a")
                     If Btn.innerText = "新規買付" Then
                         DebugPrint("OrderEntry R:004-2 " & intrvl(), "Log.txt")
@@ -330,11 +330,17 @@ Partial Public Class ClassSmbc
                 ' ends in error_handler with -2.
                 rx = New Regex("<span class=""txt_b01"">.*</span> 以上")
                 matches = rx.Matches(rangeHtml)
+                If matches.Count = 0 Then
+                    rx = New Regex("<SPAN CLASS=""TXT_B01"">.*</SPAN> 以上")
+                    matches = rx.Matches(rangeHtml)
+                End If
                 If matches.Count > 0 Then
                     hit = matches(0)
                     lowerText = hit.Value.Replace(",", "")
                     lowerText = lowerText.Replace("<span class=""txt_b01"">", "")
                     lowerText = lowerText.Replace("</span> 以上", "")
+                    lowerText = lowerText.Replace("<SPAN CLASS=""TXT_B01"">", "")
+                    lowerText = lowerText.Replace("</SPAN> 以上", "")
                     lowerLimit = Double.Parse(lowerText)
                 End If
                 DebugPrint("OrderEntry R:006-6 " & intrvl(), "Log.txt")

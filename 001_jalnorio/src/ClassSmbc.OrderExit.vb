@@ -187,11 +187,10 @@ Partial Public Class ClassSmbc
 
         If a取引区分 = "現物" Then
 
-            ' The holdings table is scraped only on the first call, while 現物SW is 0. Later calls
+            ' The holdings table is scraped until one call has read it, while 現物SW is 0. Later calls
             ' search the rows already stored in C_tbl, S_tbl and URL_tbl, and new rows are always
             ' appended after tmax.
             If 現物SW = 0 Then
-                現物SW = 1
                 '売り注文を見つかるまでループ
                 For Each obj_lnk In obj_doc.getElementsByTagName("a")
                     If obj_lnk.innerText = "売り注文" Then
@@ -204,6 +203,7 @@ Partial Public Class ClassSmbc
                 ' to the table search.
                 If IE_CompleteM(ObjIE_smbc, 確認文, 10, 10000) = 1 Then
                     DebugPrint("OrderExit R:004-1 " & intrvl(), "Log.txt")
+                    OrderExit = -2
                     out状態 = "失敗(注文画面表示エラー)"
                     Exit Function
                 End If
@@ -248,6 +248,7 @@ Partial Public Class ClassSmbc
                         End If
                     Next obj_lnk
                 Next i
+                現物SW = 1
             End If
 
 
@@ -256,7 +257,6 @@ Partial Public Class ClassSmbc
         Else    'margin
             ' Like 現物SW, this latch makes the position list scrape once and then reuses it.
             If 信用SW = 0 Then
-                信用SW = 1
                 For Each obj_lnk In obj_doc.getElementsByTagName("a")
                     If obj_lnk.innerText = "建玉一覧（返済・現引・現渡）" Then
 
@@ -267,6 +267,7 @@ Partial Public Class ClassSmbc
 
                 If IE_CompleteM(ObjIE_smbc, 確認文, 10, 10000) = 1 Then
                     DebugPrint("OrderExit R:004-3 " & intrvl(), "Log.txt")
+                    OrderExit = -2
                     out状態 = "失敗(建玉一覧画面表示エラー)"
                     Exit Function
                 End If
@@ -375,11 +376,13 @@ Partial Public Class ClassSmbc
                     End If
                     If IE_CompleteM(ObjIE_smbc, 確認文, 10, 10000) = 1 Then
                         DebugPrint("OrderExit R:005-2 " & intrvl(), "Log.txt")
+                        OrderExit = -2
                         out状態 = "失敗(次ページ表示エラー)"
                         Exit Function
                     End If
                     System.Threading.Thread.Sleep(m_option_sleep)
                 Loop
+                信用SW = 1
             End If
 
         End If

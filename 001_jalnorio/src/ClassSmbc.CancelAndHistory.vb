@@ -125,6 +125,7 @@ Partial Public Class ClassSmbc
                 Excelを手前に設定()
                 DebugMsgBox("エラーが発生しました。接続リセットをお試しください", CType(&H40000, MsgBoxStyle) Or MsgBoxStyle.MsgBoxSetForeground Or MsgBoxStyle.Critical, "")
                 OUT状態 = "接続エラー"
+                OrderAllCancel = False
                 Exit Function
             End If
             inisw = 0
@@ -174,6 +175,7 @@ Partial Public Class ClassSmbc
                         Return False
                     End If
                     Thread.Sleep(m_option_sleep)
+                    doc = ObjIE_smbc.Document
                     Exit For
                 End If
             Next
@@ -201,6 +203,7 @@ Partial Public Class ClassSmbc
                             Return False
                         End If
                         Thread.Sleep(m_option_sleep)
+                        doc = ObjIE_smbc.Document
                         Exit For
                     End If
                 Next
@@ -226,6 +229,7 @@ Partial Public Class ClassSmbc
                 Return False
             End If
             Thread.Sleep(m_option_sleep)
+            doc = ObjIE_smbc.Document
 
             DebugPrint("GetPositionList R:007 " & intrvl(), "Log.txt")
             Dim sw As Integer
@@ -245,6 +249,7 @@ Partial Public Class ClassSmbc
                         Return False
                     End If
                     Thread.Sleep(m_option_sleep)
+                    doc = ObjIE_smbc.Document
                     Exit For
                 End If
             Next
@@ -270,6 +275,7 @@ Partial Public Class ClassSmbc
                             Return False
                         End If
                         Thread.Sleep(m_option_sleep)
+                        doc = ObjIE_smbc.Document
                         Exit For
                     End If
                 Next
@@ -297,6 +303,7 @@ Partial Public Class ClassSmbc
                 Return False
             End If
             Thread.Sleep(m_option_sleep)
+            doc = ObjIE_smbc.Document
             For Each Obj1 In doc.getElementsByTagName("input")
                 If Obj1.alt = "注文を取り消す" Then
                     Obj1.click()
@@ -350,8 +357,9 @@ Labend:
         Dim doc As HTMLDocument = ObjIE_smbc.Document
 
         ' This host check is stricter than the "smbc" check used for cancelling. Here the old
-        ' browser is released without Quit.
+        ' browser is closed and released.
         If InStr(doc.url, "trade.smbcnikko.co.jp", CompareMethod.Text) = 0 Then
+            ObjIE_smbc.Quit()
             ObjIE_smbc = Nothing
         End If
         On Error GoTo 0
@@ -408,8 +416,10 @@ Labend:
         DebugPrint("GetTradeHistory R:007 " & intrvl(), "Log.txt")
         ' GetTempFileName creates an empty .tmp file, and the CSV is written to the same name with
         ' .csv in its place, so C:\Temp\tmpA1B2.tmp becomes C:\Temp\tmpA1B2.csv and the .tmp file
-        ' stays behind.
-        Dim outputPath As String = System.IO.Path.GetTempFileName.Replace(".tmp", ".csv")
+        ' is then deleted.
+        Dim tmpPath As String = System.IO.Path.GetTempFileName
+        Dim outputPath As String = tmpPath.Replace(".tmp", ".csv")
+        System.IO.File.Delete(tmpPath)
         Dim sw As New System.IO.StreamWriter(outputPath)
         sw.Write(GetTradeHistory)
         sw.Close()
@@ -424,6 +434,7 @@ Labend:
 
 Labend:
         GetTradeHistory = ""
+        If sw IsNot Nothing Then sw.Dispose()
         Call PutErrorMessage(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name, last_message(), Err.Description, OUT状態)
 
         On Error GoTo 0

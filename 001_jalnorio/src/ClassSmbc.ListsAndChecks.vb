@@ -75,11 +75,12 @@ Partial Public Class ClassSmbc
         DebugPrint("GetRirekiList   R:D0022 " & intrvl())
 
         Dim i As Integer
+        Dim waitMs As Integer = 0
         i = 0
-        ' Polls the shell windows until one shows a page whose URL contains
-        ' "/sisan/torireki/exec". The search results open in that separate window, not in
-        ' ObjIE_smbc. The loop has no time limit.
-        Do While (i = 0)
+        ' Polls the shell windows, once a second for up to 10 seconds, until one shows a page whose
+        ' URL contains "/sisan/torireki/exec". The search results open in that separate window, not
+        ' in ObjIE_smbc.
+        Do While (i = 0) And waitMs < 10000
             For Each wk As Object In shellWin
                 ff = wk
                 ' Some shell windows raise an error when their document is read. L0 logs the error
@@ -96,9 +97,19 @@ Partial Public Class ClassSmbc
 
 L0:
                 DebugPrint("GetRirekiList   R:D0023 error " & intrvl())
+                On Error GoTo -1
                 On Error GoTo 0
             Next
+            If i = 0 Then
+                Thread.Sleep(1000)
+                waitMs = waitMs + 1000
+            End If
         Loop
+        On Error GoTo L1
+        If i = 0 Then
+            OUT状態 = "失敗(IE TimeOut)"
+            Exit Sub
+        End If
 
         DebugPrint("GetRirekiList   R:D003 " & intrvl())
 
@@ -110,6 +121,7 @@ L0:
         If ret = 1 Then
             DebugPrint("GetRiekiList R:0031 " & intrvl())
             OUT状態 = "失敗(IE TimeOut)"
+            fff.Quit()
             Exit Sub
         End If
         Thread.Sleep(m_option_sleep)
@@ -208,7 +220,7 @@ L1:
                         If cel(i, 9) <> "---" Then
                             meisai(m, 17) = "-" & Replace(cel(i, 9), ",", "") '決済代金
                         ElseIf cel(i, 10) <> "---" Then
-                            meisai(m, 17) = cel(i, 10) '決済代金
+                            meisai(m, 17) = Replace(cel(i, 10), ",", "") '決済代金
                         End If
                     End If
                     If cel(i, 9) <> "---" Then
@@ -357,18 +369,19 @@ L0:
             Dim z1 As String
 
             z1 = LCase(htmlDoc.body.innerHTML)
+            Dim ret As Integer
             If htmlDoc.url <> top_url Then
                 ' Flag 4 is navNoReadFromCache, so the top page is fetched again instead of being
                 ' read from cache.
                 ObjIE_smbc.Navigate(top_url, 4)
-                Dim ret As Integer
                 ret = IE_CompleteM(ObjIE_smbc, "取引履歴", 10, 10000)
                 If ret <> 0 Then
                     errsw = 1
                     DebugPrint("smbc接続チェック R:001 " & intrvl())
-                    Exit Sub
+                    GoTo L0
                 End If
                 Thread.Sleep(m_option_sleep)
+                htmlDoc = ObjIE_smbc.Document
             End If
 
             ' Either disconnect message means the session has ended and a new login is needed.
@@ -384,6 +397,7 @@ L0:
                 errsw = 1
             End If
         End If
+L0:
         ' The session is dropped by logging out and then logging in again. errsw stays 1 only if
         ' that login fails.
         If errsw = 1 Then

@@ -83,6 +83,7 @@ Partial Public Class ClassSmbc
             End If
         Next
         DebugPrint("OrderBuyIPOPO R:004 " & intrvl(), "Log.txt")
+        objDoc = ObjIE_smbc.Document
 
         obj2 = Nothing
         For Each obj2 In objDoc.getElementsByTagName("table")
@@ -135,6 +136,7 @@ Partial Public Class ClassSmbc
             Exit Function
         End If
         DebugPrint("OrderBuyIPOPO R:005 " & intrvl(), "Log.txt")
+        objDoc = ObjIE_smbc.Document
 
         For Each obj5 In objDoc.getElementsByTagName("input")
             If obj5.name = "ninsyAns" AndAlso obj5.value = "1" Then
@@ -145,6 +147,7 @@ Partial Public Class ClassSmbc
             End If
         Next
 
+        objDoc = ObjIE_smbc.Document
         For Each obj5 In objDoc.getElementsByTagName("input")
             If obj5.alt = "回答する" Then
                 obj5.click()
@@ -155,6 +158,7 @@ Partial Public Class ClassSmbc
         Next
 
         DebugPrint("OrderBuyIPOPO R:006 " & intrvl(), "Log.txt")
+        objDoc = ObjIE_smbc.Document
 
 
         For Each obj5 In objDoc.getElementsByTagName("input")
@@ -166,6 +170,7 @@ Partial Public Class ClassSmbc
             End If
         Next
         DebugPrint("OrderBuyIPOPO R:007 " & intrvl(), "Log.txt")
+        objDoc = ObjIE_smbc.Document
 
         For Each obj5 In objDoc.getElementsByTagName("input")
             If obj5.alt = "内容入力" Then
@@ -176,6 +181,7 @@ Partial Public Class ClassSmbc
             End If
         Next
         DebugPrint("OrderBuyIPOPO R:008 " & intrvl(), "Log.txt")
+        objDoc = ObjIE_smbc.Document
 
         For Each obj5 In objDoc.getElementsByTagName("input")
             ' The account type is chosen by substring: 特定 selects 1, 一般 selects 0, and NISA
@@ -201,6 +207,7 @@ Partial Public Class ClassSmbc
             End If
         Next
         DebugPrint("OrderBuyIPOPO R:009 " & intrvl(), "Log.txt")
+        objDoc = ObjIE_smbc.Document
 
         For Each obj5 In objDoc.getElementsByTagName("input")
             If obj5.alt = "申込内容確認" Then
@@ -213,6 +220,7 @@ Partial Public Class ClassSmbc
 
         ' This over-buying-power message is the only failure detected after confirming and before
         ' submitting.
+        objDoc = ObjIE_smbc.Document
         ret = InStr(objDoc.body.innerText, "ご指定の内容は買付可能額を超えているためお取扱できません")
         If ret > 0 Then
             DebugPrint("OrderBuyIPOPO R:009-1 " & intrvl(), "Log.txt")
@@ -222,17 +230,25 @@ Partial Public Class ClassSmbc
 
 
         DebugPrint("OrderBuyIPOPO R:010 " & intrvl(), "Log.txt")
+        objDoc = ObjIE_smbc.Document
+        bln = False
         For Each obj5 In objDoc.getElementsByTagName("input")
             If obj5.alt = "募集申込" Then
                 obj5.click()
                 IE_Complete(ObjIE_smbc, 0, 0)
                 Thread.Sleep(ClassBase.m_option_sleep)
+                bln = True
                 Exit For
             End If
         Next
 
-        ' This reports success even if no 募集申込 button was found. The steps above also skip
-        ' silently when their element is missing.
+        ' Success is reported only when the 募集申込 button was found and clicked. The steps above
+        ' skip silently when their element is missing.
+        If bln = False Then
+            OrderBuyIPOPO = ""
+            aErr = "失敗(募集申込無し)"
+            Exit Function
+        End If
         OrderBuyIPOPO = "成功"
         DebugPrint("OrderBuyIPOPO R:011 " & intrvl(), "Log.txt")
 

@@ -208,6 +208,7 @@ Partial Public Class ClassSmbc
             End If
         Next
 
+        ndoc = ObjIE_smbc.Document
         DebugPrint("OrderHoketsuIPOPO R:008 " & intrvl(), "Log.txt")
         For Each hTextBoxElement In ndoc.getElementsByTagName("input")
             ' a預り区分 is matched by substring: 特定 selects value 1, 一般 selects 0 and NISA selects 3.
@@ -244,6 +245,7 @@ Partial Public Class ClassSmbc
             End If
         Next
 
+        ndoc = ObjIE_smbc.Document
         ' This message appears on the confirmation step when the order exceeds the buying power,
         ' so the order is not submitted.
         ret = InStr(ndoc.body.innerText, "ご指定の内容は買付可能額を超えているためお取扱できません")
@@ -255,14 +257,21 @@ Partial Public Class ClassSmbc
 
 
         DebugPrint("OrderHoketsuIPOPO R:010 " & intrvl(), "Log.txt")
+        bln_find = False
         For Each hTextBoxElement In ndoc.getElementsByTagName("input")
             If hTextBoxElement.alt = "補欠申込" Then
                 hTextBoxElement.click()
                 IE_Complete(ObjIE_smbc, 0, 0)
                 Thread.Sleep(m_option_sleep)
+                bln_find = True
                 Exit For
             End If
         Next
+        If bln_find = False Then
+            OrderHoketsuIPOPO = ""
+            aErr = "失敗(補欠申込無し)"
+            Exit Function
+        End If
 
         OrderHoketsuIPOPO = "成功"
         Exit Function

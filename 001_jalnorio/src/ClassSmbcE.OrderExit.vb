@@ -325,7 +325,7 @@ Partial Public Class ClassSmbcE
                     GoTo OrderExitT99
                 End If
 
-                Await view2.ExecuteScriptAsync("e=document.querySelector('select[name=""refMeigCd""]');e.value='" + aCode + "';e.fireEvent('onchange');")
+                Await view2.ExecuteScriptAsync("e=document.querySelector('select[name=""refMeigCd""]');e.value='" + aCode + "';e.dispatchEvent(new Event('change', {bubbles: true}));")
 
                 Await Sleep(m_option_sleep)
 
@@ -395,6 +395,8 @@ Partial Public Class ClassSmbcE
                     mess = "失敗(注文入力画面表示)"
                     GoTo OrderExitT99
                 ElseIf ReturnCd = 9 Then
+                    result = 0
+                    mess = "失敗(注文入力画面表示Timeout)"
                     GoTo OrderExitT99
                 End If
 

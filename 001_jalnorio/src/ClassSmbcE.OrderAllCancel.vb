@@ -62,10 +62,12 @@ Partial Public Class ClassSmbcE
             ' Each value of i is one list, skipped when aMode excludes it: 0 is the 現物 list, 1 the
             ' margin list and 2 the amount-specified list.
             For i = 0 To 2
-                ' Each pass reopens the list from the menu and cancels one order. The loop ends
+                Dim nextPage As Boolean = False
+                ' Each pass reopens the list from the menu, unless it has just moved to the next
+                ' page, and cancels one order. The loop ends
                 ' only when the page shows neither a cancel link nor a next-page link.
                 Do
-                    If i = 0 Then
+                    If i = 0 AndAlso Not nextPage Then
                         If aMode = 2 Or aMode = 4 Then
                             Exit Do
                         End If
@@ -94,7 +96,7 @@ Partial Public Class ClassSmbcE
                             Exit Try
                         End If
                     End If
-                    If i = 1 Then
+                    If i = 1 AndAlso Not nextPage Then
                         If aMode = 1 Or aMode = 4 Then
                             Exit Do
                         End If
@@ -116,7 +118,7 @@ Partial Public Class ClassSmbcE
                             Exit Try
                         End If
                     End If
-                    If i = 2 Then
+                    If i = 2 AndAlso Not nextPage Then
                         If aMode = 1 Or aMode = 2 Then
                             Exit Do
                         End If
@@ -146,6 +148,7 @@ Partial Public Class ClassSmbcE
                             Exit Try
                         End If
                     End If
+                    nextPage = False
                     Dim str As String
                     ' The amount-specified list labels its cancel link 指示, while the other two
                     ' lists use 取消.
@@ -204,6 +207,7 @@ Partial Public Class ClassSmbcE
                         ' there is one. Otherwise this list is finished.
                         If InStr(html, ">次の", vbTextCompare) > 0 Then
                             DebugPrint($"ClassSmbcE::OrderAllCancelT R:008", "Log.txt")
+                            nextPage = True
                             Await DispatchByText1("a", "次の*", 1)
                             Await EdgeComplete(確認文, 0, 0)
                             Await Sleep(m_option_sleep)

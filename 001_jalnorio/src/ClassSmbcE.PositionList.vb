@@ -534,7 +534,11 @@ GetTableX2:
                     If idx1 = -1 Then
                         ' With no pageNo in the URL, the current page is treated as page 1, so the
                         ' request below asks for page 2.
-                        ms += "?"
+                        If InStr(ms, "?") = 0 Then
+                            ms += "?"
+                        Else
+                            ms += "&"
+                        End If
                         idx1 = Len(ms)
                         ms += "pageNo=1&sortKbn=0"
                     End If
@@ -542,23 +546,24 @@ GetTableX2:
                     Dim strSp As Object = Right(ms, Len(ms) - (idx1 + Len("pageNo=") - 0))
                     Dim idx2 As Object = Val(strSp)
                     Dim idx3 As Object = strSp.IndexOf("&")
-                    ' If nothing follows the page number, the remaining pages of this pass are not
-                    ' read and the loop moves on to the next RetStep.
+                    ' If nothing follows the page number, strAfter is left empty.
                     If idx3 = -1 Then
                         DebugPrint("ClassSmbcE::GetPositionList R:006-err", "Log.txt")
-                        Continue For
+                        idx3 = Len(strSp)
                     End If
                     Dim strAfter As Object = Right(strSp, Len(strSp) - idx3)
                     Dim url As Object = strBefore + "pageNo=" + CStr(idx2 + 1) + strAfter
                     DebugPrint(url, "Log.txt")
                     view2.CoreWebView2.Navigate(url)
-                    ' Failures here set mess and jump to the end, leaving result as it was.
+                    ' Failures here set result and mess and jump to the end.
                     Await EdgeComplete(確認文, 20000, 0)
                     If ReturnCd = 8 Then
-                        mess = "システムエラー(Login画面表示)"
+                        result = -2
+                        mess = "失敗(次ページ表示)"
                         GoTo step10
                     ElseIf ReturnCd = 9 Then
-                        mess = "失敗(Login画面表示Timeout)"
+                        result = 0
+                        mess = "失敗(次ページ表示Timeout)"
                         GoTo step10
                     End If
                     ' Jumping back keeps RetStep, so the new page is parsed the same way. m_count

@@ -47,6 +47,8 @@ Partial Public Class ClassSmbc
 
         Call DebugPrint("Test   R:D004 " & intrvl(), "Log.txt")
 
+        htdoc = ObjIE_smbc.Document
+
         ' Slots 1 to 500 are filled from index 1, and slot 0 stays empty.
         Dim ipolist(500) As String      '公開価格決定後に詳細ボタンがでるため
         Dim ipocount As Integer = 0
@@ -82,6 +84,8 @@ Partial Public Class ClassSmbc
                 Next
             End If
 
+            htdoc = ObjIE_smbc.Document
+
             For Each ato In htdoc.getElementsByTagName("a")
                 If InStr(ato.innerText, "届出目論見書", CompareMethod.Text) > 0 Then
                     ato.click()
@@ -93,9 +97,10 @@ Partial Public Class ClassSmbc
                 End If
             Next
             Dim filecheck As Integer = 0
-            ' Polls all processes with no pause or timeout until a window whose title contains
-            ' ".pdf" is closed. If no such window ever appears, this loop does not end.
-            Do While filecheck = 0
+            Dim waitcount As Integer = 0
+            ' Polls all processes once a second, for up to ten seconds, until a window whose title
+            ' contains ".pdf" is closed.
+            Do While filecheck = 0 And waitcount < 10
                 Dim allProcesses As Process() = Process.GetProcesses()
                 For Each proc As Process In allProcesses
                     If proc.MainWindowTitle.Length <> 0 Then
@@ -108,6 +113,10 @@ Partial Public Class ClassSmbc
                         End If
                     End If
                 Next
+                If filecheck = 0 Then
+                    waitcount += 1
+                    System.Threading.Thread.Sleep(1000)
+                End If
             Loop
         Next
 
@@ -157,6 +166,8 @@ Err_Renamed:
 
         Call DebugPrint("Test   R:D004 " & intrvl(), "Log.txt")
 
+        htdoc = ObjIE_smbc.Document
+
         Dim ipolist(500) As String      '公開価格決定後に詳細ボタンがでるため
         Dim ipocount As Integer = 0
         For Each ato In htdoc.getElementsByTagName("a")
@@ -185,6 +196,8 @@ Err_Renamed:
                     End If
                 Next
             End If
+
+            htdoc = ObjIE_smbc.Document
 
             For Each ato In htdoc.getElementsByTagName("a")
                 If InStr(ato.innerText, "届出目論見書", CompareMethod.Text) > 0 Then
@@ -250,7 +263,7 @@ Err_Renamed:
         Header = "Content-Type: application/x-www-form-urlencoded " + vbCrLf
 
         Dim cPostData As String
-        cPostData = "company=smbc" & "&url=" & m_Shinyou_Url & "&url2=" & m_Genbutsu_Url
+        cPostData = "company=smbc" & "&url=" & UrlEncode(m_Shinyou_Url) & "&url2=" & UrlEncode(m_Genbutsu_Url)
 
         Dim PostData As Object
         ' ASCII encoding turns any non-ASCII character in the URLs into "?".

@@ -1548,7 +1548,7 @@ ERR:
                             ' With no parent date, the first matching row is taken and the rest of
                             ' this page is not scanned.
                             If aOyaDateTime = "" Then
-                                hit_if_place = ra_si
+                                If hit_if_place = 0 Then hit_if_place = ra_si
                                 Exit For
                             Else
                                 ' With a parent date given, the candidate whose twelfth-cell time
@@ -2443,10 +2443,11 @@ err:
                     Excelを手前に設定()
                     MsgBox("エラーが発生しました。接続リセットをお試しください", vbOKOnly + vbCritical + &H40000)
                     OrderAllCancel = False
-
+                    OUT状態 = "失敗(ログインエラー)"
                     Exit Function
                 End If
                 OrderAllCancel = False
+                OUT状態 = "失敗(IE TimeOut)"
                 Exit Function
             End If
         End If
@@ -2577,7 +2578,7 @@ err:
         m_Genbutsu_Url = ObjIE_Tachibana.Document.url
         m_Shinyou_Url = ObjIE_Tachibana.Document.url
 
-        Dim url_s As String = "company=tachibana&url=" & m_Shinyou_Url & "&url2=" & m_Genbutsu_Url
+        Dim url_s As String = "company=tachibana&url=" & Uri.EscapeDataString(m_Shinyou_Url) & "&url2=" & Uri.EscapeDataString(m_Genbutsu_Url)
 
         ' The body is the ASCII bytes of url_s. It is sent only when RESUTPHP_URL equals
         ' RESUTPHP_URL_BASE; otherwise the page is opened with the header alone.

@@ -28,6 +28,7 @@ Partial Public Class ClassTachibanaE
 
             If InStr(view2.CoreWebView2.Source, "e-shiten.jp/e-shiten", vbTextCompare) = 0 Or InStr(html, "alt=ログアウト", CompareMethod.Text) = 0 Then
 
+                Form.Close()
                 GoTo LogoutEnd
 
             End If
@@ -41,8 +42,6 @@ Partial Public Class ClassTachibanaE
             Form.Close()
 
         Catch ex As Exception
-
-            GoTo LogoutEnd
 
         End Try
 
@@ -65,8 +64,9 @@ Partial Public Class ClassTachibanaE
 
         End If
 
-' Every exit, including empty credentials and exceptions, reaches here to signal completion, but
-' those jumps skip closing the form and clearing the account.
+' Every exit, including empty credentials and exceptions, reaches here to signal completion. The
+' credential jumps skip closing the form and clearing the account; the not-logged-in jump skips
+' clearing the account.
 LogoutEnd:
         FinishSWL = 1
 

@@ -234,7 +234,7 @@ RetryStock:
             ' Reads two numbers from the DSPH cell for the auto-adjust routines. pp2 is cut before
             ' 円, and pp is cut between ～ and 円. Commas and JSON quotes are stripped first. If a
             ' cut is not numeric, the value stays at 0 or 999999999.
-            If m_option_指値自動調整 And ((IsDBNull(aValue) = False And aValue <> 0) Or (IsDBNull(a発動後指値) = False And a発動後指値 <> 0)) Then
+            If m_option_指値自動調整 And ((IsDBNull(aValue) = False AndAlso aValue <> 0) OrElse (IsDBNull(a発動後指値) = False AndAlso a発動後指値 <> 0)) Then
 
                 pp2 = 0
                 pp = 999999999
@@ -486,11 +486,11 @@ RetryStock:
 
                 For num2 = 1 To groupnum
 
-                    txt = Await view2.ExecuteScriptAsync("document.querySelectorAll('select[name=""orderExpireDay""]')[" & sb & "][" & num2 & "].value;")
+                    txt = Await view2.ExecuteScriptAsync("document.querySelectorAll('select[name=""orderExpireDay""]')[" & sb & "][" & (num2 - 1) & "].value;")
 
                     If a注文期限 = Replace(txt, """", "") Then
 
-                        outstrings = Await view2.ExecuteScriptAsync("document.querySelectorAll('select[name=""orderExpireDay""]')[" & sb & "][" & num2 & "].selected=true;")
+                        outstrings = Await view2.ExecuteScriptAsync("document.querySelectorAll('select[name=""orderExpireDay""]')[" & sb & "][" & (num2 - 1) & "].selected=true;")
                         Exit For
                     End If
 
@@ -614,11 +614,11 @@ RetryOrder:
 
 ' Clicks the final order button and polls until either wording of the acceptance text appears, an
 ' error is reported, or the timeout passes.
-RetryOrder2:
             DebugPrint("ClassTachibanaE::OrderEntryT R:017", "Log.txt")
 
             outstrings = Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""注文発注""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
 
+RetryOrder2:
             Await EdgeComplete("", 0, 0)
 
             Await Sleep(m_option_sleep)

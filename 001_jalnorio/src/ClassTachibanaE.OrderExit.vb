@@ -271,7 +271,7 @@ Partial Public Class ClassTachibanaE
                     ' A row matches only if it contains code, market, side and 制度 in that order.
                     ' The side comes from the sign of aNum: positive matches 売建, negative matches
                     ' 買建.
-                    If Me.txt Like "*" + aCode + "*" + txtC + "*" + txtS + "*" + txtM + "*" Then
+                    If Me.txt Like "*" + CStr(aCode) + "*" + txtC + "*" + txtS + "*" + txtM + "*" Then
                         Exit For
                     End If
                 Next
@@ -303,7 +303,7 @@ Partial Public Class ClassTachibanaE
 
             ' Auto-adjust runs only when the option is on and either price is nonzero. A null or
             ' missing aValue was already turned into 0 above.
-            If m_option_指値自動調整 And ((IsDBNull(aValue) = False And aValue <> 0) Or (IsDBNull(a発動後指値) = False And a発動後指値 <> 0)) Then
+            If m_option_指値自動調整 And ((IsDBNull(aValue) = False AndAlso aValue <> 0) OrElse (IsDBNull(a発動後指値) = False AndAlso a発動後指値 <> 0)) Then
 
                 DebugPrint("ClassTachibanaE::OrderExitT R:016", "Log.txt")
 
@@ -555,10 +555,10 @@ Partial Public Class ClassTachibanaE
             BusyIndexX = j
 
             For hani = 1 To BusyIndexX
-                Me.txt = Await view2.ExecuteScriptAsync("document.querySelectorAll('select[name=""orderExpireDay""]')[" & 逆指有り & "][" & hani & "].value;")
+                Me.txt = Await view2.ExecuteScriptAsync("document.querySelectorAll('select[name=""orderExpireDay""]')[" & 逆指有り & "][" & (hani - 1) & "].value;")
 
                 If a注文期限 = Replace(Me.txt, """", "") Then
-                    Await view2.ExecuteScriptAsync("document.querySelectorAll('select[name=""orderExpireDay""]')[" & 逆指有り & "][" & hani & "].selected=true;")
+                    Await view2.ExecuteScriptAsync("document.querySelectorAll('select[name=""orderExpireDay""]')[" & 逆指有り & "][" & (hani - 1) & "].selected=true;")
                     Exit For
                 End If
             Next
@@ -674,9 +674,9 @@ notspecified:
 
             sw.Restart()
 
-            ' Each pass clicks 注文発注 again, then checks for acceptance, an error or the timeout.
+            ' 注文発注 is clicked once. Each pass then checks for acceptance, an error or the timeout.
+            Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""注文発注""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
             Do
-                Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""注文発注""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
 
                 Await EdgeComplete(確認文, 0, 0)
 

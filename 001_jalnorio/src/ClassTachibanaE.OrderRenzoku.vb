@@ -467,7 +467,7 @@ Partial Public Class ClassTachibanaE
                         Else
                             mess = "失敗(" & txt & ")"
                         End If
-                        result = 0
+                        result = -1
                         GoTo Encl
                     End If
                     If order市場 <> "" Then
@@ -647,11 +647,9 @@ loop12:
                         'timeoutチェック
                         'swはストップウォッチです。
                         StSw.Restart()
-' Each pass clicks 注文発注 again. The timeout counts from the restart just above.
+' Each pass reads the page again without clicking 注文発注 a second time. The timeout counts from
+' the restart just above.
 loop20:
-                        '注文発注
-                        nst = Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""注文発注""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
-
                         Await EdgeComplete(確認文, 0, 0)
                         Await Sleep(m_option_sleep)
 
@@ -858,7 +856,7 @@ loop20:
                     If errmess <> """""" And errmess <> "null" Then
                         Error_Check1(errmess, result, mess)
                         If result <> 1 Then
-                            Exit Function
+                            GoTo Encl
                         End If
                     End If
 
@@ -878,7 +876,7 @@ loop20:
                         If errmess <> """""" And errmess <> "null" Then
                             Error_Check2(errmess, result, mess)
                             If result <> 1 Then
-                                Exit Function
+                                GoTo Encl
                             End If
                         End If
 

@@ -24,7 +24,7 @@ Partial Public Class ClassTachibanaE
         txt = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.getElementById('errorMessageArea');" &
                                                             "e.innerText;")
         ' Option Compare Text makes these comparisons case-insensitive.
-        If Replace(txt, ControlChars.Quote, "") <> "" Or txt = "null" Then
+        If Replace(txt, ControlChars.Quote, "") <> "" And txt <> "null" Then
             result = 0
             errmess = "失敗(" & Replace(txt, ControlChars.Quote, "") & ")"
         Else

@@ -471,8 +471,9 @@ RETRY_LOGIN:
                 Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""ログインボタン""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                 Await EdgeComplete(確認文, 0, 0)
                 Await Sleep(m_option_sleep)
-' This loop polls until the logout button appears. It uses the same stopwatch, which is not
-' restarted after the first polling loop.
+                myStopwatch.Restart()
+' This loop polls until the logout button appears. It uses the same stopwatch, restarted
+' after the login button is sent.
 RETRY_LOGINE:
                 html = Await view2.CoreWebView2.ExecuteScriptAsync(script)
                 If InStr(html, "logoutButton", vbTextCompare) <> 0 Then

@@ -70,7 +70,7 @@ Public Class ClasskabucomPC
         If ObjIE_auKabucomPC Is Nothing Or IsDBNull(ObjIE_auKabucomPC) Then
             On Error Resume Next
             ObjIE_auKabucomPC = CreateObject("InternetExplorer.Application")
-            If IsDBNull(ObjIE_auKabucomPC) Then
+            If ObjIE_auKabucomPC Is Nothing Or IsDBNull(ObjIE_auKabucomPC) Then
                 Login = False
                 Excelを手前に設定()
                 DebugMsgBox("ログインでCreateObject(""InternetExplorer.application"")に失敗しました。接続リセットをお試しください。", vbCritical, "")
@@ -154,6 +154,7 @@ Public Class ClasskabucomPC
             elem.click()
 
             If IE_CompleteM(ObjIE_auKabucomPC, "現物株式", 500, 10) = 1 Then
+                Logout()
                 timeout_flag = 1
                 Login = False
                 Exit Function
@@ -164,6 +165,7 @@ Public Class ClasskabucomPC
             ' Logout puts this before "kabu.co.jp/Members/LogOut.asp". It must therefore hold the
             ' part of the signed-in URL that comes before "kabu". It is shared and stays empty
             ' until a login sets it.
+            objDOC = ObjIE_auKabucomPC.Document
             kurlpass = cutoff(objDOC.url, "", "kabu", 1, 0, 0)
 
             DebugPrint("Login R:005", "Log.txt")
@@ -188,6 +190,7 @@ Public Class ClasskabucomPC
         Exit Function
 L0:
         On Error GoTo 0
+        Login = False
         DebugPrint("Login R:009", "Log.txt")
 
         DebugMsgBox("カブドットコム証券へのログインに失敗しました｡", vbCritical, "")
@@ -206,6 +209,8 @@ L0:
             ObjIE_auKabucomPC.Navigate(kurlpass & "kabu.co.jp/Members/LogOut.asp", 4)
             If IE_CompleteM(ObjIE_auKabucomPC, "", 10, 10) = 1 Then
                 timeout_flag = 1
+                ObjIE_auKabucomPC.Quit()
+                ObjIE_auKabucomPC = Nothing
                 Exit Sub
             End If
             System.Threading.Thread.Sleep(m_option_sleep)
@@ -345,6 +350,7 @@ L0:
         For libcnt = 1 To kensu
             ObjIE_auKabucomPC.Navigate(strUrl(libcnt))
             IE_Complete(ObjIE_auKabucomPC, 0, 0)
+            objDOC = ObjIE_auKabucomPC.Document
 
             For Each objtable In objDOC.getElementsByTagName("table")
                 If objtable.className = "table1" Then Exit For
@@ -380,6 +386,7 @@ L0:
 
         Dim tmpfile As String
         tmpfile = System.IO.Path.GetTempFileName
+        System.IO.File.Delete(tmpfile)
         ' The returned path ends in .csv. StreamWriter with no encoding argument writes UTF-8
         ' without a byte order mark.
         tmpfile = tmpfile.Replace(".tmp", ".csv")
@@ -443,6 +450,7 @@ L0:
         ' The reference is dropped so the block below signs in again. Errors while reading the
         ' document are ignored here.
         If InStr(objDOC.url, "kabu.co.jp/members/", CompareMethod.Text) = 0 Then
+            ObjIE_auKabucomPC.Quit()
             ObjIE_auKabucomPC = Nothing
         End If
 
@@ -692,6 +700,7 @@ L0:
         On Error Resume Next
         objDOC = ObjIE_auKabucomPC.Document
         If InStr(objDOC.url, "kabu.co.jp/members/", CompareMethod.Text) = 0 Then
+            ObjIE_auKabucomPC.Quit()
             ObjIE_auKabucomPC = Nothing
         End If
 
@@ -1145,10 +1154,9 @@ L0:
                 BStatus(i) = "購入申込可"
             ElseIf BStatus(i) = "購入申込済" Then
                 BStatus(i) = "購入申込済"
-            Else
-                ' Every status other than the four listed above is treated as a lottery result,
-                ' and that row's detail page is opened. br_URL is filled only for rows whose
-                ' status read "抽選結果".
+            ElseIf br_URL(i) <> "" Then
+                ' A row with a detail link is treated as a lottery result, and that row's detail
+                ' page is opened. br_URL is filled only for rows whose status read "抽選結果".
                 ObjIE_auKabucomPC.Navigate(br_URL(i))
                 Dim str2 As String
                 Dim hoyu_kabu As String
@@ -1156,6 +1164,7 @@ L0:
 
                 IE_Complete(ObjIE_auKabucomPC, 0, 0)
                 System.Threading.Thread.Sleep(1000)
+                objDOC = ObjIE_auKabucomPC.Document
                 str2 = ""
                 For Each objrow In objDOC.getElementsByTagName("tr")
                     str2 = trimx(objrow.innerText, 0)
@@ -1299,6 +1308,7 @@ L0:
                 aErr = "失敗(IE TimeOut)"
                 Exit Function
             End If
+            objDOC = ObjIE_auKabucomPC.Document
 
             '   取消実行
             For Each objinput In objDOC.getElementsByTagName("input")
@@ -1312,6 +1322,7 @@ L0:
             objinput = objDOC.getElementsByName("update").item(0)
             objinput.click()
             IE_CompleteM(ObjIE_auKabucomPC, "", 10, 10)
+            objDOC = ObjIE_auKabucomPC.Document
 
             '   取消成功判定
             If InStr(objDOC.body.innerText, "以下の内容をご確認ください", CompareMethod.Text) > 0 Then

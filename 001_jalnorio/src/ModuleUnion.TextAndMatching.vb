@@ -601,8 +601,10 @@ Partial Module ModuleUnion
                 Zss(xx) = MrgVal(j)
             End If
 
-            MrgKey2(xx) = MrgKey(j)
-            Zss(xx) = MrgVal(j)
+            If Not (meisai(j, 12) = "2" And MrgZss(j) > 0) Then
+                MrgKey2(xx) = MrgKey(j)
+                Zss(xx) = MrgVal(j)
+            End If
         Next j
 
         ' From here meisai and the Mrg arrays describe the split rows, so the row count can exceed
@@ -941,7 +943,7 @@ TradeMatching_ERR5:
                     ' Each amount is multiplied by Num and divided by the figure beside it (column
                     ' 14 for 15, column 16 for 17), and the sum is stored as an Integer. Example:
                     ' column 17 = 1000, column 16 = 300 and Num = 100 give 333.33, stored as 333.
-                    x1 = (CInt(meisai(m2, 15)) * Num) / CInt(meisai(m2, 14)) + (CInt(meisai(m1, 17)) * Num) / CInt(meisai(m1, 16))
+                    x1 = (CLng(meisai(m2, 15)) * Num) / CInt(meisai(m2, 14)) + (CLng(meisai(m1, 17)) * Num) / CInt(meisai(m1, 16))
                     OutTbl(s, 6) = x1.ToString
                 Else
                     OutTbl(s, 6) = ""
@@ -950,7 +952,7 @@ TradeMatching_ERR5:
                 ' For rows other than 現物, only m1's own amount is used. A 現物 row without a partner
                 ' gets an empty column 6.
                 If meisai(m1, 16) <> "" And meisai(m1, 17) <> "" And meisai(m1, 7) <> "現物" Then
-                    x1 = (CInt(meisai(m1, 17)) * Num) / CInt(meisai(m1, 16))
+                    x1 = (CLng(meisai(m1, 17)) * Num) / CInt(meisai(m1, 16))
                     OutTbl(s, 6) = x1.ToString
                 Else
                     OutTbl(s, 6) = ""

@@ -30,7 +30,7 @@ Partial Public Class ClassMatsuiPC
 
     End Sub
     '
-    Public Function GetTachiaigaibunbaiInfo(ByVal aErr As String) As String 'GetTachiaigaibunbaiInfo / 立会外分売申込みの取扱銘柄情報を取得(表示銘柄すべてを取得)(要ログイン)  *IPO呼出し時ログイン済み
+    Public Function GetTachiaigaibunbaiInfo(ByRef aErr As String) As String 'GetTachiaigaibunbaiInfo / 立会外分売申込みの取扱銘柄情報を取得(表示銘柄すべてを取得)(要ログイン)  *IPO呼出し時ログイン済み
         GetTachiaigaibunbaiInfo = ""
         On Error GoTo L0
         timeout_flag = 0
@@ -383,11 +383,15 @@ L0:
         ObjIE_matsuiPC = Nothing
         Exit Function
 ' Any runtime error ends here. The result is "", the error is logged through PutErrorMessage, and
-' the browser reference is released.
+' the browser is closed and released.
 L0:
         DebugPrint("OrderTachiaigaibunbai R:008", "Log.txt")
         OrderTachiaigaibunbai = ""
         PutErrorMessage(System.Reflection.MethodBase.GetCurrentMethod.DeclaringType.FullName, System.Reflection.MethodBase.GetCurrentMethod.Name, last_message, Err.Description, aErr)
+        On Error GoTo 0
+        On Error GoTo -1
+        On Error Resume Next
+        ObjIE_matsuiPC.Quit()
         On Error GoTo 0
         ObjIE_matsuiPC = Nothing
 

@@ -276,7 +276,7 @@ Err_Renamed:
     ''' Returns one line per offering order, e.g. "銘柄,申込中,500株". A partial fill of 300 out of 500
     ''' gives "銘柄,部分約定,300/500株". Returns "" when login or page loading fails.
     ''' </summary>
-    Public Function GetTachiaigaibunbaiSubscribeStatus(aErr As String) As String
+    Public Function GetTachiaigaibunbaiSubscribeStatus(ByRef aErr As String) As String
 
         Dim document As HTMLDocument
 
@@ -462,7 +462,7 @@ Err_Renamed:
         URL_Monex = RESUTPHP_URL
         Headers = "Content-Type: application/x-www-form-urlencoded " & vbCrLf
         Dim sPostData As String
-        sPostData = "company=monex&url=" & m_Shinyou_Url & "&url2=" & m_Genbutsu_Url
+        sPostData = "company=monex&url=" & System.Uri.EscapeDataString("" & m_Shinyou_Url) & "&url2=" & System.Uri.EscapeDataString("" & m_Genbutsu_Url)
         PostData = System.Text.Encoding.ASCII.GetBytes(sPostData)
         If URL_Monex = RESUTPHP_URL_BASE Then
             Call ObjIE_monex.Navigate(URL_Monex, 4, Nothing, PostData, Headers)

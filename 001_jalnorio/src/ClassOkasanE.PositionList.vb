@@ -261,7 +261,6 @@ NEXT_PAGE:
                 anstext = Await view2.ExecuteScriptAsync(js.ToString)
                 ' anstext is the JSON number returned by the script.
                 If Not CInt(anstext) = -1 Then
-                    Await view2.ExecuteScriptAsync("e=document.links[i];var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                     Await EdgeComplete("注文取消・訂正", 0, 0)
                     Thread.Sleep(m_option_sleep)
                     GoTo NEXT_PAGE

@@ -19,7 +19,7 @@ Partial Public Class ClassRakutenE
       ' forms are removed.
       txt = Replace(txt, "\n", "", , , vbTextCompare)
       txt = Replace(txt, "\t", "", , , vbTextCompare)
-      txt = Replace(txt, """""", "", , , vbTextCompare)
+      txt = Replace(txt, """", "", , , vbTextCompare)
       errmess = txt
       ' The first message found wins and the popup is not checked.
       Return
@@ -31,7 +31,7 @@ Partial Public Class ClassRakutenE
       result = ResultMode.Err
       txt = Replace(txt, "\n", "", , , vbTextCompare)
       txt = Replace(txt, "\t", "", , , vbTextCompare)
-      txt = Replace(txt, """""", "", , , vbTextCompare)
+      txt = Replace(txt, """", "", , , vbTextCompare)
       errmess = txt
     Else
       errmess = ""

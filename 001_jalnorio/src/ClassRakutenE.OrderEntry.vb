@@ -82,7 +82,7 @@ Partial Public Class ClassRakutenE
             a執行 = ModuleUnion.Conv執行条件(a執行, True)
         End If
         ' A missing or database-null price is treated as 0.
-        If aValue = Nothing Or IsDBNull(aValue) Then
+        If IsDBNull(aValue) OrElse (aValue = Nothing) Then
             aValue = 0
         End If
         If IsNothing(aValue) Then

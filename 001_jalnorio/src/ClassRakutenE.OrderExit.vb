@@ -88,7 +88,7 @@ try_again:
         End If
 
         '指値がnull、DBNullの場合は0扱い
-        If aValue = Nothing Or IsDBNull(aValue) Then
+        If IsDBNull(aValue) OrElse (aValue = Nothing) Then
             aValue = 0
         End If
 

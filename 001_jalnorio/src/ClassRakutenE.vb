@@ -223,7 +223,7 @@ LABEL_CHECK_TIMEOUT:
                 If InStr(html, "ユーザーネーム又はパスワードが正しくありません", CompareMethod.Text) > 0 Then
                     ReturnCd = -1 : mess = "失敗(Login認証エラー)" : GoTo LABEL_NEXT_WEBVIEW2
                 End If
-                If InStr(html, "ユーザーネーム又はパスワードが正しくありません", CompareMethod.Text) > 0 Then
+                If InStr(html, "書面が未読の取引で", CompareMethod.Text) > 0 Then
                     ReturnCd = -1 : mess = "失敗(未読の事前交付書面あり)" : GoTo LABEL_NEXT_WEBVIEW2
                 End If
 

@@ -62,7 +62,7 @@ Partial Public Class ClassSBIUS
         End If
         mess = ""
         ' A missing price becomes 0, so Math.Abs and Str below always get a number.
-        If aValue = Nothing Or IsDBNull(aValue) = True Then
+        If IsDBNull(aValue) = True OrElse aValue = Nothing Then
             aValue = 0
         End If
         Try
@@ -233,7 +233,7 @@ OrderEntry_Retry2:
             Form.Activate()
             ' // 取引パスワード
             Await view2.ExecuteScriptAsync("e=document.querySelector('input#trade-password');e.focus();")
-            SendKeys.SendWait(m_pin)
+            SendKeys.SendWait(System.Text.RegularExpressions.Regex.Replace(m_pin, "[+^%~(){}\[\]]", "{$0}"))
             Thread.Sleep(m_option_sleep)
             Await DisableOrderConfirmOmitAsync()
             DebugPrint("OrderEntryT R:005", "Log.txt")

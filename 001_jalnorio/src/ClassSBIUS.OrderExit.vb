@@ -64,7 +64,7 @@ Partial Public Class ClassSBIUS
         '通常の処理
         mess = ""
         '値段
-        If aValue = vbNullString Or IsDBNull(aValue) Then
+        If IsDBNull(aValue) OrElse aValue = vbNullString Then
             aValue = 0
         End If
         Try
@@ -284,7 +284,7 @@ Partial Public Class ClassSBIUS
             '取引パスワード
             Form.Activate()
             Await view2.ExecuteScriptAsync("e=document.querySelector('input#trade-password');e.focus();")
-            SendKeys.SendWait(m_pin)
+            SendKeys.SendWait(System.Text.RegularExpressions.Regex.Replace(m_pin, "[+^%~(){}\[\]]", "{$0}"))
             Threading.Thread.Sleep(m_option_sleep)
 
             Await DisableOrderConfirmOmitAsync()

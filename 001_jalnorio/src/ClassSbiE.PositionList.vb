@@ -367,8 +367,6 @@ JavaScript_Step_1:
             ' re-read at NextPagePosition, which skips login and navigation and appends that
             ' page's rows to Plist.
             If CInt(ret) = -1 Then GoTo exit_nextpage_end
-            '次ページへを実行
-            Await view2.ExecuteScriptAsync("e=document.links[i];var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
             GoTo NextPagePosition
 exit_nextpage_end:
             comcnt += 1

@@ -116,4 +116,10 @@ Public Class IEClassTests
         Assert.Equal("失敗(銘柄無し)", err)
     End Sub
 
+    ' 申込数などの桁区切りを外して比べる
+    <Fact>
+    Public Sub Okasan_getstatus_reads_quantities_with_thousands_separators()
+        Assert.Equal("一部当選", New ClassOkasan().getstatus("1,000", "100", "--"))
+    End Sub
+
 End Class

@@ -80,4 +80,18 @@ Public Class TextTests
         Assert.NotEqual("", err)
     End Sub
 
+    ' 数百万円の信用の損益を数千株で按分しても桁あふれしない
+    <Fact>
+    Public Sub TradeMatching_spreads_a_large_margin_amount()
+        Dim m(3, 17) As String
+        m(1, 1) = "2024" : m(1, 3) = "1234" : m(1, 4) = "20240101" : m(1, 5) = "20240105"
+        m(1, 7) = "信用" : m(1, 9) = "3000" : m(1, 16) = "3000" : m(1, 17) = "5000000"
+        m(2, 3) = ""
+        Dim outTbl(3, 11) As String
+        Dim err As String = Nothing
+        TradeMatching(m, outTbl, 0, 0, err)
+        Assert.Equal("", err)
+        Assert.Equal("5000000", outTbl(1, 6))
+    End Sub
+
 End Class

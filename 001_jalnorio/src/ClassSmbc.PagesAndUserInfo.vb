@@ -266,7 +266,7 @@ Err_Renamed:
         cPostData = "company=smbc" & "&url=" & UrlEncode(m_Shinyou_Url) & "&url2=" & UrlEncode(m_Genbutsu_Url)
 
         Dim PostData As Object
-        ' ASCII encoding turns any non-ASCII character in the URLs into "?".
+        ' The URLs are encoded, so the body is plain ASCII.
         PostData = System.Text.Encoding.ASCII.GetBytes(cPostData)
         ' The form body is posted only when the target is the base URL. Otherwise the page is
         ' opened without data.

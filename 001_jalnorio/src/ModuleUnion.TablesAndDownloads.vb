@@ -156,8 +156,9 @@ Partial Module ModuleUnion
                 ' 次の空きtd位置を見つけるヘルパー
                 Dim findFreeTd As Func(Of Integer, Integer) = Function(from_td As Integer) As Integer
                                                                   Dim j As Integer = from_td
+                                                                  If j > tdmax Then Return j
                                                                   ' A non-empty slot was taken by a rowspan from an
-                                                                  ' earlier row. A return of tdmax + 1 means the row
+                                                                  ' earlier row. A return above tdmax means the row
                                                                   ' is full.
                                                                   Do While TDwork(tr2, j) <> ""
                                                                       j += 1
@@ -275,11 +276,16 @@ Partial Module ModuleUnion
                 imax = i
                 Exit Sub
             End If
+            If i >= trimax Then
+                imax = i
+                Exit Sub
+            End If
             i += 1
             p = p2
             pd = 1
             j = 1
             Do
+                If j > tdmax Then Exit Do
                 If TDtext(i, j) = "↓↓↓" Then
                     ' The row above was filled first, and any "↓↓↓" there was already replaced, so
                     ' text carries down the whole span.
@@ -306,7 +312,7 @@ Partial Module ModuleUnion
                         ' removed and trimmed, so colspan="3"> gives 3. The string converts
                         ' implicitly to Integer.
                         jj = Trim(Replace(Mid(Replace(li_TD, """", ""), ii + 8, 2), ">", ""))
-                        For k As Integer = j + 1 To j + jj - 1
+                        For k As Integer = j + 1 To Math.Min(j + jj - 1, tdmax)
                             TDtext(i, k) = "→→→"
                         Next
                     Else
@@ -316,10 +322,10 @@ Partial Module ModuleUnion
                     If iii > 0 Then
                         ' Rowspan is read the same way, from the two characters after "rowspan=".
                         jjj = Trim(Replace(Mid(Replace(li_TD, """", ""), iii + 8, 2), ">", ""))
-                        For r As Integer = i + 1 To i + jjj - 1
+                        For r As Integer = i + 1 To Math.Min(i + jjj - 1, trimax)
                             jjj = Trim(Replace(Mid(Replace(li_TD, """", ""), iii + 8, 2), ">", ""))
                             TDtext(r, j) = "↓↓↓"
-                            For c As Integer = j + 1 To j + jj - 1
+                            For c As Integer = j + 1 To Math.Min(j + jj - 1, tdmax)
                                 TDtext(r, c) = "→→→"
                             Next
                         Next
@@ -364,11 +370,16 @@ Partial Module ModuleUnion
                 imax = i
                 Exit Sub
             End If
+            If i >= trimax Then
+                imax = i
+                Exit Sub
+            End If
             i += 1
             p = p2
             pd = 1
             j = 1
             Do
+                If j > tdmax Then Exit Do
                 If TDtext(i, j) = "↓↓↓" Then
                     TDtext(i, j) = TDtext(i - 1, j)
                     j += 1
@@ -385,7 +396,7 @@ Partial Module ModuleUnion
                     ii = InStr(LCase(Replace(li_TD, """", "")), "colspan=") '通常１upでcolspanは各数値
                     If ii > 0 Then
                         jj = Trim(Replace(Mid(Replace(li_TD, """", ""), ii + 8, 2), ">", ""))
-                        For k As Integer = j + 1 To j + jj - 1
+                        For k As Integer = j + 1 To Math.Min(j + jj - 1, tdmax)
                             TDtext(i, k) = "→→→"
                         Next
                     Else
@@ -394,10 +405,10 @@ Partial Module ModuleUnion
                     iii = InStr(LCase(Replace(li_TD, """", "")), "rowspan=")
                     If iii > 0 Then
                         jjj = Trim(Replace(Mid(Replace(li_TD, """", ""), iii + 8, 2), ">", ""))
-                        For r As Integer = i + 1 To i + jjj - 1
+                        For r As Integer = i + 1 To Math.Min(i + jjj - 1, trimax)
                             jjj = Trim(Replace(Mid(Replace(li_TD, """", ""), iii + 8, 2), ">", ""))
                             TDtext(r, j) = "↓↓↓"
-                            For c As Integer = j + 1 To j + jj - 1
+                            For c As Integer = j + 1 To Math.Min(j + jj - 1, tdmax)
                                 TDtext(r, c) = "→→→"
                             Next
                         Next
@@ -453,21 +464,21 @@ Partial Module ModuleUnion
             If mds_meisai(i, 5) = "" Then
                 w_q = 2
                 If IsNumeric(meisai(i, 4)) = True Then
-                    KKEY = (100000000 - Val(meisai(i, 4))).ToString
+                    KKEY = (100000000 - Val(meisai(i, 4))).ToString("000000000.######")
                 Else
-                    KKEY = (100000000 - Val(meisai(i, 5))).ToString
+                    KKEY = (100000000 - Val(meisai(i, 5))).ToString("000000000.######")
                 End If
             Else
                 w_q = 1
                 If IsNumeric(meisai(i, 5)) = True Then
-                    KKEY = (100000000 - Integer.Parse(meisai(i, 5))).ToString
+                    KKEY = (100000000 - CDbl(meisai(i, 5))).ToString("000000000.######")
                 Else
                     KKEY = (100000000).ToString
                 End If
             End If
             ' The key is the inverted quantity, then columns 1 and 3, then w_q, then 100000+i.
-            ' Subtracting from 100000000 puts larger values first: 250 gives "99999750", ahead of
-            ' 40's "99999960". A w_q of 1 puts rows with column 5 filled ahead of ties, and the
+            ' Subtracting from 100000000 puts larger values first: 250 gives "099999750", ahead of
+            ' 40's "099999960". A w_q of 1 puts rows with column 5 filled ahead of ties, and the
             ' trailing index keeps ties in their old order.
             SKEY(i) = KKEY & meisai(i, 1) & meisai(i, 3) & w_q & (100000 + i)
         Next
@@ -655,11 +666,13 @@ Partial Module ModuleUnion
         Dim accObj As Object
         System.Threading.Thread.Sleep(1000)
         Dim hwnd2 As Integer = FindWindowEx(hwnd, 0, "Frame Notification Bar", Nothing)
-        Dim hwnd3 As IntPtr = CType(FindWindowEx(hwnd2, 0, "DirectUIHWND", Nothing), IntPtr)
-        accObj = Nothing
-        AccessibleObjectFromWindow(hwnd3, CType(-4, IntPtr), IID_Iaccessible, accObj)
-        If Not IsNothing(accObj) Then
-            Clickopen(CType(accObj, Accessibility.IAccessible))
+        If hwnd2 <> 0 Then
+            Dim hwnd3 As IntPtr = CType(FindWindowEx(hwnd2, 0, "DirectUIHWND", Nothing), IntPtr)
+            accObj = Nothing
+            AccessibleObjectFromWindow(hwnd3, CType(-4, IntPtr), IID_Iaccessible, accObj)
+            If Not IsNothing(accObj) Then
+                Clickopen(CType(accObj, Accessibility.IAccessible))
+            End If
         End If
         System.Threading.Thread.Sleep(ClassBase.m_option_sleep)
     End Sub

@@ -94,4 +94,15 @@ Public Class TextTests
         Assert.Equal("5000000", outTbl(1, 6))
     End Sub
 
+    ' 日付のない行は最後に並び、5列目の小数の単価でも並べ替えが止まらない
+    <Fact>
+    Public Sub Meisaisort_puts_rows_without_a_date_last()
+        Dim m(3, 17) As String
+        m(1, 3) = "1111" : m(1, 4) = "" : m(1, 5) = ""
+        m(2, 3) = "2222" : m(2, 4) = "20240101" : m(2, 5) = ""
+        m(3, 3) = "3333" : m(3, 4) = "20240101" : m(3, 5) = "1234.5"
+        meisaisort(m, 3)
+        Assert.Equal({"2222", "3333", "1111"}, {m(1, 3), m(2, 3), m(3, 3)})
+    End Sub
+
 End Class

@@ -84,11 +84,11 @@ Partial Module ModuleUnion
         Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
         If src <> view2.CoreWebView2.Source Then
-            Await Task.Run(Sub()
-                               Sleep(WaitTimeout)
-                           End Sub)
+            Await Task.Run(Function()
+                               Return Sleep(WaitTimeout)
+                           End Function)
         End If
-        Thread.Sleep(500)
+        Await Sleep(500)
         WTS = timeGetTime
         If keyword = "" Then Exit Function
 RETURN_TOP:
@@ -122,11 +122,11 @@ RETURN_TOP:
         Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
         If src <> view2.CoreWebView2.Source Then
-            Await Task.Run(Sub()
-                               Sleep(WaitTimeout)
-                           End Sub)
+            Await Task.Run(Function()
+                               Return Sleep(WaitTimeout)
+                           End Function)
         End If
-        Thread.Sleep(500)
+        Await Sleep(500)
         WTS = timeGetTime
         If Selector = "" Then Exit Function
 RETURN_TOP:

@@ -285,10 +285,10 @@ Loop1:
                     End If
                 Next i
 Loop2:
-                ' TagNo is cleared first, so only a match from this search leads to another page.
+                ' FindTagByText sets stat, so only a match from this search leads to another page.
                 TagNo = 0
                 Await FindTagByText("a", "次へ ＞", 1)
-                If TagNo > 0 Then
+                If stat = 1 Then
                     Await DispatchByText("a", "次へ ＞", 1)
                     Await EdgeComplete(確認文, 0, 0)
 

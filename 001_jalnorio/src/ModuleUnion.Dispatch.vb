@@ -32,7 +32,10 @@ Partial Module ModuleUnion
         ' i ends at 6 only when all six tries run without finding next_txt. Exit For leaves it at
         ' 5 or less.
         If i > 5 Then
-            Return False
+            Dim lastBody As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+            If InStr(lastBody, next_txt) = 0 Then
+                Return False
+            End If
         End If
         Return True
     End Function
@@ -53,7 +56,7 @@ Partial Module ModuleUnion
             sb.AppendLine("for (i = 0; i < document.getElementsByTagName('" + oword + "').length; i++)")
             sb.AppendLine("{")
             sb.AppendLine("    e=document.getElementsByTagName('" + oword + "')[i];")
-            sb.AppendLine("    if(e.innerText=='" & txt & "') {")
+            sb.AppendLine("    if(e.innerText=='" & EscapeJavaScriptString(txt) & "') {")
             sb.AppendLine("        no=no+1;")
             ' The JavaScript == compares the number no with the string n by value, so '1' matches
             ' the first hit.
@@ -75,7 +78,7 @@ Partial Module ModuleUnion
                 stat = 1
                 Exit For
             Else
-                Thread.Sleep(500)
+                Await Task.Delay(500)
             End If
         Next
     End Function
@@ -93,7 +96,7 @@ Partial Module ModuleUnion
             sb.AppendLine("for (i = 0; i < document.getElementsByTagName('" & tag & "').length; i++)")
             sb.AppendLine("{")
             sb.AppendLine("    e=document.getElementsByTagName('" & tag & "')[i];")
-            sb.AppendLine("    if(e.innerText=='" & txt & "') {")
+            sb.AppendLine("    if(e.innerText=='" & EscapeJavaScriptString(txt) & "') {")
             sb.AppendLine("        no=no+1;")
             sb.AppendLine("        if(no=='" & n & "') {")
             sb.AppendLine("            sw=1;")
@@ -152,7 +155,7 @@ Partial Module ModuleUnion
         sb.AppendLine("for (let i = 0; i < document.getElementsByTagName('" & tag & "').length; i++)")
         sb.AppendLine("{")
         sb.AppendLine("    e=document.getElementsByTagName('" & tag & "')[i];")
-        sb.AppendLine("    if(e.innerText=='" & txt & "') {")
+        sb.AppendLine("    if(e.innerText=='" & EscapeJavaScriptString(txt) & "') {")
         sb.AppendLine("        no=no+1;")
         sb.AppendLine("        if(no=='" & n & "') {")
         sb.AppendLine("            sw=1;result=i;")
@@ -161,13 +164,18 @@ Partial Module ModuleUnion
         sb.AppendLine("    }")
         sb.AppendLine("}")
         sb.AppendLine("if (sw == 0) {")
-        sb.AppendLine(" 0;")
+        sb.AppendLine(" -1;")
         sb.AppendLine("}else{")
         sb.AppendLine(" result;")
         sb.AppendLine("}")
         Dim ret As String = Await view2.ExecuteScriptAsync(sb.ToString)
         ' TagNo is a zero-based index among tags of that name.
         TagNo = CInt(ret)
+        If TagNo >= 0 Then
+            stat = 1
+        Else
+            TagNo = 0
+        End If
     End Function
 
     Async Function EdgeCompleteS(keyword1 As String, Optional keyword2 As String = "", Optional Timeout As Integer = 0) As Task
@@ -177,7 +185,7 @@ Partial Module ModuleUnion
         If Timeout = 0 Then
             Timeout = ClassBase.m_option_timeout
         End If
-        Thread.Sleep(500)
+        Await Sleep(500)
 
         Start2 = timeGetTime()
         Do While True

@@ -158,9 +158,8 @@ RETURN_TOP:
         js.AppendLine("for (let i = 0; i < document.links.length; i++)")
         js.AppendLine("{")
         js.AppendLine("  str=document.links[i].innerText")
-        ' Only an exact text match is clicked, and only the first one. txt must not contain a
-        ' single quote.
-        js.AppendLine("  if(str=='" & txt & "') {")
+        ' Only an exact text match is clicked, and only the first one.
+        js.AppendLine("  if(str=='" & EscapeJavaScriptString(txt) & "') {")
         js.AppendLine("    document.links[i].click();")
         js.AppendLine("    break;")
         js.AppendLine("  }")

@@ -183,11 +183,13 @@ Partial Module ModuleUnion
             If aLevel < 0 Then tmpLevel = -1
             '値幅が対象の変化数だけ繰り返す
             aLevel = Math.Abs(aLevel)
-            ' Each pass moves one tick, and the tick is chosen from the current price, so a run
+            ' Each pass moves one tick, and the tick is chosen from the current price (from the
+            ' price just below it when stepping down), so a run
             ' that crosses a band boundary switches tick size. For example, 2999 up two steps
-            ' gives 3000 and then 3005, while 3000 down one step gives 2995.
+            ' gives 3000 and then 3005, while 3000 down one step gives 2999.
             Do Until aLevel <= 0
                 aLevel -= 1
+                If tmpLevel < 0 Then aValue -= 1
                 If aValue < 3000 Then
                     aValue += 1 * tmpLevel
                 ElseIf aValue < 5000 Then
@@ -211,6 +213,7 @@ Partial Module ModuleUnion
                 Else
                     aValue += 100000 * tmpLevel
                 End If
+                If tmpLevel < 0 Then aValue += 1
 
                 ' Once the price goes below zero it is held at 0, and any remaining steps are
                 ' dropped.

@@ -5,7 +5,7 @@ Public Class PriceRulesTests
     Public Sub Ticks_follow_the_price_bands()
         ' 帯をまたぐと刻みが変わる
         Assert.Equal(3005L, IZA_TICKPRICE(2999, 2))
-        Assert.Equal(2995L, IZA_TICKPRICE(3000, -1))
+        Assert.Equal(2999L, IZA_TICKPRICE(3000, -1))
         Assert.Equal(0L, IZA_TICKPRICE(5, -10))
         Assert.Equal(3005L, IZA_PRICENORMAL(3001))
         Assert.Equal(5000L, IZA_PRICENORMAL(4999))

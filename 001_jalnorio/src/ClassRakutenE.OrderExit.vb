@@ -889,12 +889,14 @@ skip1:
                 DebugPrint("ClassRakutenE::OrderExitT R:017-2", "Log.txt")
                 DebugMsgBox("注文処理でエラーが発生しました。", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
                 mess = "注文処理でエラー"
+                result = -2
                 GoTo SubExit
 
             ElseIf ReturnCd = 9 Then
                 DebugPrint("ClassRakutenE::OrderExitT R:017-3", "Log.txt")
                 DebugMsgBox("注文処理でタイムアウトが発生しました。", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
                 mess = "注文処理でタイムアウト"
+                result = -2
                 GoTo SubExit
             End If
 

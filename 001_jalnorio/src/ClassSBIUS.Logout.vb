@@ -34,7 +34,7 @@ Partial Public Class ClassSBIUS
                     End If
                     Await view2.ExecuteScriptAsync("document.querySelector('a.slc-nav-link[href*=""ActionID=logout""]').click();")
                     Await EdgeComplete(確認文, 0, 0)
-                    Thread.Sleep(m_option_sleep)
+                    Await Task.Delay(m_option_sleep)
 
                     Dim c = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
                     If InStr(c, "SBI証券をご利用いただきありがとうございました。") <> 0 Then

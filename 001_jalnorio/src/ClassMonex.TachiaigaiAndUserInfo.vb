@@ -217,6 +217,7 @@ Partial Public Class ClassMonex
 
             If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then
                 aErr = "失敗(IE TimeOut)"
+                Exit Function
             End If
             Threading.Thread.Sleep(m_option_sleep)
 
@@ -347,13 +348,21 @@ Err_Renamed:
 
         DebugPrint(" GetTachiaigaibunbaiSubscribeStatus R:002", "Log.txt")
         Dim table As HTMLTable
+        Dim iFoundTable As Integer
+        iFoundTable = 0
         table = Nothing
         For Each table In document.getElementsByTagName("table")
             ' The order table is found by the first six characters of its trimmed text.
             If Left(trimx(table.innerText, 0), 6) = "銘柄口座区分" Then
+                iFoundTable = 1
                 Exit For
             End If
         Next
+        If iFoundTable = 0 Then
+            GetTachiaigaibunbaiSubscribeStatus = ""
+            aErr = "失敗(注文約定一覧取得エラー)"
+            Exit Function
+        End If
 
         Dim i As Integer
         Dim tr As HTMLTableRow
@@ -451,7 +460,7 @@ Err_Renamed:
         If ObjIE_monex Is Nothing Or IsDBNull(ObjIE_monex) Then
             Exit Sub
         End If
-        State = ObjIE_MatsuiPCOneDay.Busy
+        State = ObjIE_monex.Busy
 
         On Error Resume Next
         DebugPrint("JumpOrderComplatePage_monex R:000", "Log.txt")

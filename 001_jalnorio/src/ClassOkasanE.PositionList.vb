@@ -261,7 +261,7 @@ NEXT_PAGE:
                 anstext = Await view2.ExecuteScriptAsync(js.ToString)
                 ' anstext is the JSON number returned by the script.
                 If Not CInt(anstext) = -1 Then
-                    Await EdgeComplete("注文取消・訂正", 0, 0)
+                    Await EdgeComplete(If(co = 0, "現物売注文", If(co = 1, "単元未満株売注文", "信用返済・現引・現渡注文")), 0, 0)
                     Thread.Sleep(m_option_sleep)
                     GoTo NEXT_PAGE
                 End If

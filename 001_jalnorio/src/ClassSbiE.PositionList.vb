@@ -130,6 +130,7 @@ NextPagePosition:
                 If (comcnt = 0) Then
                     Dim req As Integer = listItemsCount - 1
                     For rno = 0 To req
+                        Try
                         'プロファイル名
                         Dim calc5 = Await GetElementTextAsync(rno, ".col-brand")
                         Dim namecode = calc5
@@ -158,8 +159,7 @@ NextPagePosition:
                         name_price = Trim(name_price)
                         Dim name_unit = Trim(Replace(Replace(Split(quantity, "\n")(0), "株", ""), ",", ""))
                         ' name needs at least two parts. A brand cell without the separator throws
-                        ' here, and because the Catch wraps the whole For loop, every later row of
-                        ' this page is skipped.
+                        ' here, and the Catch at the end of the loop body skips only that row.
                         plist_step2(1) = name(1)
                         plist_step2(2) = ""
                         plist_step2(3) = name(0)
@@ -172,14 +172,14 @@ NextPagePosition:
                         Dim Multi_Of_100 As Integer = 0
 
                         Dim str_stock_count As Object = name_unit
-                        ' CInt throws on an empty or non-numeric string, which also ends the row
-                        ' loop through the Catch below.
+                        ' CInt throws on an empty or non-numeric string, which also skips the row
+                        ' through the Catch below.
                         stock_count = CInt(str_stock_count)
                         ' Splits the holding into whole lots of 100 and a remainder. For example,
                         ' 250 shares gives 200 on a 現物 line and 50 on a 単元未満株 line, and 100 gives
                         ' only the 現物 line. A zero on either side emits no line, so a quantity of
                         ' 0 adds nothing.
-                        Multi_Of_100 = stock_count \ 100 * 100
+                        Multi_Of_100 = (stock_count \ 100) * 100
                         single_stock = stock_count Mod 100
 
                         Debug.Print($"name_unit = {name_unit},stock_count = {stock_count}")
@@ -208,6 +208,9 @@ NextPagePosition:
                                 Plist += plist_step2(ii) + vbTab
                             Next
                         End If
+                        Catch rowEx As Exception
+                            DebugPrint("ClassSbiE::GetPositionListT R:003-E", "Log.txt")
+                        End Try
                     Next
                 End If
             Catch ex As Exception
@@ -367,6 +370,8 @@ JavaScript_Step_1:
             ' re-read at NextPagePosition, which skips login and navigation and appends that
             ' page's rows to Plist.
             If CInt(ret) = -1 Then GoTo exit_nextpage_end
+            Await EdgeComplete(確認文, 0, 0)
+            Await Sleep(m_option_sleep) 'Pageが完全に表示されるまで待つ
             GoTo NextPagePosition
 exit_nextpage_end:
             comcnt += 1

@@ -84,9 +84,7 @@ Partial Module ModuleUnion
         Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
         If src <> view2.CoreWebView2.Source Then
-            Await Task.Run(Function()
-                               Return Sleep(WaitTimeout)
-                           End Function)
+            Await Sleep(WaitTimeout)
         End If
         Await Sleep(500)
         WTS = timeGetTime
@@ -122,9 +120,7 @@ RETURN_TOP:
         Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
         If src <> view2.CoreWebView2.Source Then
-            Await Task.Run(Function()
-                               Return Sleep(WaitTimeout)
-                           End Function)
+            Await Sleep(WaitTimeout)
         End If
         Await Sleep(500)
         WTS = timeGetTime

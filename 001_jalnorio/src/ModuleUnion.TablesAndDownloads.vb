@@ -272,11 +272,7 @@ Partial Module ModuleUnion
         i = 0
         Do
             li_TR = cutoff(tbl, "<TR", "/TR>", p, p1, p2)
-            If p2 = 0 Then
-                imax = i
-                Exit Sub
-            End If
-            If i >= trimax Then
+            If p2 = 0 OrElse i >= trimax Then
                 imax = i
                 Exit Sub
             End If
@@ -366,11 +362,7 @@ Partial Module ModuleUnion
         i = 0
         Do
             li_TR = cutoff(tbl, "<TR", "/TR>", p, p1, p2)
-            If p2 = 0 Then
-                imax = i
-                Exit Sub
-            End If
-            If i >= trimax Then
+            If p2 = 0 OrElse i >= trimax Then
                 imax = i
                 Exit Sub
             End If

@@ -480,28 +480,21 @@ Public Class ClassBase
     End Function
 
     Function Getmessage() As String
-        Dim ret As String
-        ret = m_output_mess
-        Return (ret)
+        Return m_output_mess
     End Function
 
     Function last_message() As String
-        Dim ret As String
         Dim last, before_last As Integer
 
         ' DebugPrint ends each entry with CrLf, so the text between the last two CrLf is the
         ' latest line. With a single line, before_last is 0 and that whole line is returned.
         last = InStrRev(m_output_mess, vbCrLf)
         before_last = InStrRev(m_output_mess, vbCrLf, last - 1)
-        ret = Mid(m_output_mess, before_last + 1, last - before_last - 1)
-
-        Return (ret)
+        Return Mid(m_output_mess, before_last + 1, last - before_last - 1)
     End Function
 
     Function GetVersion() As String
-        Dim ret As String = JALNORIO_VRESION
-
-        Return (ret)
+        Return JALNORIO_VRESION
     End Function
 
     ' Call debugmsgbox

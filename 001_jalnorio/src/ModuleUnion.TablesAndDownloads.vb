@@ -498,9 +498,7 @@ Partial Module ModuleUnion
     ''' Expects 8 characters in yyyyMMdd form: "12345678" becomes "1234/56/78".
     ''' </summary>
     Public Function dateconv(ByVal ymd As String) As String '日付編集
-        Dim wkudate As String = Left(ymd, 4) & "/" & Mid(ymd, 5, 2) & "/" & Right(ymd, 2)
-
-        Return wkudate
+        Return Left(ymd, 4) & "/" & Mid(ymd, 5, 2) & "/" & Right(ymd, 2)
     End Function
 
     ''' <summary>

@@ -186,11 +186,9 @@ Partial Module ModuleUnion
         ' shown.
         If g_debugmsgbox_mailenable = True Then
             Dim g_strCommand As String
-            Dim g_strCommand1 As String
-            g_strCommand1 = "powershell -ExecutionPolicy Unrestricted -File C:\izaRSSAddin\izarss_sendmail.ps1 "
             ' Double quotes in the message become single quotes, so the whole message stays one
             ' quoted argument to the script.
-            g_strCommand = g_strCommand1 & Chr(34) & Replace(msg, Chr(34), "'") & Chr(34)
+            g_strCommand = "powershell -ExecutionPolicy Unrestricted -File C:\izaRSSAddin\izarss_sendmail.ps1 " & Chr(34) & Replace(msg, Chr(34), "'") & Chr(34)
 
             ' When the script file is missing, nothing is sent and no error is raised.
             If Dir("C:\izaRSSAddin\izarss_sendmail.ps1") <> "" Then
@@ -302,14 +300,12 @@ Partial Module ModuleUnion
     ''' </summary>
     Public Function trimx(x As String, Optional lc As Integer = 0) As String
         Dim s As String
-        Dim i As Integer
-        i = lc
         s = Replace(x, vbCr, "", , , vbTextCompare)
         s = Replace(s, vbLf, "", , , vbTextCompare)
         s = Replace(s, vbTab, "", , , vbTextCompare)
         s = Replace(s, " ", "", , , vbTextCompare)
         s = Replace(s, Chr(34), "", , , vbTextCompare)
-        If i = 0 Then s = LCase(s)
+        If lc = 0 Then s = LCase(s)
         trimx = s
     End Function
     ''' <summary>
@@ -460,10 +456,8 @@ Partial Module ModuleUnion
     ''' tags is kept as is.
     ''' </summary>
     Public Function cdataconv(str As String) As String
-        Dim s As String
         Dim r As New Regex("<[^>]*>", RegexOptions.Multiline)
-        s = r.Replace(str, "")
-        cdataconv = s
+        cdataconv = r.Replace(str, "")
     End Function
 
     ''' <summary>

@@ -517,7 +517,7 @@ Partial Module ModuleUnion
         Dim hwnd3 As IntPtr
         Dim accObj As Object
 
-        hwnd = CInt(objIE.HWND)
+        hwnd = objIE.HWND
         Dim sw As Integer = 0
         Do While sw <> 2
             If sw = 0 Then
@@ -592,7 +592,7 @@ Partial Module ModuleUnion
         Dim hwnd3 As IntPtr
         Dim accObj As Object
 
-        hwnd = CInt(objIE.HWND)
+        hwnd = objIE.HWND
         Dim sw As Integer = 0
         Do While sw <> 3
             If sw = 0 Then
@@ -640,7 +640,7 @@ Partial Module ModuleUnion
     ''' Waits a fixed second, then checks once with no retry.
     ''' </summary>
     Public Function exist_FrameNotificationBar(ByVal objIE As SHDocVw.InternetExplorer) As Boolean
-        Dim hwnd As Integer = CInt(objIE.HWND)
+        Dim hwnd As Integer = objIE.HWND
         Dim result As Boolean
         System.Threading.Thread.Sleep(1000)
         If FindWindowEx(hwnd, 0, "Frame Notification Bar", Nothing) = 0 Then
@@ -652,7 +652,7 @@ Partial Module ModuleUnion
     End Function
 
     Public Sub open_Dwnld(ByVal objIE As SHDocVw.InternetExplorer, ByVal errsw As Integer, Optional ByVal intrvl As Integer = 10000)
-        Dim hwnd As Integer = CInt(objIE.HWND)
+        Dim hwnd As Integer = objIE.HWND
         Dim accObj As Object
         System.Threading.Thread.Sleep(1000)
         Dim hwnd2 As Integer = FindWindowEx(hwnd, 0, "Frame Notification Bar", Nothing)

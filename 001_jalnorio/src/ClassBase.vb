@@ -530,9 +530,9 @@ Public Class ClassBase
             Dim complate_url As String = view2.CoreWebView2.Source
             Dim host As String = ""
             Dim ka As String = "kabu.co.jp"
-            Dim input_cnt As Integer
-            Dim radio_cnt As Integer
-            cutoff(complate_url, host, ka, 1, input_cnt, radio_cnt)
+            Dim cutStart As Integer
+            Dim cutEnd As Integer
+            cutoff(complate_url, host, ka, 1, cutStart, cutEnd)
 
             ' 結果ログ入力
             ' post analytics data to result.php

@@ -22,7 +22,7 @@ Partial Module ModuleUnion
     ''' case-insensitive under Option Compare Text; stat ends as 1 only when a click was sent.
     ''' </summary>
     Public Async Function ClickByText(tag As String, kw As String, Optional n As Integer = 1) As Task
-        Dim et As Integer = 0
+        Dim hits As Integer = 0
         stat = 0
         tag = HttpUtility.JavaScriptStringEncode(tag)
         kw = Replace(kw, chr(34), "") 'kw前後の「"」削除
@@ -38,8 +38,8 @@ Partial Module ModuleUnion
                 ' stay in the text matched against kw.
                 [text] = Replace([text], chr(34), "") 'text前後の「"」削除
                 If [text] Like kw Then
-                    et = et + 1
-                    If et = n Then
+                    hits = hits + 1
+                    If hits = n Then
                         Exit For
                     End If
                 End If

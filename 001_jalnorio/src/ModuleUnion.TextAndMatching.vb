@@ -185,17 +185,17 @@ Partial Module ModuleUnion
         ' Mail is sent regardless of the popup setting, so a message can be mailed without being
         ' shown.
         If g_debugmsgbox_mailenable = True Then
-            Dim g_strCommand As String
+            Dim command As String
             ' Double quotes in the message become single quotes, so the whole message stays one
             ' quoted argument to the script.
-            g_strCommand = "powershell -ExecutionPolicy Unrestricted -File C:\izaRSSAddin\izarss_sendmail.ps1 " & Chr(34) & Replace(msg, Chr(34), "'") & Chr(34)
+            command = "powershell -ExecutionPolicy Unrestricted -File C:\izaRSSAddin\izarss_sendmail.ps1 " & Chr(34) & Replace(msg, Chr(34), "'") & Chr(34)
 
             ' When the script file is missing, nothing is sent and no error is raised.
             If Dir("C:\izaRSSAddin\izarss_sendmail.ps1") <> "" Then
                 With CreateObject("Wscript.shell")
                     ' Run returns without waiting for PowerShell, so the caller is not held up by
                     ' the mail step.
-                    .Run(g_strCommand)
+                    .Run(command)
                 End With
             End If
         End If
@@ -279,17 +279,17 @@ Partial Module ModuleUnion
     ''' "aaa" holds "aa" twice.
     ''' </summary>
     Public Function FindKaisu(s1 As String, s2 As String) As Integer
-        Dim a1 As Integer
+        Dim pos As Integer
 
 
         Dim ss1 As String, ss2 As String
-        a1 = 0
+        pos = 0
         ss1 = trimx(s1)
         ss2 = trimx(s2)
         FindKaisu = 0
         Do
-            a1 = InStr(a1 + 1, ss1, ss2, vbTextCompare)
-            If a1 = 0 Then Exit Do
+            pos = InStr(pos + 1, ss1, ss2, vbTextCompare)
+            If pos = 0 Then Exit Do
             FindKaisu = FindKaisu + 1
         Loop
 

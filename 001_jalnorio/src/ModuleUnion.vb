@@ -174,13 +174,13 @@ Partial Module ModuleUnion
     ''' <returns>aValue>0なら進んだ株価</returns>
     ''' <remarks>進んだ結果が０未満ならば０を返す</remarks>
     Function IZA_TICKPRICE(ByVal aValue As Int64, ByVal aLevel As Int64) As Int64
-        Dim tmpLevel As Int64
+        Dim direction As Int64
 
         '値幅が０でない場合
         If aLevel <> 0 Then
             '値幅の対象が下なら
-            tmpLevel = 1
-            If aLevel < 0 Then tmpLevel = -1
+            direction = 1
+            If aLevel < 0 Then direction = -1
             '値幅が対象の変化数だけ繰り返す
             aLevel = Math.Abs(aLevel)
             ' Each pass moves one tick, and the tick is chosen from the current price (from the
@@ -189,31 +189,31 @@ Partial Module ModuleUnion
             ' gives 3000 and then 3005, while 3000 down one step gives 2999.
             Do Until aLevel <= 0
                 aLevel -= 1
-                If tmpLevel < 0 Then aValue -= 1
+                If direction < 0 Then aValue -= 1
                 If aValue < 3000 Then
-                    aValue += 1 * tmpLevel
+                    aValue += 1 * direction
                 ElseIf aValue < 5000 Then
-                    aValue += 5 * tmpLevel
+                    aValue += 5 * direction
                 ElseIf aValue < 30000 Then
-                    aValue += 10 * tmpLevel
+                    aValue += 10 * direction
                 ElseIf aValue < 50000 Then
-                    aValue += 50 * tmpLevel
+                    aValue += 50 * direction
                 ElseIf aValue < 300000 Then
-                    aValue += 100 * tmpLevel
+                    aValue += 100 * direction
                 ElseIf aValue < 500000 Then
-                    aValue += 500 * tmpLevel
+                    aValue += 500 * direction
                 ElseIf aValue < 3000000 Then
-                    aValue += 1000 * tmpLevel
+                    aValue += 1000 * direction
                 ElseIf aValue < 5000000 Then
-                    aValue += 5000 * tmpLevel
+                    aValue += 5000 * direction
                 ElseIf aValue < 30000000 Then
-                    aValue += 10000 * tmpLevel
+                    aValue += 10000 * direction
                 ElseIf aValue < 50000000 Then
-                    aValue += 50000 * tmpLevel
+                    aValue += 50000 * direction
                 Else
-                    aValue += 100000 * tmpLevel
+                    aValue += 100000 * direction
                 End If
-                If tmpLevel < 0 Then aValue += 1
+                If direction < 0 Then aValue += 1
 
                 ' Once the price goes below zero it is held at 0, and any remaining steps are
                 ' dropped.
@@ -323,12 +323,12 @@ Partial Module ModuleUnion
     End Function
 
     Function IZA_CUTKABU(ByVal aValue As Int64) As Int64
-        Dim tmp1 As String
-        Dim tmp2 As String
-        tmp1 = Left(aValue.ToString, 1)
-        tmp2 = Right(aValue.ToString, 1)
-        If tmp1 = "+" Or tmp1 = "-" Then
-            If tmp2 = "株" Then
+        Dim firstChar As String
+        Dim lastChar As String
+        firstChar = Left(aValue.ToString, 1)
+        lastChar = Right(aValue.ToString, 1)
+        If firstChar = "+" Or firstChar = "-" Then
+            If lastChar = "株" Then
                 aValue = Int32.Parse(Replace(Mid(aValue.ToString, 2, Len(aValue.ToString) - 2), ",", ""))
             End If
         End If

@@ -198,7 +198,7 @@ LogoutEnd:
             Await WaitHtmlCompleteTimeout(conditionScript, 5000)
 
             ' 市場を確認し５秒経っていない場合は５秒になるまで待つ
-            Await WaitMinMicroSecond(5000)
+            Await WaitMinMilliSecond(5000)
 
             inst = Value("select#select-bar4")
             ' 信用
@@ -249,12 +249,12 @@ LogoutEnd:
             Await WaitHtmlComplete("document.querySelector('#btn-reload') !== null")
             conditionScript = "document.querySelector('#main-contents').innerHTML.indexOf('" & strMarket & "') > -1"
             Await WaitHtmlCompleteTimeout(conditionScript, 5000)
-            Await WaitMinMicroSecond(3000)
+            Await WaitMinMilliSecond(3000)
 
             '確認画面へ
             Try
                 OrderBtn = DispatchByHtml("input.next-btn", "order", 0, 1)
-                Await WaitMinMicroSecond(2000) '普通に押せない
+                Await WaitMinMilliSecond(2000) '普通に押せない
                 Await EdgeComplete()
             Catch ex As Exception
                 DebugPrint("確認画面へのボタンが取得できなかった fn ")
@@ -267,7 +267,7 @@ LogoutEnd:
                 ' 発注
                 Try
                     DispatchByHtml("button#safeHtml(btnOrderOK.ID Is Nothing, " & "Nothing" & ", btnOrderOK.ID)", "ok-btn", 0, 1)
-                    Await WaitMinMicroSecond(2000) '普通に押せない
+                    Await WaitMinMilliSecond(2000) '普通に押せない
                     Await EdgeComplete()
                     ' Cleared only when the fallback button press completes without throwing.
                     failureflg = ""

@@ -11,7 +11,7 @@ Partial Module ModuleUnion
     ' picks, among the elements the selector matches from index i on (0 first), the n-th (1 first)
     ' that passes its test.
 
-    ' timeGetTime of the last click, input or key sent to the page; WaitMinMicroSecond counts from it.
+    ' timeGetTime of the last click, input or key sent to the page; WaitMinMilliSecond counts from it.
     Private m_lastAction As Long
 
     ''' <summary>Waits for the task while pumping messages and hands back its result.</summary>
@@ -106,7 +106,7 @@ Partial Module ModuleUnion
     End Function
 
     ''' <summary>Waits until at least ms have passed since the last action on the page.</summary>
-    Public Async Function WaitMinMicroSecond(ms As Integer) As Task
+    Public Async Function WaitMinMilliSecond(ms As Integer) As Task
         Dim rest As Long = ms - (timeGetTime() - m_lastAction)
         If rest > 0 Then Await Sleep(rest)
     End Function

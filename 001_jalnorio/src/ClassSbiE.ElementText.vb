@@ -28,8 +28,7 @@ Partial Public Class ClassSbiE
             ' ExecuteScriptAsync returns JSON, so a null or undefined script result arrives as the
             ' text null and becomes an empty string here.
             If Not String.IsNullOrEmpty(resultString) AndAlso resultString <> "null" Then
-                Dim intermediateResult As String = resultString.Trim(""""c)
-                result = intermediateResult
+                result = resultString.Trim(""""c)
             Else
                 result = String.Empty
             End If
@@ -87,8 +86,6 @@ Partial Public Class ClassSbiE
               }}
             }})();
         "
-        Dim re As String
-
         ' Lookup failures inside the script come back as Japanese message text, not as an
         ' exception, so the caller receives them the same way as cell content. Exceptions from
         ' ExecuteScriptAsync itself are not caught here.
@@ -99,11 +96,7 @@ Partial Public Class ClassSbiE
         ' others into "?".
         Dim shiftJIS As Encoding = Encoding.GetEncoding("Shift_JIS")
         Dim bytes As Byte() = shiftJIS.GetBytes(unicodeString)
-        Dim result As String = shiftJIS.GetString(bytes)
-
-        re = result
-
-        Return re
+        Return shiftJIS.GetString(bytes)
 
     End Function
     '========================================
@@ -150,18 +143,12 @@ Partial Public Class ClassSbiE
               }}
             }})();
         "
-        Dim re As String
-
         Dim resultString As String = Await view2.ExecuteScriptAsync(script)
 
         Dim unicodeString As String = JsonConvert.DeserializeObject(Of String)(resultString)
         Dim shiftJIS As Encoding = Encoding.GetEncoding("Shift_JIS")
         Dim bytes As Byte() = shiftJIS.GetBytes(unicodeString)
-        Dim result As String = shiftJIS.GetString(bytes)
-
-        re = result
-
-        Return re
+        Return shiftJIS.GetString(bytes)
 
     End Function
 

@@ -121,8 +121,7 @@ Partial Public Class ClassSbiE
             "return row ? Array.from(row.querySelectorAll('.width-market')).map(e => e.innerText.replace(/\s+/g, ' ').trim()).join('|') : ''; " &
             "})()"
 
-        Dim result As String = Await view2.ExecuteScriptAsync(js)
-        Dim t As String = result
+        Dim t As String = Await view2.ExecuteScriptAsync(js)
         ' The script result is a JSON string, so quotes and escaped newlines and tabs are removed.
         t = Replace(t, """", "")
         t = Replace(t, "\n", " ")

@@ -54,8 +54,7 @@ Partial Public Class ClassSbiE
                 '違った場合に帰れる。
                 Thread.Sleep(m_option_sleep)
                 Dim body As String = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
-                Dim aa As Integer = InStr(body, "SBI証券をご利用いただきありがとうございました。", CompareMethod.Text)
-                If aa <> 0 Then
+                If InStr(body, "SBI証券をご利用いただきありがとうございました。", CompareMethod.Text) <> 0 Then
                     Exit Do
                 End If
                 If m_option_timeout < は_1.ElapsedMilliseconds Then

@@ -14,15 +14,11 @@ Partial Public Class ClassSbiE
         Try
             Dim loginSW As Integer
             Dim listItemsCount As Integer
-            Dim listItemsCountResult As String
-            Dim calc As String
             DebugPrint($"ClassSbiE::GetPositionListT R:000-S00", "Log.txt")
             If (AssignForm("SBI", m_userid, m_pass, m_meigi, Me) = True) Then
                 Await InitializeAsync()
             End If
 
-            Dim plistWork(1000, 20) As String
-            Dim plist2(1000, 20) As String
             Dim plist_step2(8) As String      '追加
             Dim rmcnt_step2 As Integer
 
@@ -114,9 +110,7 @@ RetryPosition:
 
 NextPagePosition:
             If (comcnt = 0) Then
-                Dim calc_count As String = "document.querySelectorAll('ul.seeds-table[role=""table""] > li.seeds-table-row[role=""row""]').length;"
-                Dim listItemsCountStr = Await view2.ExecuteScriptAsync(calc_count)
-                listItemsCountResult = listItemsCountStr
+                Dim listItemsCountStr = Await view2.ExecuteScriptAsync("document.querySelectorAll('ul.seeds-table[role=""table""] > li.seeds-table-row[role=""row""]').length;")
                 ' ExecuteScriptAsync returns the value JSON-encoded, so a number comes back
                 ' without quotes. A count of 0 makes the loop below run zero times.
                 listItemsCount = Integer.Parse(listItemsCountStr.Trim(""""c))
@@ -128,27 +122,21 @@ NextPagePosition:
             Try
                 Dim rno As Integer
                 If (comcnt = 0) Then
-                    Dim req As Integer = listItemsCount - 1
-                    For rno = 0 To req
+                    For rno = 0 To listItemsCount - 1
                         Try
                         'プロファイル名
-                        Dim calc5 = Await GetElementTextAsync(rno, ".col-brand")
-                        Dim namecode = calc5
+                        Dim namecode = Await GetElementTextAsync(rno, ".col-brand")
 
                         '建株数
-                        Dim calc9 = Await GetElementTextAsync(rno, ".col-hold")
-                        Dim quantity = calc9
+                        Dim quantity = Await GetElementTextAsync(rno, ".col-hold")
 
                         '評価額
-                        Dim calc7 = Await GetElementTextAsync(rno, ".col-unit")
-                        Dim price = calc7
+                        Dim price = Await GetElementTextAsync(rno, ".col-unit")
 
                         '評価額
-                        Dim calc8 = Await GetElementTextAsync(rno, ".col-price")
-                        Dim unit_price = calc8
+                        Dim unit_price = Await GetElementTextAsync(rno, ".col-price")
 
-                        Dim calc10 = Await GetElementTextAsync(rno, ".col-profit-loss")
-                        Dim ratio = calc10
+                        Dim ratio = Await GetElementTextAsync(rno, ".col-profit-loss")
 
                         ' VB has no escape sequences, so "\n" here is the two characters backslash
                         ' and n, not a line feed; the split relies on GetElementTextAsync
@@ -171,10 +159,9 @@ NextPagePosition:
                         Dim stock_count As Integer = 0, single_stock As Integer = 0
                         Dim Multi_Of_100 As Integer = 0
 
-                        Dim str_stock_count As Object = name_unit
                         ' CInt throws on an empty or non-numeric string, which also skips the row
                         ' through the Catch below.
-                        stock_count = CInt(str_stock_count)
+                        stock_count = CInt(name_unit)
                         ' Splits the holding into whole lots of 100 and a remainder. For example,
                         ' 250 shares gives 200 on a 現物 line and 50 on a 単元未満株 line, and 100 gives
                         ' only the 現物 line. A zero on either side emits no line, so a quantity of

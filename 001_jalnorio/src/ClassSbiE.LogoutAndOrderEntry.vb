@@ -37,8 +37,8 @@ Partial Public Class ClassSbiE
                 GoTo cend
             End If
 
-            Dim は_1 As Stopwatch = New Stopwatch
-            は_1.Restart()
+            Dim sw As Stopwatch = New Stopwatch
+            sw.Restart()
             ' The loop ends when the page has no logout link, when the thank-you text appears,
             ' or when m_option_timeout is exceeded. The timeout is checked only after a click,
             ' so a page already without the link exits on the first pass.
@@ -57,7 +57,7 @@ Partial Public Class ClassSbiE
                 If InStr(body, "SBI証券をご利用いただきありがとうございました。", CompareMethod.Text) <> 0 Then
                     Exit Do
                 End If
-                If m_option_timeout < は_1.ElapsedMilliseconds Then
+                If m_option_timeout < sw.ElapsedMilliseconds Then
                     Exit Do
                 End If
             Loop
@@ -133,7 +133,7 @@ eend:
             Dim 子2指値 As Double = 0
             Dim 子2逆指値 As Double = 0
 
-            Dim 発注 As Boolean
+            Dim newForm As Boolean
 
 
             Dim 売 As Object
@@ -143,11 +143,11 @@ eend:
             Dim 子1逆指値方法 As Object
             Dim 子2逆指値方法 As Object
 
-            発注 = AssignForm("SBI", m_userid, m_pass, m_meigi, Me)
+            newForm = AssignForm("SBI", m_userid, m_pass, m_meigi, Me)
 
             ' AssignForm gives True for a new form, whose browser must be started; otherwise the
             ' existing browser is reused without initialisation.
-            If 発注 Then
+            If newForm Then
                 Await InitializeAsync()
             End If
 
@@ -172,7 +172,7 @@ eend:
             End If
 
             ' When WaitStatus returns True no order page is opened and nothing is sent.
-            If WaitStatus(発注, aCode, com_Value(aNum), "SBI") = True Then
+            If WaitStatus(newForm, aCode, com_Value(aNum), "SBI") = True Then
                 Exit Function
             End If
 
@@ -225,8 +225,8 @@ eend:
                 Case 1 '売
                     DebugPrint("DoFuncE:SBI 売")
 
-                    売 = Await tagGetAStatus売T(発注)
-                    買 = Await tagGetAStatus買T(発注)
+                    売 = Await tagGetAStatus売T(newForm)
+                    買 = Await tagGetAStatus買T(newForm)
 
                     ' Both forms receive code and num, but only the sell form is opened and
                     ' submitted.
@@ -251,8 +251,8 @@ eend:
                 Case 2
                     DebugPrint("DoFuncE:SBI 買")
 
-                    売 = Await tagGetAStatus売T(発注)
-                    買 = Await tagGetAStatus買T(発注)
+                    売 = Await tagGetAStatus売T(newForm)
+                    買 = Await tagGetAStatus買T(newForm)
 
                     Await Class_AFunc.SetvalueT(売, "code", aCode)
                     Await Class_AFunc.SetvalueT(買, "code", aCode)
@@ -273,7 +273,7 @@ eend:
             End Select
 
             ' Reached after either branch. It is skipped only when an exception occurs.
-            cancel_button(発注)
+            cancel_button(newForm)
 
         Catch ex As Exception
             warning(False)

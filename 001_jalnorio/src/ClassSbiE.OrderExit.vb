@@ -10,20 +10,20 @@ Partial Public Class ClassSbiE
     ' 現物手仕舞処理（SBI仕様、信用返済にも対応）
     Public Async Function OrderExitT(aCode, aMarket, aNum, a執行, aValue, a取引区分, a逆指値発動後指値, a注文種別, a子1執行, a子1Value, a子1逆指値発動後指値, a子2Value, a子2逆指値発動後指値, a注文期限, aSOR) As Task
         Dim a売買区分 As String
-        Dim ハムスターSw As Integer
+        Dim loginSW As Integer
         Dim innerText As String
         Dim html0 As String
         Dim srcUrl As String
         Dim chk
-        Dim strSQL As String
+        Dim limitText As String
         Dim wNum As Integer
         Dim wMax As Integer
         Dim idx As Integer
-        Dim SykSybolRubric As String
+        Dim positionHref As String
         Dim m_指値_上 As Double
         Dim m_指値_下 As Double
-        Dim CharTank As String
-        Dim ssnn As String
+        Dim unitChar As String
+        Dim rejectText As String
         Dim PTS非指値
 
         DebugPrint("ClassSbiE::OrderExitT R:000", "Log.txt")
@@ -125,7 +125,7 @@ Partial Public Class ClassSbiE
         Try
             DebugPrint("ClassSbiE::OrderExitT R:000-0", "Log.txt")
 
-            ハムスターSw = 0
+            loginSW = 0
 
             ' The current session is reused only if the form is visible, the body has no login
             ' prompt, and the URL is on the brokerage domain. Otherwise the code logs in again.
@@ -135,11 +135,11 @@ Partial Public Class ClassSbiE
                 srcUrl = view2.CoreWebView2.Source
                 If InStr(html0, "お客様サイトへログイン") = 0 And InStr(srcUrl, "sbisec.co.jp") > 0 Then
                     'okay
-                    ハムスターSw = 1
+                    loginSW = 1
                 End If
             End If
 
-            If ハムスターSw = 1 Then
+            If loginSW = 1 Then
                 DebugPrint("ClassSbiE::OrderExitT R:000-02", "Log.txt")
                 ' Optional chaining makes the click a no-op when the element is absent, so a
                 ' missing header does not throw.
@@ -158,15 +158,15 @@ Partial Public Class ClassSbiE
                 ' If the order-entry page was not reached, the switch is reset so that the login
                 ' path below runs.
                 If InStr(innerText, "注文入力") = 0 Then
-                    ハムスターSw = 0
+                    loginSW = 0
                 Else
                     'okay
-                    ハムスターSw = 1
+                    loginSW = 1
                 End If
 
             End If
 
-            If (ハムスターSw = 0) Then
+            If (loginSW = 0) Then
                 DebugPrint("ClassSbiE::OrderExitT R:000-3", "Log.txt")
                 Await LoginT()
                 ' After LoginT, ReturnCd 8 carries the site's error text in errmess, and 9 is a
@@ -300,22 +300,22 @@ Partial Public Class ClassSbiE
                     txt = Replace(Replace(txt, "\n", ""), """", "")
                     If txt = a売買区分 Then
                         ' 返済建玉指定
-                        SykSybolRubric = Await view2.ExecuteScriptAsync("document.getElementsByTagName('a')[" + CStr(wNum) + "].href;")
+                        positionHref = Await view2.ExecuteScriptAsync("document.getElementsByTagName('a')[" + CStr(wNum) + "].href;")
 
                         ' For SOR the position is searched on 東証 first and then on PTS, and the
                         ' first matching row wins.
                         If UCase(aMarket) = "SOR" Then
 
-                            If Await CheckItemByRowAsync(wNum, SykSybolRubric, aCode, "東証", a取引区分) = True Then
+                            If Await CheckItemByRowAsync(wNum, positionHref, aCode, "東証", a取引区分) = True Then
                                 Exit For
                             End If
-                            If Await CheckItemByRowAsync(wNum, SykSybolRubric, aCode, "PTS", a取引区分) = True Then
+                            If Await CheckItemByRowAsync(wNum, positionHref, aCode, "PTS", a取引区分) = True Then
                                 Exit For
                             End If
 
                         Else
 
-                            If Await CheckItemByRowAsync(wNum, SykSybolRubric, aCode, aMarket, a取引区分) = True Then
+                            If Await CheckItemByRowAsync(wNum, positionHref, aCode, aMarket, a取引区分) = True Then
                                 Exit For
                             End If
 
@@ -400,31 +400,31 @@ Partial Public Class ClassSbiE
                 txt = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
                 idx = InStr(txt, "制限値幅")
                 ' The lower bound is taken from the 制限値幅 section, between "：" and "～".
-                strSQL = Replace(Replace(cutoff(txt, "：", "～", idx, 0, 0), "\t", ""), "\n", "")
+                limitText = Replace(Replace(cutoff(txt, "：", "～", idx, 0, 0), "\t", ""), "\n", "")
 
                 ' 文字の種類が異なっても置換処理が動作するよう、末尾の文字で常に置換する
-                CharTank = Right(strSQL, 1)
+                unitChar = Right(limitText, 1)
                 ' Removing the unit character turns "1,200円" into "1,200", which becomes 1200 once
                 ' the comma is dropped.
-                strSQL = Replace(strSQL, CharTank, "")
-                strSQL = Trim(trimz(strSQL))
-                strSQL = Replace(strSQL, ",", "")
-                strSQL = Replace(strSQL, """", "")
+                limitText = Replace(limitText, unitChar, "")
+                limitText = Trim(trimz(limitText))
+                limitText = Replace(limitText, ",", "")
+                limitText = Replace(limitText, """", "")
 
                 ' A non-numeric result keeps the default bound instead of raising an error.
-                If IsNumeric(strSQL) Then
-                    m_指値_下 = CDbl(strSQL)
+                If IsNumeric(limitText) Then
+                    m_指値_下 = CDbl(limitText)
                 End If
 
-                ' The upper bound is cut between "～" and "(". It reuses CharTank from the lower
+                ' The upper bound is cut between "～" and "(". It reuses unitChar from the lower
                 ' bound, so both bounds must end in the same unit character.
-                strSQL = cutoff(txt, "～", "(", idx, 0, 0)
-                strSQL = Replace(strSQL, CharTank, "")
-                strSQL = Trim(trimz(strSQL))
-                strSQL = Replace(strSQL, ",", "")
-                strSQL = Replace(strSQL, """", "")
-                If IsNumeric(strSQL) Then
-                    m_指値_上 = CDbl(strSQL)
+                limitText = cutoff(txt, "～", "(", idx, 0, 0)
+                limitText = Replace(limitText, unitChar, "")
+                limitText = Trim(trimz(limitText))
+                limitText = Replace(limitText, ",", "")
+                limitText = Replace(limitText, """", "")
+                If IsNumeric(limitText) Then
+                    m_指値_上 = CDbl(limitText)
                 End If
 
                 ' Only limit-type and stop orders are adjusted. Market-type conditions are sent
@@ -694,7 +694,7 @@ Partial Public Class ClassSbiE
 
             ' Red bold text containing both "(" and ")" is treated as a rejection message from the
             ' site.
-            ssnn = Await view2.ExecuteScriptAsync("
+            rejectText = Await view2.ExecuteScriptAsync("
 (() => {
   const p = document.querySelector('p.fl01.fRed01.bold');
   if (!p) return '';
@@ -703,13 +703,13 @@ Partial Public Class ClassSbiE
 })();
 ")
             ' 余計な引用符除去
-            ssnn = ssnn.Trim(""""c)
+            rejectText = rejectText.Trim(""""c)
 
             ' The returned JSON string keeps its quotes until they are trimmed, so an empty result
             ' is "" only after the trim.
-            If ssnn <> "" Then
-                DebugPrint("ClassSbiE::OrderExitT 失敗(" + ssnn + ")", "Log.txt")
-                mess = "失敗(" + ssnn + ")"
+            If rejectText <> "" Then
+                DebugPrint("ClassSbiE::OrderExitT 失敗(" + rejectText + ")", "Log.txt")
+                mess = "失敗(" + rejectText + ")"
                 result = 0
                 GoTo Final
             End If

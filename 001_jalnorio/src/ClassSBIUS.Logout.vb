@@ -36,8 +36,7 @@ Partial Public Class ClassSBIUS
                     Await EdgeComplete(確認文, 0, 0)
                     Await Task.Delay(m_option_sleep)
 
-                    Dim c = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
-                    If InStr(c, "SBI証券をご利用いただきありがとうございました。") <> 0 Then
+                    If InStr(Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;"), "SBI証券をご利用いただきありがとうございました。") <> 0 Then
                         Exit Do
                     End If
                     ' The timeout is checked only after a click and wait, so each pass clicks once
@@ -47,7 +46,7 @@ Partial Public Class ClassSBIUS
                     End If
                 Loop
                 view2.Stop()
-                Dim x = Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
+                Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
 
                 Close()
             End If

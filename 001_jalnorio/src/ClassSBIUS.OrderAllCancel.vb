@@ -31,8 +31,7 @@ Partial Public Class ClassSBIUS
                 Dim zw_count As Integer = 0
                 If Form.Visible = True Then
 
-                    Dim str_Exec As String = "var e=document.querySelector('body');e.outerHTML;"
-                    Dim str_html As String = Await view2.CoreWebView2.ExecuteScriptAsync(str_Exec)
+                    Dim str_html As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                     Dim str_source As String = view2.CoreWebView2.Source
 
                     If IsSbiLoggedInHtml(str_source, str_html) = True Then
@@ -76,10 +75,7 @@ Partial Public Class ClassSBIUS
 
                 DebugPrint("OrderAllCancelT R:001", "Log.txt")
 
-                Dim str_Exec2 As String = "var e=document.querySelector('body');e.outerHTML;"
-                Dim str_html2 As String = Await view2.CoreWebView2.ExecuteScriptAsync(str_Exec2)
-
-                Dim aHTML As String = ConvHTML(str_html2)
+                Dim aHTML As String = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
                 ' With no open orders there is nothing to cancel, and result is left unchanged.
                 If InStr(aHTML, "現在、お客様の株式未約定注文はございません", CompareMethod.Text) > 0 _
               Or InStr(aHTML, "指定された条件での注文履歴は見つかりませんでした", CompareMethod.Text) > 0 _
@@ -92,9 +88,8 @@ Partial Public Class ClassSBIUS
                 ' leaves the order list. The loop ends when no next-page link can be clicked.
                 Do
 
-                    Dim wkHrefs As String = Await GetOrderCancelHrefsAsync(aMode)
-                    ' 4. 改行ごとに分けてリストに追加
-                    For Each s In Split(wkHrefs, vbCrLf)
+                    ' 改行ごとに分けてリストに追加
+                    For Each s In Split(Await GetOrderCancelHrefsAsync(aMode), vbCrLf)
                         If Trim(s) <> "" Then
                             ' The same link can appear on more than one page, so each link is
                             ' added only once.
@@ -116,7 +111,7 @@ Partial Public Class ClassSBIUS
 
             Loop While False
 
-            ' 5. 画面遷移処理ループ
+            ' 画面遷移処理ループ
             For Each s In wkHrefList
 
                 view2.CoreWebView2.Navigate(s)
@@ -155,11 +150,9 @@ Partial Public Class ClassSBIUS
 
                 System.Threading.Thread.Sleep(m_option_sleep)
 
-                Dim resultFlag As Boolean = Await ClickOrderCancelSubmitAsync()
-
                 ' If no submit button is clicked, this order is left as it is and the next link is
                 ' tried.
-                If resultFlag Then
+                If Await ClickOrderCancelSubmitAsync() Then
                     Await EdgeComplete(確認文, 20000, 0)
                     System.Threading.Thread.Sleep(m_option_sleep)
                 End If

@@ -116,8 +116,7 @@ Partial Public Class ClassSBIUS
 
             ' The body HTML comes back as a quoted JSON string. The text searches below run on the
             ' ConvHTML output.
-            Dim html001 As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-            html = ConvHTML(html001)
+            html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
             If InStr(html, "本画面はメンテナンス中となります", CompareMethod.Text) > 0 Then
                 mess = "失敗(メンテナンス中  )"
                 result = -1

@@ -74,8 +74,7 @@ Partial Public Class ClassSBIUS
             ' The current page is only inspected when the form is visible; a hidden form always
             ' goes through LoginT.
             If Form.Visible Then
-                Dim Tstr = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                InnerHTML = Tstr
+                InnerHTML = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                 Dim url As String = view2.CoreWebView2.Source
                     If IsSbiLoggedInHtml(url, InnerHTML) Then
                         LoginSW = 1
@@ -110,8 +109,7 @@ Partial Public Class ClassSBIUS
 
                 '売り数
                 Threading.Thread.Sleep(m_option_sleep)
-                Dim HTML = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                InnerHTML = ConvHTML(HTML)
+                InnerHTML = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
                 If InStr(InnerHTML, "本画面はメンテナンス中となります", CompareMethod.Text) > 0 Then
                     mess = "失敗(メンテナンス中)"
                     result = -1
@@ -209,8 +207,7 @@ Partial Public Class ClassSBIUS
                 Dim col_wating As Integer = 0
                 retry_cnt = 1
                 Do
-                    Dim rowCountRaw = Await view2.ExecuteScriptAsync("document.querySelectorAll('div#order-form-price-selector input').length;")
-                    col_wating = CInt(rowCountRaw)
+                    col_wating = CInt(Await view2.ExecuteScriptAsync("document.querySelectorAll('div#order-form-price-selector input').length;"))
                     If col_wating <> 6 Then
                         Threading.Thread.Sleep(m_option_sleep)
                         retry_cnt += 1
@@ -309,8 +306,7 @@ Partial Public Class ClassSBIUS
                 result = -2
                 GoTo Exit_Sub
             ElseIf ReturnCd = 8 Then
-                Dim HTML = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                InnerHTML = ConvHTML(HTML)
+                InnerHTML = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
 
                 ' A wrong trading password also shows a message box and returns -2 rather than -1.
                 If InStr(InnerHTML, "取引パスワードが正しくありません", CompareMethod.Text) > 0 Then

@@ -349,15 +349,13 @@ Partial Public Class ClassSBIUS
 
     '外国株式取引の電話番号認証が必要であれば完了まで待機する
     Private Async Function EnsureForeignTradeAuthAsync() As Task(Of Boolean)
-        Dim url As String
         Dim sw As Stopwatch
         Dim loginTimeout As Integer
         Dim loginDialogDisplayed As Boolean
         Dim html As String
         Dim src As String
 
-        url = "https://www.sbisec.co.jp/ETGate/?_ControlID=WPLETsmR001Control&_PageID=WPLETsmR001Sdtl23&_ActionID=NoActionID&_DataStoreID=DSWPLETsmR001Control&OutSide=on&getFlg=on&path=foreign%2Ftrade%2Fspot%2Fus"
-        view2.CoreWebView2.Navigate(url)
+        view2.CoreWebView2.Navigate(SBIUS_SPOT_TRADE_URL)
         Await EdgeComplete(確認文, 20000, 0)
         Await Sleep(m_option_sleep)
 

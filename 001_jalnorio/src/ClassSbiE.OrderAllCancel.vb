@@ -14,7 +14,6 @@ Partial Public Class ClassSbiE
     '　機  能:注文取消処理
     Public Async Function OrderAllCancelT(ByVal aMode As Integer) As Task
 
-        Dim i As String
         Dim m As String
         Dim n As String
         Dim o As String
@@ -179,8 +178,7 @@ Partial Public Class ClassSbiE
                     If log = 1 Then
                         ' The cancel URL joins the current address up to /ETGate/ with the row's
                         ' relative link.
-                        i = cutoff(view2.CoreWebView2.Source, "", "/ETGate/", 1, 0, 0) & Replace(aryhref(j, 11), "&amp;", "&")
-                        view2.CoreWebView2.Navigate(i)
+                        view2.CoreWebView2.Navigate(cutoff(view2.CoreWebView2.Source, "", "/ETGate/", 1, 0, 0) & Replace(aryhref(j, 11), "&amp;", "&"))
 
                         Await EdgeComplete("ご注文内容", 0, 0)
                         Thread.Sleep(m_option_sleep)

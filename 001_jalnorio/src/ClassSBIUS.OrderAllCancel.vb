@@ -28,18 +28,18 @@ Partial Public Class ClassSBIUS
 
             ' This block runs only once.
             Do
-                Dim zw_count As Integer = 0
+                Dim loggedIn As Integer = 0
                 If Form.Visible = True Then
 
                     Dim str_html As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                     Dim str_source As String = view2.CoreWebView2.Source
 
                     If IsSbiLoggedInHtml(str_source, str_html) = True Then
-                        zw_count = 1
+                        loggedIn = 1
                     End If
                 End If
 
-                If zw_count = 0 Then
+                If loggedIn = 0 Then
                     Await LoginT()
                     If ReturnCd = 8 Then
                         mess = "失敗(" & errmess & ")"

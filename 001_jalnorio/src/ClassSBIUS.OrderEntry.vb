@@ -67,17 +67,17 @@ Partial Public Class ClassSBIUS
         End If
         Try
             DebugPrint("OrderEntryT R:001", "Log.txt")
-            Dim i As Integer = 0
+            Dim loggedIn As Integer = 0
             Dim html As String
             ' The login check only runs when the form is visible; a hidden form always goes
             ' through LoginT.
             If Form.Visible Then
                 html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                 If IsSbiLoggedInHtml(view2.CoreWebView2.Source, html) Then
-                    i = 1
+                    loggedIn = 1
                 End If
             End If
-            If i = 0 Then
+            If loggedIn = 0 Then
                 DebugPrint("OrderEntryT R:002", "Log.txt")
                 Await LoginT()
                 ' LoginT reports ReturnCd 8 for a login error, with text in errmess, and 9 for a
@@ -161,21 +161,21 @@ Partial Public Class ClassSBIUS
             ElseIf a執行 = "逆指" Then
                 Await view2.ExecuteScriptAsync("document.querySelector('input#stop-price').click();")
                 Thread.Sleep(m_option_sleep)
-                Dim nCount2 As Integer = 0
-                Dim Reset2 As Integer = 1
+                Dim inputCount As Integer = 0
+                Dim retry_cnt As Integer = 1
 OrderEntry_Retry2:
                 ' Polls the number of price inputs up to 10 times, sleeping between tries, until
                 ' exactly 6 are present. Only fewer than 6 is an error, since indexes 3 and 5 are
                 ' used below.
-                nCount2 = Await view2.ExecuteScriptAsync("document.querySelectorAll('div#order-form-price-selector input').length;")
-                If nCount2 <> 6 Then
+                inputCount = Await view2.ExecuteScriptAsync("document.querySelectorAll('div#order-form-price-selector input').length;")
+                If inputCount <> 6 Then
                     Thread.Sleep(m_option_sleep)
-                    Reset2 = Reset2 + 1
-                    If Reset2 <= 10 Then
+                    retry_cnt = retry_cnt + 1
+                    If retry_cnt <= 10 Then
                         GoTo OrderEntry_Retry2
                     End If
                 End If
-                If nCount2 < 6 Then
+                If inputCount < 6 Then
                     mess = "失敗(システﾑ入力エラー)"
                     result = -2
                     GoTo OrderEntry_Exit

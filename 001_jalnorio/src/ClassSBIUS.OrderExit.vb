@@ -204,11 +204,11 @@ Partial Public Class ClassSBIUS
                 ' This polls at most 10 times for the stop-price form to render six inputs. Inputs
                 ' [3] and [5] below rely on that layout. A count above 6 after retries passes the
                 ' check.
-                Dim col_wating As Integer = 0
+                Dim inputCount As Integer = 0
                 retry_cnt = 1
                 Do
-                    col_wating = CInt(Await view2.ExecuteScriptAsync("document.querySelectorAll('div#order-form-price-selector input').length;"))
-                    If col_wating <> 6 Then
+                    inputCount = CInt(Await view2.ExecuteScriptAsync("document.querySelectorAll('div#order-form-price-selector input').length;"))
+                    If inputCount <> 6 Then
                         Threading.Thread.Sleep(m_option_sleep)
                         retry_cnt += 1
                         If retry_cnt > 10 Then
@@ -218,7 +218,7 @@ Partial Public Class ClassSBIUS
                         Exit Do
                     End If
                 Loop
-                If col_wating < 6 Then
+                If inputCount < 6 Then
                     mess = "失敗(システﾑ入力エラー)"
                     result = -2
                     GoTo Exit_Sub

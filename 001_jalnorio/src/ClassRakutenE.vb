@@ -39,20 +39,20 @@ LABEL_EXIT:
             view2.CoreWebView2.Navigate(url)
             Await EdgeComplete("", m_option_timeout, 0)
 
-            Dim passkeyClicked As Boolean = False
+            Dim passkeyFound As Boolean = False
             ' Polls up to 100 times, 200 ms apart, so it waits about 20 seconds for the passkey
             ' button.
             For i As Integer = 1 To 100
                 Dim btnExists As Object = Await view2.CoreWebView2.ExecuteScriptAsync("(() => document.querySelector('#login-passkey') !== null)()")
                 If btnExists.Trim.ToLower = "true" Then
                     ' The flag only records that the button exists; nothing is clicked here.
-                    passkeyClicked = True
+                    passkeyFound = True
                     Exit For
                 End If
                 Await Task.Delay(200)
             Next
             ' A missing passkey button is logged only; the password path can still run.
-            If passkeyClicked = False Then
+            If passkeyFound = False Then
                 ' パスキーボタンが取得できなかった場合も処理続行
                 DebugPrint("ClassRakutenE::LoginT R:002-パスキーでログインボタンが見つかりませんでした", "Log.txt")
             End If

@@ -64,10 +64,9 @@ Partial Public Class ClassRakutenE
       ' The pause gives the onchange handler time to fill the date list before its options are
       ' counted.
       Await Sleep(10)
-      Dim len = Await view2.ExecuteScriptAsync("document.querySelectorAll('select[name=" & setid & "]>option').length;")
       Dim i As Integer
       Dim amax As Integer
-      amax = CInt(len)
+      amax = CInt(Await view2.ExecuteScriptAsync("document.querySelectorAll('select[name=" & setid & "]>option').length;"))
       For i = 1 To amax
         txt = Await view2.ExecuteScriptAsync("document.querySelector('select[name=" & setid & "]>option:nth-child(" & i & ")').value;")
         ' Option values arrive JSON-quoted, e.g. "yyyy-mm-dd"; dropping the dashes and taking 8

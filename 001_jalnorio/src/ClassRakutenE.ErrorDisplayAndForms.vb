@@ -45,7 +45,7 @@ Partial Public Class ClassRakutenE
     errmess = ""
     Dim strid As String
     Dim setid As String
-    If 種類 = Order_Shurui.現物 Then
+    If 種類 = Order_Shurui.注文 Then
       strid = "execCondCd"
       setid = "ordValDate"
     Else

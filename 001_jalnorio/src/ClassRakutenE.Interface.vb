@@ -25,8 +25,8 @@ Partial Public Class ClassRakutenE
 
     ' 期間指定's 種類: 1 the order itself, 2 the set (返済) order.
     Private Enum Order_Shurui
-        現物 = 1
-        margin = 2
+        注文 = 1
+        返済注文 = 2
     End Enum
 
     Public Sub SetUserInfo(id As String, pass As String, pin As String, meigi As String) Implements IClassRakutenE.SetUserInfo

@@ -509,7 +509,7 @@ Partial Public Class ClassRakutenE
                 ' margin orders.
                 If a注文期限 <> "" And a取引区分 <> "1日" Then
                     If a執行 = "指値" Or a執行 = "逆指" Or (a執行 = "逆指通常" And aValue > 0) Then
-                        Await 期間指定(a注文期限, 1)
+                        Await 期間指定(a注文期限, Order_Shurui.注文)
                     End If
                     If errmess <> "" Then
                         DebugPrint("ClassRakutenE::OrderEntryT R:011-1", "Log.txt")
@@ -602,7 +602,7 @@ Partial Public Class ClassRakutenE
                     ElseIf a返済執行 = "不成" Then
                         Await ModuleUnion.view2.ExecuteScriptAsync("document.querySelector('select#setExecCondCd>option[value=""6""]').selected=true;")
                     ElseIf a返済注文期限 <> "" And a取引区分 <> "1日" Then
-                        Await 期間指定(a返済注文期限, 2)
+                        Await 期間指定(a返済注文期限, Order_Shurui.返済注文)
                     Else
                         Await ModuleUnion.view2.ExecuteScriptAsync("document.querySelector('select#setExecCondCd>option[value=""1""]').selected=true;")
                     End If
@@ -638,7 +638,7 @@ Partial Public Class ClassRakutenE
                 ' Expiry for the exit runs for every exit type except 1日 margin orders, and
                 ' any error from it ends the order.
                 If a返済注文期限 <> "" And a取引区分 <> "1日" Then
-                    Await 期間指定(a返済注文期限, 2)
+                    Await 期間指定(a返済注文期限, Order_Shurui.返済注文)
                     If errmess <> "" Then
                         ModuleUnion.result = 0
                         ModuleUnion.mess = "失敗(期間指定エラー)"

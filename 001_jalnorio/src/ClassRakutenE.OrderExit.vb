@@ -642,7 +642,7 @@ set_num:
                 ' 有効期限　手仕舞い画面では表示されない
                 If a注文期限 <> "" And a取引区分 <> "1日" Then
                     If a執行 = "指値" Or a執行 = "逆指" Or (a執行 = "逆指通常" And aValue > 0) Then
-                        Await 期間指定(a注文期限, 1)
+                        Await 期間指定(a注文期限, Order_Shurui.注文)
                     End If
 
                     'アンカークリック時に警告が出た場合

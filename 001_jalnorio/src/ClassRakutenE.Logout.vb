@@ -32,8 +32,7 @@ CloseForm:
         Form.Close()
 
         If Accounts IsNot Nothing Then
-            Dim c% = Accounts.Count()
-            For i = 1 To c
+            For i = 1 To Accounts.Count()
                 If Accounts(i - 1) = account Then
                     ' Blank the slot rather than remove it, keeping other accounts' positions
                     ' unchanged.

@@ -49,12 +49,10 @@ Partial Public Class ClassRakutenE
             If Form.Visible = True Then
                 'クローム版
                 Dim body As String
-                Dim cresult As String
 
                 body = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                cresult = body
                 stbuf = view2.CoreWebView2.Source
-                i = InStr(cresult, "ログインIDとパスワードを入力して、ログインしてください", CompareMethod.Text)
+                i = InStr(body, "ログインIDとパスワードを入力して、ログインしてください", CompareMethod.Text)
                 If i = 0 And InStr(stbuf, "https://member.rakuten-sec.co.jp/", CompareMethod.Text) > 0 Then
                     bzflag = 1
                 End If

@@ -17,7 +17,7 @@ Partial Public Class ClassRakutenE
         Dim OrderItem(7) As String
 
         Dim i As Integer
-        Dim bzflag As Integer
+        Dim loginFlg As Integer
         Dim imax As Integer
         Dim ctr2 As Integer
         Dim ar() As String
@@ -29,10 +29,10 @@ Partial Public Class ClassRakutenE
         Dim stbuf As String
         Dim tan_su As Integer
         Dim j_imax As Integer
-        Dim total_su As Integer
-        Dim swave As Integer
+        Dim sp_unit_su As Integer
+        Dim ge_unit_su As Integer
         Dim rem_su As Integer
-        Dim room As Integer
+        Dim hold_su As Integer
         Dim bstrLocation As String
 
         Try
@@ -43,7 +43,7 @@ Partial Public Class ClassRakutenE
             Me.Plist = ""
 
             'ログインIDとパスワードを入力して、ログインしてください
-            bzflag = 0
+            loginFlg = 0
             ' The session is treated as live only when the login prompt is absent and the current
             ' URL is on the member site. Otherwise it goes straight to LoginT.
             If Form.Visible = True Then
@@ -54,11 +54,11 @@ Partial Public Class ClassRakutenE
                 stbuf = view2.CoreWebView2.Source
                 i = InStr(body, "ログインIDとパスワードを入力して、ログインしてください", CompareMethod.Text)
                 If i = 0 And InStr(stbuf, "https://member.rakuten-sec.co.jp/", CompareMethod.Text) > 0 Then
-                    bzflag = 1
+                    loginFlg = 1
                 End If
             End If
 
-            If bzflag = 1 Then
+            If loginFlg = 1 Then
                 '「国内株式」をクリック
                 Await DispatchByText("a", "国内株式", 1)
                 Await EdgeComplete("", 0, 0)
@@ -68,12 +68,12 @@ Partial Public Class ClassRakutenE
                 ' If clicking 国内株式 does not reach the domestic stock top page, a fresh login is
                 ' done.
                 If InStr(stbuf, "国内株式トップ", CompareMethod.Text) = 0 Then
-                    bzflag = 0
+                    loginFlg = 0
                 End If
             End If
 
             'ログイン
-            If bzflag = 0 Then
+            If loginFlg = 0 Then
                 DebugPrint("ClassRakutenE::GetPositionListTT R:002", "Log.txt")
                 Await LoginT()
                 'Error トラップ
@@ -147,7 +147,7 @@ Partial Public Class ClassRakutenE
                             ' A unit size of 1 makes the whole holding one round-lot row. Only
                             ' rows whose HTML carries lessUnitBackFlag=8 get the real unit size
                             ' from the detail page.
-                            total_su = 1
+                            sp_unit_su = 1
                             If InStr(stbuf, "lessUnitBackFlag=8", CompareMethod.Text) > 0 Then
                                 buf = Await view2.ExecuteScriptAsync("document.querySelector('#poss-tbl-sp > tbody > tr:nth-child(" & 2 + k & ") table a').href;")
 
@@ -163,7 +163,7 @@ Partial Public Class ClassRakutenE
                                 stbuf = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
                                 ' If the 単元株数 text is not found or is not numeric, CInt throws and
                                 ' the whole method ends in the Catch with ReturnCd 8.
-                                total_su = CInt(cutoff(stbuf, "単元株数\t", "株", 1, 0, 0))
+                                sp_unit_su = CInt(cutoff(stbuf, "単元株数\t", "株", 1, 0, 0))
 
                                 '「保有商品一覧表示」に戻る
                                 view2.CoreWebView2.GoBack()
@@ -175,13 +175,13 @@ Partial Public Class ClassRakutenE
                             ' quantity comes from the sixth cell, ar(5). A row with fewer cells
                             ' throws and ends in the Catch.
                             If ar(1) <> "" And ar(2) <> "" Then
-                                room = CInt(Trim(cutoff(ar(5), "", "株", 1, 0, 0)))
+                                hold_su = CInt(Trim(cutoff(ar(5), "", "株", 1, 0, 0)))
 
                                 ' Worked example: 250 shares with a unit of 100 gives 200 as 現物
                                 ' and 50 as 単元未満株, which become two rows. A unit size of 0 throws
                                 ' on the integer division and ends in the Catch.
-                                tan_su = (room \ total_su) * total_su
-                                rem_su = room Mod total_su
+                                tan_su = (hold_su \ sp_unit_su) * sp_unit_su
+                                rem_su = hold_su Mod sp_unit_su
 
                                 '単元株
                                 If tan_su > 0 Then
@@ -247,10 +247,10 @@ Partial Public Class ClassRakutenE
                             ' the lessUnitBackFlag check.
                             buf = ConvHTML(buf)
                             stbuf = buf
-                            ' swave has the same role as total_su in the 特定口座 loop. It defaults to
+                            ' ge_unit_su has the same role as sp_unit_su in the 特定口座 loop. It defaults to
                             ' 1, so the whole holding is a round lot unless the detail page gives
                             ' a unit size.
-                            swave = 1
+                            ge_unit_su = 1
                             If InStr(stbuf, "lessUnitBackFlag=8", CompareMethod.Text) > 0 Then
                                 buf = Await view2.ExecuteScriptAsync("document.querySelector('#poss-tbl-ge > tbody > tr:nth-child(" & 2 + k & ") table a').href;")
                                 buf = Replace(buf, Chr(34), "", 1, -1, CompareMethod.Text)
@@ -260,7 +260,7 @@ Partial Public Class ClassRakutenE
 
                                 '単元株数
                                 stbuf = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
-                                swave = CInt(cutoff(stbuf, "単元株数\t", "株", 1, 0, 0))
+                                ge_unit_su = CInt(cutoff(stbuf, "単元株数\t", "株", 1, 0, 0))
 
                                 '「保有商品一覧表示」に戻る
                                 view2.CoreWebView2.GoBack()
@@ -269,10 +269,10 @@ Partial Public Class ClassRakutenE
                             End If
 
                             If ar(1) <> "" And ar(2) <> "" Then
-                                room = CInt(Trim(cutoff(ar(5), "", "株", 1, 0, 0)))
+                                hold_su = CInt(Trim(cutoff(ar(5), "", "株", 1, 0, 0)))
 
-                                tan_su = (room \ swave) * swave
-                                rem_su = room Mod swave
+                                tan_su = (hold_su \ ge_unit_su) * ge_unit_su
+                                rem_su = hold_su Mod ge_unit_su
 
                                 '単元株
                                 If tan_su > 0 Then
@@ -342,9 +342,9 @@ Partial Public Class ClassRakutenE
                             ' the name is the fourth cell and the quantity is the fifth.
                             gem_su = 100
                             If ar(1) <> "" And ar(3) <> "" Then
-                                room = CInt(Trim(cutoff(ar(4), "", "株", 1, 0, 0)))
-                                tan_su = (room \ gem_su) * gem_su
-                                rem_su = room Mod gem_su
+                                hold_su = CInt(Trim(cutoff(ar(4), "", "株", 1, 0, 0)))
+                                tan_su = (hold_su \ gem_su) * gem_su
+                                rem_su = hold_su Mod gem_su
 
                                 '単元株
                                 If tan_su > 0 Then

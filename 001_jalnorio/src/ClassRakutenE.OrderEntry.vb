@@ -175,7 +175,7 @@ Partial Public Class ClassRakutenE
             ElseIf a取引区分 = "単元未満株" Then
                 DebugPrint("ClassRakutenE::OrderEntryT R:003-1-1", "Log.txt")
                 ' For odd lots the buy link must be found, and the entry form is checked again
-                ' at 197 after loading.
+                ' by IsRakutenKabuminiEntryFormAsync after loading.
                 If Not Await ClickRakutenKabuminiBuyLinkAsync() Then
                     DebugPrint("ClassRakutenE::OrderEntryT R:003-1-1-E", "Log.txt")
                     ModuleUnion.mess = "失敗(かぶミニ指定不可)"
@@ -228,7 +228,7 @@ Partial Public Class ClassRakutenE
             If InStr(画面, "値段をクリックすると注文の価格欄に反映され") = 0 Then
                 If InStr(画面, "該当する銘柄はありませんでした") = 0 Then
                     ' Polls for the order form, reopening it on each pass, until
-                    ' m_option_timeout milliseconds have passed since 150. A page showing "no
+                    ' m_option_timeout milliseconds have passed since sw started. A page showing "no
                     ' matching stock" skips polling and falls through to the error check
                     ' below.
                     If m_option_timeout >= sw.ElapsedMilliseconds Then
@@ -296,7 +296,7 @@ Partial Public Class ClassRakutenE
             DebugPrint("ClassRakutenE::OrderEntryT R:005", "Log.txt")
             If a取引区分 <> "現物" And a取引区分 <> "単元未満株" Then
                 ' The sign of aNum selects the side: positive is buy, negative is sell. Zero
-                ' was already rejected at 47.
+                ' was already rejected at the start.
                 If aNum > 0 Then
                     Await ModuleUnion.view2.ExecuteScriptAsync("document.querySelector('label[for=""buy""]').click();")
                     Application.DoEvents()
@@ -321,7 +321,7 @@ Partial Public Class ClassRakutenE
                     End If
                 End If
                 ' After Conv取引区分, a margin order must be one of 制度, 無期限, 14日 or 1日. Any other
-                ' value fails at 322 before quantity or price is touched.
+                ' value fails in the Else below before quantity or price is touched.
                 If a取引区分 = "制度" Then
                     Await ModuleUnion.view2.ExecuteScriptAsync("document.querySelector('label[for=""system_6m""]').click();")
                     Application.DoEvents()
@@ -367,13 +367,13 @@ Partial Public Class ClassRakutenE
                 End If
             End If
             ' The market list is only touched for an explicit, non-SOR market. An empty market
-            ' is allowed only for cash and odd-lot orders, as checked at 72.
+            ' is allowed only for cash and odd-lot orders, as checked at the start.
             If aMarket <> "" And aSOR = False Then
                 市場数 = CInt(Await ModuleUnion.view2.ExecuteScriptAsync("document.querySelectorAll('select[name=""selMarketCd""]>option').length;"))
                 If 0 < 市場数 Then
                     ' Options are matched by visible text using 1-based nth-child. If nothing
                     ' matches, the For loop leaves i at 市場数 + 1. For example 3 options with no
-                    ' match leave i = 4, which 337 detects.
+                    ' match leave i = 4, which the check after the loop detects.
                     For i = 1 To 市場数
                         txt = Await ModuleUnion.view2.ExecuteScriptAsync("document.querySelector('select[name=""selMarketCd""]>option:nth-child(" & i & ")').innerText;")
                         If 市場名 = Replace(txt, """", "") Then
@@ -440,7 +440,7 @@ Partial Public Class ClassRakutenE
                         ElseIf a執行 = "引成" Then
                             Await ModuleUnion.view2.ExecuteScriptAsync("document.querySelector('select[name=""execCondCd""]>option:nth-child(5)').selected=true;")
                         End If
-                    ' 強制不成 arrives here unconverted, because 79 skips Conv執行条件 for it.
+                    ' 強制不成 arrives here unconverted, because the start skips Conv執行条件 for it.
                     Case "指値", "寄指", "引指", "不成", "指成", "大引不成", "強制不成"
                         Await ModuleUnion.view2.ExecuteScriptAsync("document.querySelector('input#priceLimit').checked=true;")
                         Await ModuleUnion.view2.ExecuteScriptAsync("document.querySelector('#marketOrderPrice').value='" + Trim(Str(aValue)) + "';")
@@ -692,7 +692,7 @@ Partial Public Class ClassRakutenE
             End If
             If InStr(txt, "恐れ入りますが、再度操作してください。") <> 0 Then
                 ' The page asked for the operation to be repeated. PIN entry and confirm are
-                ' redone until m_option_timeout passes, measured from the restart at 560.
+                ' redone until m_option_timeout passes, measured from the sw.Restart before 確認再試行.
                 If m_option_timeout >= sw.ElapsedMilliseconds Then
                     GoTo 確認再試行
                 End If
@@ -973,7 +973,7 @@ DB再試行:
                     ModuleUnion.result = 0
                     GoTo 終了処理
                 End If
-                ' result is still 0 from 647 when no known message matched.
+                ' result is still 0 from the Else above when no known message matched.
                 ModuleUnion.mess = "失敗(発注条件指定エラー)"
                 GoTo 終了処理
             End If

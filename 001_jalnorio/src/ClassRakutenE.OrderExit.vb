@@ -863,8 +863,7 @@ skip1:
             ' page has loaded.
             If m_option_OrderVisualConfirm Then
                 DebugPrint("ClassRakutenE::OrderExitT 注文目視確認", "Log.txt")
-                Dim result_confirm As Boolean = Await ConfirmOrderVisualAsync(32)
-                If Not result_confirm Then
+                If Not Await ConfirmOrderVisualAsync(32) Then
                     DebugPrint("ClassRakutenE::OrderExitT 注文目視確認キャンセル", "Log.txt")
                     mess = "中断(注文目視確認キャンセル)"
                     result = -2

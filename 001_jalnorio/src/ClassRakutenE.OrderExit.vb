@@ -22,8 +22,8 @@ Partial Public Class ClassRakutenE
         Dim l As Integer
         Dim number As Integer
         Dim s_url As String
-        Dim value_up As Double
-        Dim value_down As Double
+        Dim 下限 As Double
+        Dim 上限 As Double
 
         Dim mode取引区分 As Integer
         Dim mode取引区分_start As Integer
@@ -335,8 +335,8 @@ try_again:
                     GoTo SubExit
                 End If
                 ' The daily price band is read from the text between 値幅制限 and 円. After removing
-                ' commas and quotes, the number between "：" and "～" goes to value_up and the
-                ' number after "～" goes to value_down. For example, "：1,000～1,400" gives 1000 and
+                ' commas and quotes, the number between "：" and "～" goes to 下限 and the
+                ' number after "～" goes to 上限. For example, "：1,000～1,400" gives 1000 and
                 ' 1400.
                 txt = cutoff(txt, "値幅制限", "円", 1, 0, 0)
                 If txt = Nothing Then
@@ -349,18 +349,18 @@ try_again:
                 txt = Trim(Trimz(txt))
                 txt = Replace(txt, ",", "")
                 txt = Replace(txt, """", "")
-                value_up = cutoff(txt, "：", "～", 1, 0, 0)
-                value_down = cutoff(txt, "～", "", 1, 0, 0)
+                下限 = cutoff(txt, "：", "～", 1, 0, 0)
+                上限 = cutoff(txt, "～", "", 1, 0, 0)
                 ' Price adjustment runs only when the option is on; the adjuster used depends on
                 ' the execution type.
                 If m_option_指値自動調整 Then
                     Select Case a執行
                         Case "指値", "寄指", "引指", "指成", "不成", "大引不成", "強制不成"
-                            指値自動調整(aValue, a執行, aNum, value_down, value_up)
+                            指値自動調整(aValue, a執行, aNum, 上限, 下限)
                         Case "逆指"
-                            逆指値自動調整(aValue, a逆指値発動後指値, a執行, aNum, value_down, value_up)
+                            逆指値自動調整(aValue, a逆指値発動後指値, a執行, aNum, 上限, 下限)
                         Case "逆指通常"
-                            OCO自動調整(aValue, a逆指通常逆指値, a逆指値発動後指値, a執行, aNum, value_down, value_up)
+                            OCO自動調整(aValue, a逆指通常逆指値, a逆指値発動後指値, a執行, aNum, 上限, 下限)
                     End Select
                 End If
 
@@ -495,7 +495,7 @@ set_num:
                         If buf Like "*id=repayValue*" Then
                             txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('input')[" & i - 1 & "].parentElement.parentElement.parentElement.parentElement.parentElement.innerText;")
 
-                            Dim l_length As Integer
+                            Dim avail_num As Integer
 
                             txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('input')[" & i - 1 & "].parentElement.parentElement.parentElement.parentElement.parentElement.innerText;")
                             txt = Replace(Replace(Replace(txt, " ", ""), "\n", ""), "\t", "")
@@ -506,21 +506,21 @@ set_num:
                             txt = cutoff(txt, "株/口", "株/口", 1, 0, 0)
                             l = InStr(txt, "(")
                             If l <> 0 Then
-                                l_length = Val(txt) - Val(Mid(txt, l + 1, Len(txt) - (l + 1)))
+                                avail_num = Val(txt) - Val(Mid(txt, l + 1, Len(txt) - (l + 1)))
                             Else
-                                l_length = Left(txt, Len(txt) - 1)
+                                avail_num = Left(txt, Len(txt) - 1)
                             End If
 
                             ' For example, repaying 500 against rows of 300 and 400 puts 300 in
                             ' the first row and 200 in the second, then stops.
-                            If j <= l_length Then
+                            If j <= avail_num Then
                                 ' 利用可能数量以下の場合、返済数量を設定して終了
                                 Await view2.ExecuteScriptAsync("document.getElementsByTagName('input')[" & i - 1 & "].value='" & j & "';")
                                 Exit For
                             Else
                                 ' 利用可能数量より多い場合、返済数量を設定し、繰り返し
-                                Await view2.ExecuteScriptAsync("document.getElementsByTagName('input')[" & i - 1 & "].value='" & l_length & "';")
-                                j = j - l_length
+                                Await view2.ExecuteScriptAsync("document.getElementsByTagName('input')[" & i - 1 & "].value='" & avail_num & "';")
+                                j = j - avail_num
                             End If
 
                         End If

@@ -90,7 +90,6 @@ Retry001:
             ' for the rest.
             Dim sw As New Stopwatch
             sw.Restart()
-            Dim corp_flag = 0
 
             Do
                 Me.html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
@@ -124,8 +123,7 @@ Retry001:
                     ' ExecuteScriptAsync returns JSON, so the value comes back wrapped in double
                     ' quotes, which are stripped before comparing. If the field did not keep the
                     ' user ID, the page is treated as a possible maintenance page.
-                    Dim wk = Await view2.ExecuteScriptAsync("document.getElementsByName('loginid')[0].value;")
-                    If Trim(Replace(wk, Chr(34), "", 1, -1, CompareMethod.Text)) <> m_userid Then
+                    If Trim(Replace(Await view2.ExecuteScriptAsync("document.getElementsByName('loginid')[0].value;"), Chr(34), "", 1, -1, CompareMethod.Text)) <> m_userid Then
                         Me.DebugPrint("ClassRakutenUS::LoginT R:003-mente", "Log.txt")
                         DebugMsgBox("メンテナンス中の可能性があります。中断します(楽天)。", vbCritical Or &H40000, "")
                         mess = "失敗(メンテナンスの可能性)"

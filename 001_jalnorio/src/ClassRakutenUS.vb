@@ -49,18 +49,18 @@ Retry001:
             view2.CoreWebView2.Navigate(UrlName)
             Await EdgeComplete("", m_option_timeout, 0)
 
-            Dim passOk As Boolean = False
+            Dim passkeyFound As Boolean = False
             ' Polls up to 100 times at 200 ms, about 20 seconds, for the passkey button. If it is
             ' missing, this is only logged and the login goes on.
             For i As Integer = 1 To 100
-                Dim v_pass As String = Await view2.CoreWebView2.ExecuteScriptAsync("(() => document.querySelector('#login-passkey') !== null)()")
-                If v_pass.Trim.ToLower = "true" Then
-                    passOk = True
+                Dim btnExists As String = Await view2.CoreWebView2.ExecuteScriptAsync("(() => document.querySelector('#login-passkey') !== null)()")
+                If btnExists.Trim.ToLower = "true" Then
+                    passkeyFound = True
                     Exit For
                 End If
                 Await Task.Delay(200)
             Next
-            If passOk = False Then
+            If passkeyFound = False Then
                 Me.DebugPrint("ClassRakutenUS::LoginT R:002-パスキーでログインボタンが見つかりませんでした", "Log.txt")
             End If
             Me.html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').outerHTML;"))
@@ -223,10 +223,10 @@ Retry001:
                         ' waiting for the nav marker.
                         Do
                             Try
-                                Dim passkeyUiReady As String = Await view2.CoreWebView2.ExecuteScriptAsync(
+                                Dim hasLoginForm As String = Await view2.CoreWebView2.ExecuteScriptAsync(
                             "(() => { const id=document.querySelector('#form-login-id'); const pass=document.querySelector('#form-login-pass'); return (id!==null && pass!==null); })()")
 
-                                If passkeyUiReady = True Then
+                                If hasLoginForm = True Then
                                     Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('.fido-alert-excute-btn').click();")
 
                                     Await EdgeComplete(確認文, 0, 0)

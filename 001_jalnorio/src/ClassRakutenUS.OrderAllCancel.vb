@@ -34,8 +34,7 @@ PAA0:
             ' h = 1 only if the form is visible, the page lacks the login prompt text and the
             ' source is under the member host. Otherwise LoginT runs.
             If Form.Visible Then
-                Dim U = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                Dim s As String = U
+                Dim s As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                 Dim i = view2.CoreWebView2.Source
                 If InStr(s, "ログインIDとパスワードを入力して、ログインしてください", CompareMethod.Text) = 0 And InStr(i, "https://member.rakuten-sec.co.jp/", CompareMethod.Text) > 0 Then
                     h = 1
@@ -101,18 +100,14 @@ PAA0:
             DebugPrint("OrderEntryT R:003", "Log.txt")
             ' url is 1-based. Slot 0 stays unused and k counts every 取消 button found.
             Dim url(1000) As String
-            Dim html As String
 
-            html = view2.CoreWebView2.Source
             ' The session id is cut from the current URL and spliced into each rebuilt cancel URL.
-            session_id = cutoff(html, "SessionID=", "?", 1)
+            session_id = cutoff(view2.CoreWebView2.Source, "SessionID=", "?", 1)
             Dim k As Integer = 0
             Dim z As Integer = 0
-            Dim s3 As String
             Dim All As String
 
-            s3 = Await view2.ExecuteScriptAsync("document.getElementsByTagName('button').length;")
-            z = CInt(s3)
+            z = CInt(Await view2.ExecuteScriptAsync("document.getElementsByTagName('button').length;"))
             If z <= 0 Then GoTo PABA
             For i = 1 To z
                 Me.txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('button')[" & Trim(CStr(i - 1)) & "].innerText;")
@@ -137,11 +132,10 @@ PAA0:
             Next
 PABA:
             DebugPrint("OrderEntryT R:004", "Log.txt")
-            Dim n As Integer = k
             Dim j As Integer
 
             ' All URLs are gathered first because each navigation replaces the list page.
-            For j = 1 To n
+            For j = 1 To k
                 view2.CoreWebView2.Navigate(url(j))
                 Await EdgeComplete("取消注文する", 0, 0)
                 Thread.Sleep(1000)

@@ -29,27 +29,27 @@ Partial Public Class ClassRakutenUS
             If AssignForm("楽天", m_userid, m_pass, m_meigi, Me) = False Then GoTo PAA0
             Await InitializeAsync()
 PAA0:
-            Dim h As Integer = 0
+            Dim loggedIn As Integer = 0
 
-            ' h = 1 only if the form is visible, the page lacks the login prompt text and the
+            ' loggedIn = 1 only if the form is visible, the page lacks the login prompt text and the
             ' source is under the member host. Otherwise LoginT runs.
             If Form.Visible Then
                 Dim s As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                Dim i = view2.CoreWebView2.Source
-                If InStr(s, "ログインIDとパスワードを入力して、ログインしてください", CompareMethod.Text) = 0 And InStr(i, "https://member.rakuten-sec.co.jp/", CompareMethod.Text) > 0 Then
-                    h = 1
+                Dim srcUrl = view2.CoreWebView2.Source
+                If InStr(s, "ログインIDとパスワードを入力して、ログインしてください", CompareMethod.Text) = 0 And InStr(srcUrl, "https://member.rakuten-sec.co.jp/", CompareMethod.Text) > 0 Then
+                    loggedIn = 1
                 End If
             End If
 
-            If h = 1 Then
+            If loggedIn = 1 Then
                 Await DispatchByText("a", "米国株式", 1)
                 Await EdgeComplete("米国株式トップ", 0, 0)
                 Thread.Sleep(m_option_sleep)
-                ' If opening the US stock top page fails, h drops to 0 and a full login follows.
-                If ReturnCd <> 1 Then h = 0
+                ' If opening the US stock top page fails, loggedIn drops to 0 and a full login follows.
+                If ReturnCd <> 1 Then loggedIn = 0
             End If
 
-            If h = 0 Then
+            If loggedIn = 0 Then
                 DebugPrint("OrderEntryT R:001", "Log.txt")
                 Await LoginT()
                 ' Login failures (ReturnCd 8 or 9) end with result -2. The same codes after
@@ -104,12 +104,12 @@ PAA0:
             ' The session id is cut from the current URL and spliced into each rebuilt cancel URL.
             session_id = cutoff(view2.CoreWebView2.Source, "SessionID=", "?", 1)
             Dim k As Integer = 0
-            Dim z As Integer = 0
+            Dim buttonCount As Integer = 0
             Dim All As String
 
-            z = CInt(Await view2.ExecuteScriptAsync("document.getElementsByTagName('button').length;"))
-            If z <= 0 Then GoTo PABA
-            For i = 1 To z
+            buttonCount = CInt(Await view2.ExecuteScriptAsync("document.getElementsByTagName('button').length;"))
+            If buttonCount <= 0 Then GoTo PABA
+            For i = 1 To buttonCount
                 Me.txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('button')[" & Trim(CStr(i - 1)) & "].innerText;")
                 ' ExecuteScriptAsync returns JSON, so innerText arrives in quotes that must be
                 ' stripped before comparing.

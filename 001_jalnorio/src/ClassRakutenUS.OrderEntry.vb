@@ -167,8 +167,6 @@ Partial Public Class ClassRakutenUS
             End If
 
             DebugPrint("OrderEntryT R:003", "Log.txt")
-            Dim xcode As String
-
             If a取引区分 = "現物" Then
                 Await DispatchByText("button", "買い注文", 1)
                 Await EdgeComplete(確認文, 0, 0)
@@ -188,9 +186,7 @@ Partial Public Class ClassRakutenUS
             Threading.Thread.Sleep(m_option_sleep)
 
             If ReturnCd = 8 Then
-                Dim xBody As String
-                xBody = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').outerHTML;")
-                xStr_html = ConvHTML(xBody)
+                xStr_html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').outerHTML;"))
                 ' The search result page is checked for two known reasons before a general system
                 ' error is reported.
                 If InStr(xStr_html, "検索条件に該当する米国株式銘柄情報は存在しません。", CompareMethod.Text) > 0 Then
@@ -311,9 +307,7 @@ Partial Public Class ClassRakutenUS
                 If (a執行 = "指値" Or a執行 = "逆指") And IsNumeric(a注文期限) Then
 
                     ' The JSON result of a number is plain digits, so CInt can read it directly.
-                    xcode = Await view2.ExecuteScriptAsync("document.querySelectorAll('select[name=ordValDate]>option').length;")
-
-                    cnt = CInt(xcode)
+                    cnt = CInt(Await view2.ExecuteScriptAsync("document.querySelectorAll('select[name=ordValDate]>option').length;"))
 
                     For i = 1 To cnt
                         Me.txt = Await view2.ExecuteScriptAsync("document.querySelector('select[name=ordValDate]>option:nth-child(" & i & ")').value;")
@@ -486,9 +480,7 @@ RetryPin:
 
 
                 DebugPrint("OrderEntryT R:017", "Log.txt")
-                Dim tmp As String
-                tmp = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                xStr_html = ConvHTML(tmp)
+                xStr_html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
                 ' result stays 0 for every later exit in this block that does not set it again.
                 result = 0
 
@@ -714,14 +706,11 @@ OrderConfirmed:
             'ADD START 2019/11/08 目視確認機能
             ' === 確認ダイアログ ===
             If m_option_OrderVisualConfirm Then
-                Dim flg_ConfirmCancel As Boolean
                 DebugPrint("ClassRakutenUS::OrderEntryT 注文目視確認", "Log.txt")
 
                 ' A False answer means the user declined, and the order stops with -2 before
                 ' anything is submitted.
-                flg_ConfirmCancel = Await ConfirmOrderVisualAsync(32)
-
-                If flg_ConfirmCancel = False Then
+                If Await ConfirmOrderVisualAsync(32) = False Then
                     DebugPrint("ClassRakutenUS::OrderEntryT 注文目視確認キャンセル", "Log.txt")
                     mess = "中断(注文目視確認キャンセル)"
                     result = -2
@@ -766,9 +755,7 @@ OrderConfirmed:
                 End If
 
                 DebugPrint("OrderEntryT R:035", "Log.txt")
-                Dim kDom As String
-                kDom = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                xStr_html = ConvHTML(kDom)
+                xStr_html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
                 Me.ret = InStr(xStr_html, "受け付けました")
                 If (Me.ret <> 0 And IsDBNull(Me.ret) = False) Then
 

@@ -96,11 +96,11 @@ Partial Public Class ClassRakutenUS
 
         DebugPrint("OrderEntryT R:001", "Log.txt")
 
-        Dim xRet_Flag As Integer
+        Dim loggedIn As Integer
 
         Try
 
-            xRet_Flag = 0
+            loggedIn = 0
 
             If Form.Visible Then
 
@@ -112,22 +112,22 @@ Partial Public Class ClassRakutenUS
                 ' The current session is reused only when the page shows no login prompt and the
                 ' URL is on the member site. In every other case the code logs in again.
                 If InStr(xStr_html, "ログインIDとパスワードを入力して、ログインしてください", CompareMethod.Text) = 0 And InStr(xUrl, "https://member.rakuten-sec.co.jp/", CompareMethod.Text) > 0 Then
-                    xRet_Flag = 1
+                    loggedIn = 1
                 End If
             End If
 
             ' If the US stock top page does not load (ReturnCd <> 1), the flag is reset and the
             ' login path below runs instead.
-            If xRet_Flag = 1 Then
+            If loggedIn = 1 Then
                 Await DispatchByText("a", "米国株式", 1)
                 Await EdgeComplete("米国株式トップ", 0, 0)
                 Threading.Thread.Sleep(m_option_sleep)
                 If ReturnCd <> 1 Then
-                    xRet_Flag = 0
+                    loggedIn = 0
                 End If
             End If
 
-            If xRet_Flag = 0 Then
+            If loggedIn = 0 Then
 
                 DebugPrint("OrderEntryT R:002", "Log.txt")
 
@@ -426,7 +426,7 @@ Partial Public Class ClassRakutenUS
             ' ReturnCd 8 here means the confirmation text never appeared. The page is checked
             ' first for the DB error retry, then for known messages. Every branch inside ends at
             ' function_exit unless a retry reaches the confirmation page.
-            Dim i2 As Integer
+            Dim retry_cnt As Integer
             '暗証番号不整合時、暗証番号を再入力してボタンを押す----------------------------------------------------------
             If ReturnCd = 8 Then
                 Me.txt = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.innerText;")
@@ -436,9 +436,9 @@ Partial Public Class ClassRakutenUS
                     DebugPrint("OrderEntryT R:015", "Log.txt")
 
                     ' The pin is re-entered and the form resubmitted while the DB error remains.
-                    ' This runs for at most five resubmissions, after which i2 is 6 and the order
+                    ' This runs for at most five resubmissions, after which retry_cnt is 6 and the order
                     ' fails.
-                    i2 = 1
+                    retry_cnt = 1
 
 RetryPin:
                     Await view2.ExecuteScriptAsync("document.querySelector('input[name=""password""]').focus();")
@@ -458,12 +458,12 @@ RetryPin:
                     Me.ret = InStr(Me.txt, "ＤＢエラーです。", CompareMethod.Text)
 
                     If Me.ret <> 0 Then
-                        i2 = i2 + 1
-                        If i2 <= 5 Then GoTo RetryPin
+                        retry_cnt = retry_cnt + 1
+                        If retry_cnt <= 5 Then GoTo RetryPin
 
                     End If
 
-                    If i2 > 5 Then
+                    If retry_cnt > 5 Then
 
                         DebugPrint("OrderEntryT R:016", "Log.txt")
 

@@ -84,10 +84,10 @@ Partial Public Class ClassRakutenUS
             Try
                 Call DebugPrint("OrderExitT R:001", "Log.txt")
                 Dim url As String
-                Dim login回数 As Integer
+                Dim loggedIn As Integer
                 Dim response As String
 
-                login回数 = 0
+                loggedIn = 0
                 ' An open session is reused only when the form is visible, the page is not the
                 ' login page and the URL is on the member site. The domestic top page is then
                 ' opened to prove the session works, and any failure falls back to LoginT.
@@ -95,18 +95,18 @@ Partial Public Class ClassRakutenUS
                     response = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                     url = view2.CoreWebView2.Source
                     If InStr(response, "ログインIDとパスワードを入力して、ログインしてください") = 0 And InStr(url, "https://member.rakuten-sec.co.jp/") > 0 Then
-                        login回数 = 1
+                        loggedIn = 1
                     End If
                 End If
-                If login回数 = 1 Then
+                If loggedIn = 1 Then
                     Await DispatchByText("a", "国内株式", 1)
                     Await EdgeComplete(確認文, 0, 0)
                     Thread.Sleep(m_option_sleep)
                     If InStr(Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;"), "国内株式トップ") = 0 Then
-                        login回数 = 0
+                        loggedIn = 0
                     End If
                 End If
-                If login回数 = 0 Then
+                If loggedIn = 0 Then
                     Call DebugPrint("OrderExitT R:002", "Log.txt")
                     Await LoginT()
                     ' ReturnCd 8 and 9 are the error and timeout codes, as the messages further
@@ -132,26 +132,26 @@ Partial Public Class ClassRakutenUS
                 End If
                 Call DebugPrint("OrderExitT R:003", "Log.txt")
 
-                login回数 = 0
+                loggedIn = 0
                 If ModuleUnion.Form.Visible Then
 
                     response = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                     url = view2.CoreWebView2.Source
                     If InStr(response, "ログインIDとパスワードを入力して、ログインしてください") = 0 And InStr(url, "https://member.rakuten-sec.co.jp/") > 0 Then
-                        login回数 = 1
+                        loggedIn = 1
                     End If
                 End If
-                If login回数 = 1 Then
+                If loggedIn = 1 Then
                     Await DispatchByText("a", "米国株式", 1)
                     Await EdgeComplete("米国株式トップ", 0, 0)
                     Thread.Sleep(m_option_sleep)
                     ' EdgeComplete leaves ReturnCd other than 1 when the US top page did not
                     ' appear, which forces a fresh login.
                     If ReturnCd <> 1 Then
-                        login回数 = 0
+                        loggedIn = 0
                     End If
                 End If
-                If login回数 = 0 Then
+                If loggedIn = 0 Then
                     Call DebugPrint("OrderExitT R:004", "Log.txt")
                     Await LoginT()
                     If ReturnCd = 8 Then
@@ -461,12 +461,12 @@ Partial Public Class ClassRakutenUS
                     ret = InStr(txt, "ＤＢエラーです。")
                     If ret <> 0 And Not (IsDBNull(ret)) Then
                         Call DebugPrint("OrderExitT R:013", "Log.txt")
-                        Dim wk As Integer
-                        wk = 1
+                        Dim retry_cnt As Integer
+                        retry_cnt = 1
                         ' Re-enters the PIN and resubmits up to five times while the page shows
-                        ' the DB error text. wk reaches 6 only when all five attempts still showed
+                        ' the DB error text. retry_cnt reaches 6 only when all five attempts still showed
                         ' it.
-                        Do While wk <= 5
+                        Do While retry_cnt <= 5
                             Await view2.ExecuteScriptAsync("document.querySelector('input[name=""password""]').focus();")
                             Await view2.ExecuteScriptAsync("document.querySelector('input[name=""password""]').value=" & JsonConvert.SerializeObject(m_pin) & ";")
                             Thread.Sleep(100)
@@ -484,9 +484,9 @@ Partial Public Class ClassRakutenUS
                             If ret = 0 Then
                                 Exit Do
                             End If
-                            wk = wk + 1
+                            retry_cnt = retry_cnt + 1
                         Loop
-                        If wk > 5 Then
+                        If retry_cnt > 5 Then
                             Call DebugPrint("OrderExitT R:014", "Log.txt")
                             Call DebugMsgBox("注文内容確認でＤＢエラーが発生しました。", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
                             result = 0

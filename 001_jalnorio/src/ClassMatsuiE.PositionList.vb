@@ -167,7 +167,7 @@ Partial Public Class ClassMatsuiE
                 File.Delete(DLfile)
             Else
                 DebugPrint("ClassMatsuiE::GetPositionListT R:009-1", "Log.txt")
-                ' 262144 is MsgBoxSetForeground, which brings the box to the front.
+                ' 262144 (&H40000) is the Win32 MB_TOPMOST flag, which keeps the box in front.
                 DebugMsgBox("現物の銘柄一覧が取得できませんでした。再度お試し下さい。", MsgBoxStyle.Critical Or CType(262144, MsgBoxStyle), "")
                 ReturnCd = -1
                 mess = "失敗(現物銘柄一覧取得)"

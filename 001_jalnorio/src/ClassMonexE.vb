@@ -335,7 +335,7 @@ retrysection:
                             DebugPrint("ClassMonexE::LoginT パスキーでのみログインが設定されています", "Log.txt")
                             Exit Do
                         ElseIf InStr(html, "未読の事前交付書面") > 0 Then
-                            ' 262144 is the MsgBoxSetForeground flag, which brings the dialog in
+                            ' 262144 (&H40000) is the Win32 MB_TOPMOST flag, which keeps the dialog in
                             ' front of the browser form.
                             DebugMsgBox("未読の事前交付書面があります。書面を読んでから再実行して下さい。", vbCritical + 262144, "")
                             errmess = "失敗(未読の事前交付書面あり)"

@@ -147,10 +147,8 @@ Partial Public Class ClassRakutenUS
                     Exit Do
                 End If
 
-                Dim loopTo As Integer
-                loopTo = CInt(txt)
                 ' Table index 0 is never inspected.
-                For i = 1 To loopTo
+                For i = 1 To CInt(txt)
                     txt = Await view2.ExecuteScriptAsync("document.querySelectorAll('table')[" & i & "].innerText;")
 
                     ' The JSON result keeps \n and \t as literal two-character escapes. Removing
@@ -171,11 +169,9 @@ Partial Public Class ClassRakutenUS
                         ReDim TmpArray(1000, 20)
                         Call GetTableCells(TableHTML, TableArray, TmpArray, rowCount)
 
-                        Dim loopTo1 As Integer
-                        loopTo1 = rowCount
                         ' Only every second row from index 2 is read; the rows in between are
                         ' skipped.
-                        For k = 2 To loopTo1 Step 2
+                        For k = 2 To rowCount Step 2
 
                             row(1) = GetItem(TableArray(k, 2), 0)
 
@@ -250,7 +246,6 @@ Partial Public Class ClassRakutenUS
 
 
             Do
-                Dim loopTo2 As Integer
                 For p = 1 To 2
 
                     DebugPrint("GetPositionList R:007", "Log.txt")
@@ -280,8 +275,7 @@ Partial Public Class ClassRakutenUS
                         ReDim TableArray(1000, 20)
                         ReDim TmpArray(1000, 20)
                         Call GetTableCells(Str, TableArray, TmpArray, rowCount)
-                        loopTo2 = rowCount
-                        For k = 2 To loopTo2
+                        For k = 2 To rowCount
                             DebugPrint("GetPositionList R:008", "Log.txt")
 
                             Rec_stockcode = cutoff(GetItem(TableArray(k, 2), 2), "", "&", 1, 0, 0)

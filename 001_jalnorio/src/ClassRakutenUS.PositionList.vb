@@ -156,14 +156,14 @@ Partial Public Class ClassRakutenUS
                     txt = Replace(Replace(Replace(txt, """", ""), "\n", ""), "\t", "")
                     If txt Like "注文銘柄保有数量*" Then
 
-                        '55 ●表の中身の読み込みと、不要なタグの削除
+                        '●表の中身の読み込みと、不要なタグの削除
                         DebugPrint("GetPositionList R:004", "Log.txt")
                         TableHTML = ConvHTML(Await view2.ExecuteScriptAsync("document.querySelectorAll('table')[" & i & "].outerHTML;"))
 
                         '●ネストされたTABLE、TBODYを削除
                         TableHTML = RemoveNestTable(TableHTML)
 
-                        '56 ●CELLSの操作 表のセル一つ一つに対して処理 
+                        '●CELLSの操作 表のセル一つ一つに対して処理 
                         '------------------------------------------------------
                         ReDim TableArray(1000, 20)
                         ReDim TmpArray(1000, 20)
@@ -262,7 +262,7 @@ Partial Public Class ClassRakutenUS
                         Str = ConvHTML(Await view2.ExecuteScriptAsync("document.querySelector('#general_table table').outerHTML;"))
                     End If
 
-                    '55 ●表の中身の読み込みと、不要なタグの削除
+                    '●表の中身の読み込みと、不要なタグの削除
                     If Str = "null" Then
                         Page_Stat = 0
                     End If

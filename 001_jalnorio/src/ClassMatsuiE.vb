@@ -334,14 +334,12 @@ Partial Public Class ClassMatsuiE
                 End If
 
 loop_again:
-                Dim s1 As Object
                 ' SerializeObject turns the value into a quoted, escaped JS string literal, so
                 ' quotes or backslashes in the ID or password cannot break the script.
-                s1 = Await view2.ExecuteScriptAsync("document.getElementsByName('user')[0].value=" & JsonConvert.SerializeObject(m_userid) & ";")
+                Await view2.ExecuteScriptAsync("document.getElementsByName('user')[0].value=" & JsonConvert.SerializeObject(m_userid) & ";")
                 DebugPrint("ClassMatsuiE::LoginT R:004-2", "Log.txt")
 
-                Dim s2 As Object
-                s2 = Await view2.ExecuteScriptAsync("document.getElementsByName('password')[0].value=" & JsonConvert.SerializeObject(m_pass) & ";")
+                Await view2.ExecuteScriptAsync("document.getElementsByName('password')[0].value=" & JsonConvert.SerializeObject(m_pass) & ";")
                 DebugPrint("ClassMatsuiE::LoginT R:004-3", "Log.txt")
 
                 Thread.Sleep(m_option_sleep)
@@ -471,10 +469,9 @@ ending:
 
         ' This runs on every exit, failures included, to dismiss a leftover common modal. The
         ' result is JSON text, so an absent button is tested as the string "null".
-        Dim s3 = Await view2.ExecuteScriptAsync("document.querySelector('div.common-modal-ok-btn').outerHTML;")
-        If s3 <> "null" Then
+        If Await view2.ExecuteScriptAsync("document.querySelector('div.common-modal-ok-btn').outerHTML;") <> "null" Then
             DebugPrint("ClassMatsuiE::LoginT R:009-1", "Log.txt")
-            Dim s4 = Await view2.ExecuteScriptAsync("document.querySelector('div.common-modal-ok-btn').click();")
+            Await view2.ExecuteScriptAsync("document.querySelector('div.common-modal-ok-btn').click();")
             Thread.Sleep(m_option_sleep)
         End If
 

@@ -179,11 +179,11 @@ Partial Public Class ClassMatsuiE
         mess = "成功"
         ReturnCd = 1
         If Form.Visible Then
-            Dim a1 As Object = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+            Dim bodyHtml As Object = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
             ' And evaluates both sides, so CompareHTML always runs. A visible form already on the
             ' site and showing logout counts as signed in, and the steps below are skipped.
             If InStr(view2.CoreWebView2.Source, "matsui.co.jp", CompareMethod.Text) <> 0 And
-                CompareHTML(a1, "logout") Then
+                CompareHTML(bodyHtml, "logout") Then
                 ReturnCd = 1
                 GoTo ending
             End If

@@ -123,7 +123,6 @@ RETRY:
                 '現物売注文入力
                 Dim swatch As Stopwatch = New Stopwatch()
                 swatch.Restart()
-                Dim jj = 0
 RETRY1:
                 html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                 If InStr(html, "ご指定の銘柄は売却できません。売却可能な数量をご確認ください。") <> 0 Then
@@ -333,7 +332,6 @@ RETRY1:
 
                 Dim swatch As Stopwatch = New Stopwatch()
                 swatch.Restart()
-                Dim jj = 0
 RETRY3:
                 ' This is the same wait as the spot path. An error shown here gives result 0,
                 ' while the spot path gives -1.
@@ -407,8 +405,7 @@ RETRY2:
                 ' Math.Abs(aNum), with m_option_sleep between tries and a failure after
                 ' m_option_timeout.
                 Await view2.ExecuteScriptAsync("document.querySelector('div.input-spine-box input').value='" & Math.Abs(aNum) & "';") '売却株数入力。
-                Dim vvv = Await view2.ExecuteScriptAsync("document.querySelector('div.input-spine-box input').value")
-                If CInt(Trim(Replace(vvv, Chr(34), ""))) <> Math.Abs(aNum) Then
+                If CInt(Trim(Replace(Await view2.ExecuteScriptAsync("document.querySelector('div.input-spine-box input').value"), Chr(34), ""))) <> Math.Abs(aNum) Then
                     If m_option_timeout < swatch.ElapsedMilliseconds Then
                         ' タイムアウト
                         DebugPrint("ClassMatsuiE::OrderExitT   R:D019-1", "Log.txt")

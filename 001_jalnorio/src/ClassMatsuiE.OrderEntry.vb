@@ -24,7 +24,6 @@ Partial Public Class ClassMatsuiE
         Dim stopwatch As System.Diagnostics.Stopwatch
         Dim tt1 As String
         Dim Ss As String
-        Dim Conmsg As String
 
         If AssignForm("松井", m_userid, m_pass, m_meigi, Me) Then
             Await InitializeAsync()
@@ -886,8 +885,7 @@ OrderStart:
                 DebugPrint("ClassMatsuiE::OrderEntryT R:E006", "Log.txt")
                 ' The dialog text is returned as a JSON string and is placed into mess as it
                 ' stands.
-                Conmsg = Await view2.ExecuteScriptAsync("document.querySelector('body > div.ui-draggable.common-modal.dialog > div.common-modal-body > div').innerText")
-                mess = "失敗(" & Conmsg & ")"
+                mess = "失敗(" & Await view2.ExecuteScriptAsync("document.querySelector('body > div.ui-draggable.common-modal.dialog > div.common-modal-body > div').innerText") & ")"
                 result = -1
                 GoTo pend
             End If
@@ -923,8 +921,7 @@ pend:
         DebugPrint("ClassMatsuiE::OrderEntryT R:090", "Log.txt")
         ' A missing OK button comes back as the text null, which means no modal is open and there
         ' is nothing to dismiss.
-        Dim strok As String = Await view2.ExecuteScriptAsync("document.querySelector('div.common-modal-ok-btn').outerHTML;")
-        If strok = "null" Then GoTo okend
+        If Await view2.ExecuteScriptAsync("document.querySelector('div.common-modal-ok-btn').outerHTML;") = "null" Then GoTo okend
         Await view2.ExecuteScriptAsync("document.querySelector('div.common-modal-ok-btn').click();")
         System.Threading.Thread.Sleep(m_option_sleep)
 

@@ -16,7 +16,6 @@ Partial Public Class ClassMatsuiE
         Dim ReturnCode As Integer
         Dim DownloadDir As String
         Dim i As Integer
-        Dim sw As Integer
         Dim Rec As Integer
         Dim recces() As String
         Dim ps As Integer
@@ -26,9 +25,7 @@ Partial Public Class ClassMatsuiE
 
         DebugPrint("ClassMatsuiE::GetPositionList R:000", "Log.txt")
 
-        Dim r As Boolean = AssignForm("松井", m_userid, m_pass, m_meigi, Me)
-
-        If r Then
+        If AssignForm("松井", m_userid, m_pass, m_meigi, Me) Then
             Await ModuleUnion.InitializeAsync()
         End If
 
@@ -134,8 +131,7 @@ Partial Public Class ClassMatsuiE
                     ' Quoted and plain commas both become "@" before splitting, e.g.
                     ' "7203","X",100 gives 7203 / X / 100 once quotes are stripped.
                     recces = Split(Replace(Replace(sr.ReadLine(), """,""", "@"), ",", "@"), "@")
-                    sw = recces.Length
-                    For ps = 1 To sw
+                    For ps = 1 To recces.Length
                         objRec(Rec, ps) = Replace(recces(ps - 1), """", "")
                     Next
                 Loop
@@ -225,8 +221,7 @@ Partial Public Class ClassMatsuiE
                         Exit Do
                     End If
                     recces = Split(Replace(Replace(sr.ReadLine(), """,""", "@"), ",", "@"), "@")
-                    sw = recces.Length
-                    For ps = 1 To sw
+                    For ps = 1 To recces.Length
                         objRec(Rec, ps) = Replace(recces(ps - 1), """", "")
                     Next
                 Loop
@@ -290,10 +285,8 @@ ErrLabel:
         Dim js As String
         js = "document.querySelector('div.common-modal-ok-btn').outerHTML;"
 
-        Dim JSReturn As String = Await view2.ExecuteScriptAsync(js)
-
         ' ExecuteScriptAsync returns JSON text, and a selector that matches nothing yields "null".
-        If JSReturn <> "null" Then
+        If Await view2.ExecuteScriptAsync(js) <> "null" Then
 
             'OKボタンが残っている場合は押す
             js = "document.querySelector('div.common-modal-ok-btn').click();"

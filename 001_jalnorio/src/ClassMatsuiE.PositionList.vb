@@ -13,14 +13,14 @@ Partial Public Class ClassMatsuiE
     ''' </summary>
     Public Async Function GetPositionListT() As Task
         Dim Plist1() As String
-        Dim ReturnCode As Integer
+        Dim rowCount As Integer
         Dim DownloadDir As String
         Dim i As Integer
         Dim Rec As Integer
         Dim recces() As String
         Dim ps As Integer
 
-        ReturnCode = 0
+        rowCount = 0
         ReDim Plist1(7)
 
         DebugPrint("ClassMatsuiE::GetPositionList R:000", "Log.txt")
@@ -146,10 +146,10 @@ Partial Public Class ClassMatsuiE
                     Plist1(4) = objRec(Rec, 6)
                     Plist1(5) = "現物"
                     Plist1(6) = "買建"
-                    ' ReturnCode counts rows across both exports, so CRLF goes before every row
+                    ' rowCount counts rows across both exports, so CRLF goes before every row
                     ' except the very first.
-                    ReturnCode = ReturnCode + 1
-                    If ReturnCode > 1 Then
+                    rowCount = rowCount + 1
+                    If rowCount > 1 Then
                         Plist = Plist & vbCrLf
                     End If
 
@@ -252,8 +252,8 @@ Partial Public Class ClassMatsuiE
                     Plist1(4) = objRec(Rec, 6)
                     Plist1(5) = Seido
                     Plist1(6) = Goki
-                    ReturnCode = ReturnCode + 1
-                    If ReturnCode > 1 Then
+                    rowCount = rowCount + 1
+                    If rowCount > 1 Then
                         Plist = Plist & vbCrLf
                     End If
                     For ps = 1 To 6

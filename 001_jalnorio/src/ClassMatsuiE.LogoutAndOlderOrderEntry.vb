@@ -56,11 +56,10 @@ Partial Public Class ClassMatsuiE
         Form.Close()
 
         If Accounts IsNot Nothing Then
-            Dim i, c As Integer
-            c = Accounts.Count
+            Dim i As Integer
             ' Matching entries are blanked rather than removed, so the list keeps its count and
             ' the other accounts keep their indexes.
-            For i = 1 To c
+            For i = 1 To Accounts.Count
                 If Accounts(i - 1) = account Then Accounts(i - 1) = ""
             Next
         End If

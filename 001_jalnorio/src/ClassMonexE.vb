@@ -190,7 +190,7 @@ retrysection:
         ' is live and the login form is skipped.
         If Form.Visible = True Then
             Dim eBody As Object = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-            If InStr(CStr(view2.CoreWebView2.Source), "monex.co.jp", vbTextCompare) <> 0 And CompareHTML(eBody, "btn_logout") = True Then
+            If InStr(view2.CoreWebView2.Source, "monex.co.jp", vbTextCompare) <> 0 And CompareHTML(eBody, "btn_logout") = True Then
                 ReturnCd = 1
                 GoTo finishsection
             End If
@@ -345,8 +345,7 @@ retrysection:
                             DebugPrint("ClassMonexE::LoginT R:003-5", "Log.txt")
                             ' The result is JSON-encoded, so errmess keeps the message's
                             ' surrounding double quotes.
-                            Dim tm = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('#errorbox .errormessage').textContent.trim();")
-                            errmess = "失敗(" & tm & ")"
+                            errmess = "失敗(" & Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('#errorbox .errormessage').textContent.trim();") & ")"
                             ReturnCd = -1
                             GoTo finishsection
                         End If
@@ -377,8 +376,7 @@ retrysection:
                             GoTo finishsection
                         ElseIf InStr(html, "errorbox", vbTextCompare) > 0 Then
                             DebugPrint("ClassMonexE::LoginT R:003-5", "Log.txt")
-                            Dim tm = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('#errorbox .errormessage').textContent.trim();")
-                            errmess = "失敗(" & tm & ")"
+                            errmess = "失敗(" & Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('#errorbox .errormessage').textContent.trim();") & ")"
                             ReturnCd = -1
                             GoTo finishsection
                         End If

@@ -334,11 +334,7 @@ SKIP7:
                             ' row.
                             temp = Split(Replace(Await view2.ExecuteScriptAsync("document.querySelector('#srchForm > div.side-floating-navi-wrap > table > tbody > tr:nth-child(" & i & ") > td:nth-child(4)').innerText"), """", ""), "\n")
 
-                            Dim zandake As Object
-                            Dim zankabu As Object
-                            zandake = temp(0)
-                            zankabu = temp(1)
-                            r = CInt(zandake) - CInt(zankabu)
+                            r = CInt(temp(0)) - CInt(temp(1))
 
                         Catch ex As Exception
                             ' If the cell cannot be read or parsed, r is set high so the quantity
@@ -1080,7 +1076,6 @@ SKIP5:
 
                     Dim pinketa As Integer
                     pinketa = Len(ClassMonexE.m_pin)
-                    Dim cp As Integer
                     Dim c As String
                     Dim val As Integer
 
@@ -1089,11 +1084,9 @@ SKIP5:
 
                     System.Threading.Thread.Sleep(100)
 
-                    cp = pinketa
-
                     m = 1
 
-                    Do While m <= cp
+                    Do While m <= pinketa
 
                         c = Mid(ClassMonexE.m_pin, m, 1)
                         val = collection(c)

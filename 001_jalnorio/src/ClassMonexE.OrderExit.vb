@@ -430,10 +430,10 @@ SKIP4:
                 txt = Replace(txt, ",", "")
                 txt = Replace(txt, """", "")
 
-                Dim GentaneKanke As Double
-                Dim GentaneKanka As Double
-                GentaneKanke = CDbl(cutoff(txt, "", "円", 1, 0, 0))
-                GentaneKanka = CDbl(cutoff(txt, "～", "円", 1, 0, 0))
+                Dim 下限 As Double
+                Dim 上限 As Double
+                下限 = CDbl(cutoff(txt, "", "円", 1, 0, 0))
+                上限 = CDbl(cutoff(txt, "～", "円", 1, 0, 0))
 
                 DebugPrint(
                     "ClassMonexE::OrderExitT   R:D004", "Log.txt")
@@ -441,7 +441,7 @@ SKIP4:
                 Select Case OrderType1
                     Case "指値", "寄指", "引指", "指成", "不成", "ＩＯＣ指"
                         指値自動調整(OrderPrice1,
-                            OrderType1, HandleCnt, GentaneKanka, GentaneKanke)
+                            OrderType1, HandleCnt, 上限, 下限)
 
                     Case "逆指"
                         ' Adjustment applies only to stock-price triggers. Index-based (日経平均)
@@ -449,14 +449,14 @@ SKIP4:
                         If Hindoukbn = "" Or Hindoukbn = "株価" Then
                             逆指値自動調整(GyakuPrice, GyakuSasiPrice,
                                 OrderType1, HandleCnt,
-                                GentaneKanka, GentaneKanke)
+                                上限, 下限)
                         End If
 
                     Case "Ｗ指値", "Ｗ指値指値", "Ｗ不成指値", "Ｗ指値不成", "Ｗ指値成行", "Ｗ不成成行"
                         If Hindoukbn = "" Or Hindoukbn = "株価" Then
                             OCO自動調整(OrderPrice1, GyakuPrice, GyakuSasiPrice,
                                 OrderType1, HandleCnt,
-                                GentaneKanka, GentaneKanke)
+                                上限, 下限)
                         End If
 
                 End Select

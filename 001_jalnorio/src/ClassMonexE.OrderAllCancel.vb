@@ -84,8 +84,7 @@ L_10:
             chk = 0
             ' ExecuteScriptAsync returns JSON text, so a count comes back as a plain number string
             ' that CInt can read.
-            Dim elements = Await view2.ExecuteScriptAsync("document.getElementsByTagName('input').length;")
-            i = CInt(elements)
+            i = CInt(Await view2.ExecuteScriptAsync("document.getElementsByTagName('input').length;"))
             If i = 0 Then
                 GoTo L_FIN
             End If
@@ -143,9 +142,7 @@ L_10:
                     ' Maps each on-screen key label to its index. Key positions are read from the
                     ' page rather than assumed. A duplicate label makes Add throw.
                     dict = New Dictionary(Of String, Integer)
-                    Dim idxNo As String = Await view2.ExecuteScriptAsync("document.getElementsByClassName('key_all').length;")
-
-                    dictKeyCount = CInt(idxNo)
+                    dictKeyCount = CInt(Await view2.ExecuteScriptAsync("document.getElementsByClassName('key_all').length;"))
                     For dictKey = 1 To dictKeyCount
                         Dim key As String = Await view2.ExecuteScriptAsync("document.getElementsByClassName('key_all')[" & (dictKey - 1) & "].innerText;")
                         ' innerText comes back JSON-quoted, so a key labelled 7 arrives as "7"

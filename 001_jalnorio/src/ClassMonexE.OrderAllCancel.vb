@@ -26,7 +26,7 @@ Partial Public Class ClassMonexE
         Dim dictKeyCount As Integer
         Dim dict As Dictionary(Of String, Integer)
         Dim pinConv As String
-        Dim pinPos As Integer
+        Dim pinLen As Integer
         Dim pinIdx As Integer
 
         DebugPrint("ClassMonexE::OrderAllCancelT R:000", "Log.txt")
@@ -151,10 +151,10 @@ L_10:
                         dict.Add(pinConv, dictKey - 1)
                     Next
 
-                    pinPos = Len(m_pin)
+                    pinLen = Len(m_pin)
                     Await ModuleUnion.DispatchByText("a", "セキュリティキーボードで入力", 1)
                     System.Threading.Thread.Sleep(100)
-                    For pinIdx = 1 To pinPos
+                    For pinIdx = 1 To pinLen
                         pinConv = Mid(m_pin, pinIdx, 1)
                         ' A PIN character with no matching key throws here, and the run ends in
                         ' the Catch block with ReturnCd 8.

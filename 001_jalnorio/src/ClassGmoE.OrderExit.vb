@@ -62,7 +62,7 @@ bye1:
             ' ok starts at 0 and becomes 1 only when the form is visible and already on the
             ' trading site. Otherwise the login path is taken.
             If Form.Visible Then
-                html = CStr(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
+                html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
                 If InStr(view2.CoreWebView2.Source, "https://kabu.click-sec.com/") > 0 Then
                     ok = 1

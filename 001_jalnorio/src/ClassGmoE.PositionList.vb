@@ -138,7 +138,7 @@ Partial Public Class ClassGmoE
                 While True
                     ' Each holding starts at the next "brand" marker. When none is left, this page
                     ' is done.
-                    intPos = InStr(intPos, strTmp, LCase("brand"))    ' Brand
+                    intPos = InStr(intPos, strTmp, "brand")    ' Brand
                     If intPos = 0 Then
                         Exit While
                     End If
@@ -161,19 +161,19 @@ Partial Public Class ClassGmoE
                     intTag = intPos
 
                     ' The stock code is the text of the first span after the brand name.
-                    intTag = InStr(intPos, strTmp, LCase("<span"))
+                    intTag = InStr(intPos, strTmp, "<span")
                     If intTag = 0 Then
                         Exit While
                     End If
                     intTag += Len("<span")
 
-                    intTag = InStr(intTag, strTmp, LCase(">"))
+                    intTag = InStr(intTag, strTmp, ">")
                     If intTag = 0 Then
                         Exit While
                     End If
                     intTag += Len(">")
 
-                    Dim intNEnd As Integer = InStr(intTag, strTmp, LCase("</span>"))
+                    Dim intNEnd As Integer = InStr(intTag, strTmp, "</span>")
                     If intNEnd = 0 Then
                         Exit While
                     End If
@@ -211,7 +211,7 @@ Partial Public Class ClassGmoE
                             If i_check = 0 Then
                                 Ctu = "買建"
                             Else
-                                Dim intPos2 As Integer = InStr(intPos, strTmp, LCase("m-badge-"))
+                                Dim intPos2 As Integer = InStr(intPos, strTmp, "m-badge-")
 
                                 If intPos2 = 0 Then
                                     wLoop_Flag = True
@@ -281,7 +281,7 @@ Partial Public Class ClassGmoE
                             If i_check = 0 Then
                                 Position = "現物"
                             Else
-                                Dim intFind As Integer = InStr(intPos, strTmp, LCase("</td>"))
+                                Dim intFind As Integer = InStr(intPos, strTmp, "</td>")
                                 If intFind = 0 Then
                                     wLoop_Flag = True
                                     Exit Do

@@ -36,7 +36,7 @@ LoginT_ERR:
 
             ' If the view is already on the brokerage site and shows a logout button, the session
             ' is live, so navigation and login are skipped.
-            If InStr(CStr(view2.CoreWebView2.Source), "okasan-online.co.jp") <> 0 _
+            If InStr(view2.CoreWebView2.Source, "okasan-online.co.jp") <> 0 _
                 And CompareHTML(resp, "btn_logout") = True Then
 
                 ReturnCd = 1

@@ -208,7 +208,7 @@ Partial Public Class ClassTachibanaE
             Dim str As Object
             str = Await view2.CoreWebView2.ExecuteScriptAsync(script)
 
-            If InStr(CStr(view2.CoreWebView2.Source), "e-shiten.jp", vbTextCompare) <> 0 And CompareHTML(str, "logoutButton") Then
+            If InStr(view2.CoreWebView2.Source, "e-shiten.jp", vbTextCompare) <> 0 And CompareHTML(str, "logoutButton") Then
                 ReturnCd = 1
                 GoTo end_process
             End If

@@ -147,10 +147,10 @@ Continue1:
                 DebugPrint("ClassTachibanaE::OrderEntryT R:002", "Log.txt")
 
                 Await LoginT()
-                If ReturnCd = 8 Then
+                If ReturnCd = ResultCode.ERROR_LOGIN Then
                     result = -2
                     GoTo ERR9
-                ElseIf ReturnCd = 9 Then
+                ElseIf ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Then
                     result = -2
                     GoTo ERR9
                 End If

@@ -148,12 +148,12 @@ Partial Public Class ClassTachibanaE
                 Await LoginT()
 
                 ' ReturnCd 8 and 9 from LoginT both abort with -2.
-                If ReturnCd = 8 Then
+                If ReturnCd = ResultCode.ERROR_LOGIN Then
                     result = -2
                     GoTo OrderExitExit
                 End If
 
-                If ReturnCd = 9 Then
+                If ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Then
                     result = -2
                     GoTo OrderExitExit
                 End If

@@ -185,10 +185,10 @@ Partial Public Class ClassTachibanaE
                 DebugPrint("ClassTachibanaE::OrderRebzokuT R:002", "Log.txt")
                 Await LoginT()
                 ' LoginT reporting 8 or 9 ends the call with -2.
-                If ReturnCd = 8 Then
+                If ReturnCd = ResultCode.ERROR_LOGIN Then
                     result = -2
                     GoTo Encl
-                ElseIf ReturnCd = 9 Then
+                ElseIf ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Then
                     result = -2
                     GoTo Encl
                 End If

@@ -58,10 +58,10 @@ Partial Public Class ClassTachibanaE
                 Await LoginT()
                 ' ReturnCd 8 and 9 both end the run. Exit Try skips to the end, where FinishSW is
                 ' still set.
-                If ReturnCd = 8 Then
+                If ReturnCd = ResultCode.ERROR_LOGIN Then
                     DebugMsgBox("ログインに失敗しました。再度お試しください。", MsgBoxStyle.OkOnly, "")
                     Exit Try
-                ElseIf ReturnCd = 9 Then
+                ElseIf ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Then
                     DebugMsgBox("ログインに失敗しました。再度お試しください。", MsgBoxStyle.OkOnly, "")
                     Exit Try
                 End If

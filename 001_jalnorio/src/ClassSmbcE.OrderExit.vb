@@ -34,8 +34,6 @@ Partial Public Class ClassSmbcE
         Dim m_page As Integer
         Dim u As String
         Dim i2 As Integer
-        Dim ni As Integer
-        Dim ni2 As Integer
         Dim si As Integer
         Dim sinyo As String
         Dim sss As String
@@ -188,8 +186,7 @@ Partial Public Class ClassSmbcE
 
                 i2 = CInt(Await view2.ExecuteScriptAsync("document.getElementsByTagName('a').length;"))
                 If i2 > 0 Then
-                    ni = i2
-                    For si = 1 To ni
+                    For si = 1 To i2
                         Me.html = Await view2.ExecuteScriptAsync("document.getElementsByTagName('a')[" & Trim(si - 1) & "].outerHTML;")
                         ' Tabs appear as the literal \t in the JSON text and are removed before
                         ' matching.
@@ -248,8 +245,7 @@ Partial Public Class ClassSmbcE
 
                 i2 = CInt(Await view2.ExecuteScriptAsync("document.getElementsByTagName('a').length;"))
                 If i2 > 0 Then
-                    ni2 = i2
-                    For si = 1 To ni2
+                    For si = 1 To i2
                         Me.html = Await view2.ExecuteScriptAsync("document.getElementsByTagName('a')[" & Trim(si - 1) & "].outerHTML;")
                         html = ConvHTML(Replace(html, "\t", ""))
                         ' Same scan as for cash holdings, but odd-lot sell links go through

@@ -116,8 +116,7 @@ Partial Public Class ClassSmbcE
     return 'ok';
 })();"
         Dim result As String = Await view2.CoreWebView2.ExecuteScriptAsync(script)
-        result = DecodeJsStringResult(result)
-        Return result
+        Return DecodeJsStringResult(result)
     End Function
 
     ''' <summary>

@@ -299,8 +299,6 @@ RPL_START:
 
             cn = Await view2.ExecuteScriptAsync("document.getElementsByTagName('a').length;")
             If cn <= 0 Then GoTo RPL_CLICK
-            Dim l As Integer
-            l = cn
             i = 1
             Do
                 txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('a')[" & Trim(i - 1) & "].innerText;")
@@ -311,7 +309,7 @@ RPL_START:
                 End If
 
                 i = i + 1
-                If i > l Then Exit Do
+                If i > cn Then Exit Do
 
             Loop
 

@@ -179,8 +179,7 @@ Partial Public Class ClassGmoE
                     Dim data() As String = Split(GetSandwichedStringList(Mid(html, w2, w1 - w2), "<li>", "</li>"), ",")
                     Dim Buf As String = aCode & aMarket & ":この銘柄には規制措置がありますが仕掛け発注しますか？" & vbCrLf
                     For i = 0 To UBound(data)
-                        Dim d As String = data(i)
-                        Buf = Buf & cdataconv(d) & vbCrLf
+                        Buf = Buf & cdataconv(data(i)) & vbCrLf
                     Next i
                     Excelを手前に設定()
                     Dim answer = DebugMsgBox(Buf, MsgBoxStyle.YesNo + MsgBoxStyle.MsgBoxSetForeground, "規制措置あり")

@@ -305,10 +305,8 @@ Partial Public Class ClassGmoE
 
                                 Dim intENum As Object = InStr(intNum, strTmp, "<")
 
-                                Dim w2 As String = Trim(Replace(Mid(tmp, intNum, intENum - intNum), vbLf, ""))
-
                                 intPos = intENum + Len("/span>" & vbLf) + 1
-                                Position = w2
+                                Position = Trim(Replace(Mid(tmp, intNum, intENum - intNum), vbLf, ""))
                                 ' Scanning resumes at the end of the cell just read.
                                 intPos = intFind
                             End If

@@ -17,8 +17,7 @@ Partial Public Class ClassOkasanE
                 Await InitializeAsync()
                 Exit Do
             Loop
-            Dim str As String = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').outerHTML;")
-            Dim html As String = Replace(ConvHTML(str), Chr(34), "")
+            Dim html As String = Replace(ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').outerHTML;")), Chr(34), "")
             ' If the page is not a logged-in session, Exit Try skips closing the form and clearing
             ' the account.
             Do While True

@@ -78,9 +78,7 @@ CancelExit:
             Thread.Sleep(m_option_sleep)
             cnt = 0
             Do While (True)
-                Dim str As String
-                str = Await view2.ExecuteScriptAsync("document.querySelectorAll('a[title=""取消""]').length;")
-                total = str
+                total = Await view2.ExecuteScriptAsync("document.querySelectorAll('a[title=""取消""]').length;")
                 If total = 0 Then Exit Do
                 For i = 1 To total
                     cnt = cnt + 1
@@ -89,7 +87,6 @@ CancelExit:
                     ' collected before any order is cancelled.
                     strTitle(cnt) = Replace(Await view2.ExecuteScriptAsync("e=document.querySelectorAll('a[title=""取消""]')[" & (i - 1) & "];e.href;"), """", "")
 
-                    str = ""
                     bufSB.Length = 0
                     bufSB.AppendLine("e=document.querySelectorAll('a[title=""取消""]')[" & (i - 1) & "];")
                     bufSB.AppendLine("e.parentElement.parentElement.parentElement.innerText")
@@ -121,8 +118,7 @@ CancelExit:
                 bufSB.AppendLine("  }")
                 bufSB.AppendLine("}")
                 bufSB.AppendLine("ino;")
-                str = Await view2.ExecuteScriptAsync(bufSB.ToString)
-                ino = str
+                ino = Await view2.ExecuteScriptAsync(bufSB.ToString)
                 If ino = -1 Then Exit Do
 
                 'ページング

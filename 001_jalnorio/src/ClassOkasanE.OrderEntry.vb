@@ -503,8 +503,7 @@ end_of_Web口座区分処理:
                     DebugPrint("ClassOkasanE::OrderEntryT 注文目視確認", "Log.txt")
                     ' Runs before the trading password is entered, so cancelling here leaves the
                     ' order unsent.
-                    Dim visualOk As Boolean = Await ConfirmOrderVisualAsync(32)
-                    If Not visualOk Then
+                    If Not Await ConfirmOrderVisualAsync(32) Then
                         DebugPrint("ClassOkasanE::OrderEntryT 注文目視確認キャンセル", "Log.txt")
                         mess = "中断(注文目視確認キャンセル)"
                         result = -2

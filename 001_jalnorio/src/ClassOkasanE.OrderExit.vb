@@ -191,8 +191,8 @@ OrderNotFound: '画面が見つからなかった場合
                     ' Example: 500 shares over rows with maxima 300 and 400 gives 300 then 200.
                     ' Over rows of 100 and 100 it leaves 300 unplaced, which fails below. The sign
                     ' of aNum is dropped here, so the sign only chooses the page.
-                    Dim cnt As Integer = Abs(aNum), R As Integer = nn - 1, total As Integer
-                    For i = 0 To R
+                    Dim cnt As Integer = Abs(aNum), total As Integer
+                    For i = 0 To nn - 1
                         ' Row i is read from the element with id max(i+1), so these ids start at 1
                         ' while the chumnSuryuList index starts at 0.
                         txt = Await view2.ExecuteScriptAsync("document.querySelector('#max" & i + 1 & "').innerText;")

@@ -129,11 +129,9 @@ Partial Public Class ClassTachibanaE
                     End If
                 End If
 
-                Dim xCheckValue As String
                 ' The count comes back as JSON text. A value of 0 means there is no bulk-cancel
                 ' form, so this pass has no orders to cancel.
-                xCheckValue = Await view2.ExecuteScriptAsync("document.getElementsByName('AllkessaiForm').length;")
-                If CInt(xCheckValue) <> 0 Then
+                If CInt(Await view2.ExecuteScriptAsync("document.getElementsByName('AllkessaiForm').length;")) <> 0 Then
                     DebugPrint("ClassTachibanaE::OrderAllCancelT R:007", "Log.txt")
                     ' Submitting the form leads to the PIN entry page.
                     Await view2.ExecuteScriptAsync("document.getElementsByName('AllkessaiForm')[0].submit();")

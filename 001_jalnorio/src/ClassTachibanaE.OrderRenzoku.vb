@@ -28,7 +28,6 @@ Partial Public Class ClassTachibanaE
         Dim order市場 As String
         Dim rr As Integer
         Dim savest As Integer
-        Dim yaxis As Integer
         Dim saveyaxis As Integer
         Dim ymd As String
         Dim m As Double
@@ -45,7 +44,6 @@ Partial Public Class ClassTachibanaE
         Dim OrderBaibai As String
         Dim 信用区分 As String
         Dim Item As String
-        Dim eax As String
         Dim rowindex As Integer
         Dim datestr As String
 
@@ -246,9 +244,7 @@ Partial Public Class ClassTachibanaE
             savest = 0
             m = 99999.0
             ' The count includes the header row, so the loop starts at 2 (nth-child is 1-based).
-            eax = Await view2.ExecuteScriptAsync("document.querySelectorAll('table.list tr').length;")
-            yaxis = CInt(eax)
-            saveyaxis = yaxis
+            saveyaxis = CInt(Await view2.ExecuteScriptAsync("document.querySelectorAll('table.list tr').length;"))
 
             '適合するレコードを探す
             For rr = 2 To saveyaxis
@@ -731,8 +727,7 @@ loop20:
                 End If
 
                 DebugPrint("ClassTachibanaE::OrderRebzokuT R:022", "Log.txt")
-                eax = Await view2.ExecuteScriptAsync("document.querySelectorAll('tr').length;")
-                lastrow = CInt(eax)
+                lastrow = CInt(Await view2.ExecuteScriptAsync("document.querySelectorAll('tr').length;"))
 
                 txt = Await view2.ExecuteScriptAsync("document.querySelectorAll('tr')[0].innerText;")
                 txt = Await view2.ExecuteScriptAsync("document.querySelectorAll('tr')[1].innerText;")

@@ -17,7 +17,7 @@ Partial Public Class ClassTachibanaE
         Dim b_table(1000, 20) As String
         Dim out_table(1000, 20) As String, out_top As Integer, i As Integer, j As Integer
         Dim tate(7) As String, count As Integer
-        Dim exo_str As String, ino As Integer
+        Dim ino As Integer
 
         DebugPrint("ClassTachibanaE::GetPositionList R:000", "Log.txt")
 
@@ -305,11 +305,10 @@ Partial Public Class ClassTachibanaE
 
                     js.AppendLine("ino;")
 
-                    exo_str = Await view2.ExecuteScriptAsync(js.ToString)
                     ' ExecuteScriptAsync returns the script result as JSON text, so the index
                     ' arrives as digits such as "3" or "-1" and converts to Integer here. A value
                     ' of -1 means the page has no 次のページ link, and paging ends.
-                    ino = exo_str
+                    ino = Await view2.ExecuteScriptAsync(js.ToString)
                     If ino = -1 Then
                         Exit Do
                     End If

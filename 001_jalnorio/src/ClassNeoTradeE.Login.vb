@@ -14,8 +14,6 @@ Partial Public Class ClassNeoTradeE
     ''' stay 8 after a page-load error. FinishSWL is set on every exit.
     ''' </summary>
     Public Async Function LoginT() As Task
-        Dim oTempNeoE As ClassNeoTradeE
-
         If AssignForm("ネオトレード", m_userid, m_pass, m_meigi, Me) = True Then
             Await InitializeAsync()
         End If
@@ -28,8 +26,7 @@ Repeat_Login:
         ' If the visible browser already shows the site's global menu, the session is taken as
         ' logged in and login is skipped.
         If Form.Visible Then
-            Dim ret As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-            Dim html = ret
+            Dim html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
             ' On a lock this method exits without changing ReturnCd or mess from the defaults just
             ' set.
             If Await StopOnLoginLockAsync() = True Then GoTo Exit_Function2
@@ -69,22 +66,15 @@ Repeat_Login:
             Dim sw As New System.Diagnostics.Stopwatch
             sw.Restart()
             Dim loopstop As Integer = 0
-            Dim ret As String
             Do
-                oTempNeoE = Me
-                ret = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                oTempNeoE.html = ret
-                oTempNeoE = Nothing
+                Me.html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
                 If Await StopOnLoginLockAsync() = True Then GoTo Exit_Function
 
                 If InStr(Me.html, "aa_accdcd") <> 0 Then
                     Me.DebugPrint("ClassNeoTradeE::LoginT R:003-1", "Log.txt")
                     'ログイン画面
-                    oTempNeoE = Me
-                    ret = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                    oTempNeoE.html = ret
-                    oTempNeoE = Nothing
+                    Me.html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                     If Await StopOnLoginLockAsync() = True Then GoTo Exit_Function
                     Exit Do
                 Else
@@ -120,10 +110,7 @@ Repeat_Login:
 
                     Do
                         'パスキーの問い合わせ
-                        oTempNeoE = Me
-                        ret = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                        oTempNeoE.html = ret
-                        oTempNeoE = Nothing
+                        Me.html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
                         If Await StopOnLoginLockAsync() = True Then GoTo Exit_Function
 
@@ -172,10 +159,7 @@ REPEAT_PK:
                     ' finishes, and the marker must still be present.
                     Await EdgeComplete("copyright", 0, 0)
                     Await Sleep(m_option_sleep)
-                    oTempNeoE = Me
-                    ret = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                    oTempNeoE.html = ret
-                    oTempNeoE = Nothing
+                    Me.html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
                     If Await StopOnLoginLockAsync() = True Then GoTo Exit_Function
 
@@ -208,10 +192,7 @@ REPEAT_PK:
 ' from the start of the login-screen wait.
 Repeat_0:
                 'ログイン後画面
-                oTempNeoE = Me
-                ret = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                oTempNeoE.html = ret
-                oTempNeoE = Nothing
+                Me.html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
                 If Await StopOnLoginLockAsync() = True Then GoTo Exit_Function
 
@@ -256,10 +237,7 @@ Repeat_2:
 
 Repeat_PK1:
                     Try
-                        oTempNeoE = Me
-                        ret = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                        oTempNeoE.html = ret
-                        oTempNeoE = Nothing
+                        Me.html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
                         If Await StopOnLoginLockAsync() = True Then GoTo Exit_Function
 
@@ -302,10 +280,7 @@ Repeat_PK1:
                     DebugMsgBox("恐れ入りますがこのダイアログを閉じてから、ログイン追加認証を手作業でお願い致します。", MsgBoxStyle.OkOnly, "")
 REPEAT_MM:
                     Try
-                        oTempNeoE = Me
-                        ret = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                        oTempNeoE.html = ret
-                        oTempNeoE = Nothing
+                        Me.html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
                         If Await StopOnLoginLockAsync() = True Then GoTo Exit_Function
 
@@ -360,10 +335,7 @@ Repeat_3:
                 Await EdgeComplete("copyright", 0, 0)
                 Await Sleep(m_option_sleep)
 
-                oTempNeoE = Me
-                ret = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                oTempNeoE.html = ret
-                oTempNeoE = Nothing
+                Me.html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
                 If Await StopOnLoginLockAsync() = True Then GoTo Exit_Function
 

@@ -914,9 +914,7 @@ Partial Public Class ClassNeoTradeE
             ' With visual confirmation on, a declined check returns -2 before the PIN is entered.
             If m_option_OrderVisualConfirm Then
                 DebugPrint("ClassNeoTradeE::OrderEntryT 注文目視確認", "Log.txt")
-                Dim userConfirmed As Boolean = Await ConfirmOrderVisualAsync(32)
-
-                If Not userConfirmed Then
+                If Not Await ConfirmOrderVisualAsync(32) Then
                     DebugPrint("ClassNeoTradeE::OrderEntryT 注文目視確認キャンセル", "Log.txt")
                     mess = "中断(注文目視確認キャンセル)"
                     result = -2

@@ -129,20 +129,20 @@ bye1:
 
             ' Auto-adjustment runs only when the option is on and there is a nonzero limit price
             ' or post-trigger price. The footer text is split at "～" and "円": "1000～1500円" gives
-            ' 最新価 = 1000 and 最大呼値 = 1500. Non-numeric text makes CDbl throw, which ends in the
+            ' 下限値 = 1000 and 上限値 = 1500. Non-numeric text makes CDbl throw, which ends in the
             ' Catch.
             If m_option_指値自動調整 And ((Not IsDBNull(aValue) And aValue <> 0) Or (Not IsDBNull(a逆指値発動後指値) And a逆指値発動後指値 <> 0)) Then
-                Dim 最新価, 最大呼値 As Double
+                Dim 下限値, 上限値 As Double
                 txt = Await view2.ExecuteScriptAsync("e=document.querySelector('dd#boardFooterPriceRange').innerText;")
                 txt = Trimz(txt)
-                最新価 = CDbl(cutoff(txt, "", "～", 1, 0, 0))
-                最大呼値 = CDbl(cutoff(txt, "～", "円", 1, 0, 0))
+                下限値 = CDbl(cutoff(txt, "", "～", 1, 0, 0))
+                上限値 = CDbl(cutoff(txt, "～", "円", 1, 0, 0))
                 DebugPrint("ClassGmoE::OrderExitT   R:D004-1", "Log.txt")
                 Select Case a執行
                     Case "指値", "寄指", "引指", "指成", "不成", "IOC指"
-                        指値自動調整(aValue, a執行, CInt(aNum), 最大呼値, 最新価)
+                        指値自動調整(aValue, a執行, CInt(aNum), 上限値, 下限値)
                     Case "逆指"
-                        逆指値自動調整(aValue, a逆指値発動後指値, a執行, CInt(aNum), 最大呼値, 最新価)
+                        逆指値自動調整(aValue, a逆指値発動後指値, a執行, CInt(aNum), 上限値, 下限値)
                 End Select
             End If
 

@@ -277,8 +277,8 @@ R0002:
             If m_option_指値自動調整 Then
                 ' These start values stay in place whenever the page text cannot be parsed, and
                 ' they are still passed to the adjustment routines.
-                Dim 上値 As Double = 0                  '制限値幅の上値
-                Dim 下値 As Double = 999999999          '制限値幅の下値
+                Dim 下限値 As Double = 0                 '制限値幅の下値
+                Dim 上限値 As Double = 999999999         '制限値幅の上値
 
                 txt = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
 
@@ -303,7 +303,7 @@ R0002:
                 s2 = Replace(s2, """", "", 1, -1, vbTextCompare)
 
                 If IsNumeric(s2) Then
-                    上値 = CDbl(s2)
+                    下限値 = CDbl(s2)
                 End If
 
                 s1 = (cutoff(txt, "～", "円", n, 0, 0))
@@ -314,7 +314,7 @@ R0002:
                 s1 = Replace(s1, """", "", 1, -1, vbTextCompare)
 
                 If IsNumeric(s1) Then
-                    下値 = CDbl(s1)
+                    上限値 = CDbl(s1)
                 End If
 
                 'ネオトレは市場注文もWeb経由で受け付けるので、必ず制限値幅がチェックされる。条件を拡大
@@ -322,9 +322,9 @@ R0002:
                     ' Only the limit-style executions listed here get their price adjusted. Market
                     ' executions pass through unchanged.
                     Case "指値", "寄指", "引指", "指成", "不成", "IOC指"
-                        指値自動調整(aValue, a執行, CInt(aNum), 下値, 上値)
+                        指値自動調整(aValue, a執行, CInt(aNum), 上限値, 下限値)
                     Case "逆指"
-                        逆指値自動調整(aValue, a逆指値発動後指値, a執行, CInt(aNum), 下値, 上値)
+                        逆指値自動調整(aValue, a逆指値発動後指値, a執行, CInt(aNum), 上限値, 下限値)
                 End Select
                 'OCOの場合、子1が優先だが、微調整となり片方は薄い確率
                 If a注文種別 = "OCO" Then
@@ -332,7 +332,7 @@ R0002:
                     ' When the OCO adjustment returns a replacement execution in s逆指, the order is
                     ' sent as a single order with that execution. 注文種別 is cleared so the
                     ' order-type selection below no longer takes the OCO branch.
-                    OCO自動調整(a子1Value, a子2Value, a子2逆指値発動後指値, s逆指, CInt(aNum), 下値, 上値)
+                    OCO自動調整(a子1Value, a子2Value, a子2逆指値発動後指値, s逆指, CInt(aNum), 上限値, 下限値)
                     If s逆指 <> "" Then
                         a執行 = s逆指
                         a注文種別 = ""

@@ -37,8 +37,8 @@ Partial Public Class ClassSmbcE
         Dim si As Integer
         Dim sinyo As String
         Dim sss As String
-        Dim 上限額 As Double
-        Dim 制限値幅 As Double
+        Dim 下限値 As Double
+        Dim 上限値 As Double
         Dim s As String
         ' The count is split at the decimal point. For example, "100.25" gives 注文口 "100" and
         ' m_amari "25", and a count without a point gives an empty m_amari.
@@ -401,8 +401,8 @@ Partial Public Class ClassSmbcE
             ' Price adjustment runs only when the option is on and there is a nonzero price or
             ' post-trigger limit. IsDBNull is checked before each comparison with 0.
             If m_option_指値自動調整 = True And ((IsDBNull(aValue) = False And aValue <> 0) Or (IsDBNull(a逆指値発動後指値) = False And a逆指値発動後指値 <> 0)) Then
-                上限額 = 0
-                制限値幅 = 999999999
+                下限値 = 0
+                上限値 = 999999999
 
                 Me.txt = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
 
@@ -416,9 +416,9 @@ Partial Public Class ClassSmbcE
                 s = Replace(s, ",", "")
                 ' Chr(34) removes the JSON quotes left around the text.
                 s = Replace(s, Chr(34), "")
-                ' If parsing fails, the defaults stay in place: 0 for 上限額 and 999999999 for 制限値幅.
+                ' If parsing fails, the defaults stay in place: 0 for 下限値 and 999999999 for 上限値.
                 If IsNumeric(s) Then
-                    上限額 = CDbl(s)
+                    下限値 = CDbl(s)
                 End If
 
 
@@ -427,17 +427,17 @@ Partial Public Class ClassSmbcE
                 s = Replace(s, ",", "")
                 s = Replace(s, Chr(34), "")
                 If IsNumeric(s) Then
-                    制限値幅 = CDbl(s)
+                    上限値 = CDbl(s)
                 End If
 
                 ' Market-type conditions are not adjusted. Stop orders are adjusted only when the
                 ' trigger is the share price.
                 Select Case a執行
                     Case "指値", "寄指", "引指", "指成", "不成"
-                        指値自動調整(aValue, a執行, m_num, 制限値幅, 上限額)
+                        指値自動調整(aValue, a執行, m_num, 上限値, 下限値)
                     Case "逆指"
                         If aトリガー対象 = "" Or aトリガー対象 = "株価" Then
-                            Call 逆指値自動調整(aValue, a逆指値発動後指値, a執行, m_num, 制限値幅, 上限額)
+                            Call 逆指値自動調整(aValue, a逆指値発動後指値, a執行, m_num, 上限値, 下限値)
                         End If
                 End Select
             End If

@@ -88,7 +88,7 @@ Partial Public Class ClassNeoTradeE
     ''' With aキャッシュクリア, clears the browser's disk cache so the next pages come fresh from the
     ''' site (the order pages must not show a cached state). A failure leaves ReturnCd 8.
     ''' </summary>
-    Private Sub CashClear(aキャッシュクリア As Boolean)
+    Private Sub ClearCache(aキャッシュクリア As Boolean)
         If Not aキャッシュクリア Then Return
         DebugPrint("ClassNeoTradeE::CashClear", "Log.txt")
         Try

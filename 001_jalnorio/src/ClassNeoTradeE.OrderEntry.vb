@@ -135,7 +135,7 @@ Partial Public Class ClassNeoTradeE
                 Await Sleep(m_option_sleep)
             End If
 
-            Call CashClear(aキャッシュクリア)
+            Call ClearCache(aキャッシュクリア)
             '注文メニューへ
             If ReturnCd = 8 Then
                 Await Check_ErrorDisplay()
@@ -804,7 +804,7 @@ Partial Public Class ClassNeoTradeE
 
             Await EdgeComplete("copyright", 0, 0)
             Await Sleep(m_option_sleep)
-            Call CashClear(aキャッシュクリア)
+            Call ClearCache(aキャッシュクリア)
 
             DebugPrint("ClassNeoTradeE::OrderEntryT R:017", "Log.txt")
 
@@ -950,7 +950,7 @@ Partial Public Class ClassNeoTradeE
                             "e.dispatchEvent(evt);")
                 Await EdgeComplete("copyright", 0, 0)
                 Await Sleep(m_option_sleep)
-                Call CashClear(aキャッシュクリア)
+                Call ClearCache(aキャッシュクリア)
                 html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
                 html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
                 thz = InStr(html, "ご注文を承りました", CompareMethod.Text)

@@ -118,10 +118,10 @@ R0002:
                 Await EdgeComplete("Copyright(C)", 0, 0)
                 Await Sleep(m_option_sleep)
 
-                ' CashClear can set ReturnCd. A value of 8 with an error shown on the page is
+                ' ClearCache can set ReturnCd. A value of 8 with an error shown on the page is
                 ' treated as maintenance and aborts with -2. A value of 8 with no error shown just
                 ' retries the loop.
-                CashClear(aキャッシュクリア)
+                ClearCache(aキャッシュクリア)
                 If ReturnCd = 8 Then
                     Await Check_ErrorDisplay()
                     If errmess <> "" Then
@@ -610,7 +610,7 @@ R0002:
             Await EdgeComplete("copyright", 0, 0)
             Await Sleep(m_option_sleep)
 
-            CashClear(aキャッシュクリア)
+            ClearCache(aキャッシュクリア)
 
             DebugPrint("ClassNeoTradeE::OrderExitT R:014-2", "Log.txt")
             html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
@@ -751,7 +751,7 @@ R0002:
                     Await EdgeComplete("copyright", 0, 0)
                     Await Sleep(m_option_sleep)
 
-                    CashClear(aキャッシュクリア)
+                    ClearCache(aキャッシュクリア)
 
                     html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
 

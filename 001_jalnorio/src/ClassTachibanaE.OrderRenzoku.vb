@@ -508,8 +508,8 @@ Partial Public Class ClassTachibanaE
                 ' only for the 執行 kinds listed below. A limit whose text is not numeric keeps its
                 ' default (0 or 999999999).
                 If m_option_指値自動調整 And Not IsDBNull(aValue) And aValue <> 0 Then
-                    Dim 最高単位 As Double = 0
-                    Dim 最低単位 As Double = 999999999
+                    Dim 下限値 As Double = 0
+                    Dim 上限値 As Double = 999999999
                     '指値自動調整
                     txt = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('td#DSPH').innerText;")
                     ' Here xpath holds price text from the #DSPH cell, not an XPath.
@@ -518,19 +518,19 @@ Partial Public Class ClassTachibanaE
                     xpath = Replace(xpath, ",", "")
                     xpath = Replace(xpath, """", "")
                     If IsNumeric(xpath) Then
-                        最高単位 = CDbl(xpath)
+                        下限値 = CDbl(xpath)
                     End If
                     xpath = cutoff(txt, "～", "円", 1, 0, 0)
                     xpath = Trim(Trimz(xpath))
                     xpath = Replace(xpath, ",", "")
                     xpath = Replace(xpath, """", "")
                     If IsNumeric(xpath) Then
-                        最低単位 = CDbl(xpath)
+                        上限値 = CDbl(xpath)
                     End If
 
                     Select Case a執行
                         Case "指値", "寄指", "引指", "指成", "不成"
-                            指値自動調整(aValue, a執行, aNum, 最低単位, 最高単位)
+                            指値自動調整(aValue, a執行, aNum, 上限値, 下限値)
                     End Select
                 End If
 

@@ -23,7 +23,7 @@ Partial Public Class ClassTachibanaE
 
         Dim nst As String
         Dim url As String
-        Dim xpath As String
+        Dim priceText As String
         Dim loginnu As Integer
         Dim order市場 As String
         Dim rr As Integer
@@ -43,7 +43,7 @@ Partial Public Class ClassTachibanaE
         Dim Vol終了 As Integer
         Dim OrderBaibai As String
         Dim 信用区分 As String
-        Dim Item As String
+        Dim oya市場 As String
         Dim rowindex As Integer
         Dim datestr As String
 
@@ -54,17 +54,17 @@ Partial Public Class ClassTachibanaE
         ' mess and result are members. They are reset so an earlier call's outcome does not carry
         ' over.
         mess = ""
-        Item = ""
+        oya市場 = ""
         result = 0
 
         '親市場未指定の場合のエラーチェック
         Select Case ConvMarketCode(aOyaMarket)
 
-            ' An empty market is allowed only for spot orders or when repaying a spot parent. Item
+            ' An empty market is allowed only for spot orders or when repaying a spot parent. oya市場
             ' then stays empty, so the parent-row patterns match any market.
             Case ""
                 If a取引区分 = "現物" Or (a取引区分 = "返済" And aOya取引区分 = "現物") Then
-                    Item = ""
+                    oya市場 = ""
                 Else
                     result = -1
                     mess = "失敗(市場が指定されていません)"
@@ -72,13 +72,13 @@ Partial Public Class ClassTachibanaE
                 End If
             ' Both t and q map to the same market label.
             Case "t", "q"
-                Item = "東証"
+                oya市場 = "東証"
             Case "n"
-                Item = "名証"
+                oya市場 = "名証"
             Case "f"
-                Item = "福証"
+                oya市場 = "福証"
             Case "s"
-                Item = "札商"
+                oya市場 = "札商"
             Case Else
                 '市場指定エラー
                 result = -1
@@ -253,15 +253,15 @@ Partial Public Class ClassTachibanaE
                 txt = Replace(Await view2.ExecuteScriptAsync("document.querySelector('table.list tr:nth-child(" & rr & ")').innerText;"), """", "")
 
                 ' Like follows Option Compare Text, so these patterns match case-insensitively. An
-                ' empty Item leaves "**" in the pattern, which accepts any market.
+                ' empty oya市場 leaves "**" in the pattern, which accepts any market.
                 If Left(txt, 3) = "親/子" Then
                     'タイトル行
-                ElseIf (aOya取引区分 = "現物" And aOyaNum < 0 And txt Like "*" & aOyaCode & "*" & Item & "*売付*") OrElse
-                       (aOya取引区分 = "現物" And aOyaNum > 0 And txt Like "*" & aOyaCode & "*" & Item & "*買付*") OrElse
-                       (aOya取引区分 = "制度新規" And aOyaNum > 0 And txt Like "*" & aOyaCode & "*" & Item & "*新規買建*" & 信用区分 & "*") OrElse
-                       (aOya取引区分 = "制度新規" And aOyaNum < 0 And txt Like "*" & aOyaCode & "*" & Item & "*新規売建*" & 信用区分 & "*") OrElse
-                       (aOya取引区分 = "制度返済" And aOyaNum > 0 And txt Like "*" & aOyaCode & "*" & Item & "*売返済*" & 信用区分 & "*") OrElse
-                       (aOya取引区分 = "制度返済" And aOyaNum < 0 And txt Like "*" & aOyaCode & "*" & Item & "*買返済*" & 信用区分 & "*") Then
+                ElseIf (aOya取引区分 = "現物" And aOyaNum < 0 And txt Like "*" & aOyaCode & "*" & oya市場 & "*売付*") OrElse
+                       (aOya取引区分 = "現物" And aOyaNum > 0 And txt Like "*" & aOyaCode & "*" & oya市場 & "*買付*") OrElse
+                       (aOya取引区分 = "制度新規" And aOyaNum > 0 And txt Like "*" & aOyaCode & "*" & oya市場 & "*新規買建*" & 信用区分 & "*") OrElse
+                       (aOya取引区分 = "制度新規" And aOyaNum < 0 And txt Like "*" & aOyaCode & "*" & oya市場 & "*新規売建*" & 信用区分 & "*") OrElse
+                       (aOya取引区分 = "制度返済" And aOyaNum > 0 And txt Like "*" & aOyaCode & "*" & oya市場 & "*売返済*" & 信用区分 & "*") OrElse
+                       (aOya取引区分 = "制度返済" And aOyaNum < 0 And txt Like "*" & aOyaCode & "*" & oya市場 & "*買返済*" & 信用区分 & "*") Then
                     '親注文に該当する行
                     If aOyaDateTime = "" Then
                         ' Without a parent time, the first matching row is taken.
@@ -512,20 +512,19 @@ Partial Public Class ClassTachibanaE
                     Dim 上限値 As Double = 999999999
                     '指値自動調整
                     txt = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('td#DSPH').innerText;")
-                    ' Here xpath holds price text from the #DSPH cell, not an XPath.
-                    xpath = Replace(Replace(cutoff(txt, "", "円", 1, 0, 0), "\t", ""), """", "")
-                    xpath = Trim(Trimz(xpath))
-                    xpath = Replace(xpath, ",", "")
-                    xpath = Replace(xpath, """", "")
-                    If IsNumeric(xpath) Then
-                        下限値 = CDbl(xpath)
+                    priceText = Replace(Replace(cutoff(txt, "", "円", 1, 0, 0), "\t", ""), """", "")
+                    priceText = Trim(Trimz(priceText))
+                    priceText = Replace(priceText, ",", "")
+                    priceText = Replace(priceText, """", "")
+                    If IsNumeric(priceText) Then
+                        下限値 = CDbl(priceText)
                     End If
-                    xpath = cutoff(txt, "～", "円", 1, 0, 0)
-                    xpath = Trim(Trimz(xpath))
-                    xpath = Replace(xpath, ",", "")
-                    xpath = Replace(xpath, """", "")
-                    If IsNumeric(xpath) Then
-                        上限値 = CDbl(xpath)
+                    priceText = cutoff(txt, "～", "円", 1, 0, 0)
+                    priceText = Trim(Trimz(priceText))
+                    priceText = Replace(priceText, ",", "")
+                    priceText = Replace(priceText, """", "")
+                    If IsNumeric(priceText) Then
+                        上限値 = CDbl(priceText)
                     End If
 
                     Select Case a執行

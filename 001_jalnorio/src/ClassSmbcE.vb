@@ -476,8 +476,9 @@ err:
                 mess = "成功"
             Else
                 ' The page texts below are checked in order and the first match sets result and
-                ' mess. The checks at 551 and 543 are looser forms of 466 and 518, and catch the
-                ' same texts without the trailing full stop or leading space.
+                ' mess. The later checks for ご注文の銘柄は取引規制中です and 想定建玉金額が新規建可能額を
+                ' 超えています are looser forms of earlier ones, and catch the same texts without the
+                ' trailing full stop or leading space.
                 result = 0
 
                 txt = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")

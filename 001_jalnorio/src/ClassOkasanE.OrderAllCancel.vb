@@ -19,7 +19,7 @@ Partial Public Class ClassOkasanE : Inherits ClassBase
 
 
     Public Async Function OrderAllCancelT(aMode As Integer) As Task
-        Dim strTitle() As String
+        Dim cancelUrls() As String
         Dim type() As Integer
         Dim cnt As Integer
         Dim bufSB As New StringBuilder
@@ -31,7 +31,7 @@ Partial Public Class ClassOkasanE : Inherits ClassBase
         Try
             ' Orders are stored at indexes 1 to 1000 because cnt is incremented before use. Index
             ' 0 is never used.
-            ReDim strTitle(1000)
+            ReDim cancelUrls(1000)
             ReDim type(1000)
 
             ' If the form cannot be assigned, initialization is skipped and the session check
@@ -85,7 +85,7 @@ CancelExit:
                     ' ExecuteScriptAsync returns a JSON-encoded value, so the href comes back
                     ' wrapped in quotes and they are stripped. Every cancel URL on every page is
                     ' collected before any order is cancelled.
-                    strTitle(cnt) = Replace(Await view2.ExecuteScriptAsync("e=document.querySelectorAll('a[title=""取消""]')[" & (i - 1) & "];e.href;"), """", "")
+                    cancelUrls(cnt) = Replace(Await view2.ExecuteScriptAsync("e=document.querySelectorAll('a[title=""取消""]')[" & (i - 1) & "];e.href;"), """", "")
 
                     bufSB.Length = 0
                     bufSB.AppendLine("e=document.querySelectorAll('a[title=""取消""]')[" & (i - 1) & "];")
@@ -133,7 +133,7 @@ ReOrder:
                 ' cancels margin orders only.
                 If aMode = 0 Or aMode = type(i2) Then
 
-                    view2.CoreWebView2.Navigate(strTitle(i2))
+                    view2.CoreWebView2.Navigate(cancelUrls(i2))
                     Await EdgeComplete("注文取消", 0, 0)
                     Thread.Sleep(m_option_sleep)
 

@@ -69,9 +69,9 @@ Partial Public Class ClassTachibanaE
     ''' may go on, else ClassTachibana.ErrorMessageResult1's.
     ''' </summary>
     Private Sub Error_Check1(errorText As String, ByRef result As Integer, ByRef Out状態 As String)
-        Dim sw As String = ErrorAreaText(errorText)
+        Dim areaText As String = ErrorAreaText(errorText)
         result = 1
-        If sw <> "" Then ClassTachibana.ErrorMessageResult1(sw, result, Out状態)
+        If areaText <> "" Then ClassTachibana.ErrorMessageResult1(areaText, result, Out状態)
     End Sub
 
     ''' <summary>
@@ -79,10 +79,10 @@ Partial Public Class ClassTachibanaE
     ''' none gives 1.
     ''' </summary>
     Private Sub Error_Check2(errorText As String, ByRef result As Integer, ByRef Out状態 As String)
-        Dim sw As String = ErrorAreaText(errorText)
+        Dim areaText As String = ErrorAreaText(errorText)
         result = 1
-        If sw = "" Then Exit Sub
-        Out状態 = If(InStr(sw, "只今の時間帯は受付できません") > 0, "失敗(受付時間外)", sw)
+        If areaText = "" Then Exit Sub
+        Out状態 = If(InStr(areaText, "只今の時間帯は受付できません") > 0, "失敗(受付時間外)", areaText)
         result = -1
     End Sub
 

@@ -50,13 +50,13 @@ Partial Public Class ClassTachibanaE
         'ゲストモードリスト　アカウントカット　一応
         If Accounts IsNot Nothing Then
 
-            For edb = 1 To Accounts.Count
+            For i = 1 To Accounts.Count
 
-                If Accounts(edb - 1) = account Then
+                If Accounts(i - 1) = account Then
 
                     ' Blanked rather than removed, so the list's length and positions stay
                     ' unchanged.
-                    Accounts(edb - 1) = ""
+                    Accounts(i - 1) = ""
 
                 End If
 

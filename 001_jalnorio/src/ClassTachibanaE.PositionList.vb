@@ -9,7 +9,7 @@ Partial Public Class ClassTachibanaE
     Implements IClassTachibanaE
 
     Public Async Function GetPositionListT() As Task        '建玉一覧取得
-        Dim HTML As String, HTML2 As String
+        Dim HTML As String, url As String
         Dim blnRet As Integer
         Const fncName As String = NameOf(GetPositionListT)
 
@@ -31,10 +31,10 @@ Partial Public Class ClassTachibanaE
         Try
             If Form.Visible = True Then
                 HTML = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                HTML2 = view2.CoreWebView2.Source
+                url = view2.CoreWebView2.Source
                 ' The session counts as logged in only when the login prompt is absent and the URL
                 ' is on tr2.e-shiten.jp. Otherwise blnRet stays 0 and login runs.
-                If InStr(HTML, "e支店証券口座にログイン", CompareMethod.Text) = 0 And InStr(HTML2, "https://tr2.e-shiten.jp/", CompareMethod.Text) > 0 Then
+                If InStr(HTML, "e支店証券口座にログイン", CompareMethod.Text) = 0 And InStr(url, "https://tr2.e-shiten.jp/", CompareMethod.Text) > 0 Then
                     blnRet = 1
                 End If
             End If

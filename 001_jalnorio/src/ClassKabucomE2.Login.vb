@@ -15,14 +15,14 @@ Partial Public Class ClassKabucomE2
     ''' </summary>
     Public Async Function LoginT() As Task
 
-        Dim id As Object
+        Dim editRetries As Object
         Dim str As Object
         Dim swSub As Stopwatch
         Dim url As Object
 
-        ' id counts edit-username retries. It allows one retry before the account-number failure
-        ' is reported.
-        id = 0
+        ' editRetries counts edit-username retries. It allows one retry before the account-number
+        ' failure is reported.
+        editRetries = 0
 
         swSub = New Stopwatch()
 
@@ -189,7 +189,7 @@ SkipTag01:
             End If
             'ここまで2021.10.21
 
-            id = 0
+            editRetries = 0
 
 LoopTag2:
 
@@ -221,7 +221,7 @@ LoopTag2:
                 ' the quotes are stripped before comparing. With Option Compare Text the
                 ' comparison ignores case.
                 If Trim(Replace(str, """", "")) <> m_userid Then
-                    If id = 0 Then
+                    If editRetries = 0 Then
                         'ゆうちょの場合など
 
                         '変更する
@@ -229,7 +229,7 @@ LoopTag2:
                         Await EdgeComplete("", 0, 0)
                         Await Sleep(m_option_sleep)
 
-                        id += 1
+                        editRetries += 1
                         GoTo LoopTag2
                     Else
                         mess = "失敗(口座番号の入力失敗)"

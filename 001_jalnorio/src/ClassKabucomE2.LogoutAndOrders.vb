@@ -209,7 +209,7 @@ TTRR91:
         Dim st As Integer
         Dim strMK As String
         Dim strMKNM As String
-        Dim MyText As String
+        Dim sideText As String
         Dim s2 As String
         Dim str As String
 
@@ -257,7 +257,7 @@ TTRR91:
             If IsNothing(aValue) Then aValue = 0
             If IsNothing(a発動後指値) Then a発動後指値 = 0
             ' The side cell of the position row reads 買 for a short (bought back) and 売 for a long.
-            MyText = IIf(aNum < 0, "買", "売")
+            sideText = IIf(aNum < 0, "買", "売")
 
             If Form.Visible = True Then
                 html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
@@ -305,14 +305,14 @@ TTRR91:
                     Await DispatchByText("a", "[銘柄毎(一括返済)の表示に切替]", 1)
                     Await EdgeComplete(確認文, 0, 0)
                     Await Sleep(m_option_sleep)
-                    ' The row holding "code/market name", a side cell reading MyText and 制度 or 一般
+                    ' The row holding "code/market name", a side cell reading sideText and 制度 or 一般
                     ' in the seventh cell after the code cell: its first 返済 link is clicked.
                     str = Await view2.ExecuteScriptAsync("(function(code,side,kind){var rows=Array.from(document.getElementsByTagName('tr'));" &
                         "for(var r=0;r<rows.length;r++){var c=Array.from(rows[r].cells);var i=c.findIndex(function(td){return td.innerHTML.indexOf(code)>=0;});" &
                         "if(i<0||!c.slice(i+1).some(function(td){return td.innerText.trim()===side;})||!c[i+7]||c[i+7].innerText.trim()!==kind)continue;" &
                         "var a=Array.from(rows[r].getElementsByTagName('a')).find(function(e){return e.innerHTML.indexOf('返済')>=0;});" &
                         "if(a){a.click();return 'clicked';}}return 'missing';})('" &
-                        System.Web.HttpUtility.JavaScriptStringEncode(aCode & "/" & strMKNM) & "','" & MyText & "','" & IIf(a取引区分 = "制度", "制度", "一般") & "');")
+                        System.Web.HttpUtility.JavaScriptStringEncode(aCode & "/" & strMKNM) & "','" & sideText & "','" & IIf(a取引区分 = "制度", "制度", "一般") & "');")
                     If str = """clicked""" Then
                         Await EdgeComplete(確認文, 0, 0)
                         Await Sleep(m_option_sleep)

@@ -327,7 +327,7 @@ RPL_CLICK:
 
 RPL_LOOP:
             ReDim c(1000, 20), ca(1000, 20)
-            Dim atag() As String
+            Dim marginRow() As String
 
 
             ' Positions are in the second table1 on this page.
@@ -347,15 +347,15 @@ RPL_LOOP1:
                 GoTo RPL_LOOP1
             Else
 
-                ReDim atag(8)
+                ReDim marginRow(8)
                 txt = ca(i, 2)
                 ' The code is read between "(" and "/", and the market between "/" and ")".
-                atag(1) = cutoff(txt, "(", "/", 1, 0, 0)
-                atag(3) = Replace(trimx(cutoff(txt, "", "(", 1, 0, 0), 0), "?", "")
-                atag(2) = cutoff(txt, "/", ")", 1, 0, 0)
+                marginRow(1) = cutoff(txt, "(", "/", 1, 0, 0)
+                marginRow(3) = Replace(trimx(cutoff(txt, "", "(", 1, 0, 0), 0), "?", "")
+                marginRow(2) = cutoff(txt, "/", ")", 1, 0, 0)
 
                 ' The side is read before column 3 is trimmed at "(".
-                atag(6) = trimx(Replace(ca(i, 3), "?", ""), 0) & "建"
+                marginRow(6) = trimx(Replace(ca(i, 3), "?", ""), 0) & "建"
 
                 If InStr(ca(i, 3), "(", CompareMethod.Text) > 0 Then
                     ca(i, 3) = cutoff(ca(i, 3), "", "(", 1, 0, 0)
@@ -363,16 +363,16 @@ RPL_LOOP1:
                 If InStr(ca(i, 5), "(", CompareMethod.Text) > 0 Then
                     ca(i, 5) = cutoff(ca(i, 5), "", "(", 1, 0, 0)
                 End If
-                atag(4) = Trim(Replace(Replace(Replace(ca(i, 5), "株", ""), "?", ""), ",", ""))
+                marginRow(4) = Trim(Replace(Replace(Replace(ca(i, 5), "株", ""), "?", ""), ",", ""))
 
                 ' The price is the last line of column 6, without "円".
-                atag(8) = trimx(Replace(Mid(ca(i, 6), InStrRev(ca(i, 6), vbLf) + 1), "円", ""), 0)
+                marginRow(8) = trimx(Replace(Mid(ca(i, 6), InStrRev(ca(i, 6), vbLf) + 1), "円", ""), 0)
 
-                atag(5) = trimx(Replace(ca(i, 9), "?", ""), 0)
+                marginRow(5) = trimx(Replace(ca(i, 9), "?", ""), 0)
                 i2 = i2 + 1
                 If i2 > 1 Then Plist = Plist & vbCrLf
                 For n = 1 To 8
-                    Plist = Plist & atag(n) & vbTab
+                    Plist = Plist & marginRow(n) & vbTab
                 Next
             End If
             GoTo RPL_LOOP1

@@ -48,18 +48,18 @@ Partial Public Class ClassKabucomE2
                 Await LoginT()
                 If ReturnCd = 8 Then
                     result = -2
-                    GoTo Exit_Renamed
+                    GoTo EXIT_SUB
                 End If
                 If ReturnCd = 9 Then
                     result = -2
-                    GoTo Exit_Renamed
+                    GoTo EXIT_SUB
                 End If
                 'タブレベルメニュー呼び出し待ち
                 Await Sleep(m_option_sleep)
             End If
             If Await AbortIfTabMenuMode() Then
                 result = -2
-                GoTo Exit_Renamed
+                GoTo EXIT_SUB
             End If
 
             ' Each pass is one order list: 0 cash, 1 margin, 2 odd-lot. aMode 1 keeps only cash, 2
@@ -105,12 +105,12 @@ Partial Public Class ClassKabucomE2
                     If ReturnCd = 8 Then
                         result = -2
                         DebugMsgBox("注文訂正・取消画面に移動できません。メンテナンス時間の可能性があります。処理を中断します。", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
-                        GoTo Exit_Renamed
+                        GoTo EXIT_SUB
                     End If
                     If ReturnCd = 9 Then
                         result = 0
                         mess = "TimeOut(注文訂正・取消画面表示)"
-                        GoTo Exit_Renamed
+                        GoTo EXIT_SUB
                     End If
 
                     DebugPrint("ClassKabucomE2::OrderAllCancelT R:008", "Log.txt")
@@ -133,7 +133,7 @@ Partial Public Class ClassKabucomE2
                     ' with result 0.
                     If Await SetOrderPasswordAsync("InputModel.PasswordForm.Password") = False Then
                         result = 0
-                        GoTo Exit_Renamed
+                        GoTo EXIT_SUB
                     End If
 
                     DebugPrint("ClassKabucomE2::OrderAllCancelT R:009", "Log.txt")
@@ -146,13 +146,13 @@ Partial Public Class ClassKabucomE2
                         DebugPrint("ClassKabucomE2::OrderAllCancelT R:091", "Log.txt")
                         result = -2
                         DebugMsgBox("失敗(取消処理)", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
-                        GoTo Exit_Renamed
+                        GoTo EXIT_SUB
                     End If
                     If ReturnCd = 9 Then
                         DebugPrint("ClassKabucomE2::OrderAllCancelT R:0092", "Log.txt")
                         result = 0
                         mess = "TimeOut(取消処理)"
-                        GoTo Exit_Renamed
+                        GoTo EXIT_SUB
                     End If
                     Await DispatchByHTML("a", "マイページ", 1)
                     Await EdgeComplete(確認文, 0, 0)
@@ -168,7 +168,7 @@ Continue_For:
             mess = HandleOrderException("OrderAllCancelT", "注文取消処理", ex, True, True)
         End Try
 ' Every path, including exceptions, ends here, so FinishSW is always set to 1.
-Exit_Renamed:
+EXIT_SUB:
         DebugPrint("ClassKabucomE2::OrderAllCancelT R:010", "Log.txt")
         Me.FinishSW = 1
         Return

@@ -100,9 +100,9 @@ M000E:
 
             ' With no orange cancel buttons there is nothing to collect.
             Dim r As Integer = CInt(Await view2.ExecuteScriptAsync("document.getElementsByClassName('m-btn-01 -convex -sm -orn').length;"))
-            Dim arr() As String
+            Dim cancelUrls() As String
             ' Holds at most 1024 links, stored from index 1; index 0 stays unused.
-            ReDim arr(1024)
+            ReDim cancelUrls(1024)
 
             If (r = 0) Then
 
@@ -111,7 +111,7 @@ M000E:
 
             End If
 
-            Dim u1% = 0
+            Dim urlCount% = 0
             Dim n As Integer = CInt(Await view2.ExecuteScriptAsync("document.querySelectorAll('tr.is-selectable').length;"))
 
             For i As Integer = 0 To (n - 1)
@@ -123,10 +123,10 @@ M000E:
                     ' Mode 0 takes every cancellable row, 1 only cash rows, and 2 standard margin
                     ' rows.
                     If u <> "" AndAlso (aMode = 0 Or aMode = 1 And InStr(html, ">現物<", vbTextCompare) > 0 Or aMode = 2 And InStr(html, ">制度<", vbTextCompare) Or aMode = 2 And InStr(html, ">制度(6ヶ月)<", vbTextCompare) > 0) Then
-                        u1 = u1 + 1
+                        urlCount = urlCount + 1
                         ' All links are collected before any cancel, because navigating away
                         ' leaves the list page.
-                        arr(u1) = u
+                        cancelUrls(urlCount) = u
                     End If
                 End If
             Next
@@ -140,8 +140,8 @@ M000E:
                 GoTo M005E
             End If
 
-            For u2 As Integer = 1 To u1
-                view2.CoreWebView2.Navigate(arr(u2))
+            For u2 As Integer = 1 To urlCount
+                view2.CoreWebView2.Navigate(cancelUrls(u2))
                 Await EdgeComplete(確認文, 0, 0)
                 Await Sleep(m_option_sleep)
                 ' The PIN is escaped so a quote in it cannot end the script's string literal.

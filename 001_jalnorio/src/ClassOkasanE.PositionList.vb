@@ -200,9 +200,9 @@ NEXT_PAGE:
 
                     ' Hold fields 1, 3 and 6 of the previous row for rows that carry no code of
                     ' their own.
-                    Dim temp1 As String = ""
-                    Dim temp3 As String = ""
-                    Dim temp6 As String = ""
+                    Dim prevCode As String = ""
+                    Dim prevName As String = ""
+                    Dim prevSide As String = ""
 
                     For I = 2 To max_row
                         lbl(1) = cutoff(Replace(tables(I, 1), " ", ""), "", "?", 1)
@@ -218,12 +218,12 @@ NEXT_PAGE:
                             lbl(8) = cutoff(Replace(tables(I, 5), " ", ""), "", "?", 1)
                         Else
                             ' If the first row does not match, these fields are empty strings.
-                            lbl(1) = temp1
+                            lbl(1) = prevCode
                             lbl(2) = cutoff(Replace(tables(I, 2), " ", ""), "", "?", 1)
-                            lbl(3) = temp3
+                            lbl(3) = prevName
                             lbl(4) = Trim(tables(I, 4))
                             lbl(5) = cutoff(Replace(tables(I, 2), " ", ""), "?", "", 1)
-                            lbl(6) = temp6
+                            lbl(6) = prevSide
                             lbl(8) = cutoff(Replace(tables(I, 5), " ", ""), "", "?", 1)
                         End If
                         count = count + 1
@@ -234,9 +234,9 @@ NEXT_PAGE:
                             Plist = Plist & lbl(J) & vbTab
                         Next J
 
-                        temp1 = lbl(1)
-                        temp3 = lbl(3)
-                        temp6 = lbl(6)
+                        prevCode = lbl(1)
+                        prevName = lbl(3)
+                        prevSide = lbl(6)
 
                     Next I
                 End If

@@ -157,18 +157,18 @@ R0002:
                 End If
             End While
 
-            ' no is the field-name prefix, eq for cash and mr for margin, and every element name
+            ' mode is the field-name prefix, eq for cash and mr for margin, and every element name
             ' below is built from it.
             Dim s As String
             DebugPrint("ClassNeoTradeE::OrderExitT R:005-1", "Log.txt")
-            Dim no As String
+            Dim mode As String
             If a取引区分 = "現物" Then
-                no = "eq"
+                mode = "eq"
                 ' The code goes inside a JavaScript string literal, so it is escaped first.
                 Await view2.ExecuteScriptAsync("document.getElementsByName('eq_spdcd')[0].value='" + EscapeJavaScriptString(CStr(aCode)) + "';")
                 Await Sleep(m_option_sleep)
             Else
-                no = "mr"
+                mode = "mr"
                 Await view2.ExecuteScriptAsync("document.getElementsByName('mr_spdcd')[0].value='" + EscapeJavaScriptString(CStr(aCode)) + "';")
                 Await Sleep(m_option_sleep)
             End If
@@ -445,12 +445,12 @@ R0002:
                             s = "081"
                     End Select
 
-                    Await SetEcopLimitAsync(no, s, a執行, "OrderExitT")
+                    Await SetEcopLimitAsync(mode, s, a執行, "OrderExitT")
 
                     ' Only limit-style executions have a price written. Market executions leave
                     ' the limit field untouched.
                     If a執行 = "指値" Or a執行 = "寄指" Or a執行 = "引指" Or a執行 = "大引指" Or a執行 = "不成" Or a執行 = "大不成" Or a執行 = "指成" Or a執行 = "IOC指" Then
-                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_lpr_limit')[0].value='" & trimx(Str(aValue), 0) & "';")
+                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_lpr_limit')[0].value='" & trimx(Str(aValue), 0) & "';")
                     End If
 
                 Case "逆指値S"
@@ -460,25 +460,25 @@ R0002:
                     If a取引区分 = "現物" Then
                         '①売買区分＝現物の場合
                         '所定の項目に任意入力する
-                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_stopdcpr')[0].value='" & trimx(Str(aValue), 0) & "';")
+                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_stopdcpr')[0].value='" & trimx(Str(aValue), 0) & "';")
 
                     Else
                         '②売買区分＝信用取引の場合
                         '所定の項目に任意入力する
                         '<input type="text" id="mr_sodcpr_stop">
-                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_sodcpr_stop')[0].value='" & trimx(Str(aValue), 0) & "';")
+                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_sodcpr_stop')[0].value='" & trimx(Str(aValue), 0) & "';")
                     End If
                     '逆指値の発動後の指値　空白ならば逆指値は成行
                     If Not (IsNothing(a逆指値発動後指値)) And (a逆指値発動後指値 > 0) Then
                         '逆指値発動条件で逆指値（指値）を入力
-                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & no & "_ecop_stop')[1];" &
+                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & mode & "_ecop_stop')[1];" &
              "var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
-                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_lpr_stop')[0].value='" & trimx(Str(a逆指値発動後指値), 0) & "';")
+                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_lpr_stop')[0].value='" & trimx(Str(a逆指値発動後指値), 0) & "';")
                     Else
                         '逆指値発動後の逆指値単価は成行
                         '<input type="radio" name="eq_ecop_stop" value="100" id="EQ_OM">
                         '<input type="radio" name="mr_ecop_stop" value="170" id="SAO">
-                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & no & "_ecop_stop')[0];" &
+                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & mode & "_ecop_stop')[0];" &
             "var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                     End If
 
@@ -495,23 +495,23 @@ R0002:
                 Case "逆指値M"
                     DebugPrint("ClassNeoTradeE::OrderExitT R:011", "Log.txt")
                     If a取引区分 = "現物" Then
-                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_MITodcpr')[0].value='" & trimx(Str(aValue), 0) & "';")
+                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_MITodcpr')[0].value='" & trimx(Str(aValue), 0) & "';")
                     Else
 
                         '所定の項目に任意入力する
-                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_sodcpr_mit')[0].value='" & trimx(Str(aValue), 0) & "';")
+                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_sodcpr_mit')[0].value='" & trimx(Str(aValue), 0) & "';")
 
                     End If
                     ' A post-trigger price above zero selects the second radio button and fills in
                     ' that price. Nothing or zero selects the first button, which the page labels
                     ' as 成行 for stop orders.
                     If Not (IsNothing(a逆指値発動後指値)) And (a逆指値発動後指値 > 0) Then
-                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & no & "_ecop_mit')[1];" &
+                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & mode & "_ecop_mit')[1];" &
             "var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
-                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_lpr_mit')[0].value='" & trimx(Str(a逆指値発動後指値), 0) & "';")
+                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_lpr_mit')[0].value='" & trimx(Str(a逆指値発動後指値), 0) & "';")
 
                     Else
-                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & no & "_ecop_mit')[0];" &
+                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & mode & "_ecop_mit')[0];" &
             "var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                     End If
 
@@ -523,11 +523,11 @@ R0002:
                     If a子1執行 = "指値" Then
                         '発注条件 指値
                         '<input type="radio" name="eq_ecop_oco" value="0" id="EQ_CP">
-                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & no & "_ecop_oco')[0];" &
+                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & mode & "_ecop_oco')[0];" &
             "var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                     ElseIf a子1執行 = "不成" Then
                         '発注条件 不成
-                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & no & "_ecop_oco')[1];" &
+                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & mode & "_ecop_oco')[1];" &
             "var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                     Else
                         result = -1
@@ -536,36 +536,36 @@ R0002:
                     End If
                     '利食い注文
                     'Type="text" name="eq_lpr_wlimit" value="16,605" maxlength="8" style="text-align:right;
-                    Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_lpr_wlimit')[0].value='" & trimx(Str(a子1Value), 0) & "';")
+                    Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_lpr_wlimit')[0].value='" & trimx(Str(a子1Value), 0) & "';")
 
                     '逆指値（指値）
                     If a取引区分 = "現物" Then
                         '①売買区分＝現物の場合
-                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_wodcpr')[0].value='" & trimx(Str(a子2Value), 0) & "';")
+                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_wodcpr')[0].value='" & trimx(Str(a子2Value), 0) & "';")
                     Else
                         '②売買区分＝信用取引の場合
-                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_wodcpr_oco')[0].value='" & trimx(Str(a子2Value), 0) & "';")
+                        Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_wodcpr_oco')[0].value='" & trimx(Str(a子2Value), 0) & "';")
                     End If
                     ' A non-numeric, zero or negative post-trigger price for child 2 selects the
                     ' first radio button. Only a positive value picks the second button and fills
                     ' the price.
                     If IsNumeric(a子2逆指値発動後指値) Then
                         If 0 < a子2逆指値発動後指値 Then
-                            Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & no & "_wecop_oco')[1];" &
+                            Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & mode & "_wecop_oco')[1];" &
                 "var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                             If a取引区分 = "現物" Then
                                 '①売買区分＝現物の場合
-                                Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_wpr')[0].value='" & trimx(Str(a子2逆指値発動後指値), 0) & "';")
+                                Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_wpr')[0].value='" & trimx(Str(a子2逆指値発動後指値), 0) & "';")
                             Else
                                 '②売買区分＝信用取引の場合
-                                Await view2.ExecuteScriptAsync("document.getElementsByName('" & no & "_wpr_oco')[0].value='" & trimx(Str(a子2逆指値発動後指値), 0) & "';")
+                                Await view2.ExecuteScriptAsync("document.getElementsByName('" & mode & "_wpr_oco')[0].value='" & trimx(Str(a子2逆指値発動後指値), 0) & "';")
                             End If
                         Else
-                            Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & no & "_wecop_oco')[0];" &
+                            Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & mode & "_wecop_oco')[0];" &
                 "var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                         End If
                     Else
-                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & no & "_wecop_oco')[0];" &
+                        Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & mode & "_wecop_oco')[0];" &
             "var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                     End If
 
@@ -588,7 +588,7 @@ R0002:
                     GoTo endsyori
                 End If
                 '（有効期間：注文期限を入力）
-                Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & no & "_edttp_x')[1];" &
+                Await view2.ExecuteScriptAsync("e=document.getElementsByName('" & mode & "_edttp_x')[1];" &
             "var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
 
                 Await view2.ExecuteScriptAsync("document.getElementById('idNormal_text3').value='" & trimx(a注文期限, 0) & "';")

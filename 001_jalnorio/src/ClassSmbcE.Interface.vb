@@ -212,10 +212,10 @@ Partial Public Class ClassSmbcE
             DebugPrint("ClassSmbcE::LoginT R:002", "Log.txt")
             ' "123-4567890" puts 123 in koza1 and 4567890 in koza2; without a hyphen koza2 stays
             ' empty. Escaping keeps quotes in the values inside the script literals.
-            Dim ip As Integer = InStr(m_userid, "-")
+            Dim hyphenPos As Integer = InStr(m_userid, "-")
             Await view2.ExecuteScriptAsync("document.getElementsByName('koza1')[0].value='" & EscapeJavaScriptString(Left(m_userid, 3)) & "';")
-            If ip <> 0 Then
-                Await view2.ExecuteScriptAsync("document.getElementsByName('koza2')[0].value='" & EscapeJavaScriptString(Mid(m_userid, ip + 1)) & "';")
+            If hyphenPos <> 0 Then
+                Await view2.ExecuteScriptAsync("document.getElementsByName('koza2')[0].value='" & EscapeJavaScriptString(Mid(m_userid, hyphenPos + 1)) & "';")
             End If
             Await view2.ExecuteScriptAsync("document.getElementsByName('passwd')[0].value='" & EscapeJavaScriptString(m_pass) & "';")
             Await view2.ExecuteScriptAsync("e=document.querySelector('input[alt=""ログイン""]');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")

@@ -182,8 +182,7 @@ Partial Public Class ClassGmoE
                         Buf = Buf & cdataconv(data(i)) & vbCrLf
                     Next i
                     Excelを手前に設定()
-                    Dim answer = DebugMsgBox(Buf, MsgBoxStyle.YesNo + MsgBoxStyle.MsgBoxSetForeground, "規制措置あり")
-                    If answer = MsgBoxResult.No Then
+                    If DebugMsgBox(Buf, MsgBoxStyle.YesNo + MsgBoxStyle.MsgBoxSetForeground, "規制措置あり") = MsgBoxResult.No Then
                         mess = "規制措置スキップ"
                         result = -1
                         GoTo ExitOrder

@@ -195,8 +195,7 @@ POS_LOOP:
 
                         html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
 
-                        Dim sw As Integer = InStr(html, "売買単位", CompareMethod.Text)
-                        unit = cutoff(html, ">", "株", sw + 10, 0, 0)
+                        unit = cutoff(html, ">", "株", InStr(html, "売買単位", CompareMethod.Text) + 10, 0, 0)
                         ' Returns to the list so the "next" link search below runs on the list
                         ' page. The rows themselves come from the table captured earlier.
                         view2.GoBack()

@@ -164,8 +164,7 @@ Partial Public Class ClassKabucomE2
 
         Dim result As Integer
         Try
-            Dim resultText As String = Await view2.ExecuteScriptAsync(script)
-            result = CInt(resultText)
+            result = CInt(Await view2.ExecuteScriptAsync(script))
         Catch ex As Exception
             DebugPrint("ClassKabucomE2::SetOrderPassword R:098", "Log.txt")
             mess = "失敗(注文パスワード設定エラー)"

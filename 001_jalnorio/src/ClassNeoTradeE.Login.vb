@@ -97,8 +97,7 @@ Repeat_Login:
                     '★20260209 パスキー認証
 
                     'パスキーログイン
-                    Dim clickPasskeyRet As Boolean = Await ClickPasskeyLoginButtonByDevTools()
-                    If clickPasskeyRet = False Then
+                    If Await ClickPasskeyLoginButtonByDevTools() = False Then
                         mess = "失敗(パスキーログインボタン無し)"
                         DebugMsgBox("パスキーでログインボタンが見つかりません。画面を確認してから再度お試しください。", MsgBoxStyle.OkOnly, "")
                         ReturnCd = -1

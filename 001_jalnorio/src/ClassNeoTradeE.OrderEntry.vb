@@ -753,11 +753,9 @@ Partial Public Class ClassNeoTradeE
                                                 "evt.initEvent('click', false, true);" +
                                                 "e.dispatchEvent(evt);")
             ElseIf a口座 = "一般" Then
-                Dim cnt As String
                 ' ExecuteScriptAsync returns the length as JSON text such as "2", which CInt
                 ' converts.
-                cnt = Await view2.ExecuteScriptAsync("document.getElementsByName('" + mode + "_ttp_x').length;")
-                If CInt(cnt) = 1 Then
+                If CInt(Await view2.ExecuteScriptAsync("document.getElementsByName('" + mode + "_ttp_x').length;")) = 1 Then
                     DebugPrint("ClassNeoTradeE::OrderEntryT R:020", "Log.txt")
                     result = -1
                     mess = "失敗(口座指定エラー)"

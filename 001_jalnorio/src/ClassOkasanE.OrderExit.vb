@@ -659,8 +659,7 @@ OrderConfirm:
             ' テストモードはここで終わり
             If m_option_OrderVisualConfirm Then
                 DebugPrint("ClassOkasanE::OrderExitT 注文目視確認", "Log.txt")
-                Dim confirmOrder As Boolean = Await ConfirmOrderVisualAsync(32)
-                If Not confirmOrder Then
+                If Not Await ConfirmOrderVisualAsync(32) Then
                     DebugPrint("ClassOkasanE::OrderExitT 注文目視確認キャンセル", "Log.txt")
                     mess = "中断(注文目視確認キャンセル)" : result = -2 : GoTo EndFunction
                 End If

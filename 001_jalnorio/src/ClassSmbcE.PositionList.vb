@@ -57,8 +57,7 @@ Partial Public Class ClassSmbcE
                 Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""お取引""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                 Await EdgeComplete(確認文, 0, 0)
                 Await Sleep(m_option_sleep)
-                Dim urlX As String = view2.CoreWebView2.Source
-                If InStr(urlX, "syohin/torihikiguide", CompareMethod.Text) = 0 Then
+                If InStr(view2.CoreWebView2.Source, "syohin/torihikiguide", CompareMethod.Text) = 0 Then
                     AreaNaviflg = 0
                 End If
             End If

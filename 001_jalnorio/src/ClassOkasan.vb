@@ -260,7 +260,7 @@ err1:
                     out状態 = "失敗(IE TimeOut)"
                 End If
                 OrderEntry = -2
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
         End If
@@ -277,7 +277,7 @@ err1:
             OrderEntry = -1
             Excelを手前に設定()
             out状態 = "失敗(東証以外は扱っていません)"
-            GoTo exit_hhhhh
+            GoTo exit_order
         End If
 
         a取引区分 = Conv取引区分(a取引区分)
@@ -348,7 +348,7 @@ err1:
         If bVal1 = False Then
             out状態 = "失敗(現物買・信用買・信用売のボタンエラー)"
             OrderEntry = 0
-            GoTo exit_hhhhh
+            GoTo exit_order
         End If
 
         DebugPrint("OrderEntry R:006", "Log.txt")
@@ -357,7 +357,7 @@ err1:
             OrderEntry = -2
             Excelを手前に設定()
             DebugMsgBox("エラーが発生しました。接続リセットをお試しください", 16 + 262144)
-            GoTo exit_hhhhh
+            GoTo exit_order
         End If
 
         DebugPrint("OrderEntry R:007", "Log.txt")
@@ -386,17 +386,17 @@ err1:
             If InStr(d.body.innerHTML, "対象銘柄はありません", CompareMethod.Text) <> 0 Then
                 out状態 = "失敗(対象銘柄はありません)"
                 OrderEntry = -1
-                GoTo exit_hhhhh
+                GoTo exit_order
 
             ElseIf InStr(d.body.innerHTML, "信用取引を行うには信用取引口座の開設が必要です", CompareMethod.Text) <> 0 Then
                 out状態 = "失敗(信用口座未開設)"
                 OrderEntry = -2
-                GoTo exit_hhhhh
+                GoTo exit_order
 
             Else
                 out状態 = "失敗(銘柄指定エラー(売り禁など)"
                 OrderEntry = -1
-                GoTo exit_hhhhh
+                GoTo exit_order
 
             End If
 
@@ -552,7 +552,7 @@ err1:
                 DebugPrint("OrderEntry R:020", "Log.txt")
                 OrderEntry = 0
                 out状態 = "失敗(不正な執行)"
-                GoTo exit_hhhhh
+                GoTo exit_order
         End Select
 
 
@@ -567,7 +567,7 @@ err1:
                 If e1 = 1 Then
                     OrderEntry = 0
                     out状態 = "失敗(期間指定エラー)"
-                    GoTo exit_hhhhh
+                    GoTo exit_order
                 End If
             Else
                 RadioClick(d, "chumnKknEigyuYmdKbn", "TOUJITSU", e1)
@@ -583,7 +583,7 @@ err1:
                 DebugPrint("OrderEntry R:020", "Log.txt")
                 OrderEntry = 0
                 out状態 = "失敗(口座指定エラー)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
         ElseIf a口座 = "一般" Then
             RadioClick(d, "tktiazkrKbn", "IPPAN", e1)
@@ -611,7 +611,7 @@ err1:
             OrderEntry = -2
             Excelを手前に設定()
             DebugMsgBox("エラーが発生しました。接続リセットをお試しください", 16 + 262144)
-            GoTo exit_hhhhh
+            GoTo exit_order
         End If
 
         ' Known refusals are matched in order and the first one wins. Unmatched text ends as
@@ -626,7 +626,7 @@ err1:
             If e1 Then
                 OrderEntry = -2
                 out状態 = "失敗(受付時間外)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
             OrderEntry = 0
@@ -635,7 +635,7 @@ err1:
                 DebugPrint("OrderEntry R:023", "Log.txt")
                 OrderEntry = 0
                 out状態 = "失敗(取引規制)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
             OrderEntry = 0
@@ -644,20 +644,20 @@ err1:
                 DebugPrint("OrderEntry R:024", "Log.txt")
                 OrderEntry = -1
                 out状態 = "失敗(売買単位不正)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
             e1 = InStr(d.body.innerHTML, "注文単価を入力してください", CompareMethod.Text)
             If e1 Then
                 DebugPrint("OrderEntry R:025", "Log.txt")
                 out状態 = "失敗(注文単価の指定なし)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
             e1 = InStr(d.body.innerHTML, "単価は制限値幅の範囲内で入力してください", CompareMethod.Text)
             If e1 Then
                 DebugPrint("OrderEntry R:025", "Log.txt")
                 out状態 = "失敗(値幅制限エラー)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
 
@@ -665,7 +665,7 @@ err1:
             If e1 Then
                 DebugPrint("OrderEntry R:026", "Log.txt")
                 out状態 = "失敗(呼値エラー)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
             e1 = InStr(d.body.innerHTML, "保証金が不足しています", CompareMethod.Text)
@@ -677,7 +677,7 @@ err1:
                     OrderEntry = -1
                 End If
                 out状態 = "失敗(保証金不足)"
-                GoTo exit_hhhhh
+                GoTo exit_order
 
             End If
             e1 = InStr(d.body.innerHTML, "買付余力が不足しています", CompareMethod.Text)
@@ -689,18 +689,18 @@ err1:
                     OrderEntry = -1
                 End If
                 out状態 = "失敗(余力不足)"
-                GoTo exit_hhhhh
+                GoTo exit_order
 
             End If
             e1 = InStr(d.body.innerHTML, "この銘柄のお取引は制限されています", CompareMethod.Text)
             If e1 Then
                 DebugPrint("OrderEntry R:029", "Log.txt")
                 out状態 = "失敗(信用制限)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
             DebugPrint("OrderEntry R:030", "Log.txt")
             out状態 = "失敗(発注条件指定エラー)"
-            GoTo exit_hhhhh
+            GoTo exit_order
         End If
 
         ' Test mode stops on the confirmation page without entering the trade password and still
@@ -740,7 +740,7 @@ err1:
         End If
 ' Every path, including success, returns to the stock search page. A timeout here replaces any
 ' earlier result with -2.
-exit_hhhhh:
+exit_order:
 
         DebugPrint("OrderEntry R:037", "Log.txt")
         ObjIE_okasan.Navigate("https://trading.okasan-online.co.jp/web/trdStkActSchInitAction.do", 4)
@@ -810,7 +810,7 @@ err1:
                     out状態 = "失敗(IE TimeOut)"
                 End If
                 OrderExit = -2
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
         End If
 
@@ -823,7 +823,7 @@ err1:
             OrderExit = -1
             Excelを手前に設定()
             out状態 = "失敗(東証以外は扱っていません)"
-            GoTo exit_hhhhh
+            GoTo exit_order
         End If
 
         a取引区分 = Conv取引区分(a取引区分)
@@ -884,7 +884,7 @@ err1:
         Else
             OrderExit = -1
             out状態 = "失敗(取引区分エラー)"
-            GoTo exit_hhhhh
+            GoTo exit_order
         End If
 
         DebugPrint("OrderExit R:006", "Log.txt")
@@ -893,7 +893,7 @@ err1:
             OrderExit = -2
             Excelを手前に設定()
             DebugMsgBox("エラーが発生しました。接続リセットをお試しください", 16 + 262144)
-            GoTo exit_hhhhh
+            GoTo exit_order
         End If
 
         DebugPrint("OrderExit R:007", "Log.txt")
@@ -925,7 +925,7 @@ err1:
                 out状態 = "失敗(銘柄指定エラー)"
             End If
             OrderExit = -1
-            GoTo exit_hhhhh
+            GoTo exit_order
         End If
 
         DebugPrint("OrderExit R:010", "Log.txt")
@@ -935,7 +935,7 @@ err1:
             If InStr(d.body.innerHTML, "指定された銘柄の現物預りがないため、お取引できません。(", CompareMethod.Text) <> 0 Then
                 out状態 = "失敗(保有銘柄無し)"
                 OrderExit = 0
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
             Table_name = Replace(d.body.innerHTML, """", "")
@@ -958,7 +958,7 @@ err1:
             If maxsuu = 0 Or InStr(d.body.innerHTML, "該当銘柄の建玉はありません", CompareMethod.Text) <> 0 Then
                 out状態 = "失敗(建玉無し)"
                 OrderExit = 0
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
             If maxsuu > 1 Then
                 mysuu = Math.Abs(aNum)
@@ -1117,7 +1117,7 @@ err1:
                 DebugPrint("OrderExit R:020", "Log.txt")
                 OrderExit = 0
                 out状態 = "失敗(不正な執行)"
-                GoTo exit_hhhhh
+                GoTo exit_order
         End Select
 
         DebugPrint("OrderExit R:0201 a執行=" & a執行 & " 注文期限=" & a注文期限, "Log.txt")
@@ -1134,7 +1134,7 @@ err1:
                     OrderExit = 0
                     out状態 = "失敗(期間指定エラー)"
 
-                    GoTo exit_hhhhh
+                    GoTo exit_order
                 End If
                 RadioClick(d, "chumnKknEigyuYmdKbn", "KIKAN", e1)
                 DebugPrint("OrderExit R:0203 err=" & e1, "Log.txt")
@@ -1164,7 +1164,7 @@ err1:
             Excelを手前に設定()
             DebugMsgBox("エラーが発生しました。接続リセットをお試しください", 16 + 262144)
 
-            GoTo exit_hhhhh
+            GoTo exit_order
         End If
 
         If InStr(d.body.innerHTML, "取引パスワード」を入力し「注文発注」ボタンを押してください", CompareMethod.Text) <> 0 Then
@@ -1179,7 +1179,7 @@ err1:
                 DebugPrint("OrderExit R:024", "Log.txt")
                 OrderExit = -2
                 out状態 = "失敗(受付時間外)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
             error_message = InStr(d.body.innerHTML, "株数は売買単位で入力してください。", CompareMethod.Text)
@@ -1187,39 +1187,39 @@ err1:
                 DebugPrint("OrderExit R:025", "Log.txt")
                 OrderExit = -1
                 out状態 = "失敗(売買単位不正)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
             error_message = InStr(d.body.innerHTML, "注文単価を入力してください", CompareMethod.Text)
             If error_message Then
                 DebugPrint("OrderEntry R:025", "Log.txt")
                 out状態 = "失敗(注文単価の指定なし)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
             error_message = InStr(d.body.innerHTML, "単価は制限値幅の範囲内で入力してください", CompareMethod.Text)
             If error_message Then
                 DebugPrint("OrderExit R:026", "Log.txt")
                 out状態 = "失敗(値幅制限エラー)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
             error_message = InStr(d.body.innerHTML, "価格は呼値単位で入力してください", CompareMethod.Text)
             If error_message Then
                 DebugPrint("OrderExit R:027", "Log.txt")
                 out状態 = "失敗(呼値エラー)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
             error_message = InStr(d.body.innerHTML, "指定された銘柄の売却可能な現物預りがありません", CompareMethod.Text)
             If error_message Then
                 out状態 = "失敗(売却可能な現物無し)"
-                GoTo exit_hhhhh
+                GoTo exit_order
             End If
 
             DebugPrint("OrderExit R:028", "Log.txt")
             out状態 = "失敗(発注条件指定エラー)"
-            GoTo exit_hhhhh
+            GoTo exit_order
         End If
         If Not (m_option_Testmode) Then
             DebugPrint("OrderExit R:029", "Log.txt")
@@ -1257,7 +1257,7 @@ err1:
         End If
 ' This returns to the top page rather than the search page. A timeout here replaces any earlier
 ' result with -2.
-exit_hhhhh:
+exit_order:
 
         DebugPrint("OrderExit R:034", "Log.txt")
         ObjIE_okasan.Navigate("https://trading.okasan-online.co.jp/web/cmnGenInvTopAction.do", 4)

@@ -361,23 +361,23 @@ err1:
         End If
 
         DebugPrint("OrderEntry R:007", "Log.txt")
-        Dim back_str As String
+        Dim kubun_str As String
 
         If a取引区分 = "現物" Then
-            back_str = "現物買注文"
+            kubun_str = "現物買注文"
 
         ElseIf aNum >= 0 Then
-            back_str = "信用新規買注文"
+            kubun_str = "信用新規買注文"
 
         Else
-            back_str = "信用新規売注文"
+            kubun_str = "信用新規売注文"
         End If
 
         ' The order input page is confirmed by its heading text. Without it, the page text is
         ' matched against known refusals.
-        Dim back_error_message = InStr(d.body.innerHTML, back_str, CompareMethod.Text)
+        Dim kubun_pos = InStr(d.body.innerHTML, kubun_str, CompareMethod.Text)
 
-        If back_error_message <> 0 Then
+        If kubun_pos <> 0 Then
 
         Else
 
@@ -773,7 +773,7 @@ err1:
         Dim d As MSHTML.HTMLDocument
         Dim kubun_str As String
 
-        Dim Barin As Integer
+        Dim kanousuu As Integer
         Dim maxsuu As Integer
         Dim ele As MSHTML.HTMLInputElement
         Dim mysuu As Integer
@@ -908,9 +908,9 @@ err1:
 
         End If
 
-        Dim back_error_message = InStr(d.body.innerHTML, kubun_str, CompareMethod.Text)
+        Dim kubun_pos = InStr(d.body.innerHTML, kubun_str, CompareMethod.Text)
 
-        If back_error_message <> 0 Then
+        If kubun_pos <> 0 Then
 
         Else
 
@@ -968,17 +968,17 @@ err1:
                 For i = 0 To maxsuu - 1
                     ' innerText is converted to Integer here. A non-numeric cell raises an error,
                     ' which ends in err1 with -2.
-                    Barin = d.getElementById("max" & i + 1).innerText
+                    kanousuu = d.getElementById("max" & i + 1).innerText
 
-                    If Barin >= mysuu Then
+                    If kanousuu >= mysuu Then
                         ele = d.getElementsByName("chumnSuryuList").item(i)
                         ele.value = Str(mysuu)
                         Exit For
                     Else
 
                         ele = d.getElementsByName("chumnSuryuList").item(i)
-                        ele.value = Str(Barin)
-                        mysuu = mysuu - Barin
+                        ele.value = Str(kanousuu)
+                        mysuu = mysuu - kanousuu
                     End If
                 Next
             Else
@@ -1999,7 +1999,7 @@ err1:
         Dim a1 As Integer
         Dim a2 As Integer
         Dim buy_sell As String
-        Dim buy_sell2 As Integer
+        Dim cut_pos As Integer
         Dim total As Integer
 
         On Error GoTo err1
@@ -2053,9 +2053,9 @@ err1:
                 ' 1-based meisai range before sorting.
                 m = m + 1
 
-                meisai(m, 1) = cutoff(rstr(a2, 2), "", "?", 0, buy_sell2, 0)
-                meisai(m, 3) = cutoff(rstr(a2, 2), "?", "?", buy_sell2, buy_sell2, 0)
-                meisai(m, 2) = cutoff(rstr(a2, 2), "?", "", buy_sell2, 0, 0)
+                meisai(m, 1) = cutoff(rstr(a2, 2), "", "?", 0, cut_pos, 0)
+                meisai(m, 3) = cutoff(rstr(a2, 2), "?", "?", cut_pos, cut_pos, 0)
+                meisai(m, 2) = cutoff(rstr(a2, 2), "?", "", cut_pos, 0, 0)
 
                 If InStr(rstr(a2, 3), "現物売") > 0 Then
                     meisai(m, 4) = ""
@@ -2614,22 +2614,22 @@ err2:
         Dim ele1 As MSHTML.HTMLDivElement
         Dim targetIndex1 As Integer
         Dim targetIndex2 As Integer
-        Dim h5 As MSHTML.HTMLHeadElement
+        Dim heading As MSHTML.HTMLHeadElement
         DebugPrint("GetIPOPOInfo R:001", "Log.txt")
 
         targetIndex1 = 0
         targetIndex2 = 99999
         ' Only "section" divs between the 取扱銘柄 heading and the 過去の取扱銘柄 heading are read. If the
         ' second heading is missing, 99999 leaves the range open to the end of the page.
-        For Each h5 In d.getElementsByTagName("h2")
-            If h5.innerText = "取扱銘柄" Then
-                targetIndex1 = h5.sourceIndex
+        For Each heading In d.getElementsByTagName("h2")
+            If heading.innerText = "取扱銘柄" Then
+                targetIndex1 = heading.sourceIndex
             End If
-            If h5.innerText = "過去の取扱銘柄" Then
-                targetIndex2 = h5.sourceIndex
+            If heading.innerText = "過去の取扱銘柄" Then
+                targetIndex2 = heading.sourceIndex
                 Exit For
             End If
-        Next h5
+        Next heading
 
         DebugPrint("GetIPOPOInfo R:002", "Log.txt")
         ' targetIndex1 stays 0 when the heading is absent, and that is reported as no issues.
@@ -2795,12 +2795,12 @@ err1:
         System.Threading.Thread.Sleep(m_option_sleep)
 
         DebugPrint("OrderIPOPO R:003", "Log.txt")
-        Dim h5 As MSHTML.HTMLHeadElement
+        Dim heading As MSHTML.HTMLHeadElement
         Dim i1 As Integer
         Dim targetIndex1 As Integer
         Dim targetIndex2 As Integer
         Dim 申込数, 当選数, 補欠数 As String
-        Dim ストート As String
+        Dim ステータス As String
         Dim ele2 As MSHTML.HTMLTableElement
 
         i1 = 0
@@ -2809,15 +2809,15 @@ err1:
         targetIndex2 = 99999
         ' The IPO section runs from the IPO heading to the PO heading. Without the IPO heading the
         ' function returns "" and leaves aErr empty.
-        For Each h5 In d.getElementsByTagName("h6")
-            If h5.innerText = "IPO(新規公開)銘柄" Then
-                targetIndex1 = h5.sourceIndex
+        For Each heading In d.getElementsByTagName("h6")
+            If heading.innerText = "IPO(新規公開)銘柄" Then
+                targetIndex1 = heading.sourceIndex
             End If
-            If h5.innerText = "PO(公募売出)銘柄" Then
-                targetIndex2 = h5.sourceIndex
+            If heading.innerText = "PO(公募売出)銘柄" Then
+                targetIndex2 = heading.sourceIndex
                 Exit For
             End If
-        Next h5
+        Next heading
 
         If targetIndex1 = 0 Then Exit Function
         Dim cell As MSHTML.HTMLTableCell
@@ -2852,10 +2852,10 @@ err1:
                             Exit For
                         End If
                     Next row
-                    ストート = getstatus(申込数, 当選数, 補欠数)
-                    If ストート <> "" Then
+                    ステータス = getstatus(申込数, 当選数, 補欠数)
+                    If ステータス <> "" Then
                         ' One line is produced per issue with a status, in the form "code,status".
-                        GetIPOPOSubscribeStatus = GetIPOPOSubscribeStatus & cdcode & "," & ストート & vbCrLf
+                        GetIPOPOSubscribeStatus = GetIPOPOSubscribeStatus & cdcode & "," & ステータス & vbCrLf
                     End If
                 End If
             End If
@@ -2942,21 +2942,21 @@ err1:
 
         '取り消し処理
         DebugPrint("OrderAllCancelIPOPO R:003", "Log.txt")
-        Dim h5 As MSHTML.HTMLHeadElement
+        Dim heading As MSHTML.HTMLHeadElement
         Dim targetIndex1 As Integer
         Dim targetIndex2 As Integer
 
         targetIndex1 = 0
         targetIndex2 = 99999
-        For Each h5 In d.getElementsByTagName("h6")
-            If h5.innerText = "IPO(新規公開)銘柄" Then
-                targetIndex1 = h5.sourceIndex
+        For Each heading In d.getElementsByTagName("h6")
+            If heading.innerText = "IPO(新規公開)銘柄" Then
+                targetIndex1 = heading.sourceIndex
             End If
-            If h5.innerText = "PO(公募売出)銘柄" Then
-                targetIndex2 = h5.sourceIndex
+            If heading.innerText = "PO(公募売出)銘柄" Then
+                targetIndex2 = heading.sourceIndex
                 Exit For
             End If
-        Next h5
+        Next heading
 
         DebugPrint("OrderAllCancelIPOPO R:004", "Log.txt")
         Dim ipo_list(1000) As String

@@ -782,15 +782,11 @@ err1:
 
         Dim choice_element As MSHTML.HTMLSelectElement
         Dim error_message As Integer
-        Dim tmp_value1 As Integer
-
-        Dim Table_name As String
 
         On Error GoTo err1
 
         DebugPrint(Me.GetType().FullName, "Log.txt")
         timeout_flag = 0
-        tmp_value1 = 0
         DebugPrint("OrderExit R:000", "Log.txt")
         On Error Resume Next
         d = ObjIE_okasan.Document
@@ -938,11 +934,10 @@ err1:
                 GoTo exit_order
             End If
 
-            Table_name = Replace(d.body.innerHTML, """", "")
             ' Quotes are stripped first so that both quoted and unquoted attribute forms match
             ' "=inputA1". The page shows either the inputA1 field or ippnChumnSuryu, depending on
             ' its layout.
-            If InStr(Table_name, "=inputA1", CompareMethod.Text) > 0 Then
+            If InStr(Replace(d.body.innerHTML, """", ""), "=inputA1", CompareMethod.Text) > 0 Then
                 ele = d.all.item("inputA1")
                 ele.value = Trim(Str(Math.Abs(aNum)))
             Else
@@ -2276,8 +2271,7 @@ err1:
 
 
     Public Function GetShortStockList() As String
-        Dim res As String = ""
-        Return res
+        Return ""
     End Function
 
     Public Sub JumpOrderComplatePage()
@@ -2607,8 +2601,6 @@ err2:
         ObjIE_okasan.Navigate("http://www.okasan-online.co.jp/jp/ipo/item.html", 4)
         IE_CompleteM(ObjIE_okasan, "", 10, 10)
         System.Threading.Thread.Sleep(m_option_sleep)
-        d = ObjIE_okasan.Document
-
         d = ObjIE_okasan.Document
 
         Dim ele1 As MSHTML.HTMLDivElement

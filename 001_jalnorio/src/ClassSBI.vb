@@ -355,7 +355,6 @@ L1:
 
         Dim tmp_html As MSHTML.HTMLDocument
         Dim tmp_InputElement As MSHTML.HTMLInputElement
-        Dim tmp_link As MSHTML.HTMLAnchorElement
         Dim tmp_a As Object
 
         Dim tmp_New As MSHTML.HTMLSelectElement
@@ -380,8 +379,6 @@ L1:
             ObjIE_SBI.Quit()
             ObjIE_SBI = Nothing
         Else
-            tmp_link = Nothing
-
             ' errsw starts at 1. Unless the scan below sets it to 0, the instance is discarded.
             errsw = 1
             For Each tmp_a In tmp_html.getElementsByTagName("a")
@@ -742,10 +739,7 @@ L1:
 
         DebugPrint("OrderEntry   R:D010", "Log.txt")
 
-        ' tmp_Market is no longer needed for the URL and is reused here to hold the body HTML.
-        tmp_Market = tmp_html.body.innerHTML
-
-        If InStr(tmp_Market, "対象銘柄はありません", CompareMethod.Text) Then
+        If InStr(tmp_html.body.innerHTML, "対象銘柄はありません", CompareMethod.Text) Then
             DebugPrint("OrderEntry   R:D010-1", "Log.txt")
 
             OrderEntry = -1
@@ -1366,8 +1360,6 @@ L2:
         Else
 
             DebugPrint("OrderExit   R:D001-2", "Log.txt")
-
-            tmp_link = Nothing
 
             errsw = 1
             For Each tmp_a In tmp_html.getElementsByTagName("a")
@@ -2143,7 +2135,6 @@ L1:
 
         Const mc_Max_cnt As Integer = 1000
 
-        Dim tmp_link As MSHTML.HTMLAnchorElement
         Dim tmp_a As Object
         Dim tmp_str_html As String
         ' The indices run 0..1000 by 0..7, with row 0 and column 0 unused. That leaves room for
@@ -2180,7 +2171,6 @@ L1:
 
             DebugPrint("GetPositionList   R:D002", "Log.txt")
 
-            tmp_link = Nothing
             errsw = 1
             For Each tmp_a In tmp_html.getElementsByTagName("a")
                 If InStr(StrConv(Replace(LCase(tmp_a.outerHTML), """", ""), vbNarrow), StrConv(LCase("SBI証券　バックアップサイト"), vbNarrow), CompareMethod.Text) > 0 Then
@@ -2747,7 +2737,6 @@ L1:
         OrderAllCancel = True
 
         Dim tmp_html As MSHTML.HTMLDocument
-        Dim tmp_link As MSHTML.HTMLAnchorElement
         Dim tmp_a As Object
         Dim tmp_InputElement As MSHTML.HTMLInputElement
         Dim tmp_str_html As String
@@ -2761,7 +2750,6 @@ L1:
         Else
 
             DebugPrint("OrderAllCancel R:000-2", "Log.txt")
-            tmp_link = Nothing
             errsw = 1
             For Each tmp_a In tmp_html.getElementsByTagName("a")
                 If InStr(StrConv(Replace(LCase(tmp_a.outerHTML), """", ""), vbNarrow), StrConv(LCase("SBI証券　バックアップサイト"), vbNarrow), CompareMethod.Text) > 0 Then

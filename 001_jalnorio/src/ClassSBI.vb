@@ -1342,7 +1342,7 @@ L2:
 
         Dim tmp_Market As String
 
-        Dim is確認画面あり As Boolean
+        Dim is信用 As Boolean
 
         Dim HTMLDiv As MSHTML.HTMLDivElement
         Dim tmp_divid As String
@@ -1465,17 +1465,17 @@ L2:
         InStr(a取引区分, "無期限", CompareMethod.Text) Or _
         InStr(a取引区分, "日計り", CompareMethod.Text) Or _
         InStr(a取引区分, "1日", CompareMethod.Text) Then
-            ' From here on, is確認画面あり is True for every margin close-out. That means an empty 取引区分,
+            ' From here on, is信用 is True for every margin close-out. That means an empty 取引区分,
             ' or one containing 制度, 信用, 6ヶ月, 無期限, 日計り or 1日. Any other value, including 現物, closes
             ' through the cash sell page.
-            is確認画面あり = True
+            is信用 = True
         Else
-            is確認画面あり = False
+            is信用 = False
         End If
 
         ' Margin goes to payMenu.do and other 取引区分 values go to stock/sellOrderEntry.do; 逆指 adds
         ' cayen.isStopOrder=true. aCode is trimmed here.
-        If is確認画面あり Then
+        If is信用 Then
             If InStr(a執行, "逆指", CompareMethod.Text) Then
                 DebugPrint("OrderExit   R:D005-1", "Log.txt")
                 ObjIE_SBI.Navigate("https://k.sbisec.co.jp/bsite/member/margin/payMenu.do?ipm_product_code=" & Trim(aCode) & "&market=" & tmp_Market & "&cayen.isStopOrder=true", 4)
@@ -1669,7 +1669,7 @@ L2:
 
             DebugPrint("OrderExit   R:D010", "Log.txt")
 
-            If is確認画面あり Then
+            If is信用 Then
                 If IsNothing(tmp_html.all.item("sum_quantity")) Then
                     DebugPrint("OrderExit   R:D010-1", "Log.txt")
 
@@ -2142,7 +2142,7 @@ L1:
         Dim tmp_ary_anser(mc_Max_cnt, 7) As String
         Dim tmp_int_pagenum As Integer
 
-        Dim tmp_str_sendjs_html As String
+        Dim tmp_str_body_html As String
         Dim tmp_int_pagestart As Integer
 
         Dim tmp_int_articlenum As Integer
@@ -2328,9 +2328,9 @@ L1:
             End Select
             Threading.Thread.Sleep(m_option_sleep)
 
-            tmp_str_sendjs_html = tmp_html.body.innerHTML
+            tmp_str_body_html = tmp_html.body.innerHTML
 
-            If IsNothing(tmp_str_sendjs_html) Then
+            If IsNothing(tmp_str_body_html) Then
                 DebugPrint("GetPositionList   R:D006-4", "Log.txt")
 
                 Excelを手前に設定()
@@ -2339,7 +2339,7 @@ L1:
                 Return GetPositionList
             End If
 
-            tmp_str_html = LCase(tmp_str_sendjs_html)
+            tmp_str_html = LCase(tmp_str_body_html)
 
             tmp_str_html = Replace(tmp_str_html, vbLf, " ")
 
@@ -2573,10 +2573,10 @@ L0:
 
             Threading.Thread.Sleep(m_option_sleep)
 
-            tmp_str_sendjs_html = tmp_html.body.innerHTML
+            tmp_str_body_html = tmp_html.body.innerHTML
             DebugPrint("GetPositionList   R:D012", "Log.txt")
 
-            tmp_str_html = LCase(tmp_str_sendjs_html)
+            tmp_str_html = LCase(tmp_str_body_html)
 
             tmp_str_html = Replace(tmp_str_html, vbLf, " ")
 

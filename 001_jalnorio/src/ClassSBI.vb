@@ -372,7 +372,7 @@ L1:
 
         On Error Resume Next
         tmp_html = ObjIE_SBI.Document
-        ' A document outside sbisec.co.jp/bsite/ discards the instance, and the block after 350
+        ' A document outside sbisec.co.jp/bsite/ discards the instance, and the block below
         ' re-creates it through Logout and Login. Errors are ignored because a closed IE instance
         ' can raise when Document is read.
         If InStr(tmp_html.url, "sbisec.co.jp/bsite/", CompareMethod.Text) = 0 Then
@@ -1062,7 +1062,7 @@ L0:
             If tmp_i Then
                 DebugPrint("OrderEntry   R:D019-7", "Log.txt")
                 ' When m_option_余力不足時中断 is set the result is -2; otherwise it is -1. The same rule
-                ' is used at 1023 and 1053.
+                ' is used for the 余力が不足 and 最低委託保証金を割り込んで texts below.
                 If m_option_余力不足時中断 Then
                     OrderEntry = -2
                 Else

@@ -2226,7 +2226,7 @@ ERR:
         ' Rows 1 to 1000 cover both the cash and the margin lists, with row 0 and column 0 unused.
         ' Columns: 1 code, 2 market (empty for cash), 3 a cell passed on as read, 4 shares, 5
         ' kind, 6 side, 7 empty. The table goes to editlist with the row count atarint.
-        Dim temp_sp_sakujo(1000, 7) As String
+        Dim temp_positions(1000, 7) As String
 
         Dim 銘柄コード, 市場, 売買区分, 返済区分, 数量 As String
         銘柄コード = ""
@@ -2268,19 +2268,19 @@ ERR:
                     End If
                     DebugPrint("GetPositionList R:D004 ", "Log.txt")
                     atarint = atarint + 1
-                    temp_sp_sakujo(atarint, 1) = kessaitr.getElementsByTagName("td").item(1).innertext
-                    temp_sp_sakujo(atarint, 2) = ""
-                    temp_sp_sakujo(atarint, 3) = kessaitr.getElementsByTagName("td").item(3).innertext
+                    temp_positions(atarint, 1) = kessaitr.getElementsByTagName("td").item(1).innertext
+                    temp_positions(atarint, 2) = ""
+                    temp_positions(atarint, 3) = kessaitr.getElementsByTagName("td").item(3).innertext
                     数量 = kessaitr.getElementsByTagName("td").item(4).innertext
                     cut1 = 0
                     cut2 = 0
                     数量 = trimx(Replace(cutoff(数量, "", "株", 1, cut1, cut2), ", ", ""), 0)
-                    temp_sp_sakujo(atarint, 4) = 数量
-                    temp_sp_sakujo(atarint, 5) = "現物"
+                    temp_positions(atarint, 4) = 数量
+                    temp_positions(atarint, 5) = "現物"
 
                     ' Cash holdings are always reported with kind 現物 and side 買建.
-                    temp_sp_sakujo(atarint, 6) = "買建"
-                    temp_sp_sakujo(atarint, 7) = ""
+                    temp_positions(atarint, 6) = "買建"
+                    temp_positions(atarint, 7) = ""
                 Next
                 j_int = 0
 
@@ -2360,16 +2360,16 @@ ERR:
                     cut2 = 0
                     数量 = trimx(Replace(cutoff(数量, "", "株", 1, cut1, cut2), ", ", ""), 0)
 
-                    temp_sp_sakujo(atarint, 1) = 銘柄コード
-                    temp_sp_sakujo(atarint, 2) = 市場
+                    temp_positions(atarint, 1) = 銘柄コード
+                    temp_positions(atarint, 2) = 市場
                     kessaitd = kessaitr.getElementsByTagName("td").item(5)
-                    temp_sp_sakujo(atarint, 3) = kessaitd.innerText
+                    temp_positions(atarint, 3) = kessaitd.innerText
 
-                    temp_sp_sakujo(atarint, 4) = 数量
+                    temp_positions(atarint, 4) = 数量
 
-                    temp_sp_sakujo(atarint, 5) = 返済区分
-                    temp_sp_sakujo(atarint, 6) = 売買区分
-                    temp_sp_sakujo(atarint, 7) = ""
+                    temp_positions(atarint, 5) = 返済区分
+                    temp_positions(atarint, 6) = 売買区分
+                    temp_positions(atarint, 7) = ""
 
                 Next
                 j_int = 0
@@ -2387,7 +2387,7 @@ ERR:
         End If
 
         DebugPrint("GetPositionList R:D008 ", "Log.txt")
-        GetPositionList = editlist(atarint, temp_sp_sakujo)
+        GetPositionList = editlist(atarint, temp_positions)
 
         On Error GoTo 0
         Exit Function
@@ -2568,11 +2568,11 @@ err:
         On Error Resume Next
         DebugPrint("JumpOrderComplatePage_Tachibana R:D001 ", "Log.txt")
 
-        Dim Ajump_Tachibana, post_dat As Object
+        Dim postdata, headers As Object
         Dim open_url As String
 
         open_url = RESUTPHP_URL
-        post_dat = "Content-Type: application/x-www-form-urlencoded " + vbCrLf
+        headers = "Content-Type: application/x-www-form-urlencoded " + vbCrLf
 
 
         m_Genbutsu_Url = ObjIE_Tachibana.Document.url
@@ -2582,12 +2582,12 @@ err:
 
         ' The body is the ASCII bytes of url_s. It is sent only when RESUTPHP_URL equals
         ' RESUTPHP_URL_BASE; otherwise the page is opened with the header alone.
-        Ajump_Tachibana = System.Text.Encoding.ASCII.GetBytes(url_s)
+        postdata = System.Text.Encoding.ASCII.GetBytes(url_s)
 
         If open_url = RESUTPHP_URL_BASE Then
-            ObjIE_Tachibana.Navigate(open_url, 4, Nothing, Ajump_Tachibana, post_dat)
+            ObjIE_Tachibana.Navigate(open_url, 4, Nothing, postdata, headers)
         Else
-            ObjIE_Tachibana.Navigate(open_url, 4, Nothing, Nothing, post_dat)
+            ObjIE_Tachibana.Navigate(open_url, 4, Nothing, Nothing, headers)
 
         End If
 

@@ -2416,8 +2416,6 @@ err:
 
         OrderAllCancel = True
 
-        Dim temp_sp_sakujo(1024) As String
-
         If m_option_Testmode Then
             Excelを手前に設定()
             MsgBox("テスト中のため取り消し処理しません")
@@ -2612,8 +2610,7 @@ err:
             'エラーメッセージがある
 
             temp_div = htdoc.getElementById("errorMessageArea")
-            Dim sw As String = temp_div.innerText
-            ErrorMessageResult1(sw, result, Out状態)
+            ErrorMessageResult1(temp_div.innerText, result, Out状態)
 
             '【注文確認】
             Exit Sub

@@ -185,13 +185,13 @@ Partial Public Class ClassGMO
             ' pos2 moves past this row's order-type cell, so the next search starts at the
             ' following row.
             pos2 = InStr(pos, sTmp, "<")
-            Dim tmp000 As String
-            tmp000 = Mid(strHTML, pos, pos2 - pos)
-            tmp000 = trimx(tmp000, 0)
+            Dim 取引区分 As String
+            取引区分 = Mid(strHTML, pos, pos2 - pos)
+            取引区分 = trimx(取引区分, 0)
 
             ' And binds tighter than Or, so this reads as mode 0, or mode 1 with exactly 現物, or
             ' mode 2 with 信用 anywhere in the text. Any other mode matches nothing.
-            If aMode = 0 Or aMode = 1 And tmp000 = "現物" Or aMode = 2 And InStr(tmp000, "信用") > 0 Then
+            If aMode = 0 Or aMode = 1 And 取引区分 = "現物" Or aMode = 2 And InStr(取引区分, "信用") > 0 Then
                 aID(aCount) = sTmp2
                 aCount = aCount + 1
             End If
@@ -315,20 +315,20 @@ Err:
         End If
         DebugPrint("GetTradeHistory R:003", "Log.txt")
 
-        Dim filter As String = ""
+        Dim errstr1 As String = ""
         Dim sErrType As String = ""
         DebugPrint("GetTradeHistory R:004", "Log.txt")
-        ' PreMatching and TradeMatching report problems by leaving text in filter. Err2 logs that
+        ' PreMatching and TradeMatching report problems by leaving text in errstr1. Err2 logs that
         ' text together with the stage name.
-        PreMatching(meisai, filter)
-        If filter <> "" Then
+        PreMatching(meisai, errstr1)
+        If errstr1 <> "" Then
             sErrType = "PreMatching"
             GoTo Err2
         End If
 
         DebugPrint("GetTradeHistory R:005", "Log.txt")
-        TradeMatching(meisai, OutTbl, aStart, aEnd, filter)
-        If filter <> "" Then
+        TradeMatching(meisai, OutTbl, aStart, aEnd, errstr1)
+        If errstr1 <> "" Then
             sErrType = "TradeMatching"
             GoTo Err2
         End If
@@ -358,7 +358,7 @@ Err:
 
 Err2:
         GetTradeHistory = ""
-        PutErrorMessage(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.FullName, sErrType, last_message, filter, OUT状態)
+        PutErrorMessage(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.FullName, sErrType, last_message, errstr1, OUT状態)
         On Error GoTo 0
         Exit Function
 

@@ -211,16 +211,16 @@ Err:
         Dim url As String
         Dim postData As Object
         Dim objHTTPHeaders As Object
-        Dim sbi_url As String
+        Dim form_body As String
 
         url = RESUTPHP_URL
         objHTTPHeaders = "Content-Type: application/x-www-form-urlencoded " & vbCrLf
         ' Gives "company=gmo&url=" & m_Shinyou_Url & "&url2=" & m_Genbutsu_Url, with both URLs
         ' escaped, sent as ASCII bytes.
-        sbi_url = "company=gmo&" & _
+        form_body = "company=gmo&" & _
                   "url=" & System.Uri.EscapeDataString("" & m_Shinyou_Url) & "&" & _
                   "url2=" & System.Uri.EscapeDataString("" & m_Genbutsu_Url)
-        postData = System.Text.Encoding.ASCII.GetBytes(sbi_url)
+        postData = System.Text.Encoding.ASCII.GetBytes(form_body)
 
         'ページジャンプ
         If (url = RESUTPHP_URL_BASE) Then

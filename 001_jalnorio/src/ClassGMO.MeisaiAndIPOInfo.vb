@@ -336,34 +336,34 @@ ERR_:
             End If
         End If
         DebugPrint("GetIPOPOInfo R:001", "Log.txt")
-        Dim w00 As HTMLDocument = ObjIE_GMO.Document
+        Dim wdoc As HTMLDocument = ObjIE_GMO.Document
 
         '店内公募増資銘柄
         Dim wtable As HTMLTable
 
-        Dim antipo As HTMLAnchorElement
-        For Each antipo In w00.getElementsByTagName("a")
-            If antipo.innerText = "株式" Then
-                antipo.click()
+        Dim anchor As HTMLAnchorElement
+        For Each anchor In wdoc.getElementsByTagName("a")
+            If anchor.innerText = "株式" Then
+                anchor.click()
                 Exit For
             End If
         Next
         ' After each click, a fixed one-second wait follows the load check.
         IE_Complete(ObjIE_GMO, 0, 0)
         System.Threading.Thread.Sleep(1000)
-        w00 = ObjIE_GMO.Document
+        wdoc = ObjIE_GMO.Document
 
         DebugPrint("GetIPOPOInfo R:002", "Log.txt")
 
-        For Each antipo In w00.getElementsByTagName("a")
-            If antipo.innerText = "IPO" Then
-                antipo.click()
+        For Each anchor In wdoc.getElementsByTagName("a")
+            If anchor.innerText = "IPO" Then
+                anchor.click()
                 Exit For
             End If
         Next
         IE_Complete(ObjIE_GMO, 0, 0)
         System.Threading.Thread.Sleep(1000)
-        w00 = ObjIE_GMO.Document
+        wdoc = ObjIE_GMO.Document
 
         DebugPrint("GetIPOPOInfo R:003", "Log.txt")
         Dim wcnt As Integer = 0
@@ -371,7 +371,7 @@ ERR_:
         wtable = Nothing
 
         '見つけなけりゃ、ipo_product_header
-        For Each wtable In w00.getElementsByTagName("table")
+        For Each wtable In wdoc.getElementsByTagName("table")
             If wtable.className = "ipo_product_header" Then
 
                 wHTML = wtable.innerText
@@ -439,10 +439,10 @@ ERR_:
         Dim wtmp As String = System.IO.Path.GetTempFileName
         wname = wtmp.Replace(".tmp", ".csv")
         System.IO.File.Delete(wtmp)
-        Dim w6 As System.IO.StreamWriter
-        w6 = New System.IO.StreamWriter(wname)
-        w6.Write(GetIPOPOInfo)
-        w6.Close()
+        Dim sw As System.IO.StreamWriter
+        sw = New System.IO.StreamWriter(wname)
+        sw.Write(GetIPOPOInfo)
+        sw.Close()
 
         GetIPOPOInfo = wname
 

@@ -628,19 +628,19 @@ POST下限逆指値上限調整:
 
         '執行区分
 
-        Dim ait As String
+        Dim 注文タイプ As String
 
         ' A stop order picks the 逆指値 label, and every other execution picks 通常.
         If a執行 = "逆指" Then
-            ait = "逆指値"
+            注文タイプ = "逆指値"
         Else
-            ait = "通常"
+            注文タイプ = "通常"
         End If
 
         result = False
 
         For Each objlabel In objDoc.getElementsByTagName("label")
-            If (InStr(objlabel.innerText, ait)) > 0 Then
+            If (InStr(objlabel.innerText, 注文タイプ)) > 0 Then
                 objlabel.click()
                 result = True
                 Exit For
@@ -667,18 +667,18 @@ POST下限逆指値上限調整:
 
         Thread.Sleep(m_option_sleep)
 
-        Dim take As String
+        Dim 売買 As String
 
         If aNum < 0 Then
             DebugPrint("OrderEntry   R:D012", "Log.txt")
-            take = "売"
+            売買 = "売"
         Else
-            take = "買"
+            売買 = "買"
         End If
 
         ' The first label in document order whose text contains 売 or 買 is clicked.
         For Each objlabel In objDoc.getElementsByTagName("label")
-            If (InStr(objlabel.innerText, take)) > 0 Then
+            If (InStr(objlabel.innerText, 売買)) > 0 Then
                 objlabel.click()
                 Exit For
             End If

@@ -50,11 +50,9 @@ Partial Public Class ClassGMO
         On Error GoTo Err
 
         ObjDoc = ObjIE_GMO.Document
-        Dim aURL As String
-        aURL = ObjDoc.url
         ' The session segment is read from the current URL and put in front of every page path
         ' below. It is Shared, so all instances use the last one read.
-        session_GMO = cutoff(aURL, "https://kabu.click-sec.com/", "/", 1, 0, 0)
+        session_GMO = cutoff(ObjDoc.url, "https://kabu.click-sec.com/", "/", 1, 0, 0)
         DebugPrint("OrderAllCancel   R:D001", "Log.txt")
 
         Threading.Thread.Sleep(m_option_sleep)

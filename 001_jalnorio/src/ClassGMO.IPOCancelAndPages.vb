@@ -301,9 +301,7 @@ Err:
 
     Public Function GetShortStockList() As String
         ' Always returns an empty string.
-        Dim rt As String
-        rt = ""
-        Return rt
+        Return ""
     End Function
 
 End Class

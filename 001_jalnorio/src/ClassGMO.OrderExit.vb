@@ -123,10 +123,7 @@ Partial Public Class ClassGMO
 
         objhtmldoc = ObjIE_GMO.Document
 
-        Dim top_info As String
-        top_info = LCase(objhtmldoc.body.innerHTML)
-
-        If InStr(top_info, "メンテナンス時間中のため", CompareMethod.Text) Then
+        If InStr(LCase(objhtmldoc.body.innerHTML), "メンテナンス時間中のため", CompareMethod.Text) Then
             R = -2
             Out状態 = "失敗(メンテナンス時間中)"
             Call Excelを手前に設定()

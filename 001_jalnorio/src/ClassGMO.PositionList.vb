@@ -230,7 +230,6 @@ Partial Public Class ClassGMO
                 brand = Mid(Data, offset2, offset3 - offset2)
                 offset = offset3
                 Dim offset_end As Integer
-                offset_end = offset
                 offset_end = InStr(offset, check, LCase("<span"))
                 If offset_end = 0 Then Exit Do
                 offset_end = offset_end + Len("<span")
@@ -431,7 +430,6 @@ Partial Public Class ClassGMO
                         ' 保有株数(残)
                         Dim offset_zan As Integer
                         Dim offset_zan2 As Integer
-                        Dim zan As Object
 
                         If i_seido0 = 0 Then
                             ' 保有数量
@@ -457,10 +455,6 @@ Partial Public Class ClassGMO
                                 loop_end = True
                                 Exit Do
                             End If
-                            zan = Mid(Data, offset_zan, offset_zan2 - offset_zan)
-                            zan = Replace(zan, ",", "", , , vbTextCompare)
-                            Dim wwzan = Int32.Parse(zan)
-
 
                             ' Commas are removed before parsing, so "1,200" adds 1200. An empty or
                             ' non-numeric cell makes Int32.Parse throw, and the call ends through

@@ -54,7 +54,7 @@ Partial Public Class ClassSBIPC
         DebugPrint("TradeHistory   R:D002", "Log.txt")
 
         ' GetRirekiList fills meisai from row 1 upward. The two matching steps below read only
-        ' meisai and report a problem by leaving text in s01.
+        ' meisai and report a problem by leaving text in errstr1.
         GetRirekiList(meisai, aMode, OUT状態)
         If InStr(OUT状態, "失敗") > 0 Then
             GetTradeHistory = ""
@@ -64,27 +64,27 @@ Partial Public Class ClassSBIPC
 
         DebugPrint("TradeHistory   R:D003", "Log.txt")
 
-        Dim s01 As String
-        Dim s0 As String
+        Dim errstr1 As String
+        Dim errlast_msg As String
 
-        s01 = ""
-        s0 = ""
+        errstr1 = ""
+        errlast_msg = ""
 
         DebugPrint("GetTradeHistory R:004", "Log.txt")
 
-        PreMatching(meisai, s01)
-        If s01 <> "" Then
-            ' s0 names the failing stage for the error log, because Err_Exit has no Err object to
-            ' describe.
-            s0 = "PreMatching"
+        PreMatching(meisai, errstr1)
+        If errstr1 <> "" Then
+            ' errlast_msg names the failing stage for the error log, because Err_Exit has no Err
+            ' object to describe.
+            errlast_msg = "PreMatching"
             GoTo Err_Exit
         End If
 
         DebugPrint("GetTradeHistory R:005", "Log.txt")
 
-        TradeMatching(meisai, OutTbl, aStart, aEnd, s01)
-        If s01 <> "" Then
-            s0 = "TradeMatching"
+        TradeMatching(meisai, OutTbl, aStart, aEnd, errstr1)
+        If errstr1 <> "" Then
+            errlast_msg = "TradeMatching"
             GoTo Err_Exit
         End If
         DebugPrint("GetTradeHistory R:006", "Log.txt")
@@ -115,7 +115,7 @@ Err_:
         Exit Function
 Err_Exit:
         GetTradeHistory = ""
-        PutErrorMessage(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.FullName, s0, last_message(), s01, OUT状態)
+        PutErrorMessage(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.FullName, errlast_msg, last_message(), errstr1, OUT状態)
         On Error GoTo 0
     End Function
     ''' <summary>
@@ -324,7 +324,7 @@ Err_:
 
         Dim j As Integer
         j = 0
-        Dim uu As Integer
+        Dim nextpage As Integer
         Do
             For Each aSubmit1 As HTMLTable In doc.getElementsByTagName("table")
                 ' Under Option Compare Text this match, and every InStr in this class, ignores
@@ -418,12 +418,12 @@ Err_:
 
             DebugPrint("GetmeisaiList1   R:D002 ", "Log.txt")
 
-            uu = 0
+            nextpage = 0
 
             ' Paging stops on the first page that has no 次へ link.
             For Each aSubmit As HTMLAnchorElement In doc.getElementsByTagName("a")
                 If InStr(aSubmit.innerText, "次へ") > 0 Then
-                    uu = 1
+                    nextpage = 1
 
                     aSubmit.click()
 
@@ -439,7 +439,7 @@ Err_:
 
             Next
 
-        Loop While uu <> 0
+        Loop While nextpage <> 0
         DebugPrint("GetmeisaiList1   R:D004 m=" & m, "Log.txt")
         On Error GoTo 0
         Exit Sub
@@ -470,7 +470,7 @@ Err_:
         k = ""
         ReDim haigou(1000, 20)
         ReDim buf(1000, 20)
-        Dim uu As Integer
+        Dim nextpage As Integer
         Dim j As Integer
         j = 0
         Do
@@ -534,11 +534,11 @@ Err_:
             Next
 
             DebugPrint("GetmeisaiList2   R:D002", "Log.txt")
-            uu = 0
+            nextpage = 0
 
             For Each aSubmit As HTMLAnchorElement In doc.getElementsByTagName("a")
                 If InStr(aSubmit.innerText, "次へ") > 0 Then
-                    uu = 1
+                    nextpage = 1
                     aSubmit.click()
                     If IE_CompleteM(ObjIE_SBIPC, "", 10, 10) = 1 Then
                         OUT状態 = "失敗(IE TimeOut)"
@@ -551,7 +551,7 @@ Err_:
                     Exit For
                 End If
             Next
-        Loop While uu <> 0
+        Loop While nextpage <> 0
         DebugPrint("GetmeisaiList2   R:D004 m=" & m, "Log.txt")
         On Error GoTo 0
         Exit Sub

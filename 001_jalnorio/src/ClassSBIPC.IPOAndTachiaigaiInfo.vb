@@ -296,9 +296,9 @@ err:
         Fname = IO.Path.GetTempFileName
         IO.File.Delete(Fname)
         Fname = Fname.Replace(".tmp", ".csv")
-        Dim fsfd As New IO.StreamWriter(Fname)
-        fsfd.Write(GetIPOPOInfo)
-        fsfd.Close()
+        Dim sw As New IO.StreamWriter(Fname)
+        sw.Write(GetIPOPOInfo)
+        sw.Close()
 
         GetIPOPOInfo = Fname
 
@@ -397,31 +397,31 @@ err:
                 ' and the whole call returns "".
                 Dim 株式 As String
                 株式 = Mid(銘柄左, 左カッコ + 1, 右カッコ - 左カッコ - 1)
-                Dim eew1 As String
-                eew1 = oTable.getElementsByTagName("td").item(13).innerText
-                Dim eew2 As String
-                eew2 = oTable.getElementsByTagName("td").item(17).innerText
-                Dim eew3 As String
-                eew3 = oTable.getElementsByTagName("td").item(23).innerText
+                Dim 申込状況 As String
+                申込状況 = oTable.getElementsByTagName("td").item(13).innerText
+                Dim 抽選結果 As String
+                抽選結果 = oTable.getElementsByTagName("td").item(17).innerText
+                Dim 購入状況 As String
+                購入状況 = oTable.getElementsByTagName("td").item(23).innerText
 
                 結果 = ""
 
                 ' The order of these checks sets priority. A purchase overrides any lottery
                 ' result, and the combined 当選/補欠当選 check must come before the plain 当選 prefix
                 ' check or it would never match.
-                If eew3 <> "-" Then
+                If 購入状況 <> "-" Then
                     結果 = "購入"
-                ElseIf Left(eew2, 2) = "当選" And InStr(eew2, "補欠当選") > 0 Then
+                ElseIf Left(抽選結果, 2) = "当選" And InStr(抽選結果, "補欠当選") > 0 Then
                     結果 = "当選/補欠当選"
-                ElseIf Left(eew2, 2) = "当選" Then
+                ElseIf Left(抽選結果, 2) = "当選" Then
                     結果 = "当選"
-                ElseIf Left(eew2, 4) = "補欠当選" Then
+                ElseIf Left(抽選結果, 4) = "補欠当選" Then
                     結果 = "補欠当選"
-                ElseIf Left(eew2, 2) = "落選" Then
+                ElseIf Left(抽選結果, 2) = "落選" Then
                     結果 = "落選"
-                ElseIf Left(eew2, 5) = "抽選対象外" Then
+                ElseIf Left(抽選結果, 5) = "抽選対象外" Then
                     結果 = "抽選対象外"
-                ElseIf eew1 <> "-" Then
+                ElseIf 申込状況 <> "-" Then
                     結果 = "申込中"
                 End If
                 ' Lines are joined with CrLf and have no trailing break. When no row matches, the

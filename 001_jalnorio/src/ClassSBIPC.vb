@@ -356,14 +356,14 @@ Partial Public Class ClassSBIPC
                 table = CType(doc_Genbutsu.getElementById("oco"), MSHTML.HTMLTable)
 
                 Dim tr1 As MSHTML.HTMLTableRow
-                Dim kakunin7 As System.Collections.IEnumerator = table.getElementsByTagName("tr").GetEnumerator
-                While kakunin7.MoveNext()
-                    tr1 = kakunin7.Current
+                Dim trEnum As System.Collections.IEnumerator = table.getElementsByTagName("tr").GetEnumerator
+                While trEnum.MoveNext()
+                    tr1 = trEnum.Current
                     If Left(tr1.innerText, 4) = "預り区分" Then
                         Dim c As MSHTML.HTMLTableCell
-                        Dim CCC As System.Collections.IEnumerator = tr1.getElementsByTagName("td").GetEnumerator
-                        While CCC.MoveNext()
-                            c = CCC.Current
+                        Dim cellEnum As System.Collections.IEnumerator = tr1.getElementsByTagName("td").GetEnumerator
+                        While cellEnum.MoveNext()
+                            c = cellEnum.Current
                             If Trim(c.innerText) = a口座 & "預り" Then
                                 If c.getElementsByTagName("input").length > 0 Then
                                     CType(c.getElementsByTagName("input").item(0), HTMLInputElement).click()
@@ -373,14 +373,14 @@ Partial Public Class ClassSBIPC
                                 End If
                             End If
                         End While
-                        If TypeOf CCC Is IDisposable Then
-                            TryCast(CCC, IDisposable).Dispose()
+                        If TypeOf cellEnum Is IDisposable Then
+                            TryCast(cellEnum, IDisposable).Dispose()
                         End If
                         Exit While
                     End If
                 End While
-                If TypeOf kakunin7 Is IDisposable Then
-                    TryCast(kakunin7, IDisposable).Dispose()
+                If TypeOf trEnum Is IDisposable Then
+                    TryCast(trEnum, IDisposable).Dispose()
                 End If
 
                 DebugPrint("OrderEntry   R:D08-4", "Log.txt")
@@ -468,14 +468,14 @@ Partial Public Class ClassSBIPC
                 table = CType(doc_Genbutsu.getElementById("ifd"), MSHTML.HTMLTable)
 
                 Dim tr1 As MSHTML.HTMLTableRow
-                Dim kakunin7 As System.Collections.IEnumerator = table.getElementsByTagName("tr").GetEnumerator
-                While kakunin7.MoveNext()
-                    tr1 = kakunin7.Current
+                Dim trEnum As System.Collections.IEnumerator = table.getElementsByTagName("tr").GetEnumerator
+                While trEnum.MoveNext()
+                    tr1 = trEnum.Current
                     If Left(tr1.innerText, 4) = "預り区分" Then
                         Dim c As MSHTML.HTMLTableCell
-                        Dim CCC As System.Collections.IEnumerator = tr1.getElementsByTagName("td").GetEnumerator
-                        While CCC.MoveNext()
-                            c = CCC.Current
+                        Dim cellEnum As System.Collections.IEnumerator = tr1.getElementsByTagName("td").GetEnumerator
+                        While cellEnum.MoveNext()
+                            c = cellEnum.Current
                             If Trim(c.innerText) = a口座 & "預り" Then
                                 If c.getElementsByTagName("input").length > 0 Then
                                     CType(c.getElementsByTagName("input").item(0), HTMLInputElement).click()
@@ -485,14 +485,14 @@ Partial Public Class ClassSBIPC
                                 End If
                             End If
                         End While
-                        If TypeOf CCC Is IDisposable Then
-                            TryCast(CCC, IDisposable).Dispose()
+                        If TypeOf cellEnum Is IDisposable Then
+                            TryCast(cellEnum, IDisposable).Dispose()
                         End If
                         Exit While
                     End If
                 End While
-                If TypeOf kakunin7 Is IDisposable Then
-                    TryCast(kakunin7, IDisposable).Dispose()
+                If TypeOf trEnum Is IDisposable Then
+                    TryCast(trEnum, IDisposable).Dispose()
                 End If
 
                 DebugPrint("OrderEntry   R:D009-6", "Log.txt")
@@ -623,14 +623,14 @@ Partial Public Class ClassSBIPC
                 table = CType(doc_Genbutsu.getElementById("ifdoco"), MSHTML.HTMLTable)
 
                 Dim tr1 As MSHTML.HTMLTableRow
-                Dim kakunin7 As System.Collections.IEnumerator = table.getElementsByTagName("tr").GetEnumerator
-                While kakunin7.MoveNext()
-                    tr1 = kakunin7.Current
+                Dim trEnum As System.Collections.IEnumerator = table.getElementsByTagName("tr").GetEnumerator
+                While trEnum.MoveNext()
+                    tr1 = trEnum.Current
                     If Left(tr1.innerText, 4) = "預り区分" Then
                         Dim c As MSHTML.HTMLTableCell
-                        Dim CCC As System.Collections.IEnumerator = tr1.getElementsByTagName("td").GetEnumerator
-                        While CCC.MoveNext()
-                            c = CCC.Current
+                        Dim cellEnum As System.Collections.IEnumerator = tr1.getElementsByTagName("td").GetEnumerator
+                        While cellEnum.MoveNext()
+                            c = cellEnum.Current
                             If Trim(c.innerText) = a口座 & "預り" Then
                                 If c.getElementsByTagName("input").length > 0 Then
                                     CType(c.getElementsByTagName("input").item(0), HTMLInputElement).click()
@@ -640,14 +640,14 @@ Partial Public Class ClassSBIPC
                                 End If
                             End If
                         End While
-                        If TypeOf CCC Is IDisposable Then
-                            TryCast(CCC, IDisposable).Dispose()
+                        If TypeOf cellEnum Is IDisposable Then
+                            TryCast(cellEnum, IDisposable).Dispose()
                         End If
                         Exit While
                     End If
                 End While
-                If TypeOf kakunin7 Is IDisposable Then
-                    TryCast(kakunin7, IDisposable).Dispose()
+                If TypeOf trEnum Is IDisposable Then
+                    TryCast(trEnum, IDisposable).Dispose()
                 End If
 
                 DebugPrint("OrderEntry   R:D010-7", "Log.txt")

@@ -474,17 +474,13 @@ Err_:
         Dim j As Integer
         j = 0
         Do
-            Dim s As String
-            s = ""
             Dim kk As Integer
             kk = 0
 
             ' The wanted table is the one right after the table whose trimmed text starts with
             ' 取引銘柄. Only its part from ">取引" up to "</Table>" is parsed.
             For Each aSubmit1 As HTMLTable In doc.getElementsByTagName("table")
-                s = s & "*" & Left(trimx(aSubmit1.innerText, 0), 4)
                 If kk = 1 Then
-                    k = aSubmit1.innerText
                     k = cutoff(aSubmit1.outerHTML, ">取引", "</Table>", 1, 0, 0)
                     Exit For
                 End If

@@ -309,9 +309,7 @@ debugend:
     ' ＳＢＩでは立会外分売キャンセルがない！！！　多分
     Public Function OrderAllCancelTachiaigaibunbai(ByRef aErr As String) As Boolean
 
-        Dim retCheck As Boolean = False
-
-        OrderAllCancelTachiaigaibunbai = retCheck
+        OrderAllCancelTachiaigaibunbai = False
     End Function
 
 #End Region

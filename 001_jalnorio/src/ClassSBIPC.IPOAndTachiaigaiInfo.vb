@@ -320,8 +320,7 @@ err:
     ''' <param name="a区分">"IPO"のみ可</param>
     Public Function GetIPOPOSubscribeStatus(ByVal a区分 As String, ByRef aErr As String) As String
 
-        ' aErr is passed ByVal here, so the messages assigned to it stay local and the caller only
-        ' sees the return value.
+        ' aErr is passed ByRef, so the caller sees the failure messages assigned to it below.
         On Error GoTo err
         GetIPOPOSubscribeStatus = ""
         ErrCD = 0
@@ -558,8 +557,8 @@ err:
     End Sub
 
     ''' <summary>
-    ''' aErr is passed ByVal, so the caller never sees the messages set below; only the return value
-    ''' reports the outcome.
+    ''' aErr is passed ByRef, so the caller sees the failure messages set below as well as the
+    ''' return value.
     ''' </summary>
     Public Function GetTachiaigaibunbaiInfo(ByRef aErr As String) As String
 

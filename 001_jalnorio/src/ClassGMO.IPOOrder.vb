@@ -72,7 +72,7 @@ Partial Public Class ClassGMO
         Dim sIflag2 As Integer
         Dim myShell, myWindow, myFrame
         Dim myIE As SHDocVw.InternetExplorer
-        Dim myDoc2 As SHDocVw.InternetExplorer
+        Dim myPopup As SHDocVw.InternetExplorer
 
         'IPO申請
         ''株式を選択
@@ -193,7 +193,7 @@ Partial Public Class ClassGMO
         myIE = New SHDocVw.InternetExplorer
         myShell = CreateObject("Shell.Application")
         sIflag1 = 0
-        myDoc2 = Nothing
+        myPopup = Nothing
         ' Walks the shell windows from the highest index down. Errors stay ignored until the frame
         ' is read, so windows without a readable HTML document are skipped.
         For myWindow = myShell.Windows.Count To 1 Step -1
@@ -201,9 +201,9 @@ Partial Public Class ClassGMO
             'ポップアップをコントロールするためオブジェクト格納
             On Error Resume Next
             If TypeName(myFrame.document) = "HTMLDocumentClass" Then
-                myDoc2 = myFrame
-                If myDoc2.Document.title = "" Then
-                ElseIf myDoc2.Document.title = "目論見書 - GMOクリック証券" Then
+                myPopup = myFrame
+                If myPopup.Document.title = "" Then
+                ElseIf myPopup.Document.title = "目論見書 - GMOクリック証券" Then
                     sIflag1 = 1
                     DebugPrint("OrderIPOPO R:00111", "Log.txt")
                     Exit For
@@ -227,7 +227,7 @@ Partial Public Class ClassGMO
         Dim strUrl As Object
         ' The popup is a frameset. Its first frame is opened in a separate InternetExplorer
         ' instance so its button can be clicked.
-        strUrl = myDoc2.Document.getElementsByTagName("frame").item(0).src
+        strUrl = myPopup.Document.getElementsByTagName("frame").item(0).src
         myIE.Navigate(strUrl)
         IE_Complete(myIE, 0, 0)
         Thread.Sleep(1000)
@@ -251,9 +251,9 @@ Partial Public Class ClassGMO
         DebugPrint("OrderIPOPO R:014", "Log.txt")
         ' Both prospectus windows are closed before the application form in the main window is
         ' filled.
-        myDoc2.Quit()
+        myPopup.Quit()
         myIE.Quit()
-        myDoc2 = Nothing
+        myPopup = Nothing
         myIE = Nothing
 
         'ポップアップを閉じる

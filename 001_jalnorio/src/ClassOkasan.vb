@@ -2284,7 +2284,7 @@ err1:
         End If
         ' Reading Busy raises on a disconnected browser. That error jumps to err1, which ends the
         ' sub before anything is posted.
-        Dim aa = ObjIE_okasan.Busy
+        Dim b_busy = ObjIE_okasan.Busy
 
         On Error Resume Next
         DebugPrint("JumpOrderComplatePage_okasan R:000", "Log.txt")

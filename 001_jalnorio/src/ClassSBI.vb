@@ -3066,8 +3066,8 @@ L0:
             Exit Sub
         End If
 
-        Dim tmp_flg As Boolean
-        tmp_flg = ObjIE_SBI.Busy
+        Dim b_busy As Boolean
+        b_busy = ObjIE_SBI.Busy
 
         On Error Resume Next
 

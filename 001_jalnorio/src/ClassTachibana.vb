@@ -2559,7 +2559,7 @@ err:
         If ObjIE_Tachibana Is Nothing Or IsDBNull(ObjIE_Tachibana) Then
             Exit Sub
         Else
-            Dim R_Ready As Boolean = ObjIE_Tachibana.Busy
+            Dim b_busy As Boolean = ObjIE_Tachibana.Busy
 
         End If
 

@@ -22,9 +22,9 @@ Partial Public Class ClassKabucom
 		GetTradeHistory = ""
 		
 		sStart = aStart.ToString
-		Dim y As Integer = CInt(aStart \ 10000)
-		Dim m As Integer = CInt((aStart Mod 10000) \ 100)
-		Dim d As Integer = CInt(aStart Mod 100)
+		Dim y As Integer = aStart \ 10000
+		Dim m As Integer = (aStart Mod 10000) \ 100
+		Dim d As Integer = aStart Mod 100
 		' With aStart 0, sStart1 is "0", and every date string compares greater, so all rows are
 		' kept.
 		If aStart = 0 Then
@@ -33,9 +33,9 @@ Partial Public Class ClassKabucom
 			' This steps back p_period months and keeps the day, so the result is only a yyyymmdd
 			' string for text comparison. For example, 20240215 with p_period 3 gives 20231115.
 			If m - p_period < 1 Then
-				sStart1 = CStr(CInt((y - 1) * 10000 + (m - p_period + 12) * 100 + d)).ToString
+				sStart1 = CStr((y - 1) * 10000 + (m - p_period + 12) * 100 + d)
 			Else
-				sStart1 = CStr(CInt(y * 10000 + (m - p_period) * 100 + d)).ToString
+				sStart1 = CStr(y * 10000 + (m - p_period) * 100 + d)
 			End If
 		End If
 		If aEnd = 0 Then
@@ -229,7 +229,7 @@ ErrorReturn:
 			For k = 1 To iSel
 				oDoc = ObjIE_auKabucom.Document
 				aSelect = oDoc.getElementsByName("PeriodType.Value").item(0)
-				wf = "Year" & CInt(k - 1)
+				wf = "Year" & (k - 1)
 				
 				aSelect.value = wf
 				findtag(oDoc, "input", "outerhtml", "value=選択", 0, r)
@@ -275,7 +275,7 @@ ErrorReturn:
 			For k = 1 To iSel
 				oDoc = ObjIE_auKabucom.Document
 				aSelect = oDoc.getElementsByName("PeriodType.Value").item(0)
-				wf = "Year" & CInt(k - 1)
+				wf = "Year" & (k - 1)
 				
 				aSelect.value = wf
 				findtag(oDoc, "input", "outerhtml", "value=選択", 0, r)

@@ -174,16 +174,7 @@ L0:
     ''' </summary>
     Public Function GetShortStockList() As String
 
-        Dim rtStr As String
-        Dim x As Integer
-        Dim objcoll As IHTMLElementCollection
-        Dim ats As HTMLAnchorElement
-        Dim tcs As HTMLTableCell
-        Dim instance As HTMLDocument
-        Dim xtmp As String
-
-        rtStr = ""
-        Return rtStr
+        Return ""
     End Function
     Public Sub JumpOrderComplatePage()
 

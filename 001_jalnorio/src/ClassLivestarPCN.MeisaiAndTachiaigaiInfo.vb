@@ -257,9 +257,7 @@ err_:
     End Sub
     Public Function GetShortStockList() As String
 
-        Dim ret_urls_Temp As String = ""
-
-        GetShortStockList = ret_urls_Temp
+        GetShortStockList = ""
 
     End Function
     ''' <summary>

@@ -323,8 +323,7 @@ L0:
     End Sub
 
     Public Function GetShortStockList() As String
-        Dim strtmp As String = ""
-        Return strtmp
+        Return ""
     End Function
 
     Public Sub order_confirm()

@@ -210,8 +210,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
     Dim 設定ステータス As String = ""
 
     ' If several spans have the id error_display, the text of the last one is kept.
-    Dim tmp_obj = htdoc.getElementsByTagName("span")
-    For Each kObj In tmp_obj
+    For Each kObj In htdoc.getElementsByTagName("span")
       If kObj.id = "error_display" Then
         設定ステータス = kObj.innerText
       End If
@@ -262,8 +261,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
       End If
 
       Dim 確認ステータス As String = ""
-      Dim tmp_obj2 = htdoc.getElementsByTagName("span")
-      For Each kObj In tmp_obj2
+      For Each kObj In htdoc.getElementsByTagName("span")
         If kObj.id = "error_display" Then
           確認ステータス = kObj.innerText
         End If

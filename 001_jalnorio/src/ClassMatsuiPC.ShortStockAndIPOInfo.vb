@@ -38,8 +38,7 @@ Partial Public Class ClassMatsuiPC
         m_search = ""
 
         For i = 0 To ObjIE.Document.all.length - 1
-            Dim h As Object = ObjIE.Document.all(i)
-            iieElm = CType(h, MSHTML.IHTMLElement)
+            iieElm = CType(ObjIE.Document.all(i), MSHTML.IHTMLElement)
             If LCase(iieElm.tagName) = "a" And (InStr(iieElm.outerHTML, "無期限信用取引「売建」取扱銘柄") > 0) Then
                 ' The click is queued through the page's own timer 1000 ms later instead of being
                 ' called directly, and the 3000 ms sleep gives it time to fire and open any dialog

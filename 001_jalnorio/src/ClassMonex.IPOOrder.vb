@@ -130,9 +130,7 @@ Partial Public Class ClassMonex
                 ' The link's grandparent is taken as its row; the second cell holds the code text.
                 tr1 = aa.parentElement.parentElement
 
-                Dim str11 As String = tr1.getElementsByTagName("td").item(1).innertext
-                Dim ttt1 As String = cutoff(str11, vbCrLf, " ", 1, 0, 0)
-                sCode(iMaxUrl) = ttt1
+                sCode(iMaxUrl) = cutoff(tr1.getElementsByTagName("td").item(1).innertext, vbCrLf, " ", 1, 0, 0)
             End If
         Next
 
@@ -192,13 +190,12 @@ Partial Public Class ClassMonex
         Call DebugPrint("GetIPOPOInfo R:0018", "Log.txt")
 
         ' csv書き込み
-        Dim csvtext As String = ret
         ' The caller gets the .csv path, not the .tmp file GetTempFileName created. StreamWriter
         ' writes UTF-8 here.
         Dim tmpFile As String = System.IO.Path.GetTempFileName
         Dim tempPath As String = tmpFile.Replace(".tmp", ".csv")
         Dim rd As New System.IO.StreamWriter(tempPath)
-        rd.Write(csvtext)
+        rd.Write(ret)
         rd.Close()
         System.IO.File.Delete(tmpFile)
         ret = tempPath

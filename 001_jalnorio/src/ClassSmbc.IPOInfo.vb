@@ -565,8 +565,7 @@ ErrSkip:
                 Exit Sub
             End If
 
-            Dim ie1 As SHDocVw.InternetExplorer = CType(oWindow, SHDocVw.InternetExplorer)
-            ObjIE_smbc = ie1
+            ObjIE_smbc = CType(oWindow, SHDocVw.InternetExplorer)
             ObjIE_smbc.Navigate(arr(rowNo), 4)
             IE_CompleteM(ObjIE_smbc, 確認文, 10, 10000)
             System.Threading.Thread.Sleep(m_option_sleep)

@@ -33,14 +33,14 @@ Partial Public Class ClassMatsuiPC
             Exit Function
         End If
         Call DebugPrint("OrderIPOPO R:000", "Log.txt")
-        Dim i As HTMLDocument
+        Dim doc As HTMLDocument
 
         ' Reading Document fails once the browser object is gone. Resume Next swallows that
         ' failure, and the URL test below then drops the object so the login branch rebuilds the
         ' session.
         On Error Resume Next
-        i = ObjIE_matsuiPC.Document
-        If InStr(LCase(i.url), "matsui", vbTextCompare) = 0 Then
+        doc = ObjIE_matsuiPC.Document
+        If InStr(LCase(doc.url), "matsui", vbTextCompare) = 0 Then
             ObjIE_matsuiPC = Nothing
             Call DebugPrint("OrderIPOPO R:001", "Log.txt")
         End If
@@ -63,10 +63,10 @@ Partial Public Class ClassMatsuiPC
             End If
         End If
 
-        i = ObjIE_matsuiPC.Document
+        doc = ObjIE_matsuiPC.Document
         ' urlf is Shared and read only while it is empty. The first frame's src from the first
         ' logged-in page is reused by every later call on every instance.
-        If urlf = "" Then urlf = i.getElementsByTagName("frame").item(0).src
+        If urlf = "" Then urlf = doc.getElementsByTagName("frame").item(0).src
         Call DebugPrint("OrderIPOPO R:001", "Log.txt")
 
         ' The browser stays hidden while the session pages load and is shown again once the IPO
@@ -82,9 +82,9 @@ Partial Public Class ClassMatsuiPC
         System.Threading.Thread.Sleep(m_option_sleep)
 
         Call DebugPrint("OrderIPOPO R:002", "Log.txt")
-        i = ObjIE_matsuiPC.Document
+        doc = ObjIE_matsuiPC.Document
         Dim ohtml As HTMLAnchorElement
-        For Each ohtml In i.getElementsByTagName("A")
+        For Each ohtml In doc.getElementsByTagName("A")
             If InStr(ohtml.innerText, "株式取引", vbTextCompare) > 0 Then
                 ohtml.Click()
                 Exit For
@@ -99,7 +99,7 @@ Partial Public Class ClassMatsuiPC
         Call DebugPrint("OrderIPOPO R:003", "Log.txt")
         ' The suffix cut from the current URL after ".jsp" is appended to the IPO list path. This
         ' keeps the request in the same logged-in session.
-        session_ID = cutoff(i.url, ".jsp", "", 1, 0, 0)
+        session_ID = cutoff(doc.url, ".jsp", "", 1, 0, 0)
         ipo_url = "https://www.deal.matsui.co.jp/servlet/ITS/stock/IpoDescList" & session_ID
         ObjIE_matsuiPC.Navigate(ipo_url)
         IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000)
@@ -109,7 +109,7 @@ Partial Public Class ClassMatsuiPC
 
         Dim oTable As HTMLTable
         Dim otds As HTMLTableCell
-        For Each otds In i.getElementsByTagName("td")
+        For Each otds In doc.getElementsByTagName("td")
             If Replace(otds.innerText, vbCrLf, "") = "申告受付" Then
                 ' Climbing three parents from the "申告受付" header cell (td, tr, tbody) reaches the
                 ' table that holds the IPO rows.
@@ -163,11 +163,11 @@ Partial Public Class ClassMatsuiPC
                     If Left(Replace(otr.innerText, vbCrLf, ""), 4) = "申告する" Then
                         flag4 = 1
 
-                        Dim OTRxxxx As HTMLAnchorElement
+                        Dim declareLink As HTMLAnchorElement
 
                         '若干 マトリックスが異なっているので フラグを設定する
-                        OTRxxxx = otr.getElementsByTagName("a").item(0)
-                        OTRxxxx.Click()
+                        declareLink = otr.getElementsByTagName("a").item(0)
+                        declareLink.Click()
                         IE_Complete(ObjIE_matsuiPC, 0, 0)
                         Exit For
                     End If
@@ -192,7 +192,7 @@ Partial Public Class ClassMatsuiPC
         Dim okx As HTMLInputElement
 
         Call DebugPrint("OrderIPOPO R:006", "Log.txt")
-        For Each okx In i.getElementsByTagName("input")
+        For Each okx In doc.getElementsByTagName("input")
             If okx.name = "orderPrc" Then
                 ' A price of 0 means the price taken from the list row is used.
                 If avalue = 0 Then
@@ -209,7 +209,7 @@ Partial Public Class ClassMatsuiPC
                 Exit For
             End If
         Next
-        For Each okx In i.getElementsByTagName("input")
+        For Each okx In doc.getElementsByTagName("input")
             If okx.name = "kakuBotton" Then
                 okx.Click()
                 ' Both branches leave the loop. Success is decided by the page text checked below,
@@ -225,19 +225,19 @@ Partial Public Class ClassMatsuiPC
         Call DebugPrint("OrderIPOPO R:007", "Log.txt")
         ' The quantity and limit-price error texts are checked before the confirmation heading,
         ' because an error page does not show that heading.
-        idx = InStr(i.body.innerText, "数量エラー", vbTextCompare)
+        idx = InStr(doc.body.innerText, "数量エラー", vbTextCompare)
         If idx > 0 Then
             aErr = "失敗(申告数量が申込株数単位になっていません)"
             Exit Function
         End If
-        idx = InStr(i.body.innerText, "指値エラー", vbTextCompare)
+        idx = InStr(doc.body.innerText, "指値エラー", vbTextCompare)
         If idx > 0 Then
-            If InStr(i.body.innerText, "仮条件の範囲内でご注文ください", vbTextCompare) > 0 Then
+            If InStr(doc.body.innerText, "仮条件の範囲内でご注文ください", vbTextCompare) > 0 Then
                 aErr = "価格が仮条件の範囲外です。)"
                 Exit Function
             End If
 
-            If InStr(i.body.innerText, "正しい呼び値で注文してください", vbTextCompare) > 0 Then
+            If InStr(doc.body.innerText, "正しい呼び値で注文してください", vbTextCompare) > 0 Then
                 aErr = "失敗(価格は刻み値の倍数で入力して下さい。)"
                 Exit Function
             End If
@@ -245,7 +245,7 @@ Partial Public Class ClassMatsuiPC
             Exit Function
 
         End If
-        idx = InStr(i.body.innerText, "需要申告確認", vbTextCompare)
+        idx = InStr(doc.body.innerText, "需要申告確認", vbTextCompare)
         If idx = 0 Then
             aErr = "失敗(申込内容を確認ください)"
             Exit Function
@@ -258,10 +258,10 @@ Partial Public Class ClassMatsuiPC
             Dim ohtmlx As HTMLInputElement
 
             Call DebugPrint("OrderIPOPO R:009", "Log.txt")
-            ohtmlx = i.getElementById("pinNo")
+            ohtmlx = doc.getElementById("pinNo")
             ohtmlx.value = g_matsui_pincode
 
-            For Each ohtmlx In i.getElementsByTagName("input")
+            For Each ohtmlx In doc.getElementsByTagName("input")
                 If ohtmlx.alt = "申告する" Then
                     ohtmlx.Click()
                     If IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000) = 0 Then
@@ -273,7 +273,7 @@ Partial Public Class ClassMatsuiPC
             Next
             Call DebugPrint("OrderIPOPO R:010", "Log.txt")
 
-            idx = InStr(i.body.innerText, "需要申告を受付けました", vbTextCompare)
+            idx = InStr(doc.body.innerText, "需要申告を受付けました", vbTextCompare)
             If idx = 0 Then
                 aErr = "失敗(申込内容を確認ください)"
                 Exit Function
@@ -329,10 +329,10 @@ err:
             End If
         End If
         Call DebugPrint("GetIPOPOSubscribeStatus R:001", "Log.txt")
-        Dim i As HTMLDocument
+        Dim doc As HTMLDocument
 
-        i = ObjIE_matsuiPC.Document
-        If urlf = "" Then urlf = i.getElementsByTagName("frame").item(0).src
+        doc = ObjIE_matsuiPC.Document
+        If urlf = "" Then urlf = doc.getElementsByTagName("frame").item(0).src
         Call DebugPrint("GetIPOPOSubscribeStatus R:002", "Log.txt")
 
         ObjIE_matsuiPC.Visible = False
@@ -345,9 +345,9 @@ err:
         System.Threading.Thread.Sleep(m_option_sleep)
 
         Call DebugPrint("GetIPOPOSubscribeStatus R:003", "Log.txt")
-        i = ObjIE_matsuiPC.Document
+        doc = ObjIE_matsuiPC.Document
         Dim ohtml As HTMLAnchorElement
-        For Each ohtml In i.getElementsByTagName("A")
+        For Each ohtml In doc.getElementsByTagName("A")
             If InStr(ohtml.innerText, "株式取引", vbTextCompare) > 0 Then
                 ohtml.Click()
                 Exit For
@@ -357,7 +357,7 @@ err:
         System.Threading.Thread.Sleep(m_option_sleep)
 
         Call DebugPrint("GetIPOPOSubscribeStatus R:004", "Log.txt")
-        session_ID = cutoff(i.url, ".jsp", "", 1, 0, 0)
+        session_ID = cutoff(doc.url, ".jsp", "", 1, 0, 0)
         ipo_url = "https://www.deal.matsui.co.jp/servlet/ITS/stock/IpoDescList" & session_ID
         ObjIE_matsuiPC.Navigate(ipo_url)
         IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000)
@@ -367,7 +367,7 @@ err:
 
         Dim oTable As HTMLTable
         Dim otds As HTMLTableCell
-        For Each otds In i.getElementsByTagName("td")
+        For Each otds In doc.getElementsByTagName("td")
             If Replace(otds.innerText, vbCrLf, "") = "申告受付" Then
                 oTable = otds.parentElement.parentElement.parentElement
                 Exit For
@@ -455,11 +455,11 @@ err:
                 End If
             End If
         End If
-        Dim i As HTMLDocument
+        Dim doc As HTMLDocument
 
         Call DebugPrint("OrderAllCancelIPOPO R:001", "Log.txt")
-        i = ObjIE_matsuiPC.Document
-        If urlf = "" Then urlf = i.getElementsByTagName("frame").item(0).src
+        doc = ObjIE_matsuiPC.Document
+        If urlf = "" Then urlf = doc.getElementsByTagName("frame").item(0).src
         Call DebugPrint("OrderAllCancelIPOPO R:001", "Log.txt")
 
         ObjIE_matsuiPC.Visible = False
@@ -472,9 +472,9 @@ err:
         System.Threading.Thread.Sleep(m_option_sleep)
 
         Call DebugPrint("OrderAllCancelIPOPO R:002", "Log.txt")
-        i = ObjIE_matsuiPC.Document
+        doc = ObjIE_matsuiPC.Document
         Dim ohtml As HTMLAnchorElement
-        For Each ohtml In i.getElementsByTagName("A")
+        For Each ohtml In doc.getElementsByTagName("A")
             If InStr(ohtml.innerText, "株式取引", vbTextCompare) > 0 Then
                 ohtml.Click()
                 Exit For
@@ -487,7 +487,7 @@ err:
         System.Threading.Thread.Sleep(m_option_sleep)
 
         Call DebugPrint("OrderAllCancelIPOPO R:003", "Log.txt")
-        session_ID = cutoff(i.url, ".jsp", "", 1, 0, 0)
+        session_ID = cutoff(doc.url, ".jsp", "", 1, 0, 0)
         ipo_url = "https://www.deal.matsui.co.jp/servlet/ITS/stock/IpoDescList" & session_ID
         ObjIE_matsuiPC.Navigate(ipo_url)
         IE_CompleteM(ObjIE_matsuiPC, 確認文, 10, 10000)
@@ -506,7 +506,7 @@ err:
         ' The array holds hrefs at indexes 1 to 100. Index 0 is never used.
         ReDim canAry(100)
         canCnt = 0
-        For Each oa In i.getElementsByTagName("a")
+        For Each oa In doc.getElementsByTagName("a")
             If oa.innerText = "取消する" Then
                 canCnt = canCnt + 1
                 ' All hrefs are collected before any navigation, because each navigation replaces
@@ -535,10 +535,10 @@ err:
 
                 ' The PIN is entered again on every cancel page, since each link opens its own
                 ' confirmation form.
-                ohtmlx = i.getElementById("pinNo")
+                ohtmlx = doc.getElementById("pinNo")
                 ohtmlx.value = g_matsui_pincode
                 Call DebugPrint("OrderAllCancelIPOPO R:006", "Log.txt")
-                For Each okx In i.getElementsByTagName("input")
+                For Each okx In doc.getElementsByTagName("input")
                     ' The alt text only has to contain "取消する", so a longer button label still
                     ' matches.
                     If InStr(okx.alt, "取消する", vbTextCompare) > 0 Then

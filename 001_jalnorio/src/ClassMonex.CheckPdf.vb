@@ -16,7 +16,7 @@ Partial Public Class ClassMonex
 
 		Dim objBrowser As SHDocVw.InternetExplorer = Nothing
 		Dim link As Object
-		Dim i As MSHTML.HTMLFrameElement
+		Dim frame As MSHTML.HTMLFrameElement
 
 		System.Threading.Thread.Sleep(1000)
 
@@ -97,9 +97,9 @@ Partial Public Class ClassMonex
 		System.Threading.Thread.Sleep(100)
 
 		DebugPrint("CheckPDF_Monex R:0005", "Log.txt")
-		For Each i In doc8.getElementsByTagName("frame")
-			If InStr(i.src, "customer/DocRefer?", CompareMethod.Text) > 0 Then
-				Dim gurl As String = i.src
+		For Each frame In doc8.getElementsByTagName("frame")
+			If InStr(frame.src, "customer/DocRefer?", CompareMethod.Text) > 0 Then
+				Dim gurl As String = frame.src
 
 				'プロパティを示す文字列を調べる
 				If InStr(gurl, murlpass, CompareMethod.Text) = 0 Then

@@ -25,7 +25,7 @@ Partial Public Class ClassSmbc
             Call Login()
         End If
 
-        Dim miseinen_exist As Integer = 0
+        Dim dwnld_errsw As Integer = 0
 
         Dim htdoc As HTMLDocument = ObjIE_smbc.Document
         Call DebugPrint("Test R:002 " & intrvl(), "Log.txt")
@@ -90,7 +90,7 @@ Partial Public Class ClassSmbc
                 If InStr(ato.innerText, "届出目論見書", CompareMethod.Text) > 0 Then
                     ato.click()
                     System.Threading.Thread.Sleep(1000)
-                    Call open_Dwnld(ObjIE_smbc, miseinen_exist, 10000)
+                    Call open_Dwnld(ObjIE_smbc, dwnld_errsw, 10000)
                     Call DebugPrint("testIPOPO R:012", "Log.txt")
                     System.Threading.Thread.Sleep(1000)
                     Exit For
@@ -146,7 +146,7 @@ Err_Renamed:
             Call Login()
         End If
 
-        Dim miseinen_exist As Integer = 0
+        Dim dwnld_errsw As Integer = 0
 
         Dim htdoc As HTMLDocument = ObjIE_smbc.Document
         Call DebugPrint("Test R:002 " & intrvl(), "Log.txt")
@@ -205,7 +205,7 @@ Err_Renamed:
                     System.Threading.Thread.Sleep(1000)
                     ' Unlike Test3, this closes the download prompt, so no PDF window is waited
                     ' for.
-                    Call close_Dwnld(ObjIE_smbc, miseinen_exist, 10000)
+                    Call close_Dwnld(ObjIE_smbc, dwnld_errsw, 10000)
                     Call DebugPrint("testIPOPO R:012 " & intrvl(), "Log.txt")
                     System.Threading.Thread.Sleep(1000)
                     Exit For

@@ -230,7 +230,7 @@ L0:
     Public Function GetIPOPOInfo(ByVal a区分 As String, ByRef aErr As String) As String
         Dim libcnt As Integer
         Dim rowcnt As Integer
-        Dim colcnt As Integer
+        Dim rowNo As Integer
 
         Dim strUrl() As String
 
@@ -302,7 +302,7 @@ L0:
 
         DebugPrint("GetIPOPOInfo   R:D004", "Log.txt")
         '　対象銘柄を検索する
-        colcnt = 0
+        rowNo = 0
         libcnt = 0
 
         objtable = Nothing
@@ -332,10 +332,10 @@ L0:
         libcnt = 0
 
         ' Rows are read from item(2) in steps of two, which skips the first two rows and every
-        ' second row after them. With 7 rows, colcnt takes the values 3 and 5, so item(2) and
+        ' second row after them. With 7 rows, rowNo takes the values 3 and 5, so item(2) and
         ' item(4) are read.
-        For colcnt = 3 To rowcnt - 1 Step 2
-            objrow = objtable.getElementsByTagName("tr").item(colcnt - 1)
+        For rowNo = 3 To rowcnt - 1 Step 2
+            objrow = objtable.getElementsByTagName("tr").item(rowNo - 1)
             libcnt = libcnt + 1
             objA = objrow.getElementsByTagName("a").item(0)
             strUrl(libcnt) = objA.href
@@ -355,14 +355,14 @@ L0:
             For Each objtable In objDOC.getElementsByTagName("table")
                 If objtable.className = "table1" Then Exit For
             Next
-            colcnt = 0
+            rowNo = 0
             ' Each offering starts with a "■■■" line, followed by one "label,value" line per table
             ' row.
             GetIPOPOInfo = GetIPOPOInfo & "■■■" & vbNewLine
 
             For Each objrow In objtable.getElementsByTagName("tr")
                 Dim s1, s2 As String
-                colcnt = colcnt + 1
+                rowNo = rowNo + 1
                 s1 = Trim(CType(objrow.getElementsByTagName("td").item(0), MSHTML.HTMLTableCell).innerText)
                 GetIPOPOInfo = GetIPOPOInfo & s1 & ","
                 ' For the home page row, the link target is stored instead of the cell text.
@@ -665,7 +665,7 @@ L0:
         timeout_flag = 0
 
         Dim rowcnt As Integer
-        Dim colcnt As Integer
+        Dim rowNo As Integer
 
         Dim objtable As MSHTML.HTMLTable
         Dim objrow As MSHTML.HTMLTableRow
@@ -765,7 +765,7 @@ L0:
 
         '　対象銘柄を検索する
         DebugPrint("GetIPOPOInfo   R:D006", "Log.txt")
-        colcnt = 0
+        rowNo = 0
         DebugPrint("OrderIPOPO R:007", "Log.txt")
 
         objtable = Nothing
@@ -794,9 +794,9 @@ L0:
         銘柄コード判定 = 0
         銘柄コード一覧判定 = 0
 
-        For colcnt = 3 To rowcnt - 1 Step 2
+        For rowNo = 3 To rowcnt - 1 Step 2
             銘柄コード一覧判定 = 1
-            objrow = objtable.getElementsByTagName("tr").item(colcnt - 1)
+            objrow = objtable.getElementsByTagName("tr").item(rowNo - 1)
             objcell = objrow.getElementsByTagName("td").item(0)
             s = objcell.innerText
             s = cutoff(s, "（", "/", 1, 0, 0)

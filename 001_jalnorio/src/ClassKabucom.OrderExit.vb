@@ -70,7 +70,7 @@ Partial Public Class ClassKabucom
         Dim strMK = "0" ' OK
 
         ' Maps the market letter to the site's Market parameter and to the short name shown in the
-        ' position rows (see 247). An empty market sends Market=0 and matches rows on "code/"
+        ' position rows. An empty market sends Market=0 and matches rows on "code/"
         ' alone. Any other letter fails with rc -1 before any navigation.
         If aMarket = "t" Or aMarket = "q" Then
             strMKNM = "東京"

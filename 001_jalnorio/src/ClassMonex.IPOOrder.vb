@@ -277,11 +277,11 @@ ret4:
 
         Call DebugPrint("OrderIPOPO R:0011-1", "Log.txt")
 
-        Dim a1 As MSHTML.HTMLAnchorElement
-        For Each a1 In d.getElementsByTagName("a")
+        Dim listLink As MSHTML.HTMLAnchorElement
+        For Each listLink In d.getElementsByTagName("a")
             ' Matching a substring of the markup lets tags or text around the label still match.
-            If InStr(a1.innerHTML, "銘柄一覧（ブックビルディング参加）") Then
-                a1.click()
+            If InStr(listLink.innerHTML, "銘柄一覧（ブックビルディング参加）") Then
+                listLink.click()
                 Exit For
             End If
         Next
@@ -294,16 +294,16 @@ ret4:
         Dim iFlgFound106 As Integer
         Dim iFlgAa As Integer
 
-        Dim x As MSHTML.HTMLTable
+        Dim poHeadingTable As MSHTML.HTMLTable
         Dim tr As MSHTML.HTMLTableRow
 
         iFlgFound106 = 0
         iFlgAa = 0
         Dim end_index As Integer = 99999
 
-        For Each x In d.getElementsByTagName("table")
-            If Replace(x.innerText, vbCrLf, "") = "公募・売出株式 銘柄一覧" Then
-                end_index = x.sourceIndex
+        For Each poHeadingTable In d.getElementsByTagName("table")
+            If Replace(poHeadingTable.innerText, vbCrLf, "") = "公募・売出株式 銘柄一覧" Then
+                end_index = poHeadingTable.sourceIndex
                 Exit For
             End If
         Next
@@ -311,18 +311,18 @@ ret4:
         Call DebugPrint("OrderIPOPO R:0011-3", "Log.txt")
 
         Dim x3Code As String
-        Dim a5 As MSHTML.HTMLAnchorElement
-        For Each a5 In d.getElementsByTagName("a")
+        Dim detailLink As MSHTML.HTMLAnchorElement
+        For Each detailLink In d.getElementsByTagName("a")
 
             ' Same cutoff as in the listing: detail links after the public offering heading are
             ' never matched.
-            If a5.sourceIndex > end_index Then
+            If detailLink.sourceIndex > end_index Then
                 Exit For
             End If
 
-            If a5.innerText = "詳細情報" Then
+            If detailLink.innerText = "詳細情報" Then
                 iFlgAa = 1
-                tr = a5.parentElement.parentElement
+                tr = detailLink.parentElement.parentElement
 
                 Dim ii As Integer
                 ii = InStr(tr.innerText, vbCrLf)
@@ -333,7 +333,7 @@ ret4:
                 x3Code = Mid(tr.innerText, ii + 2, 4)
                 If x3Code = aCode Then
                     iFlgFound106 = 1
-                    a5.click()
+                    detailLink.click()
                     If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
                     Threading.Thread.Sleep(m_option_sleep)
                 End If
@@ -382,10 +382,10 @@ ret4:
         Call DebugPrint("OrderIPOPO R:0011-7", "Log.txt")
         '目論見書を確認してくださいの処理
         If InStr(d.body.innerText, "需要申告の際は「目論見書」をご覧ください。") > 0 Then
-            Dim a3 As MSHTML.HTMLAnchorElement
-            For Each a3 In d.getElementsByTagName("a")
-                If a3.innerText = "目論見書" Then
-                    a3.click()
+            Dim prospectusLink As MSHTML.HTMLAnchorElement
+            For Each prospectusLink In d.getElementsByTagName("a")
+                If prospectusLink.innerText = "目論見書" Then
+                    prospectusLink.click()
 
                     If IE_CompleteM(ObjIE_monex, "", 10, 10) = 1 Then GoTo ret4
                     Threading.Thread.Sleep(1000)
@@ -413,10 +413,10 @@ ret4:
 
         Call DebugPrint("OrderIPOPO R:0011-8", "Log.txt")
 
-        Dim a4 As MSHTML.HTMLAnchorElement
-        For Each a4 In d.getElementsByTagName("a")
-            If InStr(a4.innerText, "ブックビルディングに参加") > 0 Then
-                a4.click()
+        Dim joinLink As MSHTML.HTMLAnchorElement
+        For Each joinLink In d.getElementsByTagName("a")
+            If InStr(joinLink.innerText, "ブックビルディングに参加") > 0 Then
+                joinLink.click()
                 Exit For
             End If
         Next
@@ -428,44 +428,44 @@ ret4:
 
         '未閲覧書面一覧の表記に対処する
         If InStr(d.body.innerHTML, "未閲覧書面一覧") Then
-            Dim x1 As MSHTML.HTMLInputElement
-            x1 = d.getElementsByClassName("text-button-or ml-40").item(0)
-            x1.click()
+            Dim unreadButton As MSHTML.HTMLInputElement
+            unreadButton = d.getElementsByClassName("text-button-or ml-40").item(0)
+            unreadButton.click()
             Threading.Thread.Sleep(1000)
         End If
 
         Call DebugPrint("OrderIPOPO R:0012-2", "Log.txt")
 
-        Dim x2 As MSHTML.HTMLInputElement
+        Dim formInput As MSHTML.HTMLInputElement
         ' When this notice remains, the message box blocks until the user has read the documents
         ' by hand. Form filling then continues.
         If InStr(d.body.innerText, "未閲読書面一覧") > 0 Then
             DebugMsgBox("目論見書以外に未読書類があります。手動で読んだ上で「全て閲覧済み」を押してから、ＯＫボタンを押してください", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle), "")
         End If
 
-        x2 = d.getElementsByName("orderNominal").item(0)
-        x2.value = a株数
+        formInput = d.getElementsByName("orderNominal").item(0)
+        formInput.value = a株数
 
         ' A value of 0 selects the market-order option n1. Any other value selects n0 and enters
         ' it as the limit price.
         If (avalue = 0) Then
-            x2 = d.getElementById("n1")
-            x2.click()
+            formInput = d.getElementById("n1")
+            formInput.click()
         Else
-            x2 = d.getElementById("n0")
-            x2.click()
-            x2 = d.getElementsByName("orderPrc").item(0)
-            x2.value = avalue
+            formInput = d.getElementById("n0")
+            formInput.click()
+            formInput = d.getElementsByName("orderPrc").item(0)
+            formInput.value = avalue
         End If
 
         ' click toggles the checkbox, so it must start unchecked.
-        x2 = d.getElementById("checkbox01")
-        x2.click()
+        formInput = d.getElementById("checkbox01")
+        formInput.click()
 
-        Dim a7 As MSHTML.HTMLInputElement
-        For Each a7 In d.getElementsByTagName("input")
-            If a7.value = "次へ（申告内容確認）" Then
-                a7.click()
+        Dim nextButton As MSHTML.HTMLInputElement
+        For Each nextButton In d.getElementsByTagName("input")
+            If nextButton.value = "次へ（申告内容確認）" Then
+                nextButton.click()
                 Exit For
             End If
         Next
@@ -505,10 +505,10 @@ ret4:
             GoTo ret4
         End If
 
-        Dim x4 As MSHTML.IHTMLElement
-        For Each x4 In d.getElementsByTagName("p")
-            If x4.className = "errormessage" Then
-                aErr = "失敗(" & x4.innerText & ")"
+        Dim errorPara As MSHTML.IHTMLElement
+        For Each errorPara In d.getElementsByTagName("p")
+            If errorPara.className = "errormessage" Then
+                aErr = "失敗(" & errorPara.innerText & ")"
 
                 GoTo ret4
             End If
@@ -526,7 +526,7 @@ ret4:
         If m_option_Testmode = False Then
             Call DebugPrint("OrderIPOPO R:016", "Log.txt")
 
-            Dim x5 As MSHTML.HTMLInputElement
+            Dim phoneInput As MSHTML.HTMLInputElement
             Dim intr1 As Integer
             Dim intr2 As Integer
             ' The phone number must hold two hyphens. For "03-1234-5678", intr1 = 3 and intr2 = 8,
@@ -534,33 +534,33 @@ ret4:
             ' -1 and the error goes to catch1.
             intr1 = InStr(a電話番号, "-")
             intr2 = InStr(intr1 + 1, a電話番号, "-")
-            x5 = d.getElementsByName("phoneNo1").item(0)
-            x5.value = Left(a電話番号, intr1 - 1)
-            x5 = d.getElementsByName("phoneNo2").item(0)
-            x5.value = Mid(a電話番号, intr1 + 1, intr2 - intr1 - 1)
-            x5 = d.getElementsByName("phoneNo3").item(0)
-            x5.value = Right(a電話番号, Len(a電話番号) - intr2)
+            phoneInput = d.getElementsByName("phoneNo1").item(0)
+            phoneInput.value = Left(a電話番号, intr1 - 1)
+            phoneInput = d.getElementsByName("phoneNo2").item(0)
+            phoneInput.value = Mid(a電話番号, intr1 + 1, intr2 - intr1 - 1)
+            phoneInput = d.getElementsByName("phoneNo3").item(0)
+            phoneInput.value = Right(a電話番号, Len(a電話番号) - intr2)
 
-            Dim a8 As MSHTML.HTMLInputElement
-            For Each a8 In d.getElementsByTagName("input")
-                If a8.name = "kidokucheck" Then
-                    a8.click()
+            Dim readCheck As MSHTML.HTMLInputElement
+            For Each readCheck In d.getElementsByTagName("input")
+                If readCheck.name = "kidokucheck" Then
+                    readCheck.click()
                     Exit For
                 End If
             Next
 
-            Dim a9 As MSHTML.HTMLInputElement
-            For Each a9 In d.getElementsByTagName("input")
-                If a9.name = "pinNo" Then
-                    a9.value = g_monex_pincode
+            Dim pinInput As MSHTML.HTMLInputElement
+            For Each pinInput In d.getElementsByTagName("input")
+                If pinInput.name = "pinNo" Then
+                    pinInput.value = g_monex_pincode
                     Exit For
                 End If
             Next
 
-            Dim a10 As MSHTML.HTMLInputElement
-            For Each a10 In d.getElementsByTagName("input")
-                If a10.value = "実行する" Then
-                    a10.click()
+            Dim submitButton As MSHTML.HTMLInputElement
+            For Each submitButton In d.getElementsByTagName("input")
+                If submitButton.value = "実行する" Then
+                    submitButton.click()
                     Exit For
                 End If
             Next
@@ -578,10 +578,10 @@ ret4:
                 GoTo ret4
             End If
 
-            Dim x7 As MSHTML.IHTMLElement
-            For Each x7 In d.getElementsByTagName("p")
-                If x7.className = "errormessage" Then
-                    aErr = "失敗(" & x7.innerText & ")"
+            Dim submitErrorPara As MSHTML.IHTMLElement
+            For Each submitErrorPara In d.getElementsByTagName("p")
+                If submitErrorPara.className = "errormessage" Then
+                    aErr = "失敗(" & submitErrorPara.innerText & ")"
                     GoTo ret4
                 End If
             Next

@@ -69,26 +69,26 @@ namespace kabucomRTD
                     break;
                 case 4:
                     {
-                        var dummy = exObj.GetParamStockMasterInfo(aCode, "T", "primaryexchange");
+                        var primaryExchange = exObj.GetParamStockMasterInfo(aCode, "T", "primaryexchange");
 
-                        if (dummy.ToString() == "")
+                        if (primaryExchange.ToString() == "")
                         {
-                            dummy = exObj.GetParamStockMasterInfo(aCode, "M", "primaryexchange");
+                            primaryExchange = exObj.GetParamStockMasterInfo(aCode, "M", "primaryexchange");
                         }
-                        if (dummy.ToString() == "")
+                        if (primaryExchange.ToString() == "")
                         {
-                            dummy = exObj.GetParamStockMasterInfo(aCode, "F", "primaryexchange");
+                            primaryExchange = exObj.GetParamStockMasterInfo(aCode, "F", "primaryexchange");
                         }
-                        if (dummy.ToString() == "")
+                        if (primaryExchange.ToString() == "")
                         {
-                            dummy = exObj.GetParamStockMasterInfo(aCode, "S", "primaryexchange");
+                            primaryExchange = exObj.GetParamStockMasterInfo(aCode, "S", "primaryexchange");
                         }
-                        if (dummy.ToString() == "")
+                        if (primaryExchange.ToString() == "")
                         {
-                            dummy = exObj.GetParamStockMasterInfo(aCode, "O", "primaryexchange");
+                            primaryExchange = exObj.GetParamStockMasterInfo(aCode, "O", "primaryexchange");
                         }
 
-                        strMarket = dummy.ToString();
+                        strMarket = primaryExchange.ToString();
                     }
                     break;
             }
@@ -404,9 +404,9 @@ namespace kabucomRTD
             {
                 // WaitOne returns true only when the token is cancelled; a plain timeout returns
                 // false and lets the loop go on to update.
-                var isTimeout = cancelTokenSource.Token.WaitHandle.WaitOne(Option.m_opt_dataupdcycle_ms);
+                var isCancelled = cancelTokenSource.Token.WaitHandle.WaitOne(Option.m_opt_dataupdcycle_ms);
 
-                if (isTimeout)
+                if (isCancelled)
                 {
                     continue;
                 }

@@ -1589,20 +1589,18 @@ namespace kabucomRTD
             body = body + ",\"closePositions\":[";
 
             //1つ目
-            var aa = cplist.First(); //先頭
+            var first = cplist.First(); //先頭
             body = body + "{";
-            body = body + "\"positionID\":\"" + aa.positionID + "\" ";
-            body = body + ",\"quantity\":" + aa.quantity.ToString() + " ";
+            body = body + "\"positionID\":\"" + first.positionID + "\" ";
+            body = body + ",\"quantity\":" + first.quantity.ToString() + " ";
             body = body + "}";
 
             //2つ目以降があった場合、カンマから追加
             foreach (var pv in cplist.Skip(1))
             {
-                var abc = pv;
-
                 body = body + ",{";
-                body = body + "\"positionID\":\"" + abc.positionID + "\" ";
-                body = body + ",\"quantity\":" + abc.quantity.ToString() + " ";
+                body = body + "\"positionID\":\"" + pv.positionID + "\" ";
+                body = body + ",\"quantity\":" + pv.quantity.ToString() + " ";
                 body = body + "}";
             }
 

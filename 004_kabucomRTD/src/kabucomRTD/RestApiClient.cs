@@ -172,13 +172,13 @@ namespace kabucomRTD
         /// instead of throwing.
         /// </summary>
         public static int OrderCancelAll() {
-            int ifmtCnt = 0;
+            int cancelCnt = 0;
 
             try
             {
 
-                ifmtCnt += OrderCancelStockAll();
-                ifmtCnt += OrderCancelMarginAll();
+                cancelCnt += OrderCancelStockAll();
+                cancelCnt += OrderCancelMarginAll();
 
             }catch(Exception ex)
             {
@@ -186,10 +186,10 @@ namespace kabucomRTD
             }
 
 
-            return ifmtCnt;
+            return cancelCnt;
         }
         public static int OrderCancelStockAll() {
-            int ifmtCnt = 0;
+            int cancelCnt = 0;
 
             try {
 
@@ -205,7 +205,7 @@ namespace kabucomRTD
                         try
                         {
                             RestApiClient.OrderCancelStock((String)data.orderID);
-                            ifmtCnt++;
+                            cancelCnt++;
                         }
                         catch { }
                     }
@@ -215,10 +215,10 @@ namespace kabucomRTD
             catch(Exception ex) {
                 log.Warn(ex.ToString(), "OrderCancelStockAll"); //240215/add
             }
-            return ifmtCnt;
+            return cancelCnt;
         }
         public static int OrderCancelMarginAll() {
-            int ifmtCnt = 0;
+            int cancelCnt = 0;
 
             try {
 
@@ -232,7 +232,7 @@ namespace kabucomRTD
                         try
                         {
                             RestApiClient.OrderCancelMargin((String)data.orderID);
-                            ifmtCnt++;
+                            cancelCnt++;
 
                         }
                         catch { }
@@ -243,7 +243,7 @@ namespace kabucomRTD
             catch(Exception ex) {
                 log.Warn(ex.ToString(), "OrderCancelMarginAll"); //240215/add
             }
-            return ifmtCnt;
+            return cancelCnt;
         }
 
         /// <summary>

@@ -304,7 +304,6 @@ namespace kabucomRTD
                                                         // decides whether a change survives the reset.
                                                         index_rtdata[Symbol].data[21] = element.Value;
 
-                                                        string avol = index_rtdata[Symbol].data[103];
                                                         index_rtdata[Symbol].data[103] = "0";
                                                         break;
                                                     // Vwap

@@ -497,7 +497,7 @@ namespace kabucomRTD
 
 
             //今日の日付を求める
-            var response = RestApiClient.GetBussinessDay(0);
+            RestApiClient.GetBussinessDay(0);
 
             foreach (var pair in m_GetBussinessDay_dic)
             {

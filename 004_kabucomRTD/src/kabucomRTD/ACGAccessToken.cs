@@ -331,8 +331,7 @@ namespace kabucomRTD {
                 {
                     var sCode = "state=";
                     var len = sCode.Length;
-                    var state2 = rec.Substring(len, rec.Length - len);
-                    returnedState = state2;
+                    returnedState = rec.Substring(len, rec.Length - len);
                     continue;
                 }
                 i = rec.IndexOf("error=");
@@ -340,8 +339,7 @@ namespace kabucomRTD {
                 {
                     var sCode = "error=";
                     var len = sCode.Length;
-                    var errorB = rec.Substring(len, rec.Length - len);
-                    error = errorB;
+                    error = rec.Substring(len, rec.Length - len);
                     continue;
                 }
                 // Any piece containing "error_description=" already matched "error=" above, so
@@ -351,8 +349,7 @@ namespace kabucomRTD {
                 {
                     var sCode = "error_description=";
                     var len = sCode.Length;
-                    var error_descriptionB = rec.Substring(len, rec.Length - len);
-                    error_description = error_descriptionB;
+                    error_description = rec.Substring(len, rec.Length - len);
                     continue;
                 }
             }

@@ -279,7 +279,7 @@ namespace kabucomRTD {
             state = state.Replace("/", "_"); state = state.Replace("?", "_");
             var hurl = 認可コードグラント_認可リクエスト_URL + "?response_type=code&client_id=" + client_id + "&redirect_uri=" + redirect_uri + "&scope="+aScope+"&state=" + state + "&code_challenge_method=S256&code_challenge=" + challenge;
             string code = "";
-            string codeか = "";
+            string returnedAddress = "";
             string returnedState = "";
             string error = "";
             string error_description = "";
@@ -298,7 +298,7 @@ namespace kabucomRTD {
                 // Blocks until an Edge window titled with the loopback host shows its address. It
                 // returns "" as soon as no Edge process is running, which then ends at the
                 // empty-code check.
-                codeか = MonitorEdgeWindowsForUrl("127.0.0.1");
+                returnedAddress = MonitorEdgeWindowsForUrl("127.0.0.1");
                 log.Error("アクセストークン取得_Edge...(5)");
             }
             catch 
@@ -313,7 +313,7 @@ namespace kabucomRTD {
 
             // The returned address is split on '?' and '&'. Each piece is tested with IndexOf, not
             // StartsWith, and "code=" is tested first.
-            foreach (var rec in codeか.Split(new string[] { "?", "&" }, StringSplitOptions.None))
+            foreach (var rec in returnedAddress.Split(new string[] { "?", "&" }, StringSplitOptions.None))
             {
                 var i = 0;
                 // The value is taken from a fixed offset of 5, so this only gives the right value

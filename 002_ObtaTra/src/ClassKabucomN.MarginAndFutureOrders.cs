@@ -275,8 +275,8 @@ namespace ObtaTra
             postbody += ",\"frontOrderType\":" + frontOrderType.ToString() + " ";
 
             // Price goes into the body only when frontOrderType lies between frontOrderType_指値 and
-            // 27 inclusive. For other order types the price argument is ignored.
-            if (frontOrderType_指値 <= frontOrderType && frontOrderType <= 27)
+            // frontOrderType_IOC指値 inclusive. For other order types the price argument is ignored.
+            if (frontOrderType_指値 <= frontOrderType && frontOrderType <= frontOrderType_IOC指値)
             {
                 postbody += ",\"price\":" + price.ToString() + " ";
             }
@@ -347,7 +347,7 @@ namespace ObtaTra
 
             work_post_body += ",\"frontOrderType\":" + frontOrderType.ToString() + " ";
 
-            if (frontOrderType_指値 <= frontOrderType && frontOrderType <= 27)
+            if (frontOrderType_指値 <= frontOrderType && frontOrderType <= frontOrderType_IOC指値)
             {
                 work_post_body += ",\"price\":" + price.ToString() + " ";
             }

@@ -17,6 +17,7 @@ namespace ObtaTra
         private List<ClosePosition> m_closepositions_future = new List<ClosePosition>();
 
         private const int frontOrderType_指値 = (int)frontOrderType.指値;
+        private const int frontOrderType_IOC指値 = (int)frontOrderType.IOC指値;
 
         /// <summary>
         /// Prepares the shared client and the base URL once, before the first request.

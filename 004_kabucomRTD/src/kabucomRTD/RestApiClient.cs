@@ -1609,7 +1609,7 @@ namespace kabucomRTD
             body = body + ",\"frontOrderType\":" + frontOrderType.ToString() + " ";
             // Price is sent only for frontOrderType values 20 to 27. For every other type the
             // field is left out of the body.
-            if (20 <= frontOrderType && frontOrderType <= 27)
+            if ((int)kabucomRTD.frontOrderType.指値 <= frontOrderType && frontOrderType <= (int)kabucomRTD.frontOrderType.IOC指値)
             {
                 body = body + ",\"price\":" + price.ToString() + " ";
             }

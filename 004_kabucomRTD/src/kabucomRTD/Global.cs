@@ -86,7 +86,7 @@ namespace kabucomRTD
         //オプションデータ
         public static string m_opt_workpath = "";
         public static int m_opt_dataupdcycle_ms = 1000;
-        public static ElementGroupEnum m_opt_recvElementGroup = (ElementGroupEnum)9999;
+        public static ElementGroupEnum m_opt_recvElementGroup = ElementGroupEnum.AllElements;
         public static int m_opt_rtcellmaxcnt = 10000;
         public static bool m_opt_log = false;
 

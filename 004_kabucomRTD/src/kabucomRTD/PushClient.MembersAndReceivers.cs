@@ -35,7 +35,7 @@ namespace kabucomRTD
             /// never written by the quote receiver, 103 holds the running volume total, and 104 is
             /// the size needed for index 103.
             /// </summary>
-            public string[] data = new string[104];
+            public string[] data = new string[(int)ElementIdEnumEx.Max];
         }
 
         static object lockObject = new object();

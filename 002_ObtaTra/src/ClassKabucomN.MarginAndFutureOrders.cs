@@ -41,9 +41,7 @@ namespace ObtaTra
 
             HttpRequestMessage request = new HttpRequestMessage();
             request.Method = HttpMethod.Post;
-            string url_string = RESTAPI_URL + "order/margin/?requestId=" + requestId;
-            System.Uri targetURL = new System.Uri(url_string);
-            request.RequestUri = targetURL;
+            request.RequestUri = new System.Uri(RESTAPI_URL + "order/margin/?requestId=" + requestId);
             request.Headers.Authorization = new AuthenticationHeaderValue("Bearer", accessTocken);
             request.Headers.Add("x-api-key", apikey);
 
@@ -226,9 +224,7 @@ namespace ObtaTra
 
             HttpRequestMessage request = new HttpRequestMessage();
             request.Method = HttpMethod.Post;
-            string url_string = RESTAPI_URL + "order/margin/?requestId=" + requestId;
-            System.Uri targetURL = new System.Uri(url_string);
-            request.RequestUri = targetURL;
+            request.RequestUri = new System.Uri(RESTAPI_URL + "order/margin/?requestId=" + requestId);
             request.Headers.Authorization = new AuthenticationHeaderValue("Bearer", accessTocken); 
             request.Headers.Add("x-api-key", apikey);
 
@@ -417,9 +413,7 @@ namespace ObtaTra
 
             HttpRequestMessage request = new HttpRequestMessage();
             request.Method = HttpMethod.Post;
-            string url_string = RESTAPI_URL + "order/receipt/?requestId=" + requestId;
-            System.Uri targetURL = new System.Uri(url_string);
-            request.RequestUri = targetURL;
+            request.RequestUri = new System.Uri(RESTAPI_URL + "order/receipt/?requestId=" + requestId);
             request.Headers.Authorization = new AuthenticationHeaderValue("Bearer", accessTocken); 
             request.Headers.Add("x-api-key", apikey);
 
@@ -468,9 +462,7 @@ namespace ObtaTra
 
             HttpRequestMessage request = new HttpRequestMessage();
             request.Method = HttpMethod.Post;
-            string url_string = RESTAPI_URL + "order/delivery/?requestId=" + requestId;
-            System.Uri targetURL = new System.Uri(url_string);
-            request.RequestUri = targetURL;
+            request.RequestUri = new System.Uri(RESTAPI_URL + "order/delivery/?requestId=" + requestId);
             request.Headers.Authorization = new AuthenticationHeaderValue("Bearer", accessTocken); 
             request.Headers.Add("x-api-key", apikey);
 
@@ -565,9 +557,7 @@ namespace ObtaTra
 
             HttpRequestMessage request = new HttpRequestMessage();
             request.Method = HttpMethod.Post;
-            string url_string = RESTAPI_URL + "order/future/?requestId=" + requestId;
-            System.Uri targetURL = new System.Uri(url_string);
-            request.RequestUri = targetURL;
+            request.RequestUri = new System.Uri(RESTAPI_URL + "order/future/?requestId=" + requestId);
             request.Headers.Authorization = new AuthenticationHeaderValue("Bearer", accessTocken); 
             request.Headers.Add("x-api-key", apikey);
 

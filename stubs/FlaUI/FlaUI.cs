@@ -1,4 +1,5 @@
-// Stand-in for FlaUI (Windows UI automation; not served by NuGet here). It holds only the members
+// Stand-in for FlaUI (Windows UI automation). NuGet serves FlaUI.UIA3, and it builds here, but off
+// Windows its UIA3Automation cannot be made (ole32.dll is missing). This holds only the members
 // 004_kabucomRTD's ACGAccessToken calls. There is no Windows desktop to automate on this machine,
 // so an element found by handle has no name and no descendants, and closing it does nothing.
 using System;

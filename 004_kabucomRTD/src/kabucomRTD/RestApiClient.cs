@@ -117,8 +117,7 @@ namespace kabucomRTD
 
             if (response.Result.StatusCode == System.Net.HttpStatusCode.OK)
             {
-                String result = response.Result.Content.ReadAsStringAsync().Result ;
-                return result;
+                return response.Result.Content.ReadAsStringAsync().Result;
             }else if (response.Result.StatusCode == System.Net.HttpStatusCode.Unauthorized && bReTry == false) //401
             {
                 if (ACGAccessToken.Refresh("") != "")
@@ -299,8 +298,7 @@ namespace kabucomRTD
 
                 if (response.Result.StatusCode == HttpStatusCode.OK)
                 {
-                    String result = response.Result.Content.ReadAsStringAsync().Result;
-                    return result;
+                    return response.Result.Content.ReadAsStringAsync().Result;
                 }
                 else if (response.Result.StatusCode == HttpStatusCode.Unauthorized && bReTry == false) //401
                 {
@@ -392,8 +390,7 @@ namespace kabucomRTD
 
             if (response.Result.StatusCode == System.Net.HttpStatusCode.OK)
             {
-                String result = response.Result.Content.ReadAsStringAsync().Result;
-                return result;
+                return response.Result.Content.ReadAsStringAsync().Result;
             }
 
               
@@ -796,8 +793,7 @@ namespace kabucomRTD
 
             if( response.Result.StatusCode == System.Net.HttpStatusCode.OK )
             {
-                String result = response.Result.Content.ReadAsStringAsync().Result;
-                return result;
+                return response.Result.Content.ReadAsStringAsync().Result;
             }
 
             if(response.Result.StatusCode == System.Net.HttpStatusCode.Unauthorized && bReTry == false) //401
@@ -868,8 +864,7 @@ namespace kabucomRTD
 
             if( response.Result.StatusCode == System.Net.HttpStatusCode.OK )
             {
-                String result = response.Result.Content.ReadAsStringAsync().Result;
-                return result;
+                return response.Result.Content.ReadAsStringAsync().Result;
             }
             if (response.Result.StatusCode == System.Net.HttpStatusCode.Unauthorized && bReTry == false) //401
             {
@@ -1024,8 +1019,7 @@ namespace kabucomRTD
 
             if (response.Result.StatusCode == HttpStatusCode.OK)
             {
-                String result = response.Result.Content.ReadAsStringAsync().Result;
-                return result;
+                return response.Result.Content.ReadAsStringAsync().Result;
             }
             else if (response.Result.StatusCode == HttpStatusCode.Unauthorized && bReTry == false) //401
             {
@@ -1163,8 +1157,7 @@ namespace kabucomRTD
 
             if (response.Result.StatusCode == HttpStatusCode.OK)
             {
-                String result = response.Result.Content.ReadAsStringAsync().Result;
-                return result;
+                return response.Result.Content.ReadAsStringAsync().Result;
             }
             else if (response.Result.StatusCode == HttpStatusCode.Unauthorized && bReTry == false) //401
             {
@@ -1256,8 +1249,7 @@ namespace kabucomRTD
 
             if (response.Result.StatusCode == System.Net.HttpStatusCode.OK)
             {
-                String result = response.Result.Content.ReadAsStringAsync().Result;
-                return result;
+                return response.Result.Content.ReadAsStringAsync().Result;
             }
             else if (response.Result.StatusCode == HttpStatusCode.Unauthorized && bReTry == false) //401
             {
@@ -1335,8 +1327,7 @@ namespace kabucomRTD
 
             if (response.Result.StatusCode == System.Net.HttpStatusCode.OK)
             {
-                String result = response.Result.Content.ReadAsStringAsync().Result;
-                return result;
+                return response.Result.Content.ReadAsStringAsync().Result;
             }
             else if (response.Result.StatusCode == HttpStatusCode.Unauthorized && bReTry == false) //401
             {
@@ -1660,8 +1651,7 @@ namespace kabucomRTD
 
             if (response.Result.StatusCode == HttpStatusCode.OK)
             {
-                String result = response.Result.Content.ReadAsStringAsync().Result;
-                return result;
+                return response.Result.Content.ReadAsStringAsync().Result;
             }
             else if (response.Result.StatusCode == HttpStatusCode.Unauthorized && bReTry == false) //401
             {
@@ -1777,8 +1767,7 @@ namespace kabucomRTD
 
             if (response.Result.StatusCode == System.Net.HttpStatusCode.OK)
             {
-                String result = response.Result.Content.ReadAsStringAsync().Result;
-                return result;
+                return response.Result.Content.ReadAsStringAsync().Result;
             }
             else if (response.Result.StatusCode == HttpStatusCode.Unauthorized && bReTry == false) //401
             {
@@ -1890,8 +1879,7 @@ namespace kabucomRTD
 
             if (response.Result.StatusCode == System.Net.HttpStatusCode.OK)
             {
-                String result = response.Result.Content.ReadAsStringAsync().Result;
-                return result;
+                return response.Result.Content.ReadAsStringAsync().Result;
             }else if (response.Result.StatusCode == HttpStatusCode.Unauthorized && bReTry == false) //401
             {
                 if (ACGAccessToken.Refresh("") != "")

@@ -1891,9 +1891,7 @@ public class MarketPriceStreamClient : IDisposable, IMarketDataHandler
             string targetDate = time.ToString("yyyyMMdd");
             // Dates are compared as "yyyyMMdd" strings, so the API's Date field must use the same
             // format.
-            bool isBusinessDay = _businessDays.Any(day => day.Date == targetDate);
-            
-            return isBusinessDay;
+            return _businessDays.Any(day => day.Date == targetDate);
         }
         catch (Exception ex)
         {

@@ -79,25 +79,25 @@ namespace ObtaTra
             // on the shared http_client. This keeps different callers' credentials from leaking
             // into one another.
             my_req.Headers.Add("x-api-key", apikey);
-            var respOrders = http_client.SendAsync(my_req);
-            respOrders.Wait();
-            log.Info(respOrders.Result.StatusCode.ToString());
+            var respChartLeg = http_client.SendAsync(my_req);
+            respChartLeg.Wait();
+            log.Info(respChartLeg.Result.StatusCode.ToString());
             // The body is read here for the log and read again for the return value. This works
             // because HttpClient buffers the content by default.
-            log.Info(respOrders.Result.Content.ReadAsStringAsync().Result);
+            log.Info(respChartLeg.Result.Content.ReadAsStringAsync().Result);
 
             // Only 200 counts as success. Other 2xx codes, such as 204, fall through to the error
             // wrapper.
-            if (respOrders.Result.StatusCode == System.Net.HttpStatusCode.OK)
+            if (respChartLeg.Result.StatusCode == System.Net.HttpStatusCode.OK)
             {
-                return respOrders.Result.Content.ReadAsStringAsync().Result;
+                return respChartLeg.Result.Content.ReadAsStringAsync().Result;
             }
 
             // The error JSON escapes only double quotes in the body. Backslashes or newlines in
             // the service's reply would still produce invalid JSON. Callers tell the two cases
             // apart by the "error":"original_error" field rather than by a status flag.
-            return "{\"error\":\"original_error\",\"StatusCode\":\"" + respOrders.Result.StatusCode.ToString()
-                + "\",\"result\":\"" + respOrders.Result.Content.ReadAsStringAsync().Result.Replace("\"","\\\"")+ "\"}";
+            return "{\"error\":\"original_error\",\"StatusCode\":\"" + respChartLeg.Result.StatusCode.ToString()
+                + "\",\"result\":\"" + respChartLeg.Result.Content.ReadAsStringAsync().Result.Replace("\"","\\\"")+ "\"}";
         }
 
         /// <summary>
@@ -162,19 +162,19 @@ namespace ObtaTra
             my_req.RequestUri = new Uri(RESTAPI_URL + apiuri);
             my_req.Headers.Authorization = new System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", accessTocken);
             my_req.Headers.Add("x-api-key", apikey);
-            var respOrders = http_client.SendAsync(my_req);
-            respOrders.Wait();
-            log.Info(respOrders.Result.StatusCode.ToString());
-            log.Info(respOrders.Result.Content.ReadAsStringAsync().Result);
+            var respChartLeg = http_client.SendAsync(my_req);
+            respChartLeg.Wait();
+            log.Info(respChartLeg.Result.StatusCode.ToString());
+            log.Info(respChartLeg.Result.Content.ReadAsStringAsync().Result);
 
-            if (respOrders.Result.StatusCode == System.Net.HttpStatusCode.OK)
+            if (respChartLeg.Result.StatusCode == System.Net.HttpStatusCode.OK)
             {
-                return respOrders.Result.Content.ReadAsStringAsync().Result;
+                return respChartLeg.Result.Content.ReadAsStringAsync().Result;
             }
             // The error shape matches the option variant, so callers can parse all three chart
             // methods the same way.
-            return "{\"error\":\"original_error\",\"StatusCode\":\"" + respOrders.Result.StatusCode.ToString()
-                 + "\",\"result\":\"" + respOrders.Result.Content.ReadAsStringAsync().Result.Replace("\"", "\\\"") + "\"}";
+            return "{\"error\":\"original_error\",\"StatusCode\":\"" + respChartLeg.Result.StatusCode.ToString()
+                 + "\",\"result\":\"" + respChartLeg.Result.Content.ReadAsStringAsync().Result.Replace("\"", "\\\"") + "\"}";
         }
 
         /// <summary>
@@ -240,18 +240,18 @@ namespace ObtaTra
             my_req.RequestUri = new Uri(RESTAPI_URL + apiuri);
             my_req.Headers.Authorization = new System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", accessTocken);
             my_req.Headers.Add("x-api-key", apikey);
-            var respOrders = http_client.SendAsync(my_req);
-            respOrders.Wait();
-            log.Info(respOrders.Result.StatusCode.ToString());
-            log.Info(respOrders.Result.Content.ReadAsStringAsync().Result);
+            var respChartLeg = http_client.SendAsync(my_req);
+            respChartLeg.Wait();
+            log.Info(respChartLeg.Result.StatusCode.ToString());
+            log.Info(respChartLeg.Result.Content.ReadAsStringAsync().Result);
 
-            if (respOrders.Result.StatusCode == System.Net.HttpStatusCode.OK)
+            if (respChartLeg.Result.StatusCode == System.Net.HttpStatusCode.OK)
             {
-                return respOrders.Result.Content.ReadAsStringAsync().Result;
+                return respChartLeg.Result.Content.ReadAsStringAsync().Result;
             }
 
-            return "{\"error\":\"original_error\",\"StatusCode\":\"" + respOrders.Result.StatusCode.ToString()
-                + "\",\"result\":\"" + respOrders.Result.Content.ReadAsStringAsync().Result.Replace("\"", "\\\"") + "\"}";
+            return "{\"error\":\"original_error\",\"StatusCode\":\"" + respChartLeg.Result.StatusCode.ToString()
+                + "\",\"result\":\"" + respChartLeg.Result.Content.ReadAsStringAsync().Result.Replace("\"", "\\\"") + "\"}";
         }
 
         /// <summary>

@@ -210,6 +210,7 @@ Partial Public Class ClassGMO
                 Exit Function
             End If
             Threading.Thread.Sleep(m_option_sleep)
+            objhtmldoc = ObjIE_GMO.Document
 
             ' 該当件数 means the search returned a result list rather than the stock's order page, so
             ' the code is treated as unsupported.

@@ -42,7 +42,8 @@ Partial Public Class ClassKabucom
         ' Variant(1番目の)配列コピー
         i1 = 1
         ' The copy stops at the first row whose column 1 is empty or after 10000 rows, and it
-        ' clears meisai so the rows can be written back as output.
+        ' clears meisai so the rows can be written back as output. A failure puts the copy back
+        ' into meisai, so the caller keeps every input row.
         Do Until meisai(i1, 1) = ""
             For k = 1 To 17
                 dataArray(i1, k) = meisai(i1, k)
@@ -72,6 +73,7 @@ Partial Public Class ClassKabucom
                 If IE_CompleteM(ObjIE_auKabucom, "", 10, 10) = 1 Then
                     OUT状態 = "失敗(IE TimeOut)"
                     DebugPrint("GetDetailList R:002", "Log.txt")
+                    meisai = dataArray
                     Exit Sub
                 End If
                 instance = ObjIE_auKabucom.Document
@@ -110,6 +112,7 @@ Partial Public Class ClassKabucom
                         If IE_CompleteM(ObjIE_auKabucom, "", 10, 10) = 1 Then
                             OUT状態 = "失敗(IE TimeOut)"
                             DebugPrint("GetDetailList R:003", "Log.txt")
+                            meisai = dataArray
                             Exit Sub
                         End If
                         instance = ObjIE_auKabucom.Document
@@ -129,6 +132,7 @@ Partial Public Class ClassKabucom
                     If IE_CompleteM(ObjIE_auKabucom, "", 10, 10) = 1 Then
                         OUT状態 = "失敗(IE TimeOut)"
                         DebugPrint("GetDetailList R:004", "Log.txt")
+                        meisai = dataArray
                         Exit Sub
                     End If
                     instance = ObjIE_auKabucom.Document
@@ -167,6 +171,7 @@ Partial Public Class ClassKabucom
         Exit Sub
 L0:
         PutErrorMessage(System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.FullName, System.Reflection.MethodBase.GetCurrentMethod().Name, last_message, Err.Description, OUT状態)
+        meisai = dataArray
         On Error GoTo 0
     End Sub
     ''' <summary>

@@ -50,6 +50,7 @@ Partial Public Class ClassKabucomE
                 ' A failed or timed-out login skips all parsing but still sets FinishSW.
                 If ReturnCd = 8 Then result = -2 : GoTo example99
                 If ReturnCd = 9 Then result = -2 : GoTo example99
+                If ReturnCd = -1 Then result = -2 : GoTo example99
                 Await Sleep(m_option_sleep)
             End If
             ' ***************************************

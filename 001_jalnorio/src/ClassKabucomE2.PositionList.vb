@@ -80,7 +80,7 @@ Partial Public Class ClassKabucomE2
                 If ReturnCd = 8 Then
                     result = -2
                     GoTo EXIT_SUB
-                ElseIf ReturnCd = 9 Then
+                ElseIf ReturnCd = 9 Or ReturnCd = -1 Then
                     result = -2
                     GoTo EXIT_SUB
                 Else

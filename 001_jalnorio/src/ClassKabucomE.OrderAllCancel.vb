@@ -57,7 +57,7 @@ Partial Public Class ClassKabucomE
                     Exit Try
                 End If
 
-                If ReturnCd = 9 Then
+                If ReturnCd = 9 Or ReturnCd = -1 Then
                     result = -2
                     Exit Try
                 End If

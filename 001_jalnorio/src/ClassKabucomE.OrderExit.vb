@@ -96,11 +96,11 @@ Partial Public Class ClassKabucomE
             End If
             If iRet = 0 Then
                 Await LoginT()
-                ' Login return codes 8 and 9 both end the call with -2.
+                ' Login return codes 8, 9 and -1 all end the call with -2.
                 If ModuleUnion.ReturnCd = 8 Then
                     ModuleUnion.result = -2
                     GoTo J1440
-                ElseIf ModuleUnion.ReturnCd = 9 Then
+                ElseIf ModuleUnion.ReturnCd = 9 Or ModuleUnion.ReturnCd = -1 Then
                     ModuleUnion.result = -2
                     GoTo J1440
                 End If

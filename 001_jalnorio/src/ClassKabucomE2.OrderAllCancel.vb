@@ -50,7 +50,7 @@ Partial Public Class ClassKabucomE2
                     result = -2
                     GoTo EXIT_SUB
                 End If
-                If ReturnCd = 9 Then
+                If ReturnCd = 9 Or ReturnCd = -1 Then
                     result = -2
                     GoTo EXIT_SUB
                 End If

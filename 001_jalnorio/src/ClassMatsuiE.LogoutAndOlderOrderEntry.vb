@@ -353,11 +353,11 @@ LogoutEnd:
 
                 取引執行 = ""
                 Dim value As Object
-                value = view2.CoreWebView2.ExecuteScriptAsync(
+                value = Await view2.CoreWebView2.ExecuteScriptAsync(
                         "document.querySelectorAll('.div-trading-info-table-row-td-content')[2].innerText;")
 
 
-                If value.Result = "成行" Then
+                If value = "成行" Then
                     取引執行 = "成行"
                     取引A = ""
                     取引A1 = ""
@@ -365,7 +365,7 @@ LogoutEnd:
 
                 Else
 
-                    If InStr(value.Result, "指値") > 0 Then
+                    If InStr(value, "指値") > 0 Then
                         取引執行 = "指値"
 
                     Else
@@ -373,17 +373,17 @@ LogoutEnd:
 
                     End If
 
-                    取引A = view2.CoreWebView2.ExecuteScriptAsync(
+                    取引A = Await view2.CoreWebView2.ExecuteScriptAsync(
                         "document.querySelectorAll('.div-trading-info-table-row-td-content')[3].innerText;")
 
-                    JIKKOU_sijou = 取引A.Result + JIKKOU_sijou
+                    JIKKOU_sijou = 取引A + JIKKOU_sijou
 
                     取引A1 = view2.CoreWebView2.ExecuteScriptAsync(
                         "document.querySelectorAll('.div-trading-info-table-row-td-content')[7].innerText;")
 
                 End If
 
-                JIKKOU_sijou = value.Result + " " + JIKKOU_sijou
+                JIKKOU_sijou = value + " " + JIKKOU_sijou
 
 
             End If
@@ -407,11 +407,11 @@ LogoutEnd:
                           "document.querySelectorAll('.div-trading-info-table-row-td-content')[2].innerText;")
 
 
-                JIKKOU_sijou = view2.CoreWebView2.ExecuteScriptAsync(
+                JIKKOU_sijou = Await view2.CoreWebView2.ExecuteScriptAsync(
                     "document.querySelectorAll('.div-trading-info-table-row-td-content')[4].innerText;")
 
                 ' This also matches 逆指値, so cell 8 is read for both limit and stop closing orders.
-                If InStr(JIKKOU_sijou.Result, "指値") > 0 Then
+                If InStr(JIKKOU_sijou, "指値") > 0 Then
                     取引C = view2.CoreWebView2.ExecuteScriptAsync(
                       "document.querySelectorAll('.div-trading-info-table-row-td-content')[8].innerText;")
                 End If
@@ -437,10 +437,13 @@ LogoutEnd:
                  "取引選択", vbTextCompare) = 0 Then
 
             ' 全てのモーダルウィンドウを削除する
+            s.Restart()
             Do
                 ' The script result comes back as text, so the count is compared with "0". The
-                ' loop ends once no OK buttons remain.
-                If view2.CoreWebView2.ExecuteScriptAsync("document.getElementsByClassName('common-modal-ok-btn').length;").Result = "0" Then Exit Do
+                ' loop ends once no OK buttons remain, or after m_option_timeout milliseconds when
+                ' the clicks do not remove them.
+                If Await view2.CoreWebView2.ExecuteScriptAsync("document.getElementsByClassName('common-modal-ok-btn').length;") = "0" Then Exit Do
+                If m_option_timeout < s.ElapsedMilliseconds Then Exit Do
                 Await view2.CoreWebView2.ExecuteScriptAsync("document.getElementsByClassName('common-modal-ok-btn')[0].click();")
             Loop
 

@@ -4,11 +4,13 @@ Imports System.Threading.Tasks
 ' ログイン欄を探すクラスはすぐ失敗し、目印 (確認文) を待つクラスは 10 秒でタイムアウトする。
 Public Class IEClassTests
 
-    ' kabu.com のクラスはログイン欄がないとき手入力用にブラウザーを残すので、テストごとに手放す
+    ' kabu.com のクラスはログイン欄がないとき手入力用に、LivestarPCN はログインのタイムアウト後も
+    ' ブラウザーを残すので、テストごとに手放す
     Public Sub New()
         g_debugmsgbox_pupupdisable = True
         ObjIE_auKabucom = Nothing
         ObjIE_auKabucomPC = Nothing
+        ObjIE_livestarPCN = Nothing
     End Sub
 
     Private Shared Function Account(Of T As {ClassBase, New})() As Object
@@ -120,6 +122,14 @@ Public Class IEClassTests
     <Fact>
     Public Sub Okasan_getstatus_reads_quantities_with_thousands_separators()
         Assert.Equal("一部当選", New ClassOkasan().getstatus("1,000", "100", "--"))
+    End Sub
+
+    ' 立会外分売の取得もまずログインする: そのタイムアウトを aErr で知らせる
+    <Fact>
+    Public Sub LivestarPCN_GetTachiaigaibunbaiInfo_reports_the_login_timeout()
+        Dim err As String = Nothing
+        Assert.Equal("", Account(Of ClassLivestarPCN)().GetTachiaigaibunbaiInfo(err))
+        Assert.Equal("失敗(IE TimeOut)", err)
     End Sub
 
 End Class

@@ -1186,8 +1186,8 @@ SKIP8:
             End If
 
         Catch ex As Exception
-            ' result is not assigned here, so it keeps whatever value it held before the
-            ' exception. This path leaves without passing SKIP.
+            ' HandleOrderException, told the outcome is unknown, sets result to -2, whatever it held
+            ' before the exception. This path leaves without passing SKIP.
             DebugPrint(
                  "ClassMonexE::OrderExitT R:021", "Log.txt")
             ReturnCd = 8

@@ -27,8 +27,8 @@ Repeat_Login:
         ' logged in and login is skipped.
         If Form.Visible Then
             Dim html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-            ' On a lock this method exits without changing ReturnCd or mess from the defaults just
-            ' set.
+            ' On a lock this method exits with the ReturnCd -1 and failure mess that
+            ' StopOnLoginLockAsync sets.
             If Await StopOnLoginLockAsync() = True Then GoTo Exit_Function2
             If InStr(view2.CoreWebView2.Source, "sbineotrade.jp") <> 0 And CompareHTML(html, "global_menu") Then
                 ReturnCd = 1

@@ -43,11 +43,12 @@ CancelExit:
             If Not ModuleUnion.Form.Visible Then
                 Me.DebugPrint("ClassOkasanE::AllCancelT R:002", "Log.txt")
                 Await LoginT()
-                ' LoginT codes 8 and 9 both end the run with result -2 before any page is touched.
+                ' LoginT codes 8 and 9, like any other failed login (another code, or a failure
+                ' text left in mess), end the run with result -2 before any page is touched.
                 If ReturnCd = 8 Then
                     result = -2
                     Exit Try
-                ElseIf ReturnCd = 9 Then
+                ElseIf ReturnCd <> 1 Or mess <> "成功" Then
                     result = -2
                     Exit Try
                 End If
@@ -65,7 +66,7 @@ CancelExit:
                     If ReturnCd = 8 Then
                         result = -2
                         Exit Try
-                    ElseIf ReturnCd = 9 Then
+                    ElseIf ReturnCd <> 1 Or mess <> "成功" Then
                         result = -2
                         Exit Try
                     End If

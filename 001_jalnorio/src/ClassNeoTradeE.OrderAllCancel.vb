@@ -32,7 +32,7 @@ Partial Public Class ClassNeoTradeE
                     mess = "ログインエラー"
                     DebugMsgBox("ログインに失敗しました。再度お試し下さい。", MsgBoxStyle.OkOnly, "")
                     Exit Try
-                ElseIf ReturnCd = 9 Then
+                ElseIf ReturnCd <> 1 Then
                     mess = "ログインエラー"
                     DebugMsgBox("ログインに失敗しました。再度お試し下さい。", MsgBoxStyle.OkOnly, "")
                     Exit Try
@@ -60,7 +60,7 @@ Partial Public Class ClassNeoTradeE
                         mess = "ログインエラー"
                         DebugMsgBox("ログインに失敗しました。再度お試し下さい。", MsgBoxStyle.OkOnly, "")
                         Exit Try
-                    ElseIf ReturnCd = 9 Then
+                    ElseIf ReturnCd <> 1 Then
                         mess = "ログインエラー"
                         DebugMsgBox("ログインに失敗しました。再度お試し下さい。", MsgBoxStyle.OkOnly, "")
                         Exit Try

@@ -74,8 +74,8 @@ Partial Public Class ClassNeoTradeE
     End Function
 
     ''' <summary>
-    ''' The cancel worker sets mess where it stops on a failure, and ReturnCd 8 or 9 where the
-    ''' login or a page stopped it; a login on the way leaves mess at 成功.
+    ''' The cancel worker sets mess where it stops on a failure, and ReturnCd 8 or 9 where a page
+    ''' stopped it (a failed login leaves its own code); a login on the way leaves mess at 成功.
     ''' </summary>
     Public Function OrderAllCancel(aMode As Integer, ByRef OUT状態 As String) As Boolean Implements IClassNeoTradeE.OrderAllCancel
         RunJob("OrderAllCancel", Function() OrderAllCancelT(aMode))

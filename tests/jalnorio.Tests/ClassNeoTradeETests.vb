@@ -43,11 +43,12 @@ Public Class ClassNeoTradeETests
         Assert.Equal("エラー(株数が0)", state)
     End Sub
 
+    ' ログインの失敗 (-2) で止まり、注文ページには進まない
     <Fact>
-    Public Sub OrderAllCancel_reports_failure_when_the_page_cannot_be_read()
+    Public Sub OrderAllCancel_stops_at_a_failed_login()
         Dim state As String = Nothing
         Assert.False(NewNeo(hidden:=True).OrderAllCancel(0, state))
-        Assert.StartsWith("予期しないエラーが発生しました。", state)
+        Assert.Equal("ログインエラー", state)
     End Sub
 
     <Fact>

@@ -30,9 +30,9 @@ M000E:
             If Not (Form.Visible) Then
                 DebugPrint($"ClassGmoE::OrderAllCancelT R:001", "Log.txt")
                 Await LoginT()
-                ' ReturnCd 8 ends with result -2; ReturnCd 9 is the timeout case and ends with
-                ' result 0.
-                If (ReturnCd = 8) Then
+                ' ReturnCd 8, and the -1 or -2 of a failed login, end with result -2; ReturnCd 9
+                ' is the timeout case and ends with result 0.
+                If (ReturnCd = 8 Or ReturnCd = -1 Or ReturnCd = -2) Then
                     result = -2
                     GoTo M003E
                 ElseIf (ReturnCd = 9) Then
@@ -50,7 +50,7 @@ M000E:
                     Await EdgeComplete(確認文, 0, 0)
                 Else
                     Await LoginT()
-                    If (ReturnCd = 8) Then
+                    If (ReturnCd = 8 Or ReturnCd = -1 Or ReturnCd = -2) Then
                         result = -2
                         GoTo M003E
                     ElseIf (ReturnCd = 9) Then

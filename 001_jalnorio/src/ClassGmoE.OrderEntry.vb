@@ -97,14 +97,14 @@ Partial Public Class ClassGmoE
 
                 Await LoginT()
 
-                ' ReturnCd values 8 and 9 left by LoginT both end the order with -2 before the
-                ' form is touched.
+                ' ReturnCd values 8, 9, -1 and -2 left by LoginT all end the order with -2 before
+                ' the form is touched.
                 If ReturnCd = 8 Then
                     result = -2
                     GoTo ExitOrder
                 End If
 
-                If ReturnCd = 9 Then
+                If ReturnCd = 9 Or ReturnCd = -1 Or ReturnCd = -2 Then
                     result = -2
                     GoTo ExitOrder
                 End If

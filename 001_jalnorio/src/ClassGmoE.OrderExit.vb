@@ -88,9 +88,10 @@ bye1:
 
                 Await LoginT()
 
-                ' A LoginT return code of 8 or 9 aborts with -2 and leaves mess empty.
+                ' A LoginT return code of 8, 9, -1 or -2 aborts with -2 and leaves the login's text
+                ' in mess.
                 If ReturnCd = 8 Then result = -2 : GoTo bye
-                If ReturnCd = 9 Then result = -2 : GoTo bye
+                If ReturnCd = 9 Or ReturnCd = -1 Or ReturnCd = -2 Then result = -2 : GoTo bye
 
                 Await Sleep(m_option_sleep)
                 Await DispatchByText("a", "株式", 1)

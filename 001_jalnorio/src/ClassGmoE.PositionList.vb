@@ -45,9 +45,9 @@ Partial Public Class ClassGmoE
                 DebugPrint("ClassGmoE::GetPositionListT R:001", "Log.txt")
                 Await LoginT()
 
-                ' Login outcome 8 sets result to -2 and outcome 9 sets result to 0; both skip
-                ' reading positions.
-                If ReturnCd = 8 Then
+                ' Login outcome 8, -1 or -2 sets result to -2 and outcome 9 sets result to 0; all
+                ' skip reading positions.
+                If ReturnCd = 8 Or ReturnCd = -1 Or ReturnCd = -2 Then
                     result = -2
                     Exit Try
                 End If
@@ -67,7 +67,7 @@ Partial Public Class ClassGmoE
                 Else
                     Await LoginT()
 
-                    If ReturnCd = 8 Then
+                    If ReturnCd = 8 Or ReturnCd = -1 Or ReturnCd = -2 Then
                         result = -2
                         Exit Try
                     End If

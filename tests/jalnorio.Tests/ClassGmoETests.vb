@@ -1,9 +1,11 @@
 ' ClassGmoE の各ジョブ (IClassGmoE 経由): ブラウザーに触れる前に終わる道と、ページを読めないときの道
 Public Class ClassGmoETests
 
-    Private Shared Function NewGmo() As IClassGmoE
-        Dim gmo As IClassGmoE = Prepared(New ClassGmoE, "GMO", "gmo-user")
-        gmo.SetUserInfo("gmo-user", "pass", "1234", "")
+    ' hidden: フォームを隠すとジョブはログインから始め、そこでブラウザーを起動できずに止まる
+    Private Shared Function NewGmo(Optional user As String = "gmo-user", Optional hidden As Boolean = False) As IClassGmoE
+        Dim gmo As IClassGmoE = Prepared(New ClassGmoE, "GMO", user)
+        gmo.SetUserInfo(user, "pass", "1234", "")
+        If hidden Then ModuleUnion.Form.Hide()
         Return gmo
     End Function
 
@@ -39,6 +41,14 @@ Public Class ClassGmoETests
         Dim state As String = Nothing
         Assert.Equal("", NewGmo().GetPositionList(state))
         Assert.StartsWith("予期しないエラーが発生しました。", state)
+    End Sub
+
+    ' ログインの失敗 (-2) で止まり、建玉ページには進まない (隠したフォームを他のテストに残さないよう別のユーザーで)
+    <Fact>
+    Public Sub GetPositionList_stops_at_a_failed_login()
+        Dim state As String = Nothing
+        Assert.Equal("", NewGmo("gmo-hidden", hidden:=True).GetPositionList(state))
+        Assert.StartsWith("システムエラー(", state)
     End Sub
 
 End Class

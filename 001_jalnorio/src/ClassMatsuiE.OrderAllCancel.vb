@@ -77,11 +77,12 @@ StartApp:
 
             End If
 
-            ' A login that ends with code 8 or 9 stops the run before the order list is opened.
+            ' A login that ends with code 8, 9, -1 or -2 stops the run before the order list is
+            ' opened.
             If ReturnCd = 8 Then
                 DebugPrint("ClassMatsuiE::OrderAllCancelT R:004", "Log.txt")
                 GoTo FinishApp
-            ElseIf ReturnCd = 9 Then
+            ElseIf ReturnCd = 9 Or ReturnCd = -1 Or ReturnCd = -2 Then
                 DebugPrint("ClassMatsuiE::OrderAllCancelT R:005", "Log.txt")
                 GoTo FinishApp
             End If

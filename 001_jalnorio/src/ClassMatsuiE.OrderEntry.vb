@@ -77,13 +77,14 @@ OrderStart:
                     Await LoginT()
                 End If
             End If
-            ' ReturnCd 8 or 9 after login ends the run as aborted (-2) before anything is entered.
+            ' ReturnCd 8, 9, -1 or -2 after login ends the run as aborted (-2) before anything is
+            ' entered.
             If ReturnCd = 8 Then
                 DebugPrint("ClassMatsuiE::OrderEntryT R:004", "Log.txt")
                 result = -2
                 GoTo pend
             End If
-            If ReturnCd = 9 Then
+            If ReturnCd = 9 Or ReturnCd = -1 Or ReturnCd = -2 Then
                 DebugPrint("ClassMatsuiE::OrderEntryT R:005", "Log.txt")
                 result = -2
                 GoTo pend

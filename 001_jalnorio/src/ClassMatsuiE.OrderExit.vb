@@ -84,12 +84,12 @@ RETRY:
                     Await LoginT()
                 End If
             End If
-            ' ReturnCd 8 or 9 after login stops the order with -2, before any order page is
-            ' touched.
+            ' ReturnCd 8, 9, -1 or -2 after login stops the order with -2, before any order page
+            ' is touched.
             If ReturnCd = 8 Then
                 result = -2
                 GoTo Finish
-            ElseIf ReturnCd = 9 Then
+            ElseIf ReturnCd = 9 Or ReturnCd = -1 Or ReturnCd = -2 Then
                 result = -2
                 GoTo Finish
             End If

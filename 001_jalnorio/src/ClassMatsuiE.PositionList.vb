@@ -76,7 +76,7 @@ Partial Public Class ClassMatsuiE
                 GoTo ErrLabel
             End If
 
-            If ReturnCd = 9 Then
+            If ReturnCd = 9 Or ReturnCd = -1 Or ReturnCd = -2 Then
                 DebugPrint("ClassMatsuiE::GetPositionListT R:005", "Log.txt")
                 GoTo ErrLabel
             End If

@@ -37,13 +37,13 @@ Partial Public Class ClassMonexE
             If Form.Visible = False Then
                 DebugPrint("ClassMonexE::OrderAllCancelT R:002", "Log.txt")
                 Await LoginT()
-                ' ReturnCd 8 or 9 from LoginT ends the run with result -2, before any order page
-                ' is opened.
+                ' ReturnCd 8, 9 or -1 from LoginT ends the run with result -2, before any order
+                ' page is opened.
                 If ReturnCd = 8 Then
                     result = -2
                     GoTo L_FIN
                 End If
-                If ReturnCd = 9 Then
+                If ReturnCd = 9 Or ReturnCd = -1 Then
                     result = -2
                     GoTo L_FIN
                 End If
@@ -64,7 +64,7 @@ Partial Public Class ClassMonexE
                         result = -2
                         GoTo L_FIN
                     End If
-                    If ReturnCd = 9 Then
+                    If ReturnCd = 9 Or ReturnCd = -1 Then
                         result = -2
                         GoTo L_FIN
                     End If

@@ -131,7 +131,7 @@ SKIP_OBJECT:
                 If ReturnCd = 8 Then
                     result = -2
                     GoTo SKIP
-                ElseIf ReturnCd = 9 Then
+                ElseIf ReturnCd = 9 Or ReturnCd = -1 Then
                     result = -2
                     GoTo SKIP
                 End If
@@ -152,7 +152,7 @@ SKIP_OBJECT:
                     If ReturnCd = 8 Then
                         result = -2
                         GoTo SKIP
-                    ElseIf ReturnCd = 9 Then
+                    ElseIf ReturnCd = 9 Or ReturnCd = -1 Then
                         result = -2
                         GoTo SKIP
                     End If

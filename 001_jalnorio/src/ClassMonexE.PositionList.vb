@@ -51,13 +51,13 @@ Partial Public Class ClassMonexE
                 If Form.Visible = False Then
                     DebugPrint("ClassMonexE::GetPositionListT R:001", "Log.txt")
                     Await LoginT()
-                    ' ReturnCd 8 is reported as failure and 9 as timeout. Both end the run with
-                    ' result -2.
+                    ' ReturnCd 8 is reported as failure, 9 as timeout and -1 as a failed login. All
+                    ' end the run with result -2.
                     If ReturnCd = 8 Then
                         result = -2
                         Exit While
                     End If
-                    If ReturnCd = 9 Then
+                    If ReturnCd = 9 Or ReturnCd = -1 Then
                         result = -2
                         Exit While
                     End If
@@ -76,7 +76,7 @@ Partial Public Class ClassMonexE
                             result = -2
                             Exit While
                         End If
-                        If ReturnCd = 9 Then
+                        If ReturnCd = 9 Or ReturnCd = -1 Then
                             result = -2
                             Exit While
                         End If

@@ -59,15 +59,15 @@ Partial Public Class ClassNeoTradeE
         End If
 
         Try
-            ' When the form is hidden, a full login runs first. ReturnCd 8 (error) and 9 (timeout)
-            ' from it both stop with -2.
+            ' When the form is hidden, a full login runs first. ReturnCd 8 (error) from it, and any
+            ' other code but 1 (-1 or -2), stops with -2.
             If Form.Visible = False Then
                 DebugPrint("ClassNeoTradeE::OrderEntryT R:002", "Log.txt")
                 Await LoginT()
                 If ReturnCd = 8 Then
                     result = -2
                     GoTo FINISH
-                ElseIf ReturnCd = 9 Then
+                ElseIf ReturnCd <> 1 Then
                     result = -2
                     GoTo FINISH
                 End If
@@ -98,7 +98,7 @@ Partial Public Class ClassNeoTradeE
                         If ReturnCd = 8 Then
                             result = -2
                             GoTo FINISH
-                        ElseIf ReturnCd = 9 Then
+                        ElseIf ReturnCd <> 1 Then
                             result = -2
                             GoTo FINISH
                         End If

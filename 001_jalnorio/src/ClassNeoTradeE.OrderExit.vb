@@ -68,7 +68,7 @@ Partial Public Class ClassNeoTradeE
                 If ReturnCd = 8 Then
                     result = -2
                     GoTo endsyori
-                ElseIf ReturnCd = 9 Then
+                ElseIf ReturnCd <> 1 Then
                     result = -2
                     GoTo endsyori
                 End If
@@ -92,7 +92,7 @@ Partial Public Class ClassNeoTradeE
                 If ReturnCd = 8 Then
                     result = -2
                     GoTo endsyori
-                ElseIf ReturnCd = 9 Then
+                ElseIf ReturnCd <> 1 Then
                     result = -2
                     GoTo endsyori
                 End If

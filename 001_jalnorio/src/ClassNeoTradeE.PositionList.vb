@@ -51,9 +51,9 @@ Partial Public Class ClassNeoTradeE
 
                 Await LoginT()
 
-                ' ReturnCd 8 or 9 means login failed or timed out, so no page is read and Plist
+                ' Any ReturnCd but 1 means login failed or timed out, so no page is read and Plist
                 ' stays empty.
-                If ReturnCd = 8 OrElse ReturnCd = 9 Then
+                If ReturnCd <> 1 Then
                     Exit Try
                 End If
 
@@ -76,7 +76,7 @@ Partial Public Class ClassNeoTradeE
                 Else
                     Await LoginT()
 
-                    If ReturnCd = 8 OrElse ReturnCd = 9 Then
+                    If ReturnCd <> 1 Then
                         Exit Try
                     End If
 

@@ -51,11 +51,12 @@ Public Class ClassNeoTradeETests
         Assert.Equal("ログインエラー", state)
     End Sub
 
+    ' ログインの失敗 (-2) で止まり、その理由を OUT状態 に返す。建玉ページには進まない
     <Fact>
-    Public Sub GetPositionList_hands_back_the_error_in_OUT状態()
+    Public Sub GetPositionList_stops_at_a_failed_login()
         Dim state As String = Nothing
         Assert.Equal("", NewNeo(hidden:=True).GetPositionList(state))
-        Assert.StartsWith("予期しないエラーが発生しました。", state)
+        Assert.StartsWith("システムエラー(", state)
     End Sub
 
 End Class

@@ -51,11 +51,12 @@ Partial Public Class ClassOkasanE
                 If Not Form.Visible Then
                     DebugPrint("ClassOkasanE::OrderEntryT R:002", "Log.txt")
                     Await LoginT()
-                    ' ReturnCd 8 and 9 from LoginT both end the order with -2.
+                    ' ReturnCd 8 from LoginT, like any other failed login (another code, or a
+                    ' failure text left in mess), ends the order with -2.
                     If ReturnCd = 8 Then
                         result = -2
                         Exit While
-                    ElseIf ReturnCd = 9 Then
+                    ElseIf ReturnCd <> 1 Or mess <> "成功" Then
                         result = -2
                         Exit While
                     End If
@@ -76,7 +77,7 @@ Partial Public Class ClassOkasanE
                         If ReturnCd = 8 Then
                             result = -2
                             Exit While
-                        ElseIf ReturnCd = 9 Then
+                        ElseIf ReturnCd <> 1 Or mess <> "成功" Then
                             result = -2
                             Exit While
                         End If

@@ -52,13 +52,13 @@ OrderNotFound: '画面が見つからなかった場合
 
         Try
             ' A hidden form gets a full login. A visible form already on the trading site clicks
-            ' the 取引 link to return to the order menu, and any other page logs in again. ReturnCd
-            ' 8 or 9 after login returns -2.
+            ' the 取引 link to return to the order menu, and any other page logs in again. A failed
+            ' login (ReturnCd other than 1, or a failure text left in mess) returns -2.
             If Not ModuleUnion.Form.Visible Then
                 DebugPrint("ClassOkasanE::OrderExitT R:003", "Log.txt")
                 ' ブラウザの表示＆ログイン状態の確認
                 Await LoginT()
-                If ReturnCd = 8 OrElse ReturnCd = 9 Then
+                If ReturnCd <> 1 OrElse mess <> "成功" Then
                     result = -2
                     GoTo EndFunction
                 End If
@@ -71,7 +71,7 @@ OrderNotFound: '画面が見つからなかった場合
                     Sleep(m_option_sleep)
                 Else
                     Await LoginT()
-                    If ReturnCd = 8 OrElse ReturnCd = 9 Then
+                    If ReturnCd <> 1 OrElse mess <> "成功" Then
                         result = -2
                         GoTo EndFunction
                     End If

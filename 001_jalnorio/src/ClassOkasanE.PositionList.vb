@@ -41,13 +41,14 @@ Partial Public Class ClassOkasanE
             If Form.Visible = False Then
                 Call DebugPrint("ClassOkasanE::GetPositionListT R:001", "Log.txt")
                 Await LoginT()
-                ' As the messages below show, 8 is failure and 9 is timeout. Either one ends the
-                ' run with result -2.
+                ' As the messages below show, 8 is failure and 9 is timeout. Either one, like any
+                ' other failed login (another code, or a failure text left in mess), ends the run
+                ' with result -2.
                 If ReturnCd = 8 Then
                     result = -2
                     GoTo FuncEnd
                 End If
-                If ReturnCd = 9 Then
+                If ReturnCd <> 1 Or mess <> "成功" Then
                     result = -2
                     GoTo FuncEnd
                 End If
@@ -66,7 +67,7 @@ Partial Public Class ClassOkasanE
                         result = -2
                         GoTo FuncEnd
                     End If
-                    If ReturnCd = 9 Then
+                    If ReturnCd <> 1 Or mess <> "成功" Then
                         result = -2
                         GoTo FuncEnd
                     End If

@@ -69,6 +69,7 @@ Partial Public Class ClassSbiE
             If set_flg = 0 Then
                 DebugPrint("ClassSbiE::GetBuyingPowerT R:000-4", "Log.txt")
                 Await LoginT()
+                If ReturnCd = -1 Then Result = -2 : GoTo err_end
 
                 ' Codes 8 and 9 skip the page reading entirely.
                 If ReturnCd = 8 Then

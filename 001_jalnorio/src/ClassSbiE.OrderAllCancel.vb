@@ -74,6 +74,7 @@ Partial Public Class ClassSbiE
                 '-1)ログイン
                 'ログイン処理
                 Await LoginT()
+                If ReturnCd = -1 Then result = -2 : GoTo Final
                 ' A failed login ends the run with result -2 before any navigation to the order
                 ' list.
                 If ReturnCd = 8 Then

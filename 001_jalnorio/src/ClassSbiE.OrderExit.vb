@@ -169,6 +169,7 @@ Partial Public Class ClassSbiE
             If (loginSW = 0) Then
                 DebugPrint("ClassSbiE::OrderExitT R:000-3", "Log.txt")
                 Await LoginT()
+                If ReturnCd = -1 Then result = -2 : GoTo Final
                 ' After LoginT, ReturnCd 8 carries the site's error text in errmess, and 9 is a
                 ' timeout. Both abort with -2.
                 If ReturnCd = 8 Then

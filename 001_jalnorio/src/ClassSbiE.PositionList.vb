@@ -67,6 +67,7 @@ RetryPosition:
             If (loginSW = 0) Then           'ログインしていない場合
                 DebugPrint($"ClassSbiE::GetPositionListT R:000-4", "Log.txt")
                 Await LoginT()
+                If ReturnCd = -1 Then result = -2 : GoTo Exit_GetPositionListT
                 If ReturnCd = EnmReturnCode.IZA_RET_USERIDERR Then
                     mess = errmess
                     result = -2

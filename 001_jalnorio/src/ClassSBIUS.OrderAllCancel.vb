@@ -41,11 +41,12 @@ Partial Public Class ClassSBIUS
 
                 If loggedIn = 0 Then
                     Await LoginT()
+                    If ReturnCd = -1 Then result = -2 : GoTo PROC_EXIT
                     If ReturnCd = 8 Then
                         mess = "失敗(" & errmess & ")"
                         result = -2
                         GoTo PROC_EXIT
-                    ElseIf ReturnCd = 9 Then
+                    ElseIf ReturnCd = 9 Or ReturnCd = -1 Then
                         mess = "失敗(IE TimeOut)"
                         result = -2
                         GoTo PROC_EXIT

@@ -80,14 +80,15 @@ Partial Public Class ClassSBIUS
             If loggedIn = 0 Then
                 DebugPrint("OrderEntryT R:002", "Log.txt")
                 Await LoginT()
+                If ReturnCd = -1 Then result = -2 : GoTo OrderEntry_Exit
                 ' LoginT reports ReturnCd 8 for a login error, with text in errmess, and 9 for a
-                ' timeout.
+                ' timeout; its -1 is reported like 9.
                 If ReturnCd = 8 Then
                     mess = "失敗(" & errmess & ")"
                     result = -2
                     GoTo OrderEntry_Exit
                 End If
-                If ReturnCd = 9 Then
+                If ReturnCd = 9 Or ReturnCd = -1 Then
                     mess = "失敗(IE TimeOut)"
                     result = -2
                     GoTo OrderEntry_Exit

@@ -82,12 +82,13 @@ Partial Public Class ClassSBIUS
             End If
             If LoginSW = 0 Then
                 Await LoginT()
+                If ReturnCd = -1 Then result = -2 : GoTo Exit_Sub
                 Select Case ReturnCd
                 Case 8
                     mess = "失敗(" & errmess & ")"
                     result = -2
                     GoTo Exit_Sub
-                Case 9
+                Case 9, -1
                     mess = "失敗(IE TimeOut)"
                     result = -2
                     GoTo Exit_Sub

@@ -52,15 +52,17 @@ Partial Public Class ClassSBIUS
             If loggedIn = 0 Then
 
                 Await LoginT()
+                If ReturnCd = -1 Then result = -2 : Exit Try
 
-                ' Both login failure codes set result to -2 and skip all page reads.
+                ' Every login failure code (8, 9, -1) sets result to -2 and skips all page reads;
+                ' -1 is reported like 9.
                 If ReturnCd = 8 Then
                     mess = "失敗(" & errmess & ")"
                     result = -2
                     Exit Try
                 End If
 
-                If ReturnCd = 9 Then
+                If ReturnCd = 9 Or ReturnCd = -1 Then
                     mess = "失敗(IE TimeOut)"
                     result = -2
                     Exit Try
@@ -234,7 +236,7 @@ Partial Public Class ClassSBIUS
 
                 Await LoginT()
 
-                If ReturnCd = 8 Then
+                If ReturnCd = 8 Or ReturnCd = -1 Then
                     errmess = "失敗(ログインエラー)"
                     mess = errmess
                     Exit Try

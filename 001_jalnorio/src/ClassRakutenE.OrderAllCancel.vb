@@ -63,11 +63,11 @@ Partial Public Class ClassRakutenE
             If loginFlg = 0 Then
                 DebugPrint("ClassRakutenE::OrderExitT R:002", "Log.txt")
                 Await LoginT()
-                ' Code 8 is a failure and 9 a timeout. Both skip every cancellation but still
-                ' reach GetEnd, so FinishSW is set.
+                ' Code 8 is a failure, 9 a timeout and -1 a failed login. All skip every
+                ' cancellation but still reach GetEnd, so FinishSW is set.
                 If ReturnCd = 8 Then
                     GoTo GetEnd
-                ElseIf ReturnCd = 9 Then
+                ElseIf ReturnCd = 9 Or ReturnCd = -1 Then
                     GoTo GetEnd
                 End If
 

@@ -122,7 +122,7 @@ Partial Public Class ClassRakutenE
                     ModuleUnion.result = -2
                     GoTo 終了処理
                 End If
-                If ModuleUnion.ReturnCd = 9 Then
+                If ModuleUnion.ReturnCd = 9 Or ModuleUnion.ReturnCd = -1 Then
                     ModuleUnion.result = -2
                     GoTo 終了処理
                 End If

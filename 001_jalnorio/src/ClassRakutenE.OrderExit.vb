@@ -128,11 +128,12 @@ try_again:
             If loginFlg = 0 Then
                 DebugPrint("ClassRakutenE::OrderExitT R:002", "Log.txt")
                 Await LoginT()
-                ' ReturnCd 8 or 9 from LoginT means the login failed or timed out, reported as -2.
+                ' ReturnCd 8, 9 or -1 from LoginT means the login failed or timed out, reported as
+                ' -2.
                 If ReturnCd = 8 Then
                     result = -2
                     GoTo SubExit
-                ElseIf ReturnCd = 9 Then
+                ElseIf ReturnCd = 9 Or ReturnCd = -1 Then
                     result = -2
                     GoTo SubExit
                 End If

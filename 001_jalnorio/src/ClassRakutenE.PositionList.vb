@@ -77,7 +77,7 @@ Partial Public Class ClassRakutenE
                 DebugPrint("ClassRakutenE::GetPositionListTT R:002", "Log.txt")
                 Await LoginT()
                 'Error トラップ
-                If ReturnCd = 8 OrElse ReturnCd = 9 Then
+                If ReturnCd = 8 OrElse ReturnCd = 9 OrElse ReturnCd = -1 Then
                     GoTo gposout
                 End If
                 Await Sleep(m_option_sleep)

@@ -52,13 +52,13 @@ PAA0:
             If loggedIn = 0 Then
                 DebugPrint("OrderEntryT R:001", "Log.txt")
                 Await LoginT()
-                ' Login failures (ReturnCd 8 or 9) end with result -2. The same codes after
+                ' Login failures (ReturnCd 8, 9 or -1) end with result -2. The codes 8 and 9 after
                 ' navigation end with result 0 and a specific message.
                 If ReturnCd = 8 Then
                     result = -2
                     GoTo PABB
                 End If
-                If ReturnCd = 9 Then
+                If ReturnCd = 9 Or ReturnCd = -1 Then
                     result = -2
                     GoTo PABB
                 End If

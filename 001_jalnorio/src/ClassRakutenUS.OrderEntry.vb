@@ -133,13 +133,13 @@ Partial Public Class ClassRakutenUS
 
                 Await LoginT()
 
-                ' A failed login returns -2 while mess is still empty from above.
+                ' A failed login returns -2, with the login's text in mess.
                 If ReturnCd = 8 Then
                     result = -2
                     GoTo function_exit
                 End If
 
-                If ReturnCd = 9 Then
+                If ReturnCd = 9 Or ReturnCd = -1 Then
                     result = -2
                     GoTo function_exit
                 End If

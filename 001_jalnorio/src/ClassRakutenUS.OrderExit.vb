@@ -110,12 +110,12 @@ Partial Public Class ClassRakutenUS
                     Call DebugPrint("OrderExitT R:002", "Log.txt")
                     Await LoginT()
                     ' ReturnCd 8 and 9 are the error and timeout codes, as the messages further
-                    ' down show. Both abort with -2 here.
+                    ' down show, and -1 a failed login. All abort with -2 here.
                     If ReturnCd = 8 Then
                         result = -2
                         Exit Do
                     End If
-                    If ReturnCd = 9 Then
+                    If ReturnCd = 9 Or ReturnCd = -1 Then
                         result = -2
                         Exit Do
                     End If
@@ -158,7 +158,7 @@ Partial Public Class ClassRakutenUS
                         result = -2
                         Exit Do
                     End If
-                    If ReturnCd = 9 Then
+                    If ReturnCd = 9 Or ReturnCd = -1 Then
                         result = -2
                         Exit Do
                     End If

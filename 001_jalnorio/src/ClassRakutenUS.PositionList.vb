@@ -78,7 +78,7 @@ Partial Public Class ClassRakutenUS
                     result = -2
                     GoTo fin_GetPositionListT
                 End If
-                If ReturnCd = 9 Then
+                If ReturnCd = 9 Or ReturnCd = -1 Then
                     result = -2
                     GoTo fin_GetPositionListT
                 End If

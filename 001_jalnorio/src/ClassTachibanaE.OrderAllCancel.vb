@@ -56,12 +56,12 @@ Partial Public Class ClassTachibanaE
             If topPage = 0 Then
                 DebugPrint("ClassTachibanaE::OrderAllCancelT R:002", "Log.txt")
                 Await LoginT()
-                ' Either login failure ends the run before any cancel is tried.
+                ' Any login failure ends the run before any cancel is tried.
                 If ReturnCd = ResultCode.ERROR_LOGIN Then
                     GoTo exit_trap
                 End If
 
-                If ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Then
+                If ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Or ReturnCd = -1 Or ReturnCd = -2 Then
                     GoTo exit_trap
                 End If
 

@@ -150,7 +150,7 @@ Continue1:
                 If ReturnCd = ResultCode.ERROR_LOGIN Then
                     result = -2
                     GoTo ERR9
-                ElseIf ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Then
+                ElseIf ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Or ReturnCd = -1 Or ReturnCd = -2 Then
                     result = -2
                     GoTo ERR9
                 End If

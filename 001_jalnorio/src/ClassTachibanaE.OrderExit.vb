@@ -147,13 +147,13 @@ Partial Public Class ClassTachibanaE
 
                 Await LoginT()
 
-                ' ReturnCd 8 and 9 from LoginT both abort with -2.
+                ' ReturnCd 8, 9, -1 and -2 from LoginT all abort with -2.
                 If ReturnCd = ResultCode.ERROR_LOGIN Then
                     result = -2
                     GoTo OrderExitExit
                 End If
 
-                If ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Then
+                If ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Or ReturnCd = -1 Or ReturnCd = -2 Then
                     result = -2
                     GoTo OrderExitExit
                 End If

@@ -182,11 +182,11 @@ Partial Public Class ClassTachibanaE
                 'ログインID.パス入力画面の場合、自動入力
                 DebugPrint("ClassTachibanaE::OrderRebzokuT R:002", "Log.txt")
                 Await LoginT()
-                ' LoginT reporting 8 or 9 ends the call with -2.
+                ' LoginT reporting 8, 9, -1 or -2 ends the call with -2.
                 If ReturnCd = ResultCode.ERROR_LOGIN Then
                     result = -2
                     GoTo Encl
-                ElseIf ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Then
+                ElseIf ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Or ReturnCd = -1 Or ReturnCd = -2 Then
                     result = -2
                     GoTo Encl
                 End If

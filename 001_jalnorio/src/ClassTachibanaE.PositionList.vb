@@ -56,12 +56,12 @@ Partial Public Class ClassTachibanaE
                 DebugPrint("ClassTachibanaE::GetPositionListT R:002", "Log.txt")
 
                 Await LoginT()
-                ' ReturnCd 8 and 9 both end the run. Exit Try skips to the end, where FinishSW is
-                ' still set.
+                ' ReturnCd 8, 9, -1 and -2 all end the run. Exit Try skips to the end, where
+                ' FinishSW is still set.
                 If ReturnCd = ResultCode.ERROR_LOGIN Then
                     DebugMsgBox("ログインに失敗しました。再度お試しください。", MsgBoxStyle.OkOnly, "")
                     Exit Try
-                ElseIf ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Then
+                ElseIf ReturnCd = ResultCode.ERROR_LOGIN_TIMEOUT Or ReturnCd = -1 Or ReturnCd = -2 Then
                     DebugMsgBox("ログインに失敗しました。再度お試しください。", MsgBoxStyle.OkOnly, "")
                     Exit Try
                 End If

@@ -27,7 +27,8 @@ Partial Public Class ClassTachibanaE
     Private Const 確認文 As String = "Copyright(C)"
 
     ''' <summary>
-    ''' The ReturnCd values LoginT leaves on a failure, as the workers read them: 8 an error, 9 a timeout.
+    ''' The ReturnCd values the workers name: 8 an error, 9 a timeout. They stop on LoginT's -1 and -2
+    ''' (see LoginT) as on 9.
     ''' </summary>
     Private Enum ResultCode
         ERROR_LOGIN = 8

@@ -46,7 +46,7 @@ Partial Public Class ClassSBIUS
                         mess = "失敗(" & errmess & ")"
                         result = -2
                         GoTo PROC_EXIT
-                    ElseIf ReturnCd = 9 Or ReturnCd = -1 Then
+                    ElseIf ReturnCd = 9 Then
                         mess = "失敗(IE TimeOut)"
                         result = -2
                         GoTo PROC_EXIT

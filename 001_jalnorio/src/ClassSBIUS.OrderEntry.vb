@@ -82,13 +82,13 @@ Partial Public Class ClassSBIUS
                 Await LoginT()
                 If ReturnCd = -1 Then result = -2 : GoTo OrderEntry_Exit
                 ' LoginT reports ReturnCd 8 for a login error, with text in errmess, and 9 for a
-                ' timeout; its -1 is reported like 9.
+                ' timeout.
                 If ReturnCd = 8 Then
                     mess = "失敗(" & errmess & ")"
                     result = -2
                     GoTo OrderEntry_Exit
                 End If
-                If ReturnCd = 9 Or ReturnCd = -1 Then
+                If ReturnCd = 9 Then
                     mess = "失敗(IE TimeOut)"
                     result = -2
                     GoTo OrderEntry_Exit

@@ -88,7 +88,7 @@ Partial Public Class ClassSBIUS
                     mess = "失敗(" & errmess & ")"
                     result = -2
                     GoTo Exit_Sub
-                Case 9, -1
+                Case 9
                     mess = "失敗(IE TimeOut)"
                     result = -2
                     GoTo Exit_Sub

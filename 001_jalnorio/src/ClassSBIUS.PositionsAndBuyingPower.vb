@@ -54,15 +54,14 @@ Partial Public Class ClassSBIUS
                 Await LoginT()
                 If ReturnCd = -1 Then result = -2 : Exit Try
 
-                ' Every login failure code (8, 9, -1) sets result to -2 and skips all page reads;
-                ' -1 is reported like 9.
+                ' Both login failure codes set result to -2 and skip all page reads.
                 If ReturnCd = 8 Then
                     mess = "失敗(" & errmess & ")"
                     result = -2
                     Exit Try
                 End If
 
-                If ReturnCd = 9 Or ReturnCd = -1 Then
+                If ReturnCd = 9 Then
                     mess = "失敗(IE TimeOut)"
                     result = -2
                     Exit Try

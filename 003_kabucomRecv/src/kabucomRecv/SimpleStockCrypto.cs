@@ -149,11 +149,17 @@ namespace kabucomRecv
         }
         
         /// <summary>
-        /// 整数の桁を逆順にする
+        /// 整数の桁を逆順にする（末尾の0は逆順にせず末尾に残すので、もう一度かけると元に戻る）
         /// </summary>
         private static long ShuffleLongDigits(long value)
         {
             long reversed = 0;
+            long trailingZeros = 1;
+            while (value > 0 && value % 10 == 0)
+            {
+                trailingZeros *= 10;
+                value /= 10;
+            }
 
             // すべての桁を逆順に
             while (value > 0)
@@ -163,7 +169,7 @@ namespace kabucomRecv
                 value /= 10;
             }
             
-            return reversed;
+            return reversed * trailingZeros;
         }
     }
 }

@@ -209,6 +209,7 @@ Partial Public Class ClassSmbc
                 End If
                 System.Threading.Thread.Sleep(m_option_sleep)
 
+                obj_doc = ObjIE_smbc.Document
                 p1 = 1
 
                 For Each tbl1 In obj_doc.getElementsByTagName("table")
@@ -274,6 +275,7 @@ Partial Public Class ClassSmbc
                 System.Threading.Thread.Sleep(m_option_sleep)
                 DebugPrint("OrderExit R:005 " & intrvl(), "Log.txt")
                 Do
+                    obj_doc = ObjIE_smbc.Document
                     p1 = 1
 
                     For Each tbl1 In obj_doc.getElementsByTagName("table")
@@ -498,6 +500,7 @@ Partial Public Class ClassSmbc
         System.Threading.Thread.Sleep(m_option_sleep)
 
 
+        obj_doc = ObjIE_smbc.Document
         ''既に返済注文中をチェック
 
         ret = InStr(obj_doc.body.innerHTML, "ご指定の銘柄は建玉がないか既に返済注文中です", CompareMethod.Text)
@@ -547,6 +550,7 @@ Partial Public Class ClassSmbc
                 Next obj_lnk
             End If
 
+            obj_doc = ObjIE_smbc.Document
             '数量
             If a取引区分 = "現物" Then
                 DebugPrint("OrderExit R:008-3 " & intrvl(), "Log.txt")
@@ -778,6 +782,7 @@ Partial Public Class ClassSmbc
 
             Call Threading.Thread.Sleep(m_option_sleep)
 
+            obj_doc = ObjIE_smbc.Document
             '''確認画面に移行しているか
 
             DebugPrint("OrderExit R:0011 " & intrvl(), "Log.txt")
@@ -899,6 +904,7 @@ Partial Public Class ClassSmbc
                 End If
                 System.Threading.Thread.Sleep(m_option_sleep)
 
+                obj_doc = ObjIE_smbc.Document
                 '2019.2.7完了画面のタイトルバーを判定する処理を追加
                 objheadLink = obj_doc.getElementsByTagName("h1").item(0)
 

@@ -70,6 +70,7 @@ Partial Public Class ClassSBIPC
         Next
         Call IE_Complete(ObjIE_SBIPC, 0, 0)
         Thread.Sleep(1000)
+        doc = ObjIE_SBIPC.Document
         For Each oAnchorElement In doc.getElementsByTagName("a")
             If InStr(oAnchorElement.outerHTML, "TEXT-DECORATION") > 0 And oAnchorElement.innerText = "IPO・PO" Then
                 Call oAnchorElement.click()
@@ -79,6 +80,7 @@ Partial Public Class ClassSBIPC
 
         Call IE_Complete(ObjIE_SBIPC, 0, 0)
         Thread.Sleep(1000)
+        doc = ObjIE_SBIPC.Document
         '取消が必要なリンクを取得
 
         Dim ListAddress() As String
@@ -124,6 +126,7 @@ Partial Public Class ClassSBIPC
                 Exit Function
             End If
             Thread.Sleep(1000)
+            doc = ObjIE_SBIPC.Document
 
             'パスワード入力
             CType(doc.getElementsByName("tr_pass").item(0), mshtml.HTMLInputElement).value = g_sbi_pincode
@@ -135,6 +138,7 @@ Partial Public Class ClassSBIPC
                 Exit Function
             Else
                 Thread.Sleep(1000)
+                doc = ObjIE_SBIPC.Document
                 ' Success is read only from the page text. A wrong password or a missing
                 ' confirmation ends the loop, and later applications in the list stay uncancelled.
                 If InStr(doc.body.innerText, "取引パスワードが間違っています。再度ご入力下さい。") > 0 Then
@@ -210,6 +214,7 @@ err:
         Next
         Call IE_Complete(ObjIE_SBIPC, 0, 0)
         Thread.Sleep(1000)
+        doc = ObjIE_SBIPC.Document
         For Each oAnchorElement In doc.getElementsByTagName("a")
             If InStr(oAnchorElement.outerHTML, "TEXT-DECORATION") > 0 And oAnchorElement.innerText = "IPO・PO" Then
                 Call oAnchorElement.click()
@@ -219,6 +224,7 @@ err:
 
         Call IE_Complete(ObjIE_SBIPC, 0, 0)
         Thread.Sleep(1000)
+        doc = ObjIE_SBIPC.Document
 
         DebugPrint("GetIPOPOInfo   R:D004", "Log.txt")
 
@@ -366,6 +372,7 @@ err:
         Next
         Call IE_Complete(ObjIE_SBIPC, 0, 0)
         Thread.Sleep(1000)
+        doc = ObjIE_SBIPC.Document
         For Each oAnchorElement In doc.getElementsByTagName("a")
             If InStr(oAnchorElement.outerHTML, "TEXT-DECORATION") > 0 And oAnchorElement.innerText = "IPO・PO" Then
                 Call oAnchorElement.click()
@@ -375,6 +382,7 @@ err:
 
         Call IE_Complete(ObjIE_SBIPC, 0, 0)
         Thread.Sleep(1000)
+        doc = ObjIE_SBIPC.Document
         '検索対象テーブルから購入だけを文字列に格納
         'Null禁則のため初期化が必要
         Dim 結果 As String = ""
@@ -469,6 +477,7 @@ err:
         Next
         Call IE_Complete(ObjIE_SBIPC, 0, 0)
         Thread.Sleep(1000)
+        doc = ObjIE_SBIPC.Document
 
         Dim oMapElement As MSHTML.HTMLMapElement
         oMapElement = Nothing
@@ -619,6 +628,7 @@ err:
         End If
 
         Thread.Sleep(1000)
+        doc = ObjIE_SBIPC.Document
 
         Dim oTable As MSHTML.HTMLTableSection
         Dim mainTable As MSHTML.HTMLTable

@@ -100,6 +100,7 @@ Partial Public Class ClassSBIPC
             Exit Function
         End If
         Thread.Sleep(1000)
+        ObjHTMLDocument = ObjIE_SBIPC.Document
 
         '立会外分売はAnker表示
         X_TH = 0
@@ -117,6 +118,7 @@ Partial Public Class ClassSBIPC
                     Exit Function
                 End If
                 Thread.Sleep(1000)
+                ObjHTMLDocument = ObjIE_SBIPC.Document
                 Exit For
             End If
         Next
@@ -172,6 +174,7 @@ Partial Public Class ClassSBIPC
                             Exit Function
                         End If
                         Thread.Sleep(1000)
+                        ObjHTMLDocument = ObjIE_SBIPC.Document
                         Exit For
                     End If
                 Next
@@ -218,6 +221,7 @@ Partial Public Class ClassSBIPC
             Exit Function
         End If
         Thread.Sleep(1000)
+        ObjHTMLDocument = ObjIE_SBIPC.Document
 
         '銘柄確認後確認画面に飛ばない場合を想定
         i = InStr(ObjHTMLDocument.body.innerText, "売買単位が誤っております。単位株数をご確認ください", CompareMethod.Text)
@@ -270,6 +274,7 @@ Partial Public Class ClassSBIPC
                 Exit Function
             End If
             Thread.Sleep(1000)
+            ObjHTMLDocument = ObjIE_SBIPC.Document
 
             ErrMsg = ""
             For Each TD In ObjHTMLDocument.getElementsByTagName("td")

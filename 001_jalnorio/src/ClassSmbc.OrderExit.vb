@@ -174,6 +174,7 @@ Partial Public Class ClassSmbc
                 Exit Function
             End If
             System.Threading.Thread.Sleep(m_option_sleep)
+            obj_doc = ObjIE_smbc.Document
         End If
 
         out状態 = "処理中"

@@ -142,6 +142,7 @@ Partial Public Class ClassRakuten
 
         System.Threading.Thread.Sleep(1000)
 
+        obj1 = ObjIE_Rakuten.Document
         objListCol = obj1.getElementById("nav-sub-menu-order-arrow")
         For Each obj2 In objListCol.GetElementsByTagName("a")
             If obj2.innerText = "注文" Then
@@ -162,6 +163,7 @@ Partial Public Class ClassRakuten
 
         System.Threading.Thread.Sleep(1000)
 
+        obj1 = ObjIE_Rakuten.Document
         ' Opens the off-floor distribution page that both tables below are read from.
         anchorButtonClick(obj1, "text", "立会外分売", r)
 
@@ -174,6 +176,7 @@ Partial Public Class ClassRakuten
 
         System.Threading.Thread.Sleep(1000)
 
+        obj1 = ObjIE_Rakuten.Document
         a1 = 0
         b1 = 0
 
@@ -378,6 +381,7 @@ ErrHandler:
 
         System.Threading.Thread.Sleep(1000)
 
+        obj1 = ObjIE_Rakuten.Document
         objListCol = obj1.getElementById("nav-sub-menu-order-arrow")
         For Each obj2 In objListCol.GetElementsByTagName("a")
             If obj2.innerText = "注文" Then
@@ -395,6 +399,7 @@ ErrHandler:
 
         System.Threading.Thread.Sleep(1000)
 
+        obj1 = ObjIE_Rakuten.Document
         anchorButtonClick(obj1, "text", "立会外分売", r)
 
         'IE Complete
@@ -406,6 +411,7 @@ ErrHandler:
 
         System.Threading.Thread.Sleep(1000)
 
+        obj1 = ObjIE_Rakuten.Document
         a1 = 0
         c1 = 0
         d1 = 0
@@ -450,6 +456,7 @@ ErrHandler:
                                 End If
 
                                 System.Threading.Thread.Sleep(1000)
+                                obj1 = ObjIE_Rakuten.Document
                                 e1 = 1
                                 Exit For
                             End If
@@ -546,6 +553,7 @@ ErrHandler:
 
         System.Threading.Thread.Sleep(1000)
 
+        obj1 = ObjIE_Rakuten.Document
         ' Known server messages are mapped to fixed reasons before the generic err_msg text is
         ' used.
         b = InStr(obj1.body.innerText, "数量は、売買単位で割りきれる数値を入力してください")
@@ -615,6 +623,7 @@ ErrHandler:
 
             System.Threading.Thread.Sleep(1000)
 
+            obj1 = ObjIE_Rakuten.Document
             b = InStr(obj1.body.innerText, "暗証番号が間違っています。")
             If b > 0 Then
                 OrderTachiaigaibunbai = ""

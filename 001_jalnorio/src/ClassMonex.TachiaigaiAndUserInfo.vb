@@ -81,6 +81,7 @@ Partial Public Class ClassMonex
                 Exit Function
             End If
             Threading.Thread.Sleep(m_option_sleep)
+            document = ObjIE_monex.Document
 
         End If
 
@@ -106,6 +107,7 @@ Partial Public Class ClassMonex
             Exit Function
         End If
         Threading.Thread.Sleep(m_option_sleep)
+        document = ObjIE_monex.Document
 
         DebugPrint("OrderTachiaigaibunbai R:0012", "Log.txt")
 
@@ -132,6 +134,7 @@ Partial Public Class ClassMonex
                             Exit Function
                         End If
                         Threading.Thread.Sleep(m_option_sleep)
+                        document = ObjIE_monex.Document
                         Exit For
                     End If
                 Next
@@ -165,6 +168,7 @@ Partial Public Class ClassMonex
             Exit Function
         End If
         Threading.Thread.Sleep(m_option_sleep)
+        document = ObjIE_monex.Document
 
         ' Known error texts are checked first. The generic errormessage paragraph below keeps only
         ' the last one found on the page.
@@ -220,6 +224,7 @@ Partial Public Class ClassMonex
                 Exit Function
             End If
             Threading.Thread.Sleep(m_option_sleep)
+            document = ObjIE_monex.Document
 
             pos = InStr(document.body.innerText, "買付余裕額を超過する可能性があるためお客様の注文を受け付けることはできません", CompareMethod.Text)
             If pos > 0 Then
@@ -332,6 +337,7 @@ Err_Renamed:
             Exit Function
         End If
         Threading.Thread.Sleep(m_option_sleep)
+        document = ObjIE_monex.Document
 
         For Each aTag In document.getElementsByTagName("a")
             If InStr(aTag.innerText, "注文約定一覧") <> 0 Then
@@ -345,6 +351,7 @@ Err_Renamed:
             Exit Function
         End If
         Threading.Thread.Sleep(m_option_sleep)
+        document = ObjIE_monex.Document
 
         DebugPrint(" GetTachiaigaibunbaiSubscribeStatus R:002", "Log.txt")
         Dim table As HTMLTable

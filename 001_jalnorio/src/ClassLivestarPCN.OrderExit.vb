@@ -44,7 +44,9 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
             ObjIE_livestarPCN = Nothing
         Else
             TagClick(objDoc, "ホーム", retv, OUT状態)
+            objDoc = ObjIE_livestarPCN.Document
             TagClick(objDoc, "ホーム", retv, OUT状態)
+            objDoc = ObjIE_livestarPCN.Document
             ' Only the result of the second home click is tested. A system error page also forces
             ' a fresh login.
             If retv <> 1 Or InStr(objDoc.body.innerText, "システムエラー") > 0 Then
@@ -144,6 +146,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
                 GoTo EXIT_LABEL
             End If
             Threading.Thread.Sleep(m_option_sleep)
+            objDoc = ObjIE_livestarPCN.Document
         End If
 
         ' Unread pre-delivery documents or notices block ordering. This branch returns -2 and
@@ -191,6 +194,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
                     If retv <> 1 Then
                         GoTo EXIT_LABEL
                     End If
+                    objDoc = ObjIE_livestarPCN.Document
                     TagClick(objDoc, "売却注文", retv, OUT状態)
                     If retv <> 1 Then
                         GoTo EXIT_LABEL
@@ -208,11 +212,13 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
                 If retv <> 1 Then
                     GoTo EXIT_LABEL
                 End If
+                objDoc = ObjIE_livestarPCN.Document
                 TagClick(objDoc, "返済注文", retv, OUT状態)
                 If retv <> 1 Then
                     GoTo EXIT_LABEL
                 End If
             End If
+            objDoc = ObjIE_livestarPCN.Document
 
             If InStr(objDoc.body.innerHTML, "バッチ処理中のため") <> 0 Then
                 retv = -2
@@ -361,6 +367,7 @@ Partial Public Class ClassLivestarPCN : Inherits ClassBase
 
 ' From here on, the order entry page for the chosen position is loaded in objDoc.
 HOSYU2:
+            objDoc = ObjIE_livestarPCN.Document
             Dim PSI2 As New ProcessStartInfo
             ' The same cache-clearing step is repeated before confirm and before the final order,
             ' each time waiting for RunDll32 to exit.
@@ -454,6 +461,7 @@ HOSYU2:
                         GoTo EXIT_LABEL
                     End If
                     System.Threading.Thread.Sleep(m_option_sleep) 'サーバー遅い対策
+                    objDoc = ObjIE_livestarPCN.Document
                     Exit For
                 End If
             Next
@@ -684,6 +692,7 @@ HOSYU2:
                 GoTo EXIT_LABEL
             End If
             System.Threading.Thread.Sleep(m_option_sleep) 'サーバー遅い対策
+            objDoc = ObjIE_livestarPCN.Document
 
             DebugPrint(Reflection.MethodBase.GetCurrentMethod().Name + "   R:018", "Log.txt")
             ' These texts appear on the page after confirm and map the site's rejection to a
@@ -818,6 +827,7 @@ HOSYU2:
             End If
 
             System.Threading.Thread.Sleep(m_option_sleep) 'サーバー遅い対策
+            objDoc = ObjIE_livestarPCN.Document
             ' Success is recognised only by the acceptance text on the resulting page.
             cnt3 = InStr(objDoc.body.innerHTML, "ご注文を承りました")
             If cnt3 <> 0 And IsNothing(cnt3) = False Then

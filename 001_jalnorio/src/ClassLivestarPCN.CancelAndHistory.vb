@@ -37,6 +37,7 @@ Partial Public Class ClassLivestarPCN
             ObjIE_livestarPCN = Nothing
         Else
             Call TagClick(ObjHTML, "ホーム", objID, OUT状態)
+            ObjHTML = ObjIE_livestarPCN.Document
             ' The session counts as unusable if the home link can't be clicked or the page shows a
             ' system error.
             If objID <> 1 Or InStr(ObjHTML.body.innerText, "システムエラー", vbTextCompare) > 0 Then ObjIE_livestarPCN.Quit() : ObjIE_livestarPCN = Nothing
@@ -69,6 +70,7 @@ Partial Public Class ClassLivestarPCN
                 Exit Function
             End If
             Thread.Sleep(m_option_sleep)
+            ObjHTML = ObjIE_livestarPCN.Document
         End If
         If InStr(ObjHTML.body.innerText, "現在、未読の事前交付書面があります。", vbTextCompare) > 0 Or InStr(ObjHTML.body.innerText, "未閲覧の重要なお知らせおよび「未確認」の重要なお知らせがございます。", vbTextCompare) > 0 Then
             OUT状態 = "失敗(未読の事前交付書面あり)"
@@ -104,6 +106,7 @@ Partial Public Class ClassLivestarPCN
                             OrderAllCancel = False
                             Exit Function
                         End If
+                        ObjHTML = ObjIE_livestarPCN.Document
                         Exit For
                     End If
                 Next
@@ -144,6 +147,7 @@ Partial Public Class ClassLivestarPCN
                         Exit Function
                     End If
                     Thread.Sleep(m_option_sleep)
+                    ObjHTML = ObjIE_livestarPCN.Document
                     Exit For
                 Next
                 ' No matching cancel link was left, which is the normal end of this loop.
@@ -159,6 +163,7 @@ Partial Public Class ClassLivestarPCN
                     End If
                 Next
                 Call TagClick(ObjHTML, "取消する", objID, OUT状態)
+                ObjHTML = ObjIE_livestarPCN.Document
                 HtmlString = ObjHTML.body.innerHTML
                 If InStr(HtmlString, "取消注文を承りました", vbTextCompare) <> 0 Then
                     Call DebugPrint("OrderAllCancel R:003", "Log.txt")
@@ -210,6 +215,7 @@ Partial Public Class ClassLivestarPCN
                                 Exit Function
                             End If
                             Thread.Sleep(m_option_sleep)
+                            ObjHTML = ObjIE_livestarPCN.Document
                             Exit For
                         End If
                     End If
@@ -235,6 +241,7 @@ Partial Public Class ClassLivestarPCN
                         Exit Function
                     End If
                     Thread.Sleep(m_option_sleep)
+                    ObjHTML = ObjIE_livestarPCN.Document
                     Exit For
                 Next
                 If i_kesu = 0 Then
@@ -248,6 +255,7 @@ Partial Public Class ClassLivestarPCN
                 Next
 
                 Call TagClick(ObjHTML, "取消する", objID, OUT状態)
+                ObjHTML = ObjIE_livestarPCN.Document
                 HtmlString = ObjHTML.body.innerHTML
                 If InStr(HtmlString, "取消注文を承りました", vbTextCompare) <> 0 Then
                     Call DebugPrint("OrderAllCancel R:003", "Log.txt")

@@ -353,7 +353,7 @@ LogoutEnd:
 
                 取引執行 = ""
                 Dim value As Object
-                value = Await view2.CoreWebView2.ExecuteScriptAsync(
+                value = Replace(Await view2.CoreWebView2.ExecuteScriptAsync(
                         "document.querySelectorAll('.div-trading-info-table-row-td-content')[2].innerText;")
 
 

@@ -122,6 +122,7 @@ Partial Public Class ClassSmbc
                 DebugPrint("Login   R:002-2 " & intrvl(), "Log.txt")
                 DebugMsgBox("ログイン画面の表示に失敗しました。", vbCritical + CType(&H40000, MsgBoxStyle))
                 ErrCD = 2
+                ObjIE_smbc = Nothing
                 Login = False
                 Exit Function
             End If
@@ -220,6 +221,7 @@ Partial Public Class ClassSmbc
             End If
 
             Threading.Thread.Sleep(m_option_sleep)
+            ihtml = ObjIE_smbc.Document
 
             DebugPrint("Login   R:006 " & intrvl(), "Log.txt")
 
@@ -286,6 +288,7 @@ Partial Public Class ClassSmbc
                 End If
 
                 Threading.Thread.Sleep(m_option_sleep)
+                ihtml = ObjIE_smbc.Document
 
                 ' top_url is Shared, so it is kept across instances of this class.
                 top_url = ihtml.url

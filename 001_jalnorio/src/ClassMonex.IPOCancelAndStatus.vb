@@ -79,6 +79,7 @@ Partial Public Class ClassMonex
             Exit Function
         End If
         Call Thread.Sleep(m_option_sleep)
+        doc = ObjIE_monex.Document
 
         '抽選の状況確認・購入'をクリック
         For Each y1 In doc.getElementsByTagName("a")
@@ -92,6 +93,7 @@ Partial Public Class ClassMonex
             Exit Function
         End If
         Call Thread.Sleep(m_option_sleep)
+        doc = ObjIE_monex.Document
 
         '取消一覧
         ReDim r(100)
@@ -122,6 +124,7 @@ Partial Public Class ClassMonex
                 Exit Function
             End If
             Call Thread.Sleep(m_option_sleep)
+            doc = ObjIE_monex.Document
 
             ''pinNo   入力するpin
             For Each E In doc.getElementsByTagName("input")
@@ -231,6 +234,7 @@ gError:
             Exit Function
         End If
         Call Thread.Sleep(m_option_sleep)
+        doc = ObjIE_monex.Document
         DebugPrint("GetIPOPOSubscribeStatus R:004", "Log.txt")
         For Each y1 In doc.getElementsByTagName("a")
             If InStr(y1.innerHTML, "抽選の状況確認・購入") <> 0 Then
@@ -245,6 +249,7 @@ gError:
         End If
 
         Call Thread.Sleep(m_option_sleep)
+        doc = ObjIE_monex.Document
         table = Nothing
         Dim flag As Integer = 0
         DebugPrint("GetIPOPOSubscribeStatus R:005", "Log.txt")
@@ -372,6 +377,7 @@ gError:
         End If
 
         Call Thread.Sleep(m_option_sleep)
+        doc = ObjIE_monex.Document
 
         For Each div In doc.getElementsByTagName("div")
             'div .innerTextが 互換性モードの場合 "立会外分売"  文書モード=ＩＥ１１　の場合   vbCrLf & "立会外分売" & vbCrLf
@@ -388,6 +394,7 @@ gError:
             Exit Function
         End If
         Call Thread.Sleep(m_option_sleep)
+        doc = ObjIE_monex.Document
 
 
         DebugPrint(" GetTachiaigaibunbaiInfo R:002", "Log.txt")

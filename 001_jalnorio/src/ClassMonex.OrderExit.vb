@@ -146,6 +146,7 @@ Partial Public Class ClassMonex
             Exit Function
         End If
         Thread.Sleep(m_option_sleep)
+        htmlDoc = ObjIE_monex.Document
 
         DebugPrint("OrderExitSP R:003", "Log.txt")
 
@@ -164,6 +165,7 @@ Partial Public Class ClassMonex
                             Exit Function
                         End If
                         Thread.Sleep(m_option_sleep)
+                        htmlDoc = ObjIE_monex.Document
                         Exit For
                     End If
                 Next
@@ -182,6 +184,7 @@ Partial Public Class ClassMonex
                 Exit Function
             End If
             Thread.Sleep(m_option_sleep)
+            htmlDoc = ObjIE_monex.Document
 
             Dim hit_flag As Integer = 0
             'メニューを選択
@@ -203,6 +206,7 @@ Partial Public Class ClassMonex
                             Exit Function
                         End If
                         Thread.Sleep(m_option_sleep)
+                        htmlDoc = ObjIE_monex.Document
                         Exit For
                     End If
                 End If
@@ -227,6 +231,7 @@ Partial Public Class ClassMonex
                 Exit Function
             End If
             Thread.Sleep(m_option_sleep)
+            htmlDoc = ObjIE_monex.Document
 
             Dim hit_flag As Integer = 0
 
@@ -260,6 +265,7 @@ Partial Public Class ClassMonex
                                     Exit Function
                                 End If
                                 Thread.Sleep(m_option_sleep)
+                                htmlDoc = ObjIE_monex.Document
                                 Exit For
                             End If
                         End If
@@ -291,6 +297,7 @@ Partial Public Class ClassMonex
                 Exit Function
             End If
             Thread.Sleep(m_option_sleep)
+            htmlDoc = ObjIE_monex.Document
         Else
             DebugPrint("OrderExitSP R:0061", "Log.txt")
             For Each htmlAnchor In htmlDoc.getElementsByTagName("a")
@@ -305,6 +312,7 @@ Partial Public Class ClassMonex
                 Exit Function
             End If
             Thread.Sleep(m_option_sleep)
+            htmlDoc = ObjIE_monex.Document
         End If
 
         DebugPrint("OrderExitSP R:007", "Log.txt")
@@ -745,6 +753,7 @@ Partial Public Class ClassMonex
             Exit Function
         End If
         Thread.Sleep(m_option_sleep)
+        htmlDoc = ObjIE_monex.Document
 
         ' Double quotes are stripped so the submit button is found however its attributes are
         ' quoted. Without that button the page is not the confirmation page. The known error texts
@@ -837,6 +846,7 @@ Partial Public Class ClassMonex
                     Exit Function
                 End If
                 Thread.Sleep(m_option_sleep)
+                htmlDoc = ObjIE_monex.Document
 
                 '正式な注文の場合
                 start_pos = 0

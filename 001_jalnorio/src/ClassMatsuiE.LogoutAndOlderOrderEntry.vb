@@ -354,7 +354,7 @@ LogoutEnd:
                 取引執行 = ""
                 Dim value As Object
                 value = Replace(Await view2.CoreWebView2.ExecuteScriptAsync(
-                        "document.querySelectorAll('.div-trading-info-table-row-td-content')[2].innerText;")
+                        "document.querySelectorAll('.div-trading-info-table-row-td-content')[2].innerText;"), Chr(34), "")
 
 
                 If value = "成行" Then
